@@ -1,0 +1,4 @@
+Partial Class frmSettingsEDI
+  Inherits System.Windows.Forms.Form
+
+End Class

@@ -1,0 +1,4 @@
+Partial Class frmSettingsEbay
+    Inherits System.Windows.Forms.Form
+
+End Class

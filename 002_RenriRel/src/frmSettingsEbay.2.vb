@@ -1,0 +1,448 @@
+Partial Public Class frmSettingsEbay
+    Inherits System.Windows.Forms.Form
+
+    ''' <summary>
+    ''' Every handler here writes straight into Main.selectedProfile, so a change reaches the
+    ''' profile as soon as the control changes, with no apply step in this form. Each handler uses
+    ''' Main.selectedProfile without a check, so it must be set before any event fires. Setting
+    ''' Checked, SelectedIndex or Text from code raises the same events, so filling the controls
+    ''' from a profile also writes each value back.
+    ''' </summary>
+    Private Sub chkMobil_CheckedChanged(sender As Object, e As EventArgs) Handles chkMobil.CheckedChanged
+        Main.selectedProfile.AdresseMobil = chkMobil.Checked
+        ' The box enables both combos of the pair. The profile keeps their indices while they are
+        ' disabled, since the index handlers do not look at the box.
+        cmbMobil.Enabled = chkMobil.Checked
+        cmbMobilZ.Enabled = chkMobil.Checked
+    End Sub
+
+    Private Sub cmbMobil_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbMobil.SelectedIndexChanged
+        ' Index handlers store the combo position, not the item text. Reordering or inserting
+        ' items in a combo changes what stored profiles mean. With no item selected, SelectedIndex
+        ' is -1 and that -1 is stored.
+        Main.selectedProfile.AdresseMobilIdx = cmbMobil.SelectedIndex
+    End Sub
+
+    Private Sub chkemail2_CheckedChanged(sender As Object, e As EventArgs) Handles chkemail2.CheckedChanged
+        Main.selectedProfile.AdresseEmail2 = chkemail2.Checked
+        cmbemail2.Enabled = chkemail2.Checked
+        cmbEmail2Z.Enabled = chkemail2.Checked
+    End Sub
+
+    Private Sub cmbemail2_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbemail2.SelectedIndexChanged
+        Main.selectedProfile.AdresseEmail2Idx = cmbemail2.SelectedIndex
+    End Sub
+
+    Private Sub cmbAnredeZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbAnredeZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseAnredeZIdx = cmbAnredeZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbFirmaZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbFirmaZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseFirmaZIdx = cmbFirmaZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbNameZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbNameZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseNameZIdx = cmbNameZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbVornameZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbVornameZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseVornameZIdx = cmbVornameZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbZusatzZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbZusatzZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseZusatzZIdx = cmbZusatzZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbAnsprechZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbAnsprechZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseAnsprechZIdx = cmbAnsprechZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbStrasseZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbStrasseZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseStrasseZIdx = cmbStrasseZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbHausnummerZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbHausnummerZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseHausnummerZIdx = cmbHausnummerZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbOrtZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrtZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseOrtZIdx = cmbOrtZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbPLZZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbPLZZ.SelectedIndexChanged
+        Main.selectedProfile.AdressePLZZIdx = cmbPLZZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbLandZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbLandZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseLandZIdx = cmbLandZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbTel1Z_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTel1Z.SelectedIndexChanged
+        Main.selectedProfile.AdresseTel1ZIdx = cmbTel1Z.SelectedIndex
+    End Sub
+
+    Private Sub cmbTel2Z_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTel2Z.SelectedIndexChanged
+        Main.selectedProfile.AdresseTel2ZIdx = cmbTel2Z.SelectedIndex
+    End Sub
+
+    Private Sub cmbTel3Z_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTel3Z.SelectedIndexChanged
+        Main.selectedProfile.AdresseTel3ZIdx = cmbTel3Z.SelectedIndex
+    End Sub
+
+    Private Sub cmbFaxZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbFaxZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseFaxZIdx = cmbFaxZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbEmailZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbEmailZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseEmailZIdx = cmbEmailZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbWebZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbWebZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseWebZIdx = cmbWebZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbMobilZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbMobilZ.SelectedIndexChanged
+        Main.selectedProfile.AdresseMobilZIdx = cmbMobilZ.SelectedIndex
+    End Sub
+
+    Private Sub cmbemail2Z_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbEmail2Z.SelectedIndexChanged
+        Main.selectedProfile.AdresseEmail2ZIdx = cmbEmail2Z.SelectedIndex
+    End Sub
+
+    Private Sub cmbClientNoZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbClientNoZ.SelectedIndexChanged
+        ' cmbClientNoZ has no checkbox in this form, so its index is stored whenever the selection
+        ' changes.
+        Main.selectedProfile.OrderClientIdZIdx = cmbClientNoZ.SelectedIndex
+    End Sub
+    ''' <summary>
+    ''' In the item handlers Enabled is set before the profile is written, the reverse of the
+    ''' address handlers. The order has no effect because neither step reads the other.
+    ''' </summary>
+    Private Sub chkItemMatchcode_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemMatchcode.CheckedChanged
+        cmbItemMatchcode.Enabled = chkItemMatchcode.Checked
+        Main.selectedProfile.ItemMatchcodeChk = chkItemMatchcode.Checked
+    End Sub
+
+    Private Sub cmbItemMatchcode_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbItemMatchcode.SelectedIndexChanged
+        Main.selectedProfile.ItemMatchcodeIdx = cmbItemMatchcode.SelectedIndex
+    End Sub
+
+    Private Sub chkItemBeschreibung_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemBeschreibung.CheckedChanged
+        cmbItemBeschreibung.Enabled = chkItemBeschreibung.Checked
+        Main.selectedProfile.ItemBeschreibungChk = chkItemBeschreibung.Checked
+    End Sub
+
+    Private Sub cmbItemBeschreibung_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbItemBeschreibung.SelectedIndexChanged
+        Main.selectedProfile.ItemBeschreibungIdx = cmbItemBeschreibung.SelectedIndex
+    End Sub
+
+    Private Sub chkItemBezeichnung_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemBezeichnung.CheckedChanged
+        cmbItemBezeichnung.Enabled = chkItemBezeichnung.Checked
+        Main.selectedProfile.ItemBezeichnungChk = chkItemBezeichnung.Checked
+    End Sub
+
+    Private Sub cmbItemBezeichnung_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbItemBezeichnung.SelectedIndexChanged
+        Main.selectedProfile.ItemBezeichnungIdx = cmbItemBezeichnung.SelectedIndex
+    End Sub
+
+
+    Private Sub chkItemSteuer_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemSteuer.CheckedChanged
+        cmbItemSteuer.Enabled = chkItemSteuer.Checked
+        Main.selectedProfile.ItemSteuerChk = chkItemSteuer.Checked
+    End Sub
+
+    Private Sub cmbItemSteuer_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbItemSteuer.SelectedIndexChanged
+        Main.selectedProfile.ItemSteuerIdx = cmbItemSteuer.SelectedIndex
+    End Sub
+    ''' <summary>
+    ''' The Handles clause binds this handler to chkItemNrFreifeld, and the method name plays no
+    ''' part. The same holds for the handlers of cmbItemNrFreifeld, cmbCSVType, chkKundennummer,
+    ''' chkItemBeschreibungNeverFilled and chkNL. Search by control name, not by method name.
+    ''' </summary>
+    Private Sub chkItemEAN_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemNrFreifeld.CheckedChanged
+        cmbItemNrFreifeld.Enabled = chkItemNrFreifeld.Checked
+        Main.selectedProfile.ItemNrFreifeldChk = chkItemNrFreifeld.Checked
+    End Sub
+
+    Private Sub cmbItemEAN_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbItemNrFreifeld.SelectedIndexChanged
+        ' The stored value is one above the combo position. The first item (index 0) is saved as
+        ' 1, the third (2) as 3, and no selection (-1) as 0. Code that loads this value into the
+        ' combo must subtract 1.
+        Main.selectedProfile.ItemNrFreifeldIdx = cmbItemNrFreifeld.SelectedIndex + 1
+    End Sub
+    Private Sub chkItemEinzelpreis_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemEinzelpreis.CheckedChanged
+        Main.selectedProfile.ItemEinzelpreisChk = chkItemEinzelpreis.Checked
+        cmbItemEinzelpreis.Enabled = chkItemEinzelpreis.Checked
+        ' Besides its own combo, the unit price box also switches cmbPreisePro, whose index is
+        ' stored as ItemPreisePro.
+        cmbPreisePro.Enabled = chkItemEinzelpreis.Checked
+    End Sub
+
+    Private Sub cmbItemEinzelpreis_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbItemEinzelpreis.SelectedIndexChanged
+        Main.selectedProfile.ItemEinzelpreisIdx = cmbItemEinzelpreis.SelectedIndex
+    End Sub
+
+    ''' <summary>
+    ''' Plain flags like this one only write the profile and enable or disable no other control.
+    ''' </summary>
+    Private Sub chkOrdersLieferInBeschreibung_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrdersLieferInBeschreibung.CheckedChanged
+        Main.selectedProfile.OrdersShippingAddressInDescription = chkOrdersLieferInBeschreibung.Checked
+    End Sub
+
+    Private Sub chkOrderDate_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrderDate.CheckedChanged
+        Main.selectedProfile.OrderDateChk = chkOrderDate.Checked
+        cmbOrderDate.Enabled = chkOrderDate.Checked
+        cmbOrderDateL.Enabled = chkOrderDate.Checked
+    End Sub
+
+    Private Sub cmbOrderDate_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderDate.SelectedIndexChanged
+        Main.selectedProfile.OrderDateIdx = cmbOrderDate.SelectedIndex
+    End Sub
+    Private Sub cmbOrderDateL_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderDateL.SelectedIndexChanged
+        Main.selectedProfile.OrderDateLIdx = cmbOrderDateL.SelectedIndex
+    End Sub
+    Private Sub chkLieferAdrAsKdLieferadr_CheckedChanged(sender As Object, e As EventArgs) Handles chkLieferAdrAsKdLieferadr.CheckedChanged
+        Main.selectedProfile.UpdateLieferadresse = chkLieferAdrAsKdLieferadr.Checked
+    End Sub
+
+    Private Sub chkUpdateClient_CheckedChanged(sender As Object, e As EventArgs) Handles chkUpdateClient.CheckedChanged
+        Main.selectedProfile.UpdateClient = chkUpdateClient.Checked
+    End Sub
+
+    Private Sub cmbPreisePro_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbPreisePro.SelectedIndexChanged
+        Main.selectedProfile.ItemPreisePro = cmbPreisePro.SelectedIndex
+    End Sub
+
+    Private Sub chkOrderInfo_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrderInfo.CheckedChanged
+        Main.selectedProfile.OrderInfoChk = chkOrderInfo.Checked
+        cmbOrderInfo.Enabled = chkOrderInfo.Checked
+        cmbOrderInfoL.Enabled = chkOrderInfo.Checked
+    End Sub
+
+    Private Sub cmbOrderInfo_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo.SelectedIndexChanged
+        Main.selectedProfile.OrderInfoIdx = cmbOrderInfo.SelectedIndex
+    End Sub
+    Private Sub cmbOrderInfoL_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfoL.SelectedIndexChanged
+        Main.selectedProfile.OrderInfoLIdx = cmbOrderInfoL.SelectedIndex
+    End Sub
+
+    Private Sub cmbOrderNumber_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderNumber.SelectedIndexChanged
+        Main.selectedProfile.OrderNumberIdx = cmbOrderNumber.SelectedIndex
+    End Sub
+    Private Sub cmbOrderNumberL_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderNumberL.SelectedIndexChanged
+        Main.selectedProfile.OrderNumberLIdx = cmbOrderNumberL.SelectedIndex
+    End Sub
+    Private Sub chkOrderNumber_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrderNumber.CheckedChanged
+        Main.selectedProfile.OrderNumberChk = chkOrderNumber.Checked
+        cmbOrderNumber.Enabled = chkOrderNumber.Checked
+        cmbOrderNumberL.Enabled = chkOrderNumber.Checked
+    End Sub
+
+
+    Private Sub chkOrderID_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrderID.CheckedChanged
+        Main.selectedProfile.OrderIDChk = chkOrderID.Checked
+        cmbOrderID.Enabled = chkOrderID.Checked
+        cmbOrderIDL.Enabled = chkOrderID.Checked
+    End Sub
+
+    Private Sub cmbOrderID_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderID.SelectedIndexChanged
+        Main.selectedProfile.OrderIDIdx = cmbOrderID.SelectedIndex
+    End Sub
+    Private Sub cmbOrderIDL_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderIDL.SelectedIndexChanged
+        Main.selectedProfile.OrderIDLIdx = cmbOrderIDL.SelectedIndex
+    End Sub
+
+    ''' <summary>
+    ''' This box switches only cmbQtyGift, whereas the order info boxes switch two combos each.
+    ''' </summary>
+    Private Sub chkQtyGift_CheckedChanged(sender As Object, e As EventArgs) Handles chkQtyGift.CheckedChanged
+        Main.selectedProfile.OrderItemQtyGiftChk = chkQtyGift.Checked
+        cmbQtyGift.Enabled = chkQtyGift.Checked
+    End Sub
+
+    Private Sub cmbQtyGift_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbQtyGift.SelectedIndexChanged
+        Main.selectedProfile.OrderItemQtyGiftIdx = cmbQtyGift.SelectedIndex
+    End Sub
+
+    Private Sub chkOrderInfo2_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrderInfo2.CheckedChanged
+        Main.selectedProfile.OrderInfo2Chk = chkOrderInfo2.Checked
+        cmbOrderInfo2.Enabled = chkOrderInfo2.Checked
+        cmbOrderInfo2L.Enabled = chkOrderInfo2.Checked
+    End Sub
+
+    Private Sub chkOrderInfo3_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrderInfo3.CheckedChanged
+        Main.selectedProfile.OrderInfo3Chk = chkOrderInfo3.Checked
+        cmbOrderInfo3.Enabled = chkOrderInfo3.Checked
+        cmbOrderInfo3L.Enabled = chkOrderInfo3.Checked
+    End Sub
+
+    Private Sub chkOrderInfo4_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrderInfo4.CheckedChanged
+        Main.selectedProfile.OrderInfo4Chk = chkOrderInfo4.Checked
+        cmbOrderInfo4.Enabled = chkOrderInfo4.Checked
+        cmbOrderInfo4L.Enabled = chkOrderInfo4.Checked
+    End Sub
+
+    Private Sub chkOrderInfo5_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrderInfo5.CheckedChanged
+        Main.selectedProfile.OrderInfo5Chk = chkOrderInfo5.Checked
+        cmbOrderInfo5.Enabled = chkOrderInfo5.Checked
+        cmbOrderInfo5L.Enabled = chkOrderInfo5.Checked
+    End Sub
+
+    Private Sub chkOrderInfo6_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrderInfo6.CheckedChanged
+        Main.selectedProfile.OrderInfo6Chk = chkOrderInfo6.Checked
+        cmbOrderInfo6.Enabled = chkOrderInfo6.Checked
+        cmbOrderInfo6L.Enabled = chkOrderInfo6.Checked
+    End Sub
+
+    Private Sub cmbOrderInfo2_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo2.SelectedIndexChanged
+        Main.selectedProfile.OrderInfo2Idx = cmbOrderInfo2.SelectedIndex
+    End Sub
+
+    Private Sub cmbOrderInfo3_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo3.SelectedIndexChanged
+        Main.selectedProfile.OrderInfo3Idx = cmbOrderInfo3.SelectedIndex
+    End Sub
+
+    Private Sub cmbOrderInfo4_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo4.SelectedIndexChanged
+        Main.selectedProfile.OrderInfo4Idx = cmbOrderInfo4.SelectedIndex
+    End Sub
+
+    Private Sub cmbOrderInfo5_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo5.SelectedIndexChanged
+        Main.selectedProfile.OrderInfo5Idx = cmbOrderInfo5.SelectedIndex
+    End Sub
+
+    Private Sub cmbOrderInfo6_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo6.SelectedIndexChanged
+        Main.selectedProfile.OrderInfo6Idx = cmbOrderInfo6.SelectedIndex
+    End Sub
+    Private Sub cmbOrderInfo2L_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo2L.SelectedIndexChanged
+        Main.selectedProfile.OrderInfo2LIdx = cmbOrderInfo2L.SelectedIndex
+    End Sub
+
+    Private Sub cmbOrderInfo3L_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo3L.SelectedIndexChanged
+        Main.selectedProfile.OrderInfo3LIdx = cmbOrderInfo3L.SelectedIndex
+    End Sub
+
+    Private Sub cmbOrderInfo4L_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo4L.SelectedIndexChanged
+        Main.selectedProfile.OrderInfo4LIdx = cmbOrderInfo4L.SelectedIndex
+    End Sub
+
+    Private Sub cmbOrderInfo5L_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo5L.SelectedIndexChanged
+        Main.selectedProfile.OrderInfo5LIdx = cmbOrderInfo5L.SelectedIndex
+    End Sub
+
+    Private Sub cmbOrderInfo6L_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrderInfo6L.SelectedIndexChanged
+        Main.selectedProfile.OrderInfo6LIdx = cmbOrderInfo6L.SelectedIndex
+    End Sub
+
+    Private Sub cmbFileTyp_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbCSVType.SelectedIndexChanged
+        ' csvType is the position in cmbCSVType, so the item order in that combo fixes the stored
+        ' value.
+        Main.selectedProfile.csvType = cmbCSVType.SelectedIndex
+    End Sub
+
+    Private Sub chkArtikelnummer_CheckedChanged(sender As Object, e As EventArgs) Handles chkArtikelnummer.CheckedChanged
+        Main.selectedProfile.CheckArtikelnummer = chkArtikelnummer.Checked
+        ' Checking Artikelnummer clears chkCreateStammartikel, which raises that box's
+        ' CheckedChanged if it was checked. Unchecking Artikelnummer leaves chkCreateStammartikel
+        ' as it is.
+        If chkArtikelnummer.Checked Then chkCreateStammartikel.Checked = False
+    End Sub
+    Private Sub CheckBox1_CheckedChanged(sender As Object, e As EventArgs) Handles chkKundennummer.CheckedChanged
+        Main.selectedProfile.CheckKundennummer = chkKundennummer.Checked
+    End Sub
+    Private Sub chkArtikelbestand_CheckedChanged(sender As Object, e As EventArgs) Handles chkArtikelbestand.CheckedChanged
+        Main.selectedProfile.CheckArtikelLagerbestand = chkArtikelbestand.Checked
+    End Sub
+
+    ''' <summary>
+    ''' Disabling chkItemBeschreibung does not change its Checked value, so ItemBeschreibungChk
+    ''' keeps whatever it held while the never-filled box is on.
+    ''' </summary>
+    Private Sub chkOrderNeverDescr_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemBeschreibungNeverFilled.CheckedChanged
+        chkItemBeschreibung.Enabled = Not chkItemBeschreibungNeverFilled.Checked
+        ' Not binds tighter than And, so this reads (Not NeverFilled) And Beschreibung. The combo
+        ' is enabled only when the never-filled box is off and the description box is on. Both
+        ' operands are Boolean, so And evaluates both sides.
+        cmbItemBeschreibung.Enabled = Not chkItemBeschreibungNeverFilled.Checked And chkItemBeschreibung.Checked
+        Main.selectedProfile.ItemBeschreibungLeer = chkItemBeschreibungNeverFilled.Checked
+        ' The never-filled and Mischen options exclude each other. Clearing the other box raises
+        ' its handler, but that handler only clears when its own box is checked, so the pair
+        ' cannot bounce back and forth.
+        If chkItemBeschreibungNeverFilled.Checked Then chkItemBeschreibungMischenChk.Checked = False
+    End Sub
+
+    Private Sub cmbZusammenfassen_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbZusammenfassen.SelectedIndexChanged
+        Main.selectedProfile.OrdersZusammenfassenUeber = cmbZusammenfassen.SelectedIndex
+    End Sub
+    Private Sub chkZahlmethod_CheckedChanged(sender As Object, e As EventArgs) Handles chkZahlmethod.CheckedChanged
+        Main.selectedProfile.OrderPaymentIdChk = chkZahlmethod.Checked
+        cmbPayment.Enabled = chkZahlmethod.Checked
+        cmbPaymentL.Enabled = chkZahlmethod.Checked
+    End Sub
+
+    Private Sub cmbPayment_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbPayment.SelectedIndexChanged
+        Main.selectedProfile.OrderPaymentIdIdx = cmbPayment.SelectedIndex
+    End Sub
+
+    Private Sub cmbPaymentL_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbPaymentL.SelectedIndexChanged
+        ' cmbPaymentL stores into OrderPaymentIdZIdx, while the other L combos store into
+        ' properties ending in LIdx.
+        Main.selectedProfile.OrderPaymentIdZIdx = cmbPaymentL.SelectedIndex
+    End Sub
+
+    Private Sub CheckNL_CheckedChanged(sender As Object, e As EventArgs) Handles chkNL.CheckedChanged
+        Main.selectedProfile.OrderNLChk = chkNL.Checked
+        cmbNL.Enabled = chkNL.Checked
+        ' This box switches cmbNL and the name text box. cmbNLL is not switched here and keeps its
+        ' own state.
+        txtNLBezeichnung.Enabled = chkNL.Checked
+    End Sub
+    Private Sub cmbNL_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbNL.SelectedIndexChanged
+        Main.selectedProfile.OrderNLIdx = cmbNL.SelectedIndex
+    End Sub
+    Private Sub txtNLBezeichnung_TextChanged(sender As Object, e As EventArgs) Handles txtNLBezeichnung.TextChanged
+        Main.selectedProfile.OrderNLBezeichnung = txtNLBezeichnung.Text
+        ' An empty name is never kept, because clearing the box refills it with the default at
+        ' once. Assigning Text here raises TextChanged again, but with a non-empty value, so the
+        ' handler runs only one extra time.
+        If String.IsNullOrEmpty(Main.selectedProfile.OrderNLBezeichnung) Then
+            Main.selectedProfile.OrderNLBezeichnung = "Versand & Verpackung"
+            txtNLBezeichnung.Text = "Versand & Verpackung"
+        End If
+    End Sub
+    Private Sub cmbNLL_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbNLL.SelectedIndexChanged
+        Main.selectedProfile.OrderNLLIdx = cmbNLL.SelectedIndex
+    End Sub
+
+    Private Sub chkFreifeldText1_CheckedChanged(sender As Object, e As EventArgs) Handles chkFreifeldText1.CheckedChanged
+        Main.selectedProfile.AdresseFreifeldText1Chk = chkFreifeldText1.Checked
+        cmbText1ToFreifeld.Enabled = chkFreifeldText1.Checked
+        cmbText1.Enabled = chkFreifeldText1.Checked
+    End Sub
+
+    Private Sub cmbText1ToFreifeld_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbText1ToFreifeld.SelectedIndexChanged
+        ' This uses the same one-based shift as ItemNrFreifeldIdx. Combo index 0 is stored as 1,
+        ' and -1 (no selection) becomes 0.
+        Main.selectedProfile.AdresseText1toFreifeld = cmbText1ToFreifeld.SelectedIndex + 1
+    End Sub
+    Private Sub cmbText1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbText1.SelectedIndexChanged
+        Main.selectedProfile.AdresseFreifeldText1Idx = cmbText1.SelectedIndex
+    End Sub
+
+    Private Sub chkItemBeschreibungMischenChk_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemBeschreibungMischenChk.CheckedChanged
+        Main.selectedProfile.ItemBeschreibungMischen = chkItemBeschreibungMischenChk.Checked
+        ' This mirrors the rule in the never-filled handler: checking either box clears the other.
+        If chkItemBeschreibungMischenChk.Checked Then chkItemBeschreibungNeverFilled.Checked = False ' Dont use both settings at the same time
+    End Sub
+
+    Private Sub chkLieferdatum_CheckedChanged(sender As Object, e As EventArgs) Handles chkLieferdatum.CheckedChanged
+        ' The delivery date box switches only cmbLieferdatum; there is no second combo for this
+        ' field.
+        Main.selectedProfile.OrderDeliveryDateChk = chkLieferdatum.Checked
+        cmbLieferdatum.Enabled = chkLieferdatum.Checked
+    End Sub
+
+    Private Sub cmbLieferdatum_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbLieferdatum.SelectedIndexChanged
+        Main.selectedProfile.OrderDeliveryDateIdx = cmbLieferdatum.SelectedIndex
+    End Sub
+
+End Class
