@@ -24,7 +24,7 @@ Partial Public Class EDI
             ' rejected later, at the supplier NAD check.
             stream.write("UNB+UNOC:3+" & ownGLN & ":14+" & RechnungsEmpfGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order.Item("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         'UNH
@@ -66,7 +66,7 @@ Partial Public Class EDI
                 stream.write("DTM+171:" & CDate(lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE SheetNr = '" & order.Item("Verweis_weiter_aus_nr").ToString.Replace("'", "''") & "'")).ToString("yyyyMMdd") & ":102'")
                 positionen += 1
             Else
-                RaiseEvent MessageEvent("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         Else
@@ -78,7 +78,7 @@ Partial Public Class EDI
                 stream.write("DTM+171:" & CDate(order.Item("Datum_erfassung")).ToString("yyyyMMdd") & ":102'")
                 positionen += 1
             Else
-                RaiseEvent MessageEvent("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         End If
@@ -88,7 +88,7 @@ Partial Public Class EDI
             stream.write("NAD+SU+" & ownGLN & "::9" & GetAdress(ownGLN, "FK_Kunde", False) & "'")
             positionen += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -97,7 +97,7 @@ Partial Public Class EDI
             stream.write("NAD+BY+" & RechnungsEmpfGLN & "::9" & GetAdress(RechnungsEmpfGLN, "FK_Kunde", False) & "'")
             positionen += 1
         Else
-            RaiseEvent MessageEvent("Käufer GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Käufer GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -106,7 +106,7 @@ Partial Public Class EDI
             stream.write("NAD+IV+" & RechnungsEmpfGLN & "::9" & GetAdress(RechnungsEmpfGLN, "FK_Kunde", False) & "'")
             positionen += 1
         Else
-            RaiseEvent MessageEvent("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -115,7 +115,7 @@ Partial Public Class EDI
             stream.write("NAD+SN+" & WarenEndempfGLN & "::9" & GetAdress(WarenEndempfGLN, "FK_Kunde", False) & "'")
             positionen += 1
         Else
-            RaiseEvent MessageEvent("abweichende Lieferort GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("abweichende Lieferort GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -124,7 +124,7 @@ Partial Public Class EDI
             stream.write("NAD+DP+" & WarenempfGLN & "::9" & GetAdress(WarenempfGLN, "FK_Kunde", False) & "'")
             positionen += 1
         Else
-            RaiseEvent MessageEvent("Filial GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Filial GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -135,7 +135,7 @@ Partial Public Class EDI
         Else
             ' A missing VAT ID or tax number is only logged. The invoice is still exported without
             ' that RFF.
-            RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         'RFF Steuernummer
@@ -143,7 +143,7 @@ Partial Public Class EDI
             stream.write("RFF+FC:" & USt_ID & "'")
             positionen += 1
         Else
-            RaiseEvent MessageEvent("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         'TAX
@@ -182,7 +182,7 @@ Partial Public Class EDI
 
             ' An empty EAN rejects the whole invoice, not just this line.
             If String.IsNullOrEmpty(prop) Then
-                RaiseEvent MessageEvent("EAN Code wurde nicht angegeben, Artikelnummer " & item.Item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("EAN Code wurde nicht angegeben, Artikelnummer " & item.Item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
 

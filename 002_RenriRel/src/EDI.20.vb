@@ -29,7 +29,7 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(EG_GlnNr) And EG_GlnNr.Length = 13 Then
             stream.write("UNB+UNOC:3+" & EG_GlnNr & ":14+" & RE_GlnNr & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         stream.write("UNH+" & order("SheetNr") & "+INVOIC:D:01B:UN:EAN008'")
         zeile += 1
@@ -76,7 +76,7 @@ Partial Public Class EDI
                 stream.write("DTM+171:" & CDate(lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE SheetNr = '" & order("Verweis_weiter_aus_nr").ToString.Replace("'", "''") & "'")).ToString("yyyyMMdd") & ":102'")
                 zeile += 1
             Else
-                RaiseEvent MessageEvent("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         ElseIf frmTransferEDIExport.cmbLSNrAus.SelectedIndex = 7 Then
@@ -90,7 +90,7 @@ Partial Public Class EDI
                 stream.write("DTM+171:" & CDate(order("Datum_erfassung")).ToString("yyyyMMdd") & ":102'")
                 zeile += 1
             Else
-                RaiseEvent MessageEvent("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Info)
+                RaiseEvent Message("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Info)
             End If
         End If
 
@@ -105,7 +105,7 @@ Partial Public Class EDI
             stream.write("NAD+IV+" & RE_GlnNr & "::9" & GetAdress(RE_GlnNr, "FK_Kunde", False) & "'")
             zeile += 1
         Else
-            RaiseEvent MessageEvent("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -114,13 +114,13 @@ Partial Public Class EDI
             zeile += 1
         Else
             If lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE SheetNr = '" & order("Verweis_weiter_aus_nr").ToString.Replace("'", "''") & "' AND AuftragsKennung = 2") Then
-                RaiseEvent MessageEvent("Adresse aus Lieferschein wird verwendet", "", frmTransferImport.LogIcons.Info)
+                RaiseEvent Message("Adresse aus Lieferschein wird verwendet", "", frmTransferImport.LogIcons.Info)
 
                 stream.write("NAD+DP+::ZZZ" & GetAdressFromLieferschein(order("Verweis_weiter_aus_nr")) & "'")
                 zeile += 1
-                RaiseEvent MessageEvent("Lieferadresse exportiert", "", frmTransferImport.LogIcons.Success)
+                RaiseEvent Message("Lieferadresse exportiert", "", frmTransferImport.LogIcons.Success)
             Else
-                RaiseEvent MessageEvent("Warenempfänger GLN Nummer wurde nicht im Freifeld angegeben oder Lieferschein existiert nicht", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht im Freifeld angegeben oder Lieferschein existiert nicht", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
 
@@ -131,7 +131,7 @@ Partial Public Class EDI
             stream.write("NAD+SU+" & EG_GlnNr & "::9" & GetAdress(EG_GlnNr, "FK_Kunde", False) & "'")
             zeile += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -141,7 +141,7 @@ Partial Public Class EDI
             stream.write("RFF+VA:" & UstNr.Replace(" ", "") & "'")
             zeile += 1
         Else
-            RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         If Not String.IsNullOrEmpty(Steuernr) Then
@@ -186,7 +186,7 @@ Partial Public Class EDI
             ' This check runs after LIN has been written. On False, the segments already written
             ' stay in the stream.
             If String.IsNullOrEmpty(EAN) Then
-                RaiseEvent MessageEvent("EAN Code wurde nicht angegeben, Artikelnummer " & item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("EAN Code wurde nicht angegeben, Artikelnummer " & item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
             stream.write("PIA+1+" & item("ArtikelNr") & ":SA'")

@@ -23,7 +23,7 @@ Partial Public Class EDI
                 ' same value. UNH uses SheetNr itself as the message reference.
                 stream.write("UNB+UNOC:3+" + SellerPrt + ":14+4335347000007:14+" + Now.ToString("yyMMdd:hhmm") + "+" & (order.Item("SheetNr") + 1) & "++INVOIC+++EANCOM'")
             Else
-                RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             End If
 
             stream.write("UNH+" & order.Item("SheetNr") & "+INVOIC:D:01B:UN:EAN010'")
@@ -52,7 +52,7 @@ Partial Public Class EDI
                     stream.write("DTM+171:" & CDate(lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE SheetNr = '" & order.Item("Verweis_weiter_aus_nr").ToString.Replace("'", "''") & "'")).ToString("yyyyMMdd") & ":102'")
                     poscount += 1
                 Else
-                    RaiseEvent MessageEvent("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
                     Return False
                 End If
             ElseIf frmTransferEDIExport.cmbLSNrAus.SelectedIndex <> 7 Then
@@ -63,7 +63,7 @@ Partial Public Class EDI
                     stream.write("DTM+171:" & CDate(order.Item("Datum_erfassung")).ToString("yyyyMMdd") & ":102'")
                     poscount += 1
                 Else
-                    RaiseEvent MessageEvent("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Info)
+                    RaiseEvent Message("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Info)
                 End If
             End If
 
@@ -73,7 +73,7 @@ Partial Public Class EDI
                 stream.write("NAD+BY+" + InvoiceRecp + "::9'")
                 poscount += 1
             Else
-                RaiseEvent MessageEvent("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
 
@@ -85,7 +85,7 @@ Partial Public Class EDI
                 stream.write("RFF+VA:DE272211897'") 'USTIDNr Brief nehmen
                 poscount += 1
             Else
-                RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
 
@@ -120,7 +120,7 @@ Partial Public Class EDI
                 ' A skipped row advances neither Itemposno nor sumartcount, so written positions
                 ' stay consecutive and CNT counts only written lines.
                 If String.IsNullOrEmpty(Itemarticelnr) Then
-                    RaiseEvent MessageEvent("EAN Code fehlt, Artikelnummer " & Itemsrow("ArtikelNr") & " Rechnung: " & order("AuftragsNr") & " wird übersprungen", "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("EAN Code fehlt, Artikelnummer " & Itemsrow("ArtikelNr") & " Rechnung: " & order("AuftragsNr") & " wird übersprungen", "", frmTransferImport.LogIcons.Error)
                 Else
                     If selectedProfile.ItemPosNrAusDatei = True Then
                         stream.write("LIN+" & Itemsrow("szPosNr") & "++" & Itemarticelnr & ":SRV'")

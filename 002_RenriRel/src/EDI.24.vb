@@ -28,7 +28,7 @@ Partial Public Class EDI
             stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnung & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" &
                          order("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         stream.write("UNH+" & order("SheetNr") & "+INVOIC:D:96A:UN:EAN008'")
         ItemPosCounter += 1
@@ -62,7 +62,7 @@ Partial Public Class EDI
                 stream.write("DTM+171:" & CDate(lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE SheetNr = '" & order("Verweis_weiter_aus_nr").ToString.Replace("'", "''") & "'")).ToString("yyyyMMdd") & ":102'")
                 ItemPosCounter += 1
             Else
-                RaiseEvent MessageEvent("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
             End If
             '2-7. Lieferscheinnummer nutzen
         ElseIf frmTransferEDIExport.cmbLSNrAus.SelectedIndex < 7 Then
@@ -80,7 +80,7 @@ Partial Public Class EDI
                 End If
                 ItemPosCounter += 1
             Else
-                RaiseEvent MessageEvent("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             End If
         End If
 
@@ -89,7 +89,7 @@ Partial Public Class EDI
             stream.write("NAD+IV+" & GLN_Rechnung & "::9" & GetAdress(GLN_Rechnung, "FK_Kunde", False) & "'")
             ItemPosCounter += 1
         Else
-            RaiseEvent MessageEvent("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -97,7 +97,7 @@ Partial Public Class EDI
             stream.write("NAD+DP+" & GLN_WarenEmp & "::9" & GetAdress(GLN_WarenEmp, "FK_Kunde", False) & "'")
             ItemPosCounter += 1
         Else
-            RaiseEvent MessageEvent("Warenempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -105,14 +105,14 @@ Partial Public Class EDI
             stream.write("NAD+SU+" & GLN_Eigene & "::9" & GetAdress(GLN_Eigene, "FK_Kunde", False) & "'")
             ItemPosCounter += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
         If Not String.IsNullOrEmpty(UST_ID) Then
             stream.write("RFF+VA:" & UST_ID.Replace(" ", "") & "'")
             ItemPosCounter += 1
         Else
-            RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         'Strecke Lager Kennung
@@ -124,7 +124,7 @@ Partial Public Class EDI
             stream.write("RFF+AP:" & strecke_Lager & "'")
             ItemPosCounter += 1
         Else
-            RaiseEvent MessageEvent("GLN " & GLN_WarenEmp & " Warenempfänger fehlt die Kennung Lager (10) oder Strecke (20)", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("GLN " & GLN_WarenEmp & " Warenempfänger fehlt die Kennung Lager (10) oder Strecke (20)", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -134,7 +134,7 @@ Partial Public Class EDI
             stream.write("RFF+FC:" & SteuerNummer & "'")
             ItemPosCounter += 1
         Else
-            RaiseEvent MessageEvent("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
 
@@ -182,7 +182,7 @@ Partial Public Class EDI
             ' This check comes after the LIN write. On False the stream already holds this LIN
             ' with an empty code.
             If String.IsNullOrEmpty(EAN_Code) Then
-                RaiseEvent MessageEvent("EAN Code wurde nicht angegeben, Artikelnummer " & Row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("EAN Code wurde nicht angegeben, Artikelnummer " & Row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
 

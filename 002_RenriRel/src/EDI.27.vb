@@ -27,7 +27,7 @@ Partial Public Class EDI
             stream.write("UNB+UNOA:3+" & Absender & ":14+" & Rechnungsempfaenger & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "+++++EANCOM'")
         Else
 
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
 
         End If
 
@@ -43,7 +43,7 @@ Partial Public Class EDI
             stream.write("RFF+ON:" & order("BestellNr") & "'") : segmentCount += 1
             stream.write("DTM+171:" & CDate(order("Datum_erfassung")).ToString("yyyyMMdd") & ":102'") : segmentCount += 1
         End If
-        RaiseEvent MessageEvent("BestellNr", "", frmTransferImport.LogIcons.Info)
+        RaiseEvent Message("BestellNr", "", frmTransferImport.LogIcons.Info)
         ' Index 0 takes the delivery note from the order referenced by Verweis_weiter_aus_nr.
         ' Indexes 1 to 6 read the column szuserdefined1 to szuserdefined6. Any higher index writes
         ' no DQ reference.
@@ -53,7 +53,7 @@ Partial Public Class EDI
                 stream.write("RFF+DQ:" & lc.GetValue("SELECT AuftragsNr FROM FK_Auftrag WHERE SheetNr = '" & order("Verweis_weiter_aus_nr").ToString().Replace("'", "''") & "'") & "'") : segmentCount += 1
                 stream.write("DTM+171:" & CDate(lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE SheetNr = '" & order("Verweis_weiter_aus_nr").ToString().Replace("'", "''") & "'")).ToString("yyyyMMdd") & ":102'") : segmentCount += 1
             Else
-                RaiseEvent MessageEvent("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         ElseIf frmTransferEDIExport.cmbLSNrAus.SelectedIndex < 7 Then
@@ -61,11 +61,11 @@ Partial Public Class EDI
                 stream.write("RFF+DQ:" & order("szuserdefined" & frmTransferEDIExport.cmbLSNrAus.SelectedIndex) & "'") : segmentCount += 1
                 stream.write("DTM+171:" & CDate(order("Datum_erfassung")).ToString("yyyyMMdd") & ":102'") : segmentCount += 1
             Else
-                RaiseEvent MessageEvent("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Info)
+                RaiseEvent Message("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Info)
             End If
         End If
 
-        RaiseEvent MessageEvent("Lieferscheinnummer", "", frmTransferImport.LogIcons.Info)
+        RaiseEvent Message("Lieferscheinnummer", "", frmTransferImport.LogIcons.Info)
 
         ' Every GLN must be exactly 13 characters. A missing buyer, recipient or own GLN aborts
         ' the invoice.
@@ -73,20 +73,20 @@ Partial Public Class EDI
             stream.write("NAD+BY+" & Warenempfaenger & "::9" & GetAdress(Warenempfaenger, "FK_Kunde", False) & "'") : segmentCount += 1
             stream.write("NAD+IV+4040058100006::9'") : segmentCount += 1
         Else
-            RaiseEvent MessageEvent("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
         If Warenempfaenger.Length = 13 Then
             stream.write("NAD+DP+" & Warenempfaenger & "::9" & GetAdress(Warenempfaenger, "FK_Kunde", False) & "'") : segmentCount += 1
         Else
-            RaiseEvent MessageEvent("Warenempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
         If Not String.IsNullOrEmpty(Absender) And Absender.Length = 13 Then
             stream.write("NAD+SU+" & Absender & "::9" & GetAdress(Absender, "FK_Kunde", False) & "'") : segmentCount += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -96,16 +96,16 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(UStID) Then
             stream.write("RFF+VA:" + UStID.Replace(" ", "") + "'") : segmentCount += 1
         Else
-            RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
 
-        RaiseEvent MessageEvent("Adressen", "", frmTransferImport.LogIcons.Info)
+        RaiseEvent Message("Adressen", "", frmTransferImport.LogIcons.Info)
 
         If Not String.IsNullOrEmpty(UStSteuerNr) Then
             stream.write("RFF+FC:" + UStSteuerNr + "'") : segmentCount += 1
         Else
-            RaiseEvent MessageEvent("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         ' The tax rate comes from the first item only, so orderitems must hold at least one row.
@@ -135,7 +135,7 @@ Partial Public Class EDI
             End If
 
             If String.IsNullOrEmpty(Pos) Then
-                RaiseEvent MessageEvent("EAN Code wurde nicht angegeben, Artikelnummer " & Row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("EAN Code wurde nicht angegeben, Artikelnummer " & Row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             Else
                 stream.write("PIA+1+" & Row("ArtikelNr") & ":SA'") : segmentCount += 1
@@ -146,7 +146,7 @@ Partial Public Class EDI
                 ' to 2 places. For example, 25.50 for 10 pieces gives 2.55.
                 stream.write("PRI+AAA:" + Math.Round(Row("Summen_netto_nach_Aufrab") / Row("Artikel_Menge"), 2).ToString.Replace(",", ".") & ":::1:PCE'") : segmentCount += 1
                 stream.write("PRI+AAB:" + Math.Round(Row("Summen_netto_nach_Aufrab") / Row("Artikel_Menge"), 2).ToString.Replace(",", ".") & ":::1:PCE'") : segmentCount += 1
-                RaiseEvent MessageEvent("Pos " & Position, Position, frmTransferImport.LogIcons.Info)
+                RaiseEvent Message("Pos " & Position, Position, frmTransferImport.LogIcons.Info)
             End If
             Position += 1
         Next

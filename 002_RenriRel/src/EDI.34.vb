@@ -46,7 +46,7 @@ Partial Public Class EDI
 
             End If
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
 
         End If
 
@@ -63,7 +63,7 @@ Partial Public Class EDI
                 stream.write("DTM+11:" & lt.ToString("yyyyMMdd") & ":102'")
                 ZeileCount += 1
             Else
-                RaiseEvent MessageEvent("Lieferdatum im Freifeld fehlerhaft", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Lieferdatum im Freifeld fehlerhaft", "", frmTransferImport.LogIcons.Error)
 
             End If
         End If
@@ -118,7 +118,7 @@ Partial Public Class EDI
 
                     ZeileCount += 1
                 Else
-                    RaiseEvent MessageEvent("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                     Return False
                 End If
             End If
@@ -129,7 +129,7 @@ Partial Public Class EDI
 
                 ZeileCount += 1
             Else
-                RaiseEvent MessageEvent("Rechnungsempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
 
@@ -139,7 +139,7 @@ Partial Public Class EDI
 
                 ZeileCount += 1
             Else
-                RaiseEvent MessageEvent("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
 
@@ -153,7 +153,7 @@ Partial Public Class EDI
 
                     ZeileCount += 1
                 Else
-                    RaiseEvent MessageEvent("Warenendempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 End If
             End If
         End If
@@ -164,7 +164,7 @@ Partial Public Class EDI
 
             ZeileCount += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -175,7 +175,7 @@ Partial Public Class EDI
 
             ZeileCount += 1
         Else
-            RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         If Not String.IsNullOrEmpty(steuerNr) Then
@@ -184,7 +184,7 @@ Partial Public Class EDI
 
             ZeileCount += 1
         Else
-            RaiseEvent MessageEvent("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         stream.write("CPS+1'")
@@ -270,7 +270,7 @@ Partial Public Class EDI
                 ' LIN has already been written when this check fails, so the stream holds a
                 ' partial message.
                 If String.IsNullOrEmpty(EAN) Then
-                    RaiseEvent MessageEvent("EAN Code wurde nicht angegeben, " & OItem("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("EAN Code wurde nicht angegeben, " & OItem("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                     Return False
                 End If
 
@@ -300,7 +300,7 @@ Partial Public Class EDI
                             If packIEM >= 0 Then
 
                             Else
-                                RaiseEvent MessageEvent("Artikel " & OItem("ArtikelNr") & ": Restmenge wird negativ, Anzahl Kolli prüfen", "", frmTransferImport.LogIcons.Error)
+                                RaiseEvent Message("Artikel " & OItem("ArtikelNr") & ": Restmenge wird negativ, Anzahl Kolli prüfen", "", frmTransferImport.LogIcons.Error)
                                 Return False
                             End If
                         End If
@@ -308,7 +308,7 @@ Partial Public Class EDI
 
 
                     Else
-                        RaiseEvent MessageEvent("Artikel " & OItem("ArtikelNr") & ": keine maximale Stückzahl pro Kolli angegeben", "", frmTransferImport.LogIcons.Error)
+                        RaiseEvent Message("Artikel " & OItem("ArtikelNr") & ": keine maximale Stückzahl pro Kolli angegeben", "", frmTransferImport.LogIcons.Error)
                         Return False
 
                     End If

@@ -35,7 +35,7 @@ Partial Public Class EDI
                 stream.write("UNB+UNOC:3+" & Supplier & ":14+" & Rechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
             End If
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         ' nr counts segments from UNH onward. UNB and UNZ are outside the message and are not
@@ -49,7 +49,7 @@ Partial Public Class EDI
                 Dim DeliveryDate As Date = order.Item("szuserdefined" & selectedProfile.DeliveryDateFreifeld)
                 stream.write("DTM+11:" & DeliveryDate.ToString("yyyyMMdd") & ":102'") : nr += 1
             Else
-                RaiseEvent MessageEvent("Lieferdatum im Freifeld fehlerhaft", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Lieferdatum im Freifeld fehlerhaft", "", frmTransferImport.LogIcons.Error)
             End If
         End If
 
@@ -61,14 +61,14 @@ Partial Public Class EDI
         If Rechnungsempf.Length = 13 Then
             stream.write("NAD+BY+" & Rechnungsempf & "::9" & GetAdress(Rechnungsempf, "FK_Kunde", False) & "'") : nr += 1
         Else
-            RaiseEvent MessageEvent("Rechnungsempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
         If WEGLN.Length = 13 Then
             stream.write("NAD+DP+" & WEGLN & "::9" & GetAdress(WEGLN, "FK_Kunde", False) & "'") : nr += 1
         Else
-            RaiseEvent MessageEvent("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -76,7 +76,7 @@ Partial Public Class EDI
             If Warenendempf.Length = 13 Then
                 stream.write("NAD+UD+" & Warenendempf & "::9" & GetAdress(Warenendempf, "FK_Kunde", False) & "'") : nr += 1
             Else
-                RaiseEvent MessageEvent("Warenendempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             End If
         End If
 
@@ -110,7 +110,7 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(Supplier) And Supplier.Length = 13 Then
             stream.write("NAD+SU+" & Supplier & "::9" & GetAdress(Supplier, "FK_Kunde", False) & "'") : nr += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -118,14 +118,14 @@ Partial Public Class EDI
             stream.write("RFF+VA:" & EUID.Replace(" ", "") & "'")
             nr += 1
         Else
-            RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         If Not String.IsNullOrEmpty(szSTNNr) Then
             stream.write("RFF+FC:" & szSTNNr & "'")
             nr += 1
         Else
-            RaiseEvent MessageEvent("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         If selectedProfile.EDINVE Then
@@ -181,7 +181,7 @@ Partial Public Class EDI
 
                 ' The LIN segment is already written when an empty code is found.
                 If String.IsNullOrEmpty(artnr) Then
-                    RaiseEvent MessageEvent("EAN Code wurde nicht angegeben, " & row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("EAN Code wurde nicht angegeben, " & row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                     Return False
                 End If
 
@@ -201,12 +201,12 @@ Partial Public Class EDI
                         Else
                             Artikelmenge = Val(row("Artikel_Menge")) - (x - 1) * j
                             If Artikelmenge < 0 Then
-                                RaiseEvent MessageEvent("Artikel " & row("ArtikelNr") & ": Restmenge wird negativ, Anzahl Kolli prüfen", "", frmTransferImport.LogIcons.Error)
+                                RaiseEvent Message("Artikel " & row("ArtikelNr") & ": Restmenge wird negativ, Anzahl Kolli prüfen", "", frmTransferImport.LogIcons.Error)
                                 Return False
                             End If
                         End If
                     Else
-                        RaiseEvent MessageEvent("Artikel " & row("ArtikelNr") & ": keine maximale Stückzahl pro Kolli angegeben", "", frmTransferImport.LogIcons.Error)
+                        RaiseEvent Message("Artikel " & row("ArtikelNr") & ": keine maximale Stückzahl pro Kolli angegeben", "", frmTransferImport.LogIcons.Error)
                         Return False
                     End If
                 Else

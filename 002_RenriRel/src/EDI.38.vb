@@ -36,7 +36,7 @@ Partial Public Class EDI
                 stream.write("UNB+UNOC:3+" & sellerebosnr & ":14+4335347000007:14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM'")
             End If
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         stream.write("UNH+" & order("SheetNr") & "+DESADV:D:01B:UN:EAN007'")
         segcount = segcount + 1
@@ -70,11 +70,11 @@ Partial Public Class EDI
                     segcount = segcount + 1
                     stream.write("DTM+17:" & CDate(GetDeliveryDate(lieftem, 2, True)).ToString("yyyyMMdd") & ":102'")
                     segcount = segcount + 1
-                    RaiseEvent MessageEvent("Lieferdatum im Freifeld fehlerhaft, aktuelles Datum wird verwendet", "", frmTransferImport.LogIcons.Info)
+                    RaiseEvent Message("Lieferdatum im Freifeld fehlerhaft, aktuelles Datum wird verwendet", "", frmTransferImport.LogIcons.Info)
                 End If
 
             Else
-                RaiseEvent MessageEvent("Lieferdatum im Freifeld fehlerhaft", "", frmTransferImport.LogIcons.Info)
+                RaiseEvent Message("Lieferdatum im Freifeld fehlerhaft", "", frmTransferImport.LogIcons.Info)
             End If
         End If
         If Not String.IsNullOrEmpty(order("BestellNr")) Then
@@ -90,7 +90,7 @@ Partial Public Class EDI
                 stream.write("NAD+BY+" & buyerebosnr & "::9'")
                 segcount = segcount + 1
             Else
-                RaiseEvent MessageEvent("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         Else
@@ -102,14 +102,14 @@ Partial Public Class EDI
             stream.write("NAD+SU+" & sellerebosnr & "::9'")
             segcount = segcount + 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
         If isEbosnr.Length = 13 Then
             stream.write("NAD+DP+" & isEbosnr & "::9'")
             segcount = segcount + 1
         Else
-            RaiseEvent MessageEvent("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -146,7 +146,7 @@ Partial Public Class EDI
             segcount = segcount + 1
             ' The LIN segment is already in the stream when this returns False.
             If String.IsNullOrEmpty(art) Then
-                RaiseEvent MessageEvent("EAN Code wurde nicht angegeben, " & orderitem("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("EAN Code wurde nicht angegeben, " & orderitem("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             Else
                 stream.write("PIA+1+" & orderitem("ArtikelNr") & ":SA'")

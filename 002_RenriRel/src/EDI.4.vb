@@ -49,12 +49,12 @@ Partial Public Class EDI
                     If orderitems.Rows(0)("szPosNr").ToString.Contains(":") Then
                         Bestellnummer = orderitems.Rows(0)("szPosNr").ToString.Substring(0, orderitems.Rows(0)("szPosNr").ToString.IndexOf(":"))
                     Else
-                        RaiseEvent MessageEvent("die Bestellnummer wird nicht erkannt, weder im Freifeld noch in der Position", "", frmTransferImport.LogIcons.Info)
+                        RaiseEvent Message("die Bestellnummer wird nicht erkannt, weder im Freifeld noch in der Position", "", frmTransferImport.LogIcons.Info)
                         Bestellnummer = InputBox("Bestellnummer von Rechnung " & order("AuftragsNr") & ": ", "Eingabe Bestellnummer")
                         ' A cancelled or empty InputBox returns an empty string, which aborts the
                         ' export.
                         If String.IsNullOrEmpty(Bestellnummer) Then
-                            RaiseEvent MessageEvent("die Bestellnummer wird nicht angegeben, Abbruch", "", frmTransferImport.LogIcons.Error)
+                            RaiseEvent Message("die Bestellnummer wird nicht angegeben, Abbruch", "", frmTransferImport.LogIcons.Error)
                             Return False
                         End If
                     End If
@@ -80,7 +80,7 @@ Partial Public Class EDI
             End If
 
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         stream.write("UNH+" & order("SheetNr") & "+INVOIC:D:96B:UN:ITEK35'")
@@ -97,13 +97,13 @@ Partial Public Class EDI
                 DatumAb = order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)
                 ' Rejects delivery dates more than one month before now.
                 If DatumAb < Now.AddMonths(-1) Then
-                    RaiseEvent MessageEvent("im Freifeld " & selectedProfile.DeliveryDateFreifeld & " befindet sich ein falsches Anlieferdatum", "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("im Freifeld " & selectedProfile.DeliveryDateFreifeld & " befindet sich ein falsches Anlieferdatum", "", frmTransferImport.LogIcons.Error)
                     Return False
                 End If
                 stream.write("DTM+35:" & DatumAb.ToString("yyyyMMdd") & ":102'")
                 LinCount += 1
             Else
-                RaiseEvent MessageEvent("im Freifeld " & selectedProfile.DeliveryDateFreifeld & " befindet sich kein Anlieferdatum", "", frmTransferImport.LogIcons.Exclamation)
+                RaiseEvent Message("im Freifeld " & selectedProfile.DeliveryDateFreifeld & " befindet sich kein Anlieferdatum", "", frmTransferImport.LogIcons.Exclamation)
                 DatumAb = Now
                 ' Picks a default delivery date that avoids weekends. Wednesday + 5 and Thursday +
                 ' 4 both land on the next Monday; the other days add 3, so Friday also gives
@@ -128,7 +128,7 @@ Partial Public Class EDI
             stream.write("FTX+OSI++HAE::89+" & TrimTextlength(UmlauteTauschen(order("Konditionen_Skonto_Text_Rechng"), True), 70, 5, "Konditionen Skonto Text Rechnung") & "'")
             LinCount += 1
         Else
-            RaiseEvent MessageEvent("kein Text für Zahlungsbedingung angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("kein Text für Zahlungsbedingung angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -138,35 +138,35 @@ Partial Public Class EDI
 
         If Not String.IsNullOrEmpty(Lieferant) Then
             stream.write("NAD+SU+" & Lieferant & "::ZZZ" & GetAdress(Lieferant) & "'")
-            RaiseEvent MessageEvent("Lieferant exportiert", "", frmTransferImport.LogIcons.Success)
+            RaiseEvent Message("Lieferant exportiert", "", frmTransferImport.LogIcons.Success)
             LinCount += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
         ' A missing VAT ID is only logged, and the invoice is written without RFF+VA.
         If Not String.IsNullOrEmpty(UStID) Then
             stream.write("RFF+VA:" & UStID.Replace(" ", "") & "'")
-            RaiseEvent MessageEvent("UstID exportiert", "", frmTransferImport.LogIcons.Success)
+            RaiseEvent Message("UstID exportiert", "", frmTransferImport.LogIcons.Success)
             LinCount += 1
         Else
-            RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         If Not String.IsNullOrEmpty(Rechnungsempfänger) Then
             stream.write("NAD+IV+" & Rechnungsempfänger & "::9" & GetAdress(Rechnungsempfänger) & "'")
-            RaiseEvent MessageEvent("Rechnungsempfänger exportiert", "", frmTransferImport.LogIcons.Success)
+            RaiseEvent Message("Rechnungsempfänger exportiert", "", frmTransferImport.LogIcons.Success)
             LinCount += 1
         Else
             ' Falls back to the sender GLN from the user-defined field when no invoicee GLN is
             ' found.
             If Not String.IsNullOrEmpty(order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF)) Then
                 stream.write("NAD+IV+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & "::9" & GetAdress(order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF)) & "'")
-                RaiseEvent MessageEvent("Rechnungsempfänger exportiert", "", frmTransferImport.LogIcons.Success)
+                RaiseEvent Message("Rechnungsempfänger exportiert", "", frmTransferImport.LogIcons.Success)
                 LinCount += 1
             Else
-                RaiseEvent MessageEvent("Rechnungsempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         End If
@@ -178,7 +178,7 @@ Partial Public Class EDI
                 stream.write("NAD+WS+" & Warenempfänger & "::9" & GetAdress(Warenempfänger) & "'")
                 LinCount += 1
             Else
-                RaiseEvent MessageEvent("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", frmTransferImport.LogIcons.Info)
+                RaiseEvent Message("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", frmTransferImport.LogIcons.Info)
                 stream.write("NAD+WS+" & order("KundenNr") & "::ZZZ" & GetAdressFromKundenNr(order("KundenNr")) & "'")
                 LinCount += 1
             End If
@@ -196,7 +196,7 @@ Partial Public Class EDI
                     LinCount += 1
                 End If
             Else
-                RaiseEvent MessageEvent("Lieferadresse in den Vorbemerkungen kann nicht erkannt werden", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Lieferadresse in den Vorbemerkungen kann nicht erkannt werden", "", frmTransferImport.LogIcons.Error)
             End If
         Else
             If Not String.IsNullOrEmpty(Warenendempfänger) Then
@@ -204,7 +204,7 @@ Partial Public Class EDI
                     stream.write("NAD+ST+" & Warenendempfänger & "::9" & GetAdress(Warenendempfänger) & "'")
                     LinCount += 1
                 Else
-                    RaiseEvent MessageEvent("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", frmTransferImport.LogIcons.Info)
+                    RaiseEvent Message("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", frmTransferImport.LogIcons.Info)
                     stream.write("NAD+ST+" & order("KundenNr") & "::ZZZ" & GetAdressFromKundenNr(order("KundenNr")) & "'")
                     LinCount += 1
                 End If
@@ -248,13 +248,13 @@ Partial Public Class EDI
                 If IsDate(order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)) Then
                     DatumAb = order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)
                     If DatumAb < Now.AddMonths(-1) Then
-                        RaiseEvent MessageEvent("im Freifeld " & selectedProfile.DeliveryDateFreifeld & " befindet sich ein falsches Anlieferdatum", "", frmTransferImport.LogIcons.Error)
+                        RaiseEvent Message("im Freifeld " & selectedProfile.DeliveryDateFreifeld & " befindet sich ein falsches Anlieferdatum", "", frmTransferImport.LogIcons.Error)
                         Return False
                     End If
                     stream.write("DTM+35:" & DatumAb.ToString("yyyyMMdd") & ":102'")
                     LinCount += 1
                 Else
-                    RaiseEvent MessageEvent("im Freifeld " & selectedProfile.DeliveryDateFreifeld & " befindet sich kein Anlieferdatum", "", frmTransferImport.LogIcons.Exclamation)
+                    RaiseEvent Message("im Freifeld " & selectedProfile.DeliveryDateFreifeld & " befindet sich kein Anlieferdatum", "", frmTransferImport.LogIcons.Exclamation)
                     DatumAb = Now
                     Select Case DatumAb.DayOfWeek
                         Case DayOfWeek.Wednesday
@@ -332,10 +332,10 @@ Partial Public Class EDI
                 LinCount += 1
             End If
 
-            RaiseEvent MessageEvent("Artikel " & posrow("ArtikelNr") & " exportiert", "", frmTransferImport.LogIcons.Success)
+            RaiseEvent Message("Artikel " & posrow("ArtikelNr") & " exportiert", "", frmTransferImport.LogIcons.Success)
 
         Next
-        RaiseEvent MessageEvent("alle Artikel exportiert", "", frmTransferImport.LogIcons.Success)
+        RaiseEvent Message("alle Artikel exportiert", "", frmTransferImport.LogIcons.Success)
 
         stream.write("UNS+S'")
         LinCount += 1

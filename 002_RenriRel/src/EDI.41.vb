@@ -53,7 +53,7 @@ Partial Public Class EDI
         Else
             ' No UNB is written, but processing goes on until the NAD+SU check returns False for
             ' the same empty eigeneGLN.
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", LogIcons.Error)
         End If
 
         If selectedProfile.OrderRFFAFFChk Then
@@ -68,7 +68,7 @@ Partial Public Class EDI
             ElseIf orderitems.Rows(0)("szPosNr").ToString.Contains(":") = True Then
                 bestellref = orderitems.Rows(0)("szPosNr").ToString.Substring(0, orderitems.Rows(0)("szPosNr").ToString.IndexOf(":"))
             Else
-                RaiseEvent MessageEvent("die Bestellnummer wird nicht erkannt, weder im Freifeld noch in der Position", "", LogIcons.Error)
+                RaiseEvent Message("die Bestellnummer wird nicht erkannt, weder im Freifeld noch in der Position", "", LogIcons.Error)
                 Return False
             End If
         Else
@@ -92,7 +92,7 @@ Partial Public Class EDI
                     stream.write("DTM+2:" & CDate(order("szUserdefined" & selectedProfile.DeliveryDateFreifeld)).ToString("yyyyMMdd") & ":102'")
                     SatzNr += 1
                 Else
-                    RaiseEvent MessageEvent("Liefertermin fehlt im Freifeld", "", LogIcons.Error)
+                    RaiseEvent Message("Liefertermin fehlt im Freifeld", "", LogIcons.Error)
                     ' The header DTM+2 is omitted and writing continues; er marks the order as
                     ' faulty.
                     er = True
@@ -107,11 +107,11 @@ Partial Public Class EDI
                 stream.write("RFF+ON:" & bestellref & "'")
                 SatzNr += 1
             Else
-                RaiseEvent MessageEvent("die Bestellnummer wird nicht erkannt", "", LogIcons.Error)
+                RaiseEvent Message("die Bestellnummer wird nicht erkannt", "", LogIcons.Error)
             End If
 
-            If String.IsNullOrEmpty(UIDNR) Then RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", LogIcons.Error)
-            If String.IsNullOrEmpty(USTID) Then RaiseEvent MessageEvent("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", LogIcons.Error)
+            If String.IsNullOrEmpty(UIDNR) Then RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", LogIcons.Error)
+            If String.IsNullOrEmpty(USTID) Then RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", LogIcons.Error)
 
 
 
@@ -120,7 +120,7 @@ Partial Public Class EDI
                 SatzNr += 1
                 'GLN eigene Kreditorennr*********************************************
             Else
-                RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht/falsch angegeben", "", LogIcons.Error)
+                RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", LogIcons.Error)
                 Return False
             End If
 
@@ -128,7 +128,7 @@ Partial Public Class EDI
                 stream.write("NAD+BY+" & PaySenderGLN & "::9'")
                 SatzNr += 1
             Else
-                RaiseEvent MessageEvent("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", LogIcons.Info)
+                RaiseEvent Message("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", LogIcons.Info)
             End If
 
             ' Without a goods-recipient GLN, the delivery party is taken from the
@@ -138,13 +138,13 @@ Partial Public Class EDI
                     stream.write("NAD+DP+" & GetAdressFromKopftext(order("Texte_Kopftext"), False, "") & "'")
                     SatzNr += 1
                 Else
-                    RaiseEvent MessageEvent("Lieferadresse in den Vorbemerkungen kann nicht erkannt werden", "", LogIcons.Error)
+                    RaiseEvent Message("Lieferadresse in den Vorbemerkungen kann nicht erkannt werden", "", LogIcons.Error)
                 End If
             ElseIf Not String.IsNullOrEmpty(WarenempfGLN) Then
                 stream.write("NAD+DP+" & WarenempfGLN & "::9'")
                 SatzNr += 1
             Else
-                RaiseEvent MessageEvent("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", LogIcons.Info)
+                RaiseEvent Message("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", LogIcons.Info)
 
             End If
             stream.write("CUX+2:EUR:9'")
@@ -219,7 +219,7 @@ Partial Public Class EDI
                 SatzNr += 1
 
                 If String.IsNullOrEmpty(varArtikelNr) Then
-                    RaiseEvent MessageEvent("Artikel Code wurde nicht angegeben", "", LogIcons.Error)
+                    RaiseEvent Message("Artikel Code wurde nicht angegeben", "", LogIcons.Error)
                     Return False
                 Else
                     stream.write("PIA+1+" & drow("ArtikelNr") & ":SA'")
@@ -247,12 +247,12 @@ Partial Public Class EDI
                         ' as info.
                         stream.write("QTY+1:" & drow("Artikel_Menge").ToString.Replace(",", ".") & ":PCE'")
                         SatzNr += 1
-                        RaiseEvent MessageEvent("Einzelmenge des Artikels " & drow("ArtikelNr") & " = betellte Menge von " & drow("Artikel_Menge").ToString.Replace(",", "."), "", LogIcons.Info)
+                        RaiseEvent Message("Einzelmenge des Artikels " & drow("ArtikelNr") & " = betellte Menge von " & drow("Artikel_Menge").ToString.Replace(",", "."), "", LogIcons.Info)
                     End If
                 Else
                     stream.write("QTY+1:" & drow("Artikel_Menge").ToString.Replace(",", ".") & ":PCE'")
                     SatzNr += 1
-                    RaiseEvent MessageEvent("Einzelmenge des Artikels " & drow("ArtikelNr") & " = betellte Menge von " & drow("Artikel_Menge").ToString.Replace(",", "."), "", LogIcons.Info)
+                    RaiseEvent Message("Einzelmenge des Artikels " & drow("ArtikelNr") & " = betellte Menge von " & drow("Artikel_Menge").ToString.Replace(",", "."), "", LogIcons.Info)
                 End If
 
 
@@ -261,7 +261,7 @@ Partial Public Class EDI
                         stream.write("DTM+2:" & CDate(order("szUserdefined" & selectedProfile.DeliveryDateFreifeld)).ToString("yyyyMMdd") & ":102'")
                         SatzNr += 1
                     Else
-                        RaiseEvent MessageEvent("Liefertermin fehlt im Freifeld " & selectedProfile.DeliveryDateFreifeld, "", LogIcons.Error)
+                        RaiseEvent Message("Liefertermin fehlt im Freifeld " & selectedProfile.DeliveryDateFreifeld, "", LogIcons.Error)
                         er = True
                     End If
                 Else

@@ -46,7 +46,7 @@ Partial Public Class EDI
                 stream.write("UNB+UNOC:3+" & GLNEigene & ":14+" & GLNRechnungsempfänger & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++ORDRSPWS+++EANCOM+1'")
             End If
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", LogIcons.Error)
         End If
 
         stream.write("UNH+" & order("SheetNr") & "+ORDRSP:D:01B:UN:EAN009'")
@@ -72,7 +72,7 @@ Partial Public Class EDI
                 stream.write("NAD+BY+" & GLNKäufer & "::9'")
                 counter += 1
             Else
-                RaiseEvent MessageEvent("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", LogIcons.Error)
+                RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", LogIcons.Error)
                 Return False
             End If
         End If
@@ -83,7 +83,7 @@ Partial Public Class EDI
             stream.write("RFF+YC1:822122'")
             counter += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht/falsch angegeben", "", LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", LogIcons.Error)
             Return False
         End If
 
@@ -125,7 +125,7 @@ Partial Public Class EDI
             counter += 1
 
             If String.IsNullOrEmpty(EanCustomNr) Then
-                RaiseEvent MessageEvent("EAN Code wurde nicht angegeben", "", LogIcons.Error)
+                RaiseEvent Message("EAN Code wurde nicht angegeben", "", LogIcons.Error)
                 Return False
             End If
 

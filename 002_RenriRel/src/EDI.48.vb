@@ -125,21 +125,21 @@ Partial Public Class EDI
                 Strasse = Split(Split(src, "Straße:")(1), vbCrLf)(0).Trim
             Else
                 er = True
-                RaiseEvent MessageEvent("Kennung für Straße ist nicht im Text enthalten ('Straße:')", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Kennung für Straße ist nicht im Text enthalten ('Straße:')", "", frmTransferImport.LogIcons.Error)
             End If
 
             If src.Contains("Ort:") Then
                 Ort = Split(Split(src, "Ort:")(1), vbCrLf)(0).Trim
             Else
                 er = True
-                RaiseEvent MessageEvent("Kennung für Ort ist nicht im Text enthalten ('Ort:')", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Kennung für Ort ist nicht im Text enthalten ('Ort:')", "", frmTransferImport.LogIcons.Error)
             End If
 
             If src.Contains("PLZ:") Then
                 Plz = Split(Split(src, "PLZ:")(1), vbCrLf)(0).Trim
             Else
                 er = True
-                RaiseEvent MessageEvent("Kennung für PLZ ist nicht im Text enthalten ('PLZ:')", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Kennung für PLZ ist nicht im Text enthalten ('PLZ:')", "", frmTransferImport.LogIcons.Error)
             End If
 
             If src.Contains("Land:") Then
@@ -151,7 +151,7 @@ Partial Public Class EDI
             ' Land is not part of this check. A text with only a country gives no address.
             If (Firma & Name & Strasse & Ort & Plz).Length = 0 Then
                 er = True
-                RaiseEvent MessageEvent("Adresse kann aus dem Text nicht ausgelesen werden", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Adresse kann aus dem Text nicht ausgelesen werden", "", frmTransferImport.LogIcons.Error)
                 Return ""
             Else
                 ' Umlauts are replaced only after the empty check, and only on the values that are
@@ -175,7 +175,7 @@ Partial Public Class EDI
             ' er is only set to True in this method and never reset here, so it keeps the error
             ' state for the caller.
             er = True
-            RaiseEvent MessageEvent("Adresse kann aus dem Text nicht ausgelesen werden", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Adresse kann aus dem Text nicht ausgelesen werden", "", frmTransferImport.LogIcons.Error)
             Return ""
         End Try
     End Function
@@ -249,7 +249,7 @@ Partial Public Class EDI
         Catch ex As Exception
             ' Any failure is logged with the GLN and returns Nothing instead of "". Callers can
             ' tell an error from an empty address this way.
-            RaiseEvent MessageEvent("Adressfehler erkannt, GLN " & GLN, "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Adressfehler erkannt, GLN " & GLN, "", frmTransferImport.LogIcons.Error)
             er = True
             Return Nothing
         End Try

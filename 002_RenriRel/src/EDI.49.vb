@@ -189,7 +189,7 @@ Partial Public Class EDI
 
         ' Every NAD party number below is read from free field 6, so the export stops without it.
         If String.IsNullOrEmpty(order!szuserdefined6) Then
-            RaiseEvent MessageEvent("zu exportierender Auftrag enthält keine GLN im Freifeld 6", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("zu exportierender Auftrag enthält keine GLN im Freifeld 6", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -204,7 +204,7 @@ Partial Public Class EDI
                 fileName = "DESADV"
                 orderStr = "351"
             Case Else
-                RaiseEvent MessageEvent("Falsche Auftragskennung für den Export", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Falsche Auftragskennung für den Export", "", frmTransferImport.LogIcons.Error)
                 Return False
         End Select
 

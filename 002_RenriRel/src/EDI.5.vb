@@ -2,7 +2,6 @@ Imports RenriRel.Main
 
 Partial Public Class EDI
 
-    Public Event MessageEvent As MessageEventHandler
 
 #Region "Write Response"
 
@@ -35,7 +34,7 @@ Partial Public Class EDI
             Else
                 ' Without an own GLN no UNB is written. The function still writes UNH, BGM and
                 ' DTM, then returns False at the supplier check.
-                RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             End If
         End If
         stream.write("UNH+" & order("SheetNr") & "+ORDRSP:D:96A:UN:EAN008'")
@@ -51,7 +50,7 @@ Partial Public Class EDI
                 stream.write("NAD+BY+" & KäuferLGN & "::9" & GetAdress(KäuferLGN, "FK_Kunde", False) & "'")
                 posnr += 1
             Else
-                RaiseEvent MessageEvent("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         End If
@@ -60,7 +59,7 @@ Partial Public Class EDI
             stream.write("NAD+SU+" & EigeneGLN & "::9" & GetAdress(EigeneGLN, "FK_Kunde", False) & "'")
             posnr += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -69,14 +68,14 @@ Partial Public Class EDI
             stream.write("RFF+VA:" & euID.Replace(" ", "") & "'")
             posnr += 1
         Else
-            RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         If Not String.IsNullOrEmpty(steuerNr) Then
             stream.write("RFF+FC:" & steuerNr & "'")
             posnr += 1
         Else
-            RaiseEvent MessageEvent("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         stream.write("CUX+1:EUR:9'")
@@ -101,7 +100,7 @@ Partial Public Class EDI
             posnr += 1
             ' The LIN segment is already written, so returning here leaves a partial message.
             If String.IsNullOrEmpty(itmnr) Then
-                RaiseEvent MessageEvent("EAN Code wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("EAN Code wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
 

@@ -182,7 +182,7 @@ Partial Public Class EDI
                 Return GetC(col, 3, 0, -1, "")
 
             Case Else
-                RaiseEvent MessageEvent("unknown BGM Document name code BGM " & GetC(col, 2, 0, -1, ""), "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("unknown BGM Document name code BGM " & GetC(col, 2, 0, -1, ""), "", frmTransferImport.LogIcons.Error)
                 er = True
                 Return False
         End Select
@@ -201,7 +201,7 @@ Partial Public Class EDI
             Case "EUR"
                 Return True
             Case Else
-                RaiseEvent MessageEvent("unknown CUX identification code CUX " & code, "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("unknown CUX identification code CUX " & code, "", frmTransferImport.LogIcons.Error)
                 Return False
         End Select
     End Function
@@ -215,7 +215,7 @@ Partial Public Class EDI
                 Return True
 
             Case Else
-                RaiseEvent MessageEvent("unknown CUX usage code CUX " & code, "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("unknown CUX usage code CUX " & code, "", frmTransferImport.LogIcons.Error)
 
         End Select
         Return False
@@ -276,7 +276,7 @@ Partial Public Class EDI
                 If IsDate(GetF([field], 1).Insert(6, "-").Insert(4, "-")) Then
                     Return GetF([field], 1).Insert(6, "-").Insert(4, "-")
                 Else
-                    RaiseEvent MessageEvent("unknown DTM Date or time or period format " & GetF([field], 3), "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("unknown DTM Date or time or period format " & GetF([field], 3), "", frmTransferImport.LogIcons.Error)
                     Return Nothing
 
                 End If
@@ -312,7 +312,7 @@ Partial Public Class EDI
                 Return True
 
             Case Else
-                RaiseEvent MessageEvent("unknown DTM Date or time or period function code DTM " & code, "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("unknown DTM Date or time or period function code DTM " & code, "", frmTransferImport.LogIcons.Error)
         End Select
         Return False
     End Function
@@ -368,7 +368,7 @@ Partial Public Class EDI
                             order.ShippingAddress = GetAdressFromKopftext1084(order.CustomerID, order.OrderInfoVor)
 
                         Catch ex As Exception
-                            RaiseEvent MessageEvent("Adresse aus Vorbemerkungen - Fehler", "", frmTransferImport.LogIcons.Error)
+                            RaiseEvent Message("Adresse aus Vorbemerkungen - Fehler", "", frmTransferImport.LogIcons.Error)
                         End Try
                     End If
 
@@ -416,7 +416,7 @@ Partial Public Class EDI
                         item.Desc = item.Desc & "Eil+Volllieferung" & GetCList(col(4), 3, 3, "") & vbCrLf
                 End Select
             Case Else
-                RaiseEvent MessageEvent("unknown description format code IMD " & GetC(col, 2, 0, -1, ""), "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("unknown description format code IMD " & GetC(col, 2, 0, -1, ""), "", frmTransferImport.LogIcons.Error)
         End Select
         Return item
     End Function

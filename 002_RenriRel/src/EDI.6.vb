@@ -19,7 +19,7 @@ Partial Public Class EDI
             ' message with False.
             stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempfänger & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         stream.write("UNH+" & order("SheetNr") & "+DESADV:D:96A:UN:EAN008'")
@@ -35,7 +35,7 @@ Partial Public Class EDI
             stream.write("NAD+SU+" & GLN_Eigene & "::9" & GetAdress(GLN_Eigene, "FK_Kunde", False) & "'")
             counter += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -43,14 +43,14 @@ Partial Public Class EDI
             stream.write("RFF+VA:" & EU_UST_IDNr.Replace(" ", "") & "'")
             counter += 1
         Else
-            RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         If String.IsNullOrEmpty(UST_IDNr) = False Then
             stream.write("RFF+FC:" & UST_IDNr & "'")
             counter += 1
         Else
-            RaiseEvent MessageEvent("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         stream.write("RFF+DQ:" & order("AuftragsNr") & "'")    ' Delivery Note Number
@@ -60,7 +60,7 @@ Partial Public Class EDI
             stream.write("NAD+BY+" & GLN_Rechnungsempfänger & "::9" & GetAdress(GLN_Rechnungsempfänger, "FK_Kunde", False) & "'")
             counter += 1
         Else
-            RaiseEvent MessageEvent("Rechnungsempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -68,7 +68,7 @@ Partial Public Class EDI
             stream.write("NAD+DP+" & GLN_Warenempfänger & "::9" & GetAdress(GLN_Warenempfänger, "FK_Kunde", False) & "'")
             counter += 1
         Else
-            RaiseEvent MessageEvent("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -77,7 +77,7 @@ Partial Public Class EDI
                 stream.write("NAD+UC+" & GLN_Warenendempfänger & "::9" & GetAdress(GLN_Warenendempfänger, "FK_Kunde", False) & "'")
                 counter += 1
             Else
-                RaiseEvent MessageEvent("Warenendempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             End If
         Else
             If GLN_Warenempfänger.Length = 13 Then
@@ -116,7 +116,7 @@ Partial Public Class EDI
             counter += 1
 
             If String.IsNullOrEmpty(ArtNr) Then
-                RaiseEvent MessageEvent("EAN Code wurde nicht angegeben, " & Item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("EAN Code wurde nicht angegeben, " & Item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
 
@@ -146,7 +146,7 @@ Partial Public Class EDI
                     counter += 1
                 End If
             Catch ex As Exception
-                RaiseEvent MessageEvent(ex.Message & ", Artikel: " & Item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message(ex.Message & ", Artikel: " & Item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
             End Try
 
             If String.IsNullOrEmpty(order("BestellNr")) = False Then

@@ -27,7 +27,7 @@ Partial Public Class EDI
         Dim receiver_GLN As String = Main.rw.Read("txtEmpfängerGLN", "", "")
         If String.IsNullOrEmpty(receiver_GLN) Then
             Main.er = True
-            RaiseEvent MessageEvent("es wurde keine Empfänger GLN angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("es wurde keine Empfänger GLN angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -73,7 +73,7 @@ Partial Public Class EDI
                 Else
                     stream.write("LIN+" & ZählerPositionen & "'")
                     PositionCount += 1
-                    RaiseEvent MessageEvent("Artikel " & dr("ArtikelNr") & " enthält keine EAN Nummer", "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("Artikel " & dr("ArtikelNr") & " enthält keine EAN Nummer", "", frmTransferImport.LogIcons.Error)
                 End If
 
                 stream.write("PIA+1+" & dr("ArtikelNr") & ":SA'")
@@ -128,7 +128,7 @@ Partial Public Class EDI
             stream.Write("UNA:+.? '")
             Dim AdressGLN = GetGLN(order, RG, EDI.GLNTyp.Renchnungsempf, "")
             Dim FirmenGLN = GetGLN(order, RG, EDI.GLNTyp.Eigene, "")
-            If String.IsNullOrEmpty(FirmenGLN) Then RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            If String.IsNullOrEmpty(FirmenGLN) Then RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
 
             ' The interchange reference is SheetNr + 1 and must match the one UNZ writes later.
             orderhead_id = order("SheetNr") + 1
@@ -145,13 +145,13 @@ Partial Public Class EDI
                         If Not String.IsNullOrEmpty(FirmenGLN) And FirmenGLN.Length = 13 Then
                             stream.write("UNB+UNOC:3+" & FirmenGLN & ":14+4399902061186:14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++108000+++EANCOM'")
                         Else
-                            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+                            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
                         End If
                     Else
                         stream.write("UNB+UNOC:3+" & FirmenGLN & ":14+" & AdressGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
                     End If
                 Case Else
-                    RaiseEvent MessageEvent("Falsche Auftragskennung für den Export", "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("Falsche Auftragskennung für den Export", "", frmTransferImport.LogIcons.Error)
                     Return False
             End Select
         End If
@@ -187,7 +187,7 @@ Partial Public Class EDI
                 End If
 
             Case Else
-                RaiseEvent MessageEvent("Falsche Auftragskennung für den Export", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Falsche Auftragskennung für den Export", "", frmTransferImport.LogIcons.Error)
                 Return False
         End Select
 
@@ -241,7 +241,7 @@ Partial Public Class EDI
                     If Not Main.lc.CheckExistance("SELECT * FROM FK_AuftragPos WHERE AuftragsKennung = 3 AND AuftragsNr = '" & order("AuftragsNr").ToString.Replace("'", "''") & "' AND PosTyp IN ('1','3')") Then
                         Return WriteInvoiceDEUBAD(order, orderitems, RG, PosSum)
                     Else
-                        RaiseEvent MessageEvent("Auftrag " & order("AuftragsNr") & " enthält ungültige Positionen", "", frmTransferImport.LogIcons.Error)
+                        RaiseEvent Message("Auftrag " & order("AuftragsNr") & " enthält ungültige Positionen", "", frmTransferImport.LogIcons.Error)
                         Return False
                     End If
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1033") Then
@@ -328,7 +328,7 @@ Partial Public Class EDI
                 End If
 
             Case Else
-                RaiseEvent MessageEvent("Falsche Auftragskennung für den Export", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Falsche Auftragskennung für den Export", "", frmTransferImport.LogIcons.Error)
                 Return False
         End Select
 

@@ -35,7 +35,7 @@ Partial Public Class EDI
             ' written only when the own GLN has exactly 13 characters.
             stream.write("UNB+UNOC:3+" & szGLNEigene & ":14+" & "4304449000000" & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "+++++EANCOM'")
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         stream.write("UNH+" & order("SheetNr") & "+INVOIC:D:96A:UN:EAN008'")
         ' UNH is counted here, and UNT adds one for itself, so the final count covers every
@@ -68,7 +68,7 @@ Partial Public Class EDI
                 stream.write("DTM+171:" & CDate(lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE SheetNr = '" & order("Verweis_weiter_aus_nr").ToString.Replace("'", "''") & "'")).ToString("yyyyMMdd") & ":102'")
                 SegmentCount += 1
             Else
-                RaiseEvent MessageEvent("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("kein Lieferschein zur Rechnung vorhanden", "", frmTransferImport.LogIcons.Error)
             End If
         Else
             ' Indices 1 to 6 select the matching szuserdefined column. Index 7 and above write no
@@ -86,7 +86,7 @@ Partial Public Class EDI
                     End If
                     SegmentCount += 1
                 Else
-                    RaiseEvent MessageEvent("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 End If
             End If
 
@@ -97,7 +97,7 @@ Partial Public Class EDI
             stream.write("NAD+SU+" & szGLNEigene & "::9" & GetAdress(szGLNEigene, "FK_Kunde", False) & "'")
             SegmentCount += 1
         Else
-            RaiseEvent MessageEvent("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             ' A missing own GLN stops the invoice, because NAD+SU cannot be written without it.
             Return False
         End If
@@ -106,14 +106,14 @@ Partial Public Class EDI
             stream.write("RFF+VA:" & szEuID.Replace(" ", "") & "'")
             SegmentCount += 1
         Else
-            RaiseEvent MessageEvent("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         ' Write Steuernummer
         If Not String.IsNullOrEmpty(szUstIdNr) Then
             stream.write("RFF+FC:" & szUstIdNr & "'")
             SegmentCount += 1
         Else
-            RaiseEvent MessageEvent("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         ' The buyer GLN must have exactly 13 characters. Otherwise the invoice stops with False.
@@ -121,7 +121,7 @@ Partial Public Class EDI
             stream.write("NAD+BY+" & szGLNReChnungsempf & "::9" & GetAdress(szGLNReChnungsempf, "FK_Kunde", False) & "'")
             SegmentCount += 1
         Else
-            RaiseEvent MessageEvent("Rechnungsempfänger(Käufer) GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Rechnungsempfänger(Käufer) GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -129,7 +129,7 @@ Partial Public Class EDI
             stream.write("NAD+DP+" & szGLNWarenempf & "::9" & GetAdress(szGLNWarenempf, "FK_Kunde", False) & "'")
             SegmentCount += 1
         Else
-            RaiseEvent MessageEvent("Warenempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         '# Steuer
@@ -176,7 +176,7 @@ Partial Public Class EDI
 
             ' An item without a barcode stops the whole invoice with False.
             If String.IsNullOrEmpty(gtin) Then
-                RaiseEvent MessageEvent("EAN Code wurde nicht angegeben, Artikelnummer " & pos_row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("EAN Code wurde nicht angegeben, Artikelnummer " & pos_row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
 

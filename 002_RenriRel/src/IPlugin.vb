@@ -1,8 +1,8 @@
 ''' <summary>
-''' Everything below is nested in the interface, so outside it the types are referenced as
+''' Everything below is nested in the class, so outside it the types are referenced as
 ''' IPlugin.Order, IPlugin.Item and so on.
 ''' </summary>
-Public Interface IPlugin
+Public Class IPlugin
 
     ''' <summary>
     ''' Bestellstruktur
@@ -438,4 +438,4 @@ Public Interface IPlugin
     End Structure
 
 
-End Interface
+End Class

@@ -11,7 +11,6 @@ Imports Sap.Data.SQLAnywhere
 Imports RestSharp.Extensions
 
 Partial Public Class Lexware
-    Public Event MessageEvent As MessageEventHandler
 
 #Region "Position hinzufügen"
 
@@ -48,7 +47,7 @@ Partial Public Class Lexware
             Dim icmd As SACommand = DbCmd.InsertCommand("FK_AuftragPos")
             Try
                 lc.ExecuteNonQuery(icmd)
-                RaiseEvent MessageEvent("Textposition hinzugefügt", frmTransferImport.LogIcons.Success)
+                RaiseEvent Message("Textposition hinzugefügt", frmTransferImport.LogIcons.Success)
             Catch ex As Exception
                 ' After the first failure up to 1000 more attempts follow, 1001 in all. Then the
                 ' error is logged, er is set and nothing is inserted. Continue While skips the
@@ -56,7 +55,7 @@ Partial Public Class Lexware
                 If retry < 1000 Then
                     retry += 1
                 Else
-                    RaiseEvent MessageEvent("Error 1240, Hinzufügen Textposition " & ex.Message, frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("Error 1240, Hinzufügen Textposition " & ex.Message, frmTransferImport.LogIcons.Error)
                     er = True
                     Exit While
                 End If
@@ -329,12 +328,12 @@ Partial Public Class Lexware
                     icmd = DbCmd.InsertCommand("FK_AuftragPos")
                     Try
                         lc.ExecuteNonQuery(icmd)
-                        RaiseEvent MessageEvent("manuelle Position hinzugefügt", frmTransferImport.LogIcons.Success)
+                        RaiseEvent Message("manuelle Position hinzugefügt", frmTransferImport.LogIcons.Success)
                     Catch ex As Exception
                         If retry < 1000 Then
                             retry += 1
                         Else
-                            RaiseEvent MessageEvent("Error 1222, Hinzufügen manuelle Position " & ex.Message, frmTransferImport.LogIcons.Error)
+                            RaiseEvent Message("Error 1222, Hinzufügen manuelle Position " & ex.Message, frmTransferImport.LogIcons.Error)
                             er = True
                             Exit While
                         End If

@@ -99,11 +99,11 @@ Partial Public Class Lexware
         Dim SQL As SACommand = cb.InsertCommand("FK_Warengruppe")
         Try
             lc.ExecuteNonQuery(SQL)
-            RaiseEvent MessageEvent("neue Warengruppe hinzugefügt", frmTransferImport.LogIcons.Success)
+            RaiseEvent Message("neue Warengruppe hinzugefügt", frmTransferImport.LogIcons.Success)
         Catch ex As Exception
 
             ' On failure the id is still returned; only er records that the insert did not happen.
-            RaiseEvent MessageEvent("Error 1215, Anlegen der Warengruppe " & descr & " fehlgeschlagen", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Error 1215, Anlegen der Warengruppe " & descr & " fehlgeschlagen", frmTransferImport.LogIcons.Error)
             er = True
         End Try
         ' Shown on every call, success or failure, because the accounts come from fixed tables and
@@ -134,7 +134,7 @@ Partial Public Class Lexware
             lc.ExecuteNonQuery(SQL)
         Catch ex As Exception
             ' A failed journal link is only logged, and the order link and stock update still run.
-            RaiseEvent MessageEvent("Error 1300, Lagerbuchung Fehler " & ex.Message, frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Error 1300, Lagerbuchung Fehler " & ex.Message, frmTransferImport.LogIcons.Error)
             er = True
         End Try
 
@@ -152,9 +152,9 @@ Partial Public Class Lexware
             ' The order link and the stock change share one Try; if the update fails after the
             ' insert, the link row remains and False is returned.
             lc.ExecuteNonQuery("UPDATE FK_SerienNr SET dftMengeFrei = dftMengeFrei - '" & Menge.ToString.Replace(",", ".") & "' WHERE lLagerId = '" & LagerID & "' AND szSerienNr = '" & Charge.Replace("'", "''") & "' AND lArtikelID = '" & ArtikelID & "'")
-            RaiseEvent MessageEvent("Charge '" & Charge & "' wurde gebucht", frmTransferImport.LogIcons.Success)
+            RaiseEvent Message("Charge '" & Charge & "' wurde gebucht", frmTransferImport.LogIcons.Success)
         Catch ex As Exception
-            RaiseEvent MessageEvent("Chargenbuchung Fehler " & ex.Message, frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Chargenbuchung Fehler " & ex.Message, frmTransferImport.LogIcons.Error)
             Return False
         End Try
         Return True
@@ -178,7 +178,7 @@ Partial Public Class Lexware
         Try
             lc.ExecuteNonQuery(SQL)
         Catch ex As Exception
-            RaiseEvent MessageEvent("Error 1300, Lagerbuchung Fehler " & ex.Message, frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Error 1300, Lagerbuchung Fehler " & ex.Message, frmTransferImport.LogIcons.Error)
             er = True
         End Try
 
@@ -196,9 +196,9 @@ Partial Public Class Lexware
             ' The quantity is written with a dot decimal separator, and quotes in the batch number
             ' are doubled for the SQL literal.
             lc.ExecuteNonQuery("UPDATE FK_SerienNr SET dftMengeFrei = dftMengeFrei + '" & Menge.ToString.Replace(",", ".") & "', dftMengeGesamt = dftMengeGesamt + '" & Menge.ToString.Replace(",", ".") & "' WHERE lLagerId = '" & LagerID & "' AND szSerienNr = '" & Charge.Replace("'", "''") & "' AND lArtikelID = '" & ArtikelID & "'")
-            RaiseEvent MessageEvent("Charge '" & Charge & "' wurde gebucht", frmTransferImport.LogIcons.Success)
+            RaiseEvent Message("Charge '" & Charge & "' wurde gebucht", frmTransferImport.LogIcons.Success)
         Catch ex As Exception
-            RaiseEvent MessageEvent("Chargenbuchung Fehler " & ex.Message, frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Chargenbuchung Fehler " & ex.Message, frmTransferImport.LogIcons.Error)
             Return False
         End Try
         Return True

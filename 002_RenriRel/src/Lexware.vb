@@ -8,7 +8,7 @@ Imports RestSharp
 Partial Public Class Lexware
 
 
-    Public Event Message As MessageEventHandler 'Raise this event to display a Message
+    Public Event Message(ByVal text As String, ByVal icon As frmTransferImport.LogIcons) 'Raise this event to display a Message
 
     Public Shared ConfigItemReservation As Boolean
     Public Shared ConfigStockItemOnBill As Boolean

@@ -21,7 +21,7 @@ Partial Public Class Lexware
                 ' A zero total would divide by zero, so the discount is only logged and Discount
                 ' stays unchanged.
                 If value = 0 Then
-                    RaiseEvent MessageEvent(appNo & ": keine Positionen mit Betrag gefunden, um den Rabatt von " & order.DiscountAmount & " zu berechnen", frmTransferImport.LogIcons.[Error])
+                    RaiseEvent Message(appNo & ": keine Positionen mit Betrag gefunden, um den Rabatt von " & order.DiscountAmount & " zu berechnen", frmTransferImport.LogIcons.[Error])
                 Else
                     ' The fixed discount amount becomes a fraction of the positions' net total. 10
                     ' off 200 gives 0.05, which is stored as 5 percent.
@@ -30,7 +30,7 @@ Partial Public Class Lexware
                 End If
             Catch ex As Exception
                 ' Each block logs with its own number prefix, and the method carries on.
-                RaiseEvent MessageEvent("1:" & ex.Message, frmTransferImport.LogIcons.[Error])
+                RaiseEvent Message("1:" & ex.Message, frmTransferImport.LogIcons.[Error])
             End Try
         End If
 
@@ -59,7 +59,7 @@ Partial Public Class Lexware
                 If ConfigUseNetto Then
                     Dim value As Double = lc.GetValue("SELECT SUM(Summen_netto) FROM FK_AuftragPos WHERE AuftragsNr = '" & appNoSql & "' AND AuftragsKennung = '" & CInt(appType) & "' AND PosTyp <> 3")
                     If value = 0 Then
-                        RaiseEvent MessageEvent(appNo & ": Auftragsrabatt von " & order.DiscountAmount & " kann nicht eingetragen werden", frmTransferImport.LogIcons.[Error])
+                        RaiseEvent Message(appNo & ": Auftragsrabatt von " & order.DiscountAmount & " kann nicht eingetragen werden", frmTransferImport.LogIcons.[Error])
                     Else
                         ' Konditionen_Rabatt holds the absolute amount, so a multiplier of 0.95 on
                         ' a total of 200 stores 10.
@@ -71,14 +71,14 @@ Partial Public Class Lexware
                 Else
                     Dim value As Double = lc.GetValue("SELECT SUM(Summen_brutto) FROM FK_AuftragPos WHERE AuftragsNr = '" & appNoSql & "' AND AuftragsKennung = '" & CInt(appType) & "' AND PosTyp <> 3")
                     If value = 0 Then
-                        RaiseEvent MessageEvent(appNo & ": Auftragsrabatt von " & order.DiscountAmount & " kann nicht eingetragen werden", frmTransferImport.LogIcons.[Error])
+                        RaiseEvent Message(appNo & ": Auftragsrabatt von " & order.DiscountAmount & " kann nicht eingetragen werden", frmTransferImport.LogIcons.[Error])
                     Else
                         lc.ExecuteNonQuery("UPDATE FK_Auftrag SET Konditionen_Rabatt = '" & ((1 - CDbl(discountNumber.Replace(".", ","))) * value).ToString.Replace(",", ".") & "' WHERE AuftragsNr = '" & appNoSql & "' AND AuftragsKennung = '" & appType & "'")
                         order.Discount = Math.Round(1 - CDbl(discountNumber.Replace(".", ",")), 4)
                     End If
                 End If
             Catch ex As Exception
-                RaiseEvent MessageEvent("2:" & ex.Message, frmTransferImport.LogIcons.[Error])
+                RaiseEvent Message("2:" & ex.Message, frmTransferImport.LogIcons.[Error])
             End Try
         End If
 
@@ -97,7 +97,7 @@ Partial Public Class Lexware
             lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET Summen_netto_nach_Aufrab = ROUND(Summen_netto  * '" & discountNumber & "',2) WHERE (PosTyp=0 OR PosTyp=1 OR PosTyp=9) AND AuftragsNr = '" & appNoSql & "' AND AuftragsKennung = '" & appType & "'")
             lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET Summen_ust_nach_Aufrab = ROUND(Summen_ust_gesamt  * '" & discountNumber & "',2) WHERE (PosTyp=0 OR PosTyp=1 OR PosTyp=9) AND AuftragsNr = '" & appNoSql & "' AND AuftragsKennung = '" & appType & "'")
         Catch ex As Exception
-            RaiseEvent MessageEvent("3:" & ex.Message, frmTransferImport.LogIcons.[Error])
+            RaiseEvent Message("3:" & ex.Message, frmTransferImport.LogIcons.[Error])
         End Try
 
         If discountNumber <> 1 Then

@@ -1,6 +1,6 @@
 Imports Sap.Data.SQLAnywhere
 
-Public Class SytatiaCommandBuilder
+Public Class LexCommandBuilder
     Private _fields, _values, _types As Collection
     Sub New()
         _fields = New Collection()

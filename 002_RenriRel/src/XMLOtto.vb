@@ -1,4 +1,4 @@
-Imports ottopartner
+Imports RenriRel.ottopartner
 Public Class XMLOtto
 
     Public Event Message(ByVal text As String, ByVal zeile As String, ByVal icon As frmTransferImport.LogIcons)

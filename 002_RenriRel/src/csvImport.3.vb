@@ -1,5 +1,5 @@
 Imports System.IO
-Imports SytatiaCom.IPlugin
+Imports RenriRel.IPlugin
 Imports RenriRel.Profile
 Partial Public Class csvImport
 
@@ -97,7 +97,7 @@ Partial Public Class csvImport
         order.BillingAddress = GetAdressiDeal(line(selectedProfile.OrderClientIdIdx))
 
         order.PaymentMethod = GetPayment(line) 'hol Zahlungsreferenz
-        order.Ordertype = SytatiaCom.IPlugin.Ordertype.AuswahlCombobox
+        order.Ordertype = IPlugin.Ordertype.AuswahlCombobox
 
         Application.DoEvents()
 

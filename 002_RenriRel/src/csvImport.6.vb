@@ -46,7 +46,7 @@ Partial Public Class csvImport
                             order.OrderDeliveryDate = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderDeliveryDateIdx)
                         Else
                             order.OrderDeliveryDate = Now
-                            RaiseEvent MessageEvent("Lieferdatum hat ein falsches Format", linecounter, frmTransferImport.LogIcons.Error)
+                            RaiseEvent Message("Lieferdatum hat ein falsches Format", linecounter, frmTransferImport.LogIcons.Error)
                         End If
                     End If
                     ' Advances past the customer line. The order ID and the text steps below reach
@@ -59,7 +59,7 @@ Partial Public Class csvImport
                             order.OrderDeliveryDate = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderDeliveryDateIdx)
                         Else
                             order.OrderDeliveryDate = Now
-                            RaiseEvent MessageEvent("Lieferdatum hat ein falsches Format", linecounter, frmTransferImport.LogIcons.Error)
+                            RaiseEvent Message("Lieferdatum hat ein falsches Format", linecounter, frmTransferImport.LogIcons.Error)
                         End If
                     End If
                 End If
@@ -87,7 +87,7 @@ Partial Public Class csvImport
                     order.ID = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderIDIdx)
                     linecounter += 1
                 End If
-                RaiseEvent MessageEvent("Bestellnummer " & order.ID & " erfolgreich gelesen", linecounter, frmTransferImport.LogIcons.Success)
+                RaiseEvent Message("Bestellnummer " & order.ID & " erfolgreich gelesen", linecounter, frmTransferImport.LogIcons.Success)
             End If
             ' For this license type the order ID is the number of an earlier document with
             ' AuftragsKennung 5. Its supplier number replaces CustomerID, and project, user
@@ -109,9 +109,9 @@ Partial Public Class csvImport
                     ' table. An unknown ID yields whatever GetValue returns for no row.
                     order.OrderKostenstelle = lc.GetValue("SELECT szBezeichnung FROM LX_KOSTENSTELLE WHERE lID_Kostenstelle = '" & OriginalAB!Kostenstelle & "'")
                     order.OrderKostenträger = lc.GetValue("SELECT szBezeichnung FROM LX_KOSTENTRAEGER WHERE lID_Kostentraeger = '" & OriginalAB!Kostentraeger & "'")
-                    RaiseEvent MessageEvent("Lieferantennummer " & order.CustomerID & " aus Bestellung " & SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderIDIdx) & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
+                    RaiseEvent Message("Lieferantennummer " & order.CustomerID & " aus Bestellung " & SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderIDIdx) & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
                 Else
-                    RaiseEvent MessageEvent("Lieferantennummer aus Bestellung " & SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderIDIdx) & " nicht erkannt", linecounter, frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("Lieferantennummer aus Bestellung " & SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderIDIdx) & " nicht erkannt", linecounter, frmTransferImport.LogIcons.Error)
                 End If
 
             End If
@@ -127,11 +127,11 @@ Partial Public Class csvImport
                     If selectedProfile.SpecialCode.Contains("1074") Then
                         'Quellauftrag für Verweis Scnr
                         order.VerweisVonAuftragsNr = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderIDIdx)
-                        RaiseEvent MessageEvent("Quellauftragsnummer " & order.VerweisVonAuftragsNr & " erfolgreich gelesen", linecounter, frmTransferImport.LogIcons.Success)
+                        RaiseEvent Message("Quellauftragsnummer " & order.VerweisVonAuftragsNr & " erfolgreich gelesen", linecounter, frmTransferImport.LogIcons.Success)
                     ElseIf selectedProfile.SpecialCode.Contains("1075") Then
                         'Verweis auf Ziel für Rückverweis
                         order.VerweisZuAuftragsNr = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderIDIdx)
-                        RaiseEvent MessageEvent("Zielauftragsnummer " & order.VerweisZuAuftragsNr & " erfolgreich gelesen", linecounter, frmTransferImport.LogIcons.Success)
+                        RaiseEvent Message("Zielauftragsnummer " & order.VerweisZuAuftragsNr & " erfolgreich gelesen", linecounter, frmTransferImport.LogIcons.Success)
                     Else
                         ' The OrderNumberSuffix value goes in front of the file value and
                         ' OrderNumberPräfix after it. Example: Suffix "S", field "1001", Präfix
@@ -143,7 +143,7 @@ Partial Public Class csvImport
                         ' confirmation (AuftragsKennung 1) under the raw number.
                         If (String.IsNullOrEmpty(selectedProfile.OrderNumberPräfix) = False Or String.IsNullOrEmpty(selectedProfile.OrderNumberSuffix) = False) And String.IsNullOrEmpty(order.CustomerID) And selectedProfile.OrderPosAnhängen Then
                             'z.B. Versandauftrag als Orderlist-Datei gegen Auftragsbestätigung link Kundennummer
-                            RaiseEvent MessageEvent("Präfix/Suffix " & selectedProfile.OrderNumberPräfix & " und Option Positionen anhängen gesetzt, keine Kundennummer gelesen -> Kundennummer wird anhand der Auftragsnummer aus der AB genommen", linecounter, frmTransferImport.LogIcons.Info)
+                            RaiseEvent Message("Präfix/Suffix " & selectedProfile.OrderNumberPräfix & " und Option Positionen anhängen gesetzt, keine Kundennummer gelesen -> Kundennummer wird anhand der Auftragsnummer aus der AB genommen", linecounter, frmTransferImport.LogIcons.Info)
                             ' Source positions are copied only if no document of the selected
                             ' import type exists yet under the affixed number. The type is read
                             ' from the import form's combo box, so one must be selected.
@@ -163,7 +163,7 @@ Partial Public Class csvImport
                                     item1.PosText = Row!PosText
                                     item1.Name = Row!Artikel_Bezeichnung
                                     order.Items.Add(item1)
-                                    RaiseEvent MessageEvent("Artikel aus Originalauftrag hinzugefügt", "", frmTransferImport.LogIcons.Success)
+                                    RaiseEvent Message("Artikel aus Originalauftrag hinzugefügt", "", frmTransferImport.LogIcons.Success)
                                 Next
                             End If
                             If lc.CheckExistance("SELECT KundenNr FROM FK_Auftrag WHERE AuftragsKennung = 1 AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
@@ -181,19 +181,19 @@ Partial Public Class csvImport
                                 order.Bearbeiter = OriginalAB!Bearbeiter
                                 order.OrderKostenstelle = lc.GetValue("SELECT szBezeichnung FROM LX_KOSTENSTELLE WHERE lID_Kostenstelle = '" & OriginalAB!Kostenstelle & "'")
                                 order.OrderKostenträger = lc.GetValue("SELECT szBezeichnung FROM LX_KOSTENTRAEGER WHERE lID_Kostentraeger = '" & OriginalAB!Kostentraeger & "'")
-                                RaiseEvent MessageEvent("Kundennummer " & order.CustomerID & " aus Auftragsbestätigung " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
+                                RaiseEvent Message("Kundennummer " & order.CustomerID & " aus Auftragsbestätigung " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
                             Else
-                                RaiseEvent MessageEvent("Kundennummer aus Auftragsbestätigung " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & " nicht erkannt", linecounter, frmTransferImport.LogIcons.Error)
+                                RaiseEvent Message("Kundennummer aus Auftragsbestätigung " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & " nicht erkannt", linecounter, frmTransferImport.LogIcons.Error)
                             End If
 
                         ElseIf String.IsNullOrEmpty(order.CustomerID) And selectedProfile.OrderPosAnhängen Then
                             'Kundennummer aus Original holen
-                            RaiseEvent MessageEvent("Option Positionen anhängen gesetzt, keine Kundennummer gelesen -> Kundennummer wird anhand der Auftragsnummer genommen", linecounter, frmTransferImport.LogIcons.Info)
+                            RaiseEvent Message("Option Positionen anhängen gesetzt, keine Kundennummer gelesen -> Kundennummer wird anhand der Auftragsnummer genommen", linecounter, frmTransferImport.LogIcons.Info)
                             ' Without affixes, or with a customer already known, the customer is
                             ' looked up under the raw number in the selected import type.
                             If lc.CheckExistance("SELECT KundenNr FROM FK_Auftrag WHERE AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
                                 order.CustomerID = lc.GetValue("SELECT KundenNr FROM FK_Auftrag WHERE AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "'")
-                                RaiseEvent MessageEvent("Kundennummer " & order.CustomerID & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
+                                RaiseEvent Message("Kundennummer " & order.CustomerID & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
                             End If
                         End If
                     End If
@@ -311,7 +311,7 @@ Partial Public Class csvImport
                     order.OrderProjektNr = SplitCSVString(txt, selectedProfile.OrderProjektNrZIdx + 1, Zusammenfassen)(selectedProfile.OrderProjektNrIdx)
                     If String.IsNullOrEmpty(order.CustomerID) Then
                         'z.B. Kunden, die "AB" als Auftragsart haben, meinen das aber nicht als ID
-                        RaiseEvent MessageEvent("Option Positionen anhängen gesetzt, keine Kundennummer gelesen -> Kundennummer wird anhand der Projektnummer aus dem Projekt genommen", linecounter, frmTransferImport.LogIcons.Info)
+                        RaiseEvent Message("Option Positionen anhängen gesetzt, keine Kundennummer gelesen -> Kundennummer wird anhand der Projektnummer aus dem Projekt genommen", linecounter, frmTransferImport.LogIcons.Info)
                         ' The customer is taken from the project only if none was read yet. An
                         ' existing order is reused only if exactly one match exists for customer,
                         ' import type, project and BestellNr pattern. No match or several leave
@@ -321,19 +321,19 @@ Partial Public Class csvImport
                             If selectedProfile.OrderProjektBeschreibungVerwenden Then
                                 order.OrderInfoVor = lc.GetValue("SELECT Beschreibung FROM FK_Projekt WHERE ProjektNr = '" & Replace(order.OrderProjektNr, "'", "''") & "'")
                             End If
-                            RaiseEvent MessageEvent("Kundennummer " & order.CustomerID & " aus Projekt " & order.OrderProjektNr & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
+                            RaiseEvent Message("Kundennummer " & order.CustomerID & " aus Projekt " & order.OrderProjektNr & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
                             'Hier wurde der ProjektAuftrag entfernt, deswegen der Versuch, den neusten Auftrag zu finden zur Projektnummer nach Lexware 19
                             'Wenn die Kundennummer bekannt ist, kann über die Projektnummer ein Auftrag gefunden werden.
                             'am Ende der Kopfzeile Auftrag anhand der Kdnummer suchen und zuweisen
                             If lc.GetValue("SELECT COUNT(*) FROM FK_Auftrag WHERE bStatus_weitergefuehrt = 0 AND KundenNr = '" & Replace(order.CustomerID, "'", "''") & "' AND AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung").ToString & "' AND ProjektNr = '" & Replace(order.OrderProjektNr, "'", "''") & "' AND isnull(BestellNr,'',BestellNr) LIKE ('" & selectedProfile.OrderPosAnhängenKennungBestellNr & "')") = 1 Then
                                 'Aber nur, wenn es nur einen gibt, ansonsten neanlage
                                 order.OrderNumber = lc.GetValue("SELECT AuftragsNr FROM FK_Auftrag WHERE KundenNr = '" & Replace(order.CustomerID, "'", "''") & "' AND AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung").ToString & "' AND ProjektNr = '" & Replace(order.OrderProjektNr, "'", "''") & "' AND isnull(BestellNr,'',BestellNr) LIKE ('" & selectedProfile.OrderPosAnhängenKennungBestellNr & "')")
-                                RaiseEvent MessageEvent("Auftrag " & order.OrderNumber & " zugewiesen", linecounter, frmTransferImport.LogIcons.Success)
+                                RaiseEvent Message("Auftrag " & order.OrderNumber & " zugewiesen", linecounter, frmTransferImport.LogIcons.Success)
                             Else
-                                RaiseEvent MessageEvent("kein passender Auftrag gefunden, neuer wird angelegt", linecounter, frmTransferImport.LogIcons.Success)
+                                RaiseEvent Message("kein passender Auftrag gefunden, neuer wird angelegt", linecounter, frmTransferImport.LogIcons.Success)
                             End If
                         Else
-                            RaiseEvent MessageEvent("Kundennummer aus Projekt " & order.OrderProjektNr & " nicht erkannt", linecounter, frmTransferImport.LogIcons.Error)
+                            RaiseEvent Message("Kundennummer aus Projekt " & order.OrderProjektNr & " nicht erkannt", linecounter, frmTransferImport.LogIcons.Error)
                         End If
                     End If
                 Else
@@ -347,7 +347,7 @@ Partial Public Class csvImport
         End If
 
         If selectedProfile.Bank Then
-            RaiseEvent MessageEvent("Das Auslesen der Bankdaten wird in dieser Tabellenform nicht unterstützt", linecounter, frmTransferImport.LogIcons.[Error])
+            RaiseEvent Message("Das Auslesen der Bankdaten wird in dieser Tabellenform nicht unterstützt", linecounter, frmTransferImport.LogIcons.[Error])
         End If
         If selectedProfile.OrderBearbeiterChk Then
             order.Bearbeiter = SplitCSVString(txt, selectedProfile.OrderBearbeiterLIdx + 1, Zusammenfassen)(selectedProfile.OrderBearbeiterIdx)
@@ -477,7 +477,7 @@ Partial Public Class csvImport
                                 If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") Then
                                     'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                     er = True
-                                    RaiseEvent MessageEvent("Kundennummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("Kundennummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                     linecounter += 1
                                     Return Nothing
                                 Else
@@ -491,7 +491,7 @@ Partial Public Class csvImport
                                 If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") Then
                                     'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                     er = True
-                                    RaiseEvent MessageEvent("Kundennummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("Kundennummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                     'Hier bin ich nicht mehr sicher, warum das auf Kopfdaten lesen anzuwenden ist und nicht auf Auftragsart.... Auftragsnummer kommt doch auch aus Kopf
                                     linecounter += 1
                                     Return Nothing
@@ -516,7 +516,7 @@ Partial Public Class csvImport
                             If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") Then
                                 'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                 er = True
-                                RaiseEvent MessageEvent("Lieferantennummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                RaiseEvent Message("Lieferantennummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                 linecounter += 1
                                 Return Nothing
                             Else
@@ -537,7 +537,7 @@ Partial Public Class csvImport
                             If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderProjektNrIdx), "'", "''") & "'") Then
                                 'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                 er = True
-                                RaiseEvent MessageEvent("Projektnummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderProjektNrIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                RaiseEvent Message("Projektnummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderProjektNrIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                 linecounter += 1
                                 Return Nothing
                             Else
@@ -564,7 +564,7 @@ Partial Public Class csvImport
                             If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(AfrNr, "'", "''") & "'") Then
                                 'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                 er = True
-                                RaiseEvent MessageEvent("Auftragsnummer " & AfrNr & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                RaiseEvent Message("Auftragsnummer " & AfrNr & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                 linecounter += 1
                                 Return Nothing
                             Else
@@ -584,7 +584,7 @@ Partial Public Class csvImport
                                 If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
                                     'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                     er = True
-                                    RaiseEvent MessageEvent("wegen Präfix: Auftragsnummer AB " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("wegen Präfix: Auftragsnummer AB " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                     linecounter += 1
                                     Return Nothing
                                 Else
@@ -702,12 +702,12 @@ Partial Public Class csvImport
                                 If order.OrderDate.Year < 1990 Or order.OrderDate.Year > Now.Year + 100 Then
                                     er = True
                                     order.OrderDate = Now
-                                    RaiseEvent MessageEvent("Auftragsdatum  ist kein gültiges Datum", linecounter, frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("Auftragsdatum  ist kein gültiges Datum", linecounter, frmTransferImport.LogIcons.Error)
                                 End If
                             Else
                                 er = True
                                 order.OrderDate = Now
-                                RaiseEvent MessageEvent("Auftragsdatum hat ein falsches Format", linecounter, frmTransferImport.LogIcons.Error)
+                                RaiseEvent Message("Auftragsdatum hat ein falsches Format", linecounter, frmTransferImport.LogIcons.Error)
                             End If
                         End If
 
@@ -719,7 +719,7 @@ Partial Public Class csvImport
                 Else
                     If lic.License.Name = "LFHASA" Then
                         er = True
-                        RaiseEvent MessageEvent("Stückzahl entspricht nicht der Vorgabe", linecounter, frmTransferImport.LogIcons.Error)
+                        RaiseEvent Message("Stückzahl entspricht nicht der Vorgabe", linecounter, frmTransferImport.LogIcons.Error)
                         ' Unlike the other early returns, linecounter is not advanced here.
                         Return Nothing
                     End If
@@ -729,7 +729,7 @@ Partial Public Class csvImport
                 If item.OrderQuantityGift > 0 Then
                     order.Items.Add(ItemAsGift(item))
                 End If
-                RaiseEvent MessageEvent("Zeile " & linecounter & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
+                RaiseEvent Message("Zeile " & linecounter & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
                 linecounter += 1
 
             Catch ex As Exception
@@ -737,8 +737,8 @@ Partial Public Class csvImport
                 ' linecounter is advanced before logging, so both messages carry the following
                 ' line number.
                 linecounter += 1
-                RaiseEvent MessageEvent(ex.Message, linecounter, frmTransferImport.LogIcons.Error)
-                RaiseEvent MessageEvent("Artikeldaten nicht erfolgreich gelesen, Zeile wird übersprungen", linecounter, frmTransferImport.LogIcons.Error)
+                RaiseEvent Message(ex.Message, linecounter, frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Artikeldaten nicht erfolgreich gelesen, Zeile wird übersprungen", linecounter, frmTransferImport.LogIcons.Error)
                 Return Nothing
             End Try
 

@@ -435,7 +435,7 @@ nextItem:
     Private Function GetOrderOne(ByVal txt As String, ByVal linecounter As Integer) As Object
 
         Dim orderone As New IPlugin.Order, orderitem As IPlugin.Item
-        Dim dtzeilen As New Data.DataTable
+        Dim dtzeilen As New DataTable
         dtzeilen.Columns.Add("id")
         dtzeilen.Columns.Add("value")
         dtzeilen.Columns.Add("tag")
@@ -1045,7 +1045,7 @@ nextItem:
     ''' recorded is ignored. For example, "A#123" with tag T1 adds id 123 with value 1 and tag
     ''' "#T1#". A later "X#123" with tag T2 raises the value to 2 and the tag to "#T1##T2#".
     ''' </summary>
-    Private Function CollectGalrebexPositionen(ByVal dt As Data.DataTable, ByVal txt As String, ByVal tag As String) As Data.DataTable
+    Private Function CollectGalrebexPositionen(ByVal dt As DataTable, ByVal txt As String, ByVal tag As String) As DataTable
         If dt.Select("tag LIKE '%#" & tag & "#%'").Count > 0 Then
             Return dt
         Else

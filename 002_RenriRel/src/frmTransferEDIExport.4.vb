@@ -305,7 +305,7 @@ Partial Public Class frmTransferEDIExport
         ' When no table comes back, a one-column table is built so the "all" entry is still
         ' offered.
         If tbl Is Nothing Then
-            tbl = New Data.DataTable
+            tbl = New DataTable
             tbl.Columns.Add("Anschrift_Zusatz")
             tbl.Rows.Add("-- alle mit gefülltem Zusatzfeld --")
         Else

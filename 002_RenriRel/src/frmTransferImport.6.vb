@@ -1,7 +1,7 @@
 Imports System.Environment
 Imports System.IO
 Imports rio2
-Imports IPlugin
+Imports RenriRel.IPlugin
 Imports RestSharp
 Imports LexCom.SYS_CONST
 Imports REST

@@ -1,0 +1,2 @@
+Public Class Serializer
+End Class

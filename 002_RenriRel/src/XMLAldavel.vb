@@ -1,0 +1,2 @@
+Public Class XMLAldavel
+End Class

@@ -1,0 +1,2 @@
+Public Class XMLHettich
+End Class

@@ -1,0 +1,6 @@
+Public Class csvExport
+End Class
+
+Public Enum iDealType
+    SystemConfiguration
+End Enum

@@ -1,0 +1,2 @@
+Public Class frmMPInputBox
+End Class

@@ -1,0 +1,2 @@
+Public Class frmTransferInput
+End Class

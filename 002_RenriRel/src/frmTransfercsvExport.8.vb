@@ -1,0 +1,5 @@
+Partial Public Class frmTransfercsvExport
+    Public Enum Type
+        Orderexport
+    End Enum
+End Class

@@ -1,0 +1,2 @@
+Public Class securpharm
+End Class
