@@ -4,7 +4,6 @@ Imports RenriRel.XMLTransfer
 Imports System.Runtime.CompilerServices
 Imports System.Windows.Forms
 Imports Sap.Data.SQLAnywhere
-Imports RenriRel.frmTransferEDIExport
 Imports RestSharp
 Imports LexCom
 Imports LexLicUpd

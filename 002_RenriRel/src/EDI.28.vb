@@ -107,12 +107,12 @@ Partial Public Class EDI
 
         End If
         '-----------------
-        If Not String.IsNullOrEmpty(Me(order.Item("VorgangNr"), "NAD+BY", -1)) Then
-            stream.write(Me(order.Item("VorgangNr"), "NAD+BY", -1))
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+BY", -1)) Then
+            stream.write(Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+BY", -1))
             cLineCount += 1
             ' The buyer VAT number depends on the buyer GLN and the country of the delivery note.
             ' Both GLNs share the same country table and differ only in the fallback number.
-            If Me(order.Item("VorgangNr"), "NAD+BY", -1).ToString.Contains("4333990000009") Then
+            If Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+BY", -1).ToString.Contains("4333990000009") Then
                 Select Case Main.GetIsoCode(lc.GetValue("SELECT Anschrift_Land FROM FK_Auftrag WHERE AuftragsKennung = 2 AND VorgangNr = " & CInt(order.Item("VorgangNr"))), isocode.ISO_3166_ALPHA_2)
                     Case "LU"
                         stream.write("RFF+VA:LU19765171'")
@@ -132,7 +132,7 @@ Partial Public Class EDI
                         stream.write("RFF+VA:DE116373838'")
                 End Select
                 cLineCount += 1
-            ElseIf Me(order.Item("VorgangNr"), "NAD+BY", -1).ToString.Contains("4333999001618") Then
+            ElseIf Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+BY", -1).ToString.Contains("4333999001618") Then
                 Select Case Main.GetIsoCode(lc.GetValue("SELECT Anschrift_Land FROM FK_Auftrag WHERE AuftragsKennung = 2 AND VorgangNr = " & CInt(order.Item("VorgangNr"))), isocode.ISO_3166_ALPHA_2)
                     Case "LU"
                         stream.write("RFF+VA:LU19765171'")
@@ -156,21 +156,21 @@ Partial Public Class EDI
         End If
 
         ' Without a stored consignee segment, the delivery GLN from GetGLN is used.
-        If Not String.IsNullOrEmpty(Me(order.Item("VorgangNr"), "NAD+CN", -1)) Then
-            stream.write(Me(order.Item("VorgangNr"), "NAD+CN", -1))
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+CN", -1)) Then
+            stream.write(Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+CN", -1))
             cLineCount += 1
         Else
             stream.write("NAD+CN+" & GLN_Warenempf & "::9'")
             cLineCount += 1
         End If
 
-        If Not String.IsNullOrEmpty(Me(order.Item("VorgangNr"), "NAD+DP", -1)) Then
-            stream.write(Me(order.Item("VorgangNr"), "NAD+DP", -1))
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+DP", -1)) Then
+            stream.write(Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+DP", -1))
             cLineCount += 1
         End If
 
-        If Not String.IsNullOrEmpty(Me(order.Item("VorgangNr"), "NAD+SF", -1)) Then
-            stream.write(Me(order.Item("VorgangNr"), "NAD+SF", -1))
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+SF", -1)) Then
+            stream.write(Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+SF", -1))
             cLineCount += 1
         Else
             ' Fixed ship-from address used when no NAD+SF is stored for the transaction.
@@ -178,8 +178,8 @@ Partial Public Class EDI
             cLineCount += 1
         End If
 
-        If Not String.IsNullOrEmpty(Me(order.Item("VorgangNr"), "NAD+IV", -1)) Then
-            stream.write(Me(order.Item("VorgangNr"), "NAD+IV", -1))
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+IV", -1)) Then
+            stream.write(Me.GetEDIfromSource(order.Item("VorgangNr"), "NAD+IV", -1))
             cLineCount += 1
         End If
 

@@ -74,20 +74,20 @@ Partial Public Class EDI
         stream.write("DTM+171:" & CDate(order("Datum_erfassung")).ToString("yyyyMMdd") & ":102'") 'bei Hagebau: Receiptdate muss auch rein (ChangeData 25.1b)
         SegmentCount += 1
 
-        If Not String.IsNullOrEmpty(Me.GetAddress(order("VorgangNr"), "NAD+BY", -1)) Then
-            stream.write(Me.GetAddress(order("VorgangNr"), "NAD+BY", -1))			'bestellungEMPFÄNGER Buying Party
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order("VorgangNr"), "NAD+BY", -1)) Then
+            stream.write(Me.GetEDIfromSource(order("VorgangNr"), "NAD+BY", -1))			'bestellungEMPFÄNGER Buying Party
             SegmentCount += 1
         End If
 
         'Deliver to Address
-        If Not String.IsNullOrEmpty(Me.GetAddress(order("VorgangNr"), "NAD+DP", -1)) Then
-            stream.write(Me.GetAddress(order("VorgangNr"), "NAD+DP", -1))			'Warenempfänger
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order("VorgangNr"), "NAD+DP", -1)) Then
+            stream.write(Me.GetEDIfromSource(order("VorgangNr"), "NAD+DP", -1))			'Warenempfänger
             SegmentCount += 1
         End If
 
         'dies wird nicht in Hagebau EDI verwendet
-        If Not String.IsNullOrEmpty(Me.GetAddress(order("VorgangNr"), "NAD+UC", -1)) Then
-            stream.write(Me.GetAddress(order("VorgangNr"), "NAD+UC", -1))
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order("VorgangNr"), "NAD+UC", -1)) Then
+            stream.write(Me.GetEDIfromSource(order("VorgangNr"), "NAD+UC", -1))
             SegmentCount += 1
         End If
 
@@ -100,13 +100,13 @@ Partial Public Class EDI
             Return False
         End If
 
-        If Not String.IsNullOrEmpty(Me.GetAddress(order("VorgangNr"), "NAD+PW", -1)) Then
-            stream.write(Me.GetAddress(order("VorgangNr"), "NAD+PW", -1))
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order("VorgangNr"), "NAD+PW", -1)) Then
+            stream.write(Me.GetEDIfromSource(order("VorgangNr"), "NAD+PW", -1))
             SegmentCount += 1
         End If
 
-        If Not String.IsNullOrEmpty(Me.GetAddress(order("VorgangNr"), "NAD+UD", -1)) Then
-            stream.write(Me.GetAddress(order("VorgangNr"), "NAD+UD", -1))
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order("VorgangNr"), "NAD+UD", -1)) Then
+            stream.write(Me.GetEDIfromSource(order("VorgangNr"), "NAD+UD", -1))
             SegmentCount += 1
         End If
 

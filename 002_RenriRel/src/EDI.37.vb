@@ -30,7 +30,7 @@ Partial Public Class EDI
                 stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+4335347000007:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADVWS+++EANCOM'")
             End If
         Else
-            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", , frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         stream.write("UNH+" & order("SheetNr") & "+DESADV:D:01B:UN:EAN007'") : segdez += 1
@@ -50,10 +50,10 @@ Partial Public Class EDI
                 Else
                     stream.write("DTM+11:" & Now.ToString("yyyyMMdd") & ":102'") : segdez += 1
                     stream.write("DTM+17:" & CDate(GetDeliveryDate(Now, 2, True)).ToString("yyyyMMdd") & ":102'") : segdez += 1
-                    RaiseEvent Message("Lieferdatum im Freifeld fehlerhaft, aktuelles Datum wird verwendet", , frmTransferImport.LogIcons.Info)
+                    RaiseEvent Message("Lieferdatum im Freifeld fehlerhaft, aktuelles Datum wird verwendet", "", frmTransferImport.LogIcons.Info)
                 End If
             Else
-                RaiseEvent Message("Lieferdatum nicht angegeben oder im Freifeld fehlerhaft", , frmTransferImport.LogIcons.Info)
+                RaiseEvent Message("Lieferdatum nicht angegeben oder im Freifeld fehlerhaft", "", frmTransferImport.LogIcons.Info)
             End If
         End If
 
@@ -66,7 +66,7 @@ Partial Public Class EDI
             If GLN_Käufer.Length = 13 Then
                 stream.write("NAD+BY+" & GLN_Käufer & "::9'") : segdez += 1
             Else
-                RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", , frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         Else
@@ -77,14 +77,14 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(GLN_Eigene) And GLN_Eigene.Length = 13 Then
             stream.write("NAD+SU+" & GLN_Eigene & "::9'") : segdez += 1
         Else
-            RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", , frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
         If GLN_Warenempf.Length = 13 Then
             stream.write("NAD+DP+" & GLN_Warenempf & "::9'") : segdez += 1
         Else
-            RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", , frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
@@ -122,7 +122,7 @@ Partial Public Class EDI
             segdez += 1
 
             If String.IsNullOrEmpty(Text) Then
-                RaiseEvent Message("EAN Code wurde nicht angegeben, " & row("ArtikelNr"), , frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("EAN Code wurde nicht angegeben, " & row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             Else
                 stream.write("PIA+1+" & row("ArtikelNr") & ":SA'") : segdez += 1

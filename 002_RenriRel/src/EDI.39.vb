@@ -13,12 +13,12 @@ Partial Public Class EDI
     Private Function WriteDeliveryGarvavex(order As DataRow, orderitems As DataTable, RG As DataRow) As Boolean
         Dim UstID As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim UstIDFirma As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
-        Dim GLN_SUAnsprechpartner As String = EDI.GetGLN(order, RG, GLNTyp.Warenempf, "")
-        Dim GLNeigene As String = EDI.GetGLN(order, RG, GLNTyp.Eigene, "")
-        Dim GLN_BYAnsprechpartner As String = EDI.GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
+        Dim GLN_SUAnsprechpartner As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
+        Dim GLNeigene As String = GetGLN(order, RG, GLNTyp.Eigene, "")
+        Dim GLN_BYAnsprechpartner As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
         ' The final recipient falls back to the goods recipient GLN.
-        Dim GLN_DPAnsprechpartner As String = EDI.GetGLN(order, RG, GLNTyp.Warenendempf, GLN_SUAnsprechpartner)
-        Dim GLN_byAbsender As String = EDI.GetGLN(order, RG, GLNTyp.Käufer, "")
+        Dim GLN_DPAnsprechpartner As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_SUAnsprechpartner)
+        Dim GLN_byAbsender As String = GetGLN(order, RG, GLNTyp.Käufer, "")
 
         Dim segmentsum As Integer = 0
 

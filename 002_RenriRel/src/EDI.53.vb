@@ -116,8 +116,8 @@ Partial Public Class EDI
                         If aktIValue.OrderQuantity > 0 Then
                             If selectedProfile.ItemChargeChk Then
                                 ' The charge takes the date value under qualifier 361, and only
-                                ' when that value parses as a date.
-                                If IsDate(DTM(s, "361")) Then aktIValue.Charge = DTM(s, "361")
+                                ' when such a date is present (DTM returns Date.MinValue otherwise).
+                                If DTM(s, "361") <> Date.MinValue Then aktIValue.Charge = DTM(s, "361")
                             End If
                             If order.Items.Count = 0 Then
                                 ' Only while no line has been flushed yet can a line date set the

@@ -221,7 +221,7 @@ Partial Public Class EDI
         Return False
     End Function
 
-    Private Function DTM(col As Collection, key As String, d As Date) As Date
+    Private Function DTM(col As Collection, key As String, Optional d As Date = Nothing) As Date
         ' And, not AndAlso, is used here. DTMCheck therefore runs and logs unknown qualifiers even
         ' when the qualifier differs from key. The date changes only for a known qualifier that
         ' equals key.

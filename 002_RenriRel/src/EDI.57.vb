@@ -38,7 +38,7 @@ Partial Public Class EDI
     End Function
 
 
-    Private Function GetC(ByVal c As Collection, ByVal cid As Integer, ByVal fid As Integer, Optional ByVal control_fid As Integer = -1, Optional ByVal control_value As String = "") As String
+    Private Function GetC(ByVal c As Collection, ByVal cid As Integer, Optional ByVal fid As Integer = 0, Optional ByVal control_fid As Integer = -1, Optional ByVal control_value As String = "") As String
 
         If String.IsNullOrEmpty(control_value) Then
             If c.Count >= cid Then

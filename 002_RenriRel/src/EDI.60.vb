@@ -22,6 +22,17 @@ Partial Public Class EDI
         D01B
     End Enum
 
+    ' EAN source setting (registry "EAN"): 0 = szHauptbarcode, 1 to 6 = szUserdefined1 to 6.
+    Public Enum EANTyp
+        Artikel = 0
+        AS1 = 1
+        AS2 = 2
+        AS3 = 3
+        AS4 = 4
+        AS5 = 5
+        AS6 = 6
+    End Enum
+
     Public Delegate Sub MessageEventHandler(ByVal text As String, ByVal zeile As String, ByVal icon As frmTransferImport.LogIcons)
     Public Delegate Sub ProgressBarEventHandler(ByVal max As Integer, ByVal inc As Integer)
 

@@ -132,9 +132,9 @@ Partial Public Class EDI
         For Each row As DataRow In orderitems.Rows
             'Artikelnummer wird zu EAN
             Select Case rw.Read("EAN", 0, "")
-                Case EANEnum.NONE
+                Case EANTyp.Artikel
                     EAN = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case EANEnum.Userdefined1, EANEnum.Userdefined2, EANEnum.Userdefined3, EANEnum.Userdefined4, EANEnum.Userdefined5, EANEnum.Userdefined6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     EAN = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case Else
                     EAN = Replace(row("ArtikelNr").ToString.Trim, "-", "")

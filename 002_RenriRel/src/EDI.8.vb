@@ -179,7 +179,7 @@ Partial Public Class EDI
 
             Case "3" ' Inrechnung
                 If Main.selectedProfile.SpecialCode.Contains("1048") Then
-                    Return WriteListInvoicesMueseler(order, orderitems, RG, PosSum)
+                    Return WriteListInvoicesLanmelin(order, orderitems, RG, PosSum)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1076") Then
                     Return WriteListInvoiceVMI(order, orderitems, RG, PosSum)
                 Else
@@ -212,7 +212,7 @@ Partial Public Class EDI
 
             Case "4" ' Gutschrift
                 If Main.selectedProfile.SpecialCode.Contains("1003") Then
-                    Return WriteGSDouglas(order, orderitems, RG)
+                    Return WriteGSPritator(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1017") Or Main.selectedProfile.SpecialCode.Contains("1089") Then
                     Return WriteGSEdekaD01B(order, orderitems, RG, PosSum)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1018") Then
@@ -229,7 +229,7 @@ Partial Public Class EDI
 
             Case "3" ' Inrechnung
                 If Main.selectedProfile.SpecialCode.Contains("1003") Then
-                    Return WriteInvoiceDouglas(order, orderitems, RG)
+                    Return WriteInvoicePritator(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1089") Then
                     Return WriteInvoiceEdekaD01B(order, orderitems, RG, PosSum)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1017") Then
@@ -249,7 +249,7 @@ Partial Public Class EDI
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1045") Then
                     Return WriteInvoice4cats(order, orderitems, RG, PosSum)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1048") Then
-                    Return WriteInvoiceMueseler(order, orderitems, RG, PosSum)
+                    Return WriteInvoiceLanmelin(order, orderitems, RG, PosSum)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1076") Then
                     ' isStorno only changes the output for profile 1076.
                     If isStorno Then
@@ -258,13 +258,13 @@ Partial Public Class EDI
                         Return WriteInvoiceVMI(order, orderitems, RG, PosSum)
                     End If
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1085") Then
-                    Return WriteInvoiceConsutecc(order, orderitems, RG, PosSum)
+                    Return WriteInvoiceWelledor(order, orderitems, RG, PosSum)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1101") Then
-                    Return WriteInvoiceConsuteccWS(order, orderitems, RG, PosSum)
+                    Return WriteInvoiceWelledorWS(order, orderitems, RG, PosSum)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1094") Then
                     Return WriteInvoiceMarkant(order, orderitems, RG, PosSum)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1099") Then
-                    Return WriteInvoiceGlobus(order, orderitems, RG, PosSum)
+                    Return WriteInvoiceJalnotec(order, orderitems, RG, PosSum)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1106") Then
                     Return WriteInvoiceHagebau(order, orderitems, RG, PosSum)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1022") Then
@@ -283,17 +283,17 @@ Partial Public Class EDI
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1022") Then
                     Return WriteDeliveryMEWA(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1026") Then
-                    Return WriteDeliveryDEUBAD(order, orderitems, RG)
+                    Return WriteDeliveryCYNEVIA(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1045") Then
                     Return WriteDelivery4cats(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1085") Then
-                    Return WriteDeliveryConsuteccD01B(order, orderitems, RG)
+                    Return WriteDeliveryWelledorD01B(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1106") Then
                     Return WriteDeliveryHagebau(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1101") Then
-                    Return WriteDeliveryConsuteccD01BWS(order, orderitems, RG)
+                    Return WriteDeliveryWelledorD01BWS(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1093") Then
-                    Return WriteDeliveryZobel(order, orderitems, RG)
+                    Return WriteDeliveryGarvavex(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1099") Then
                     Return WriteDeliveryGlobus(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1049") Then
@@ -310,13 +310,13 @@ Partial Public Class EDI
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1106") Then
                     Return WriteResponseHagebau(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1026") Then
-                    Return WriteResponseDEUBAD(order, orderitems, RG)
+                    Return WriteResponseCYNEVIA(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1045") Then
                     Return WriteResponse4cats(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1085") Then
-                    Return WriteResponseConsutecc(order, orderitems, RG)
+                    Return WriteResponseWelledor(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1101") Then
-                    Return WriteResponseConsuteccWS(order, orderitems, RG)
+                    Return WriteResponseWelledorWS(order, orderitems, RG)
                 ElseIf Main.selectedProfile.SpecialCode.Contains("1047") Then
                     ' Profiles 1047 and 1050 answer with the order writer instead of a response
                     ' message.

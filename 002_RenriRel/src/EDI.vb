@@ -96,13 +96,13 @@ Partial Public Class EDI
         stream.write("RFF+ON:" & order("BestellNr") & "'")
         cnt += 1
 
-        ' Item returns complete segments, which are written verbatim and counted.
-        If Not String.IsNullOrEmpty(Me.Item(order("VorgangNr"), "NAD+BY", -1)) Then
-            stream.write(Me.Item(order("VorgangNr"), "NAD+BY", -1))
+        ' GetEDIfromSource returns complete segments, which are written verbatim and counted.
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order("VorgangNr"), "NAD+BY", -1)) Then
+            stream.write(Me.GetEDIfromSource(order("VorgangNr"), "NAD+BY", -1))
             cnt += 1
         End If
-        If Not String.IsNullOrEmpty(Me.Item(order("VorgangNr"), "NAD+PO", -1)) Then
-            stream.write(Me.Item(order("VorgangNr"), "NAD+PO", -1))
+        If Not String.IsNullOrEmpty(Me.GetEDIfromSource(order("VorgangNr"), "NAD+PO", -1)) Then
+            stream.write(Me.GetEDIfromSource(order("VorgangNr"), "NAD+PO", -1))
             cnt += 1
         End If
 

@@ -10,7 +10,7 @@ Partial Public Class Lexware
         Dim anschriftID As Integer
         Dim dr As DataRow = lc.GetRow("SELECT * FROM FK_Kunde WHERE KundenNr = '" & SqlLiteral(order.CustomerID) & "'")
         If Not dr Is Nothing Then
-            dr = FixRow(dr)
+            dr = frmTransferImport.FixRow(dr)
             ' A record is reused only if Ort, Strasse, Name, HausNr, Plz and Vorname all match for
             ' this customer. Other fields such as Firma or Email are not compared.
             If lc.CheckExistance("FK_Anschrift", "Anschrift_Ort = '" & SqlLiteral(dr.Item("Anschrift_Ort")) & "' AND Anschrift_Strasse = '" & SqlLiteral(dr.Item("Anschrift_Strasse")) & "' AND Anschrift_Name = '" & SqlLiteral(dr.Item("Anschrift_Name")) & "' AND Anschrift_HausNr = '" & SqlLiteral(dr.Item("Anschrift_HausNr")) & "' AND Anschrift_Plz = '" & SqlLiteral(dr.Item("Anschrift_Plz")) & "' AND Anschrift_Vorname = '" & SqlLiteral(dr.Item("Anschrift_Vorname")) & "' AND lKundeID = '" & SqlLiteral(dr.Item("SheetNr")) & "'") Then
@@ -217,6 +217,40 @@ Partial Public Class Lexware
         Else
             Return anschriftID
         End If
+    End Function
+
+    ''' <summary>
+    ''' Returns the FK_Anschrift id of customer KundenNr's billing address (art 1, Anschrift_
+    ''' fields) or delivery address (art 2, Liefer_ fields), for the project addresses. A record of
+    ''' this customer with the same Ort, Strasse, Name, HausNr, Plz and Vorname is reused unless
+    ''' neu is True; otherwise a record with lAnschriftArt art is added. Returns 0 if no customer
+    ''' row exists or the insert fails; a failed insert also sets er.
+    ''' </summary>
+    Private Function CreateAnschrift(art As Integer, KundenNr As String, neu As Boolean) As Integer
+        Dim dr As DataRow = lc.GetRow("SELECT * FROM FK_Kunde WHERE KundenNr = '" & SqlLiteral(KundenNr) & "'")
+        If dr Is Nothing Then Return 0
+        Dim p As String = IIf(art = 2, "Liefer_", "Anschrift_")
+        Dim where As String = "lKundeID = '" & SqlLiteral(dr.Item("SheetNr")) & "'"
+        For Each f As String In {"Ort", "Strasse", "Name", "HausNr", "Plz", "Vorname"}
+            where &= " AND Anschrift_" & f & " = '" & SqlLiteral(dr.Item(p & f)) & "'"
+        Next
+        If Not neu AndAlso lc.CheckExistance("FK_Anschrift", where) Then Return lc.GetValue("FK_Anschrift", where, "lID")
+        Dim c As New LexCommandBuilder
+        For Each f As String In {"Anrede", "Ansprech", "Email", "Email2", "Fax", "Firma", "HausNr", "Land", "MobilTel", "Name", "Ort", "Plz", "Strasse", "Tel1", "Tel2", "Tel3", "Vorname", "Web", "Zusatz"}
+            c.AddParameter("Anschrift_" & f, dr.Item(p & f), SADbType.VarChar)
+        Next
+        c.AddParameter("lAnschriftArt", art, SADbType.Integer)
+        c.AddParameter("lKundeID", dr.Item("SheetNr"), SADbType.Integer)
+        Dim anschriftID As Integer = lc.GetMax("FK_Anschrift", "lID") + 1
+        c.AddParameter("lID", anschriftID, SADbType.Integer)
+        Try
+            lc.ExecuteNonQuery(c.InsertCommand("FK_Anschrift"))
+        Catch ex As Exception
+            RaiseEvent Message("Anschrift wurde nicht erstellt/eingetragen, " & ex.Message, frmTransferImport.LogIcons.Error)
+            er = True
+            Return 0
+        End Try
+        Return anschriftID
     End Function
 
     ''' <summary>

@@ -313,7 +313,7 @@ Partial Public Class Lexware
 
                 ' Purchase-side types read the lKontierungWE_ columns, all others the Kontierung_
                 ' columns. A geozone not listed leaves kontierung empty.
-                Select Case ShippingAddress.Geozone()
+                Select Case ShippingAddress.Geozone
 
                     Case IPlugin.GeoZoneType.Inland
 

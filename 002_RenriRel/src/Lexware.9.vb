@@ -218,9 +218,9 @@ Partial Public Class Lexware
         builder.AddParameter("KundenMatchcode", dr("Matchcode"), SADbType.VarChar)
 
         If Not String.IsNullOrEmpty(selectedProfile.OrderBestellnummer) Then
-            builder.AddParameter("BestellNr", Trimleft(selectedProfile.OrderBestellnummer, 20), SADbType.VarChar)
+            builder.AddParameter("BestellNr", frmTransferImport.Trimleft(selectedProfile.OrderBestellnummer, 20), SADbType.VarChar)
         Else
-            builder.AddParameter("BestellNr", Trimleft(order.ID, 20), SADbType.VarChar)
+            builder.AddParameter("BestellNr", frmTransferImport.Trimleft(order.ID, 20), SADbType.VarChar)
         End If
 
         If order.OrderProjektNr <> "" Then

@@ -50,6 +50,7 @@ Module Main
         gallatec
         PriteNix
         TelvoliaXML
+        IxneReleservice
     End Enum
     Structure lType
         Public FileType As FileType

@@ -13,14 +13,14 @@ Public Class PdfSharp
     ''' <summary>
     ''' Mehrzeiler measures and draws all wrapped text with this font.
     ''' </summary>
-    Dim font As New XFont("Arial", 9, XFontStyle.Regular)
-    Dim font10 As New XFont("Arial", 10, XFontStyle.Regular)
-    Dim font8u As New XFont("Arial", 8, XFontStyle.Underline)
-    Dim font3 As New XFont("Arial", 8, XFontStyle.Regular)
-    Dim font3b As New XFont("Arial", 8, XFontStyle.Bold)
-    Dim font11b As New XFont("Arial", 11, XFontStyle.Bold)
-    Dim font12b As New XFont("Arial", 12, XFontStyle.Bold)
-    Dim fontBarcode As New XFont("Code-39-25", 24, XFontStyle.Regular)
+    Dim font As New XFont("Arial", 9, XFontStyleEx.Regular)
+    Dim font10 As New XFont("Arial", 10, XFontStyleEx.Regular)
+    Dim font8u As New XFont("Arial", 8, XFontStyleEx.Underline)
+    Dim font3 As New XFont("Arial", 8, XFontStyleEx.Regular)
+    Dim font3b As New XFont("Arial", 8, XFontStyleEx.Bold)
+    Dim font11b As New XFont("Arial", 11, XFontStyleEx.Bold)
+    Dim font12b As New XFont("Arial", 12, XFontStyleEx.Bold)
+    Dim fontBarcode As New XFont("Code-39-25", 24, XFontStyleEx.Regular)
 
     ''' <summary>
     ''' Fixed x positions in points: xInfo for the info labels, xleft for the left margin, and col1

@@ -67,6 +67,13 @@ Public Class Profile
     Public Enum ZusammenfassenArtikel
         Artikelnummer
         EAN
+        Beliebig
+    End Enum
+
+    Public Enum Gewichtsangaben
+        Gramm
+        Kilogramm
+        Tonnen
     End Enum
 
     Public Enum tblFormat

@@ -480,5 +480,6 @@ Public Class Data
         Public ah As String
         Public AUFTR_RAB_GESAUFTR_DEM As String
         Public AUFTR_NET_HAUPTL_NACH_RAB_ABZUG As String
+        Public szText As String
     End Structure
 End Class

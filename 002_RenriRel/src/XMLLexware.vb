@@ -152,7 +152,7 @@ Public Class XMLLexware
         ' Discount is a fraction of the subtotal, e.g. 10 / 200 = 0.05. Any exception leaves
         ' Discount unchanged.
         Try
-            If ConfigUseNetto Then
+            If Lexware.ConfigUseNetto Then
                 result.Discount = result.DiscountAmount / result.SubTotalNetto
             Else
                 result.Discount = result.DiscountAmount / result.SubTotalBrutto

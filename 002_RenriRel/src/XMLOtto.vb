@@ -18,6 +18,34 @@ Public Class XMLOtto
 
 #Region "Artikelimport"
 
+    ''' <summary>
+    ''' Writes one Style per item row (GetItemsOTTO) as ottopartner XML. Warengruppe is the class of
+    ''' goods; the selling points come from the product-group path of the row.
+    ''' </summary>
+    Public Function ExportOttoArtikel(ByVal items As DataTable, ByVal file As String) As Boolean
+        Dim partner As New ottopartner
+        Dim Produktgruppen As DataTable = lc.GetTable("SELECT * FROM FK_Produktgruppe")
+        partner.LKZ = rw.Read("LKZ", "", "")
+        ReDim partner.Styles(items.Rows.Count - 1)
+        For i As Integer = 0 To items.Rows.Count - 1
+            Dim row As DataRow = items.Rows(i)
+            Dim gruppen() As DataRow = Produktgruppen.Select("ID IN (" & Produktgruppenebenen(Produktgruppen, row("Produktgruppe-ID")) & ")")
+            partner.Styles(i).StyleNo = row("ArtikelNr")
+            partner.Styles(i).ClassOfGoods = row("WGBezeichnung")
+            partner.Styles(i).Item.ItemNo = row("ArtikelNr")
+            partner.Styles(i).Item.Images.MasterImage.FileName = FindMainfile(row("ArtikelNr"))
+            partner.Styles(i).Item.Images.Image = FindFiles(row("ArtikelNr"))
+            partner.Styles(i).Item.SKU = GetSKU(row, partner.Styles(i).ClassOfGoods)
+            Dim punkte As New List(Of EditorialAttributeValue)
+            For Each text As String In GetSellingpointTexte(gruppen, "DescriptDt")
+                If Not String.IsNullOrEmpty(text) Then punkte.Add(New EditorialAttributeValue With {.Code = "Sellingpoint", .Value = text.Trim})
+            Next
+            partner.Styles(i).Item.EditorialAttributeValue = punkte.ToArray
+        Next
+        Serializer.SerializeProfile(partner, file, GetType(ottopartner))
+        Return True
+    End Function
+
     Private Function GetSKU(ByVal row As DataRow, ClassOfGoods As String) As SKU()
         Dim sku(0) As SKU
         If Not String.IsNullOrEmpty(row("szUserdefined3")) Then

@@ -713,7 +713,7 @@ Partial Public Class csvImport
 
                         ' Accumulates columns 7 and 45 of each line into hasalist. After the loop
                         ' each row becomes an extra item.
-                        hasalist = CollectGalrebexPositionen(hasalist, eins(7), eins(45))
+                        hasalist = CollectHasaPositionen(hasalist, eins(7), eins(45))
                     End If
 
                 Else

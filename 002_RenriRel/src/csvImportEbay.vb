@@ -935,7 +935,7 @@ nextItem:
         If perk.Tax = 0 Then perk.Tax = selectedProfile.Standardsteuer
 
         ' Gross amounts are converted to net: 11.90 at 19 % gives 10.00.
-        If selectedProfile.Preisangaben = Profile.Preisangabe.inklusive Then
+        If selectedProfile.Preisangaben = Profile.preise.Brutto Then
             perk.Amount = GetDbl(line(selectedProfile.OrderNLIdx)) / (1 + perk.Tax / 100)
         Else
             perk.Amount = GetDbl(line(selectedProfile.OrderNLIdx))

@@ -62,14 +62,215 @@ Partial Public Class frmSettingsEDI
 
     End Sub
 
-    Private Sub chkMarkierungX_CheckedChanged(sender As System.Object, e As System.EventArgs)
+    Private Sub chkMarkierungX_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkMarkierungX.CheckedChanged
 
         selectedProfile.OrderExportXmarkierungsfreifeldChk = chkMarkierungX.Checked
 
     End Sub
 
-    Private Sub ChkEDIArtikelNrOnly_CheckedChanged(sender As System.Object, e As System.EventArgs)
+    Private Sub ChkEDIArtikelNrOnly_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles ChkEDIArtikelNrOnly.CheckedChanged
         selectedProfile.ChkEDIArtikelNrOnly = ChkEDIArtikelNrOnly.Checked
 
+    End Sub
+
+    ''' <summary>
+    ''' Fills the controls from selectedProfile. Each assignment raises the control's handler, which
+    ''' writes the same value back. chkEDIExportBearbeiter is set last, after the two boxes that
+    ''' enable it, so their handlers do not clear it.
+    ''' </summary>
+    Private Sub frmSettingsEDI_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
+        For Each row As DataRow In lc.GetTable("SELECT Text FROM FK_Bearbeiter ORDER BY Text").Rows
+            cmbStandardbearbeiter.Items.Add(row("Text"))
+        Next
+        clbKundengruppe.DisplayMember = "szBezeichnung"
+        For Each row As DataRowView In lc.GetTable("SELECT lID, szBezeichnung FROM FK_Kundengruppen ORDER BY szBezeichnung").DefaultView
+            clbKundengruppe.Items.Add(row, selectedProfile.Export_nach_Kundengruppen IsNot Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Contains(CInt(row("lID"))))
+        Next
+        txtGLN.Text = selectedProfile.GLNFirma
+        chkFreifeldGLNRG.Checked = selectedProfile.OrderClientIdChk
+        cmbFreifeldGLNRG.SelectedIndex = selectedProfile.OrderClientIdIdx
+        chkFreifeldGLNWE.Checked = selectedProfile.OrderGLNWarenempfängerfreifeldChk
+        cmbFreifeldGLNWE.SelectedIndex = selectedProfile.OrderGLNWarenempfängerfreifeld - 1
+        chkFreifeldGLNWEE.Checked = selectedProfile.OrderGLNWarenendempfängerfreifeldChk
+        cmbFreifeldGLNWEE.SelectedIndex = selectedProfile.OrderGLNWarenendempfängerfreifeld - 1
+        chkEDIAbsender.Checked = selectedProfile.OrderAbsenderEDIChk
+        cmbEDIAbsenderFF.SelectedIndex = selectedProfile.OrderAbsenderEDIFF - 1
+        chkVersanddatum.Checked = selectedProfile.DeliveryDateChk
+        cmbVersanddatumFreifeld.SelectedIndex = selectedProfile.DeliveryDateFreifeld - 1
+        chkRFFAFF.Checked = selectedProfile.OrderRFFAFFChk
+        cmbRFFAFF.SelectedIndex = selectedProfile.OrderRFFAFFFreifeld - 1
+        chkMarkierung.Checked = selectedProfile.OrderExportmarkierungsfreifeldChk
+        cmbMarkierung.SelectedIndex = selectedProfile.OrderExportmarkierungsfreifeld - 1
+        chkMarkierungX.Checked = selectedProfile.OrderExportXmarkierungsfreifeldChk
+        chkItemNrFreifeld.Checked = selectedProfile.ItemNrFreifeldChk
+        cmbItemNrFreifeld.SelectedIndex = selectedProfile.ItemNrFreifeldIdx - 1
+        chkImportdate.Checked = Not selectedProfile.OrderDateChk
+        chkItemDescription.Checked = selectedProfile.ItemBeschreibungChk
+        chkdescrmischen.Checked = selectedProfile.ItemBeschreibungMischen
+        chkItemPosNr.Checked = selectedProfile.ItemPosNrAusDatei
+        chkArtikelZusammenfassen.Checked = selectedProfile.ItemsZusammenfassen
+        chkOrderACDzusammenfassen.Checked = selectedProfile.OrdersZusammenfassen And selectedProfile.OrdersZusammenfassenUeber = Profile.ZusammenfassenAuftraege.Auftragsnummer
+        chkPreiseausLexware.Checked = selectedProfile.EDIEinzelpreisAusLexware
+        chkbestellnr.Checked = selectedProfile.OrderIDExists
+        chkKontakt.Checked = selectedProfile.OrderKontakt
+        chkSammelbestellnummer.Checked = selectedProfile.OrderSammelbestellnummerChk
+        cmbSammelbestellnummer.SelectedIndex = selectedProfile.OrderSammelbestellnummerFreifeld - 1
+        chkNoAnschriftInKoptext.Checked = selectedProfile.OrdersEDI_Anschrift_in_Kopftext_entfernen
+        CheckAuftragsartwählbar.Checked = selectedProfile.OrderEDIAuftragsartAuswahl
+        ChkPositionMitCharge.Checked = selectedProfile.ItemChargeChk
+        ChkImportAsNotiz.Checked = selectedProfile.Importfile2Notiz
+        ChkEDIArtikelNrOnly.Checked = selectedProfile.ChkEDIArtikelNrOnly
+        cmbStandardbearbeiter.SelectedItem = selectedProfile.OrderBearbeiter
+        chkStandardbearbeiter.Checked = selectedProfile.OrderBearbeiterChk
+        chkKundengruppe.Checked = selectedProfile.chkExport_nach_Kundengruppen
+        chkEDIExportBearbeiter.Checked = selectedProfile.OrderEDIExportBearbeiter
+    End Sub
+
+    Private Sub txtGLN_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtGLN.TextChanged
+        selectedProfile.GLNFirma = txtGLN.Text
+    End Sub
+
+    ''' <summary>
+    ''' GLN of the invoice recipient / supplier: 0 = customer number, 1 to 6 = customer free field,
+    ''' 7 = address supplement, as EDI.GetGLN and the NAD lookups read OrderClientIdIdx.
+    ''' </summary>
+    Private Sub chkFreifeldGLNRG_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkFreifeldGLNRG.CheckedChanged
+        selectedProfile.OrderClientIdChk = chkFreifeldGLNRG.Checked
+        cmbFreifeldGLNRG.Enabled = chkFreifeldGLNRG.Checked
+    End Sub
+
+    Private Sub cmbFreifeldGLNRG_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbFreifeldGLNRG.SelectedIndexChanged
+        selectedProfile.OrderClientIdIdx = cmbFreifeldGLNRG.SelectedIndex
+    End Sub
+
+    ''' <summary>
+    ''' The free-field combos below store the position plus one (Auftragsfreifeld 1 = 1), the number
+    ''' the EDI code appends to szUserdefined. For the goods recipient 7 and 8 are the delivery
+    ''' note and the first delivery address supplement, for the final recipient 7 is the goods recipient.
+    ''' </summary>
+    Private Sub chkFreifeldGLNWE_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkFreifeldGLNWE.CheckedChanged
+        selectedProfile.OrderGLNWarenempfängerfreifeldChk = chkFreifeldGLNWE.Checked
+        cmbFreifeldGLNWE.Enabled = chkFreifeldGLNWE.Checked
+    End Sub
+
+    Private Sub cmbFreifeldGLNWE_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbFreifeldGLNWE.SelectedIndexChanged
+        selectedProfile.OrderGLNWarenempfängerfreifeld = cmbFreifeldGLNWE.SelectedIndex + 1
+    End Sub
+
+    Private Sub chkFreifeldGLNWEE_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkFreifeldGLNWEE.CheckedChanged
+        selectedProfile.OrderGLNWarenendempfängerfreifeldChk = chkFreifeldGLNWEE.Checked
+        cmbFreifeldGLNWEE.Enabled = chkFreifeldGLNWEE.Checked
+    End Sub
+
+    Private Sub cmbFreifeldGLNWEE_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbFreifeldGLNWEE.SelectedIndexChanged
+        selectedProfile.OrderGLNWarenendempfängerfreifeld = cmbFreifeldGLNWEE.SelectedIndex + 1
+    End Sub
+
+    Private Sub chkEDIAbsender_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkEDIAbsender.CheckedChanged
+        selectedProfile.OrderAbsenderEDIChk = chkEDIAbsender.Checked
+        cmbEDIAbsenderFF.Enabled = chkEDIAbsender.Checked
+    End Sub
+
+    Private Sub cmbEDIAbsenderFF_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbEDIAbsenderFF.SelectedIndexChanged
+        selectedProfile.OrderAbsenderEDIFF = cmbEDIAbsenderFF.SelectedIndex + 1
+    End Sub
+
+    Private Sub chkVersanddatum_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkVersanddatum.CheckedChanged
+        selectedProfile.DeliveryDateChk = chkVersanddatum.Checked
+        cmbVersanddatumFreifeld.Enabled = chkVersanddatum.Checked
+    End Sub
+
+    Private Sub cmbVersanddatumFreifeld_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbVersanddatumFreifeld.SelectedIndexChanged
+        selectedProfile.DeliveryDateFreifeld = cmbVersanddatumFreifeld.SelectedIndex + 1
+    End Sub
+
+    Private Sub chkRFFAFF_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkRFFAFF.CheckedChanged
+        selectedProfile.OrderRFFAFFChk = chkRFFAFF.Checked
+        cmbRFFAFF.Enabled = chkRFFAFF.Checked
+    End Sub
+
+    Private Sub cmbRFFAFF_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbRFFAFF.SelectedIndexChanged
+        selectedProfile.OrderRFFAFFFreifeld = cmbRFFAFF.SelectedIndex + 1
+    End Sub
+
+    Private Sub chkMarkierung_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkMarkierung.CheckedChanged
+        selectedProfile.OrderExportmarkierungsfreifeldChk = chkMarkierung.Checked
+        cmbMarkierung.Enabled = chkMarkierung.Checked
+        ' The 'x' marker is read from the same free field, so it is offered only with the export
+        ' date marking and cleared with it.
+        chkMarkierungX.Enabled = chkMarkierung.Checked
+        If chkMarkierungX.Enabled = False Then chkMarkierungX.Checked = False
+    End Sub
+
+    Private Sub cmbMarkierung_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbMarkierung.SelectedIndexChanged
+        selectedProfile.OrderExportmarkierungsfreifeld = cmbMarkierung.SelectedIndex + 1
+    End Sub
+
+    Private Sub chkItemNrFreifeld_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkItemNrFreifeld.CheckedChanged
+        cmbItemNrFreifeld.Enabled = chkItemNrFreifeld.Checked
+        selectedProfile.ItemNrFreifeldChk = chkItemNrFreifeld.Checked
+    End Sub
+
+    Private Sub cmbItemNrFreifeld_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbItemNrFreifeld.SelectedIndexChanged
+        selectedProfile.ItemNrFreifeldIdx = cmbItemNrFreifeld.SelectedIndex + 1
+    End Sub
+
+    Private Sub cmbSammelbestellnummer_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbSammelbestellnummer.SelectedIndexChanged
+        selectedProfile.OrderSammelbestellnummerFreifeld = cmbSammelbestellnummer.SelectedIndex + 1
+    End Sub
+
+    ''' <summary>
+    ''' Unchecked means the order date from the file is kept (OrderDateChk); checked means Lexware
+    ''' stores the import time as the order date.
+    ''' </summary>
+    Private Sub chkImportdate_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkImportdate.CheckedChanged
+        selectedProfile.OrderDateChk = Not chkImportdate.Checked
+    End Sub
+
+    Private Sub chkItemDescription_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkItemDescription.CheckedChanged
+        selectedProfile.ItemBeschreibungChk = chkItemDescription.Checked
+    End Sub
+
+    Private Sub chkItemPosNr_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkItemPosNr.CheckedChanged
+        selectedProfile.ItemPosNrAusDatei = chkItemPosNr.Checked
+    End Sub
+
+    Private Sub chkArtikelZusammenfassen_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkArtikelZusammenfassen.CheckedChanged
+        selectedProfile.ItemsZusammenfassen = chkArtikelZusammenfassen.Checked
+    End Sub
+
+    ''' <summary>
+    ''' The EDI parsers merge by RFF+ACD only when orders are merged by order number.
+    ''' </summary>
+    Private Sub chkOrderACDzusammenfassen_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkOrderACDzusammenfassen.CheckedChanged
+        selectedProfile.OrdersZusammenfassen = chkOrderACDzusammenfassen.Checked
+        If chkOrderACDzusammenfassen.Checked Then selectedProfile.OrdersZusammenfassenUeber = Profile.ZusammenfassenAuftraege.Auftragsnummer
+    End Sub
+
+    Private Sub chkPreiseausLexware_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkPreiseausLexware.CheckedChanged
+        selectedProfile.EDIEinzelpreisAusLexware = chkPreiseausLexware.Checked
+    End Sub
+
+    Private Sub chkStandardbearbeiter_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkStandardbearbeiter.CheckedChanged
+        selectedProfile.OrderBearbeiterChk = chkStandardbearbeiter.Checked
+        cmbStandardbearbeiter.Enabled = chkStandardbearbeiter.Checked
+        ' Same rule as in chkKundengruppe_CheckedChanged.
+        chkEDIExportBearbeiter.Enabled = chkStandardbearbeiter.Checked Or chkKundengruppe.Checked
+        If chkEDIExportBearbeiter.Enabled = False Then chkEDIExportBearbeiter.Checked = False
+    End Sub
+
+    Private Sub cmbStandardbearbeiter_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbStandardbearbeiter.SelectedIndexChanged
+        selectedProfile.OrderBearbeiter = cmbStandardbearbeiter.Text
+    End Sub
+
+    ''' <summary>
+    ''' ItemCheck comes before the state changes, so the changed item is taken from e.NewValue.
+    ''' </summary>
+    Private Sub clbKundengruppe_ItemCheck(sender As System.Object, e As ItemCheckEventArgs) Handles clbKundengruppe.ItemCheck
+        Dim ids As New List(Of Integer)
+        For i As Integer = 0 To clbKundengruppe.Items.Count - 1
+            If If(i = e.Index, e.NewValue = CheckState.Checked, clbKundengruppe.GetItemChecked(i)) Then ids.Add(clbKundengruppe.Items(i)("lID"))
+        Next
+        selectedProfile.Export_nach_Kundengruppen = ids.ToArray
     End Sub
 End Class

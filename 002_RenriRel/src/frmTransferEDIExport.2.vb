@@ -258,7 +258,7 @@ Partial Public Class frmTransferEDIExport
                         Try
                             ExportItemsOTTO(SaveFileDialog.FileName)
                             rw.Save("ExportItemFolder", Path.GetDirectoryName(SaveFileDialog.FileName), "")
-                            rw.Save("ExportItemTimeStart", DateTimePicker.Value.Date.ToString, "")
+                            rw.Save("ExportOrderTimeStart", DateTimePicker.Value.Date.ToString, "")
                         Catch ex As Exception
                             er = True
                             AddLog(ex.Message, "", LogIcons.Error)
@@ -268,7 +268,7 @@ Partial Public Class frmTransferEDIExport
                         Try
                             ExportItems(SaveFileDialog.FileName)
                             rw.Save("ExportItemFolder", Path.GetDirectoryName(SaveFileDialog.FileName), "")
-                            rw.Save("ExportItemTimeStart", DateTimePicker.Value.Date.ToString, "")
+                            rw.Save("ExportOrderTimeStart", DateTimePicker.Value.Date.ToString, "")
                         Catch ex As Exception
                             er = True
                             AddLog(ex.Message, "", LogIcons.Error)

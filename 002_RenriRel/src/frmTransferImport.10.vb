@@ -340,5 +340,36 @@ Partial Public Class frmTransferImport
 
     End Function
 
+    ''' <summary>
+    ''' Writes the checked orders into Lexware: Client resolves or creates the customer, Order
+    ''' writes the document, and project lines only create the project. AuftragsNrs is emptied
+    ''' first, so afterwards it holds the documents of this call only. Returns True only when the
+    ''' user cancelled with the import button (esc); errors while writing set er and return False.
+    ''' </summary>
+    Public Function WriteOrder(orders As Collection) As Boolean
+        AuftragsNrs.Clear()
+        frmMain.barLines.Maximum = orders.Count
+        frmMain.barLines.Value = 0
+        For Each o In orders
+            Dim ibo As IPlugin.Order = CType(o, IPlugin.Order)
+            Application.DoEvents()
+            If esc Then
+                esc = False
+                AddLog("Import abgebrochen", "", LogIcons.Exclamation)
+                Return True
+            End If
+            If ibo.Ordertype = IPlugin.Ordertype.Projekt Then
+                lx.CreateProjekt(ibo.OrderProjektNr, ibo.ClientInfos.Matchcode, ibo.CustomerID, ibo)
+            Else
+                ibo.CustomerID = Client(ibo)
+                Order(ibo, orders.Count, Statustypes.Standard, "")
+            End If
+            Try
+                frmMain.barLines.Value += 1
+            Catch ex As Exception
+            End Try
+        Next
+        Return False
+    End Function
 
 End Class

@@ -39,7 +39,7 @@ Partial Public Class frmTransferImport
 
         ' The order confirmation is found through the shared VorgangNr, so it belongs to the same
         ' business process as this document.
-        Auftragsbestnr = lc.GetValue("SELECT AuftragsNr FROM FK_Auftrag WHERE AuftragsKennung = " & IPlugin.Ordertype.Auftrag & " AND VorgangNr = (SELECT VorgangNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & SqlAuftragsNr & "')")
+        Auftragsbestnr = lc.GetValue("SELECT AuftragsNr FROM FK_Auftrag WHERE AuftragsKennung = " & IPlugin.Ordertype.Auftragsbestätigung & " AND VorgangNr = (SELECT VorgangNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & SqlAuftragsNr & "')")
 
         If AuftragsKennung = IPlugin.Ordertype.Lieferschein Then
             ' Header data for a delivery note comes from an earlier document type in the same
@@ -142,7 +142,7 @@ Partial Public Class frmTransferImport
         ElseIf Not String.IsNullOrEmpty(Lieferscheinnr) Then
             Dataset.Auftrag.Bezug = "Zu Lieferschein Nr.: " & Lieferscheinnr & " vom " & CDate(lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE AuftragsKennung = " & IPlugin.Ordertype.Lieferschein & " AND VorgangNr = (SELECT VorgangNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & SqlAuftragsNr & "')")).ToString("dd.MM.yyyy")
         ElseIf Not String.IsNullOrEmpty(Auftragsbestnr) Then
-            Dataset.Auftrag.Bezug = "Zu Auftragsbestätigung Nr.: " & Auftragsbestnr & " vom " & CDate(lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE AuftragsKennung = " & IPlugin.Ordertype.Auftrag & " AND VorgangNr = (SELECT VorgangNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & SqlAuftragsNr & "')")).ToString("dd.MM.yyyy")
+            Dataset.Auftrag.Bezug = "Zu Auftragsbestätigung Nr.: " & Auftragsbestnr & " vom " & CDate(lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE AuftragsKennung = " & IPlugin.Ordertype.Auftragsbestätigung & " AND VorgangNr = (SELECT VorgangNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & SqlAuftragsNr & "')")).ToString("dd.MM.yyyy")
         End If
 
         ' Delivery notes get no header text, no fixed additional text and no footer.

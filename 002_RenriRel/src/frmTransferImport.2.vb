@@ -7,6 +7,6 @@ Imports System.Text.Encoding
 Partial Public Class frmTransferImport
     Inherits System.Windows.Forms.Form
 
-    Private WithEvents AldavelXML As XMLAldavel
+    Private WithEvents AldavelXML As New XMLAldavel
 
 End Class

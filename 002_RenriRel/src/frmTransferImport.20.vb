@@ -67,7 +67,7 @@ Partial Public Class frmTransferImport
         Dim tempReturnCollection As New Collection
         Dim tempOrder As IPlugin.Order
         Dim tempitems As New Collection
-        For Each order In col
+        For Each order As Object In col
             tempOrder = DirectCast(order, IPlugin.Order)
             tempOrder.CustomerID = id.Split("-")(0)
             For Each itzem In tempOrder.Items

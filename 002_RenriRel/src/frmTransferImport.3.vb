@@ -413,7 +413,7 @@ Partial Public Class frmTransferImport
     Private Sub vda_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles vda.Message
         AddLog(message, "", icon)
     End Sub
-    Private Sub IxneRel_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles IxneRel.Message
+    Private Sub IxneRel_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles IxneRel.Message, SobXML.Message, TelvoliaXML.Message, cofakt.Message, AldavelXML.Message
         AddLog(message, "", icon)
     End Sub
 

@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("Sap.Data.SQLAnywhere"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+0990ddfd270e3d29233dcd0bef5b724985473912"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+b9b5ae69a7339fe25ef9b083ac986547495f9e09"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("Sap.Data.SQLAnywhere"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("Sap.Data.SQLAnywhere"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
