@@ -6,7 +6,7 @@ cd "$(dirname "$0")/.."
 dotnet build RenriRel.sln -c Release -nologo -v q || exit 1
 out=tests/RenriRel.Tests/bin/Release/net48
 export HOME=$(mktemp -d) MONO_IOMAP=all LANG=de_DE.UTF-8
-xvfb-run -a mono "$out/xunit.console.exe" "$out/RenriRel.Tests.dll" -parallel none -noshadow "$@" | tee "$HOME/xunit.log"
+timeout 3000 xvfb-run -a mono "$out/xunit.console.exe" "$out/RenriRel.Tests.dll" -parallel none -noshadow "$@" | tee "$HOME/xunit.log"
 rc=${PIPESTATUS[0]}
 line=$(grep -E "Total: [0-9]+" "$HOME/xunit.log" | tail -1)
 total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$line")

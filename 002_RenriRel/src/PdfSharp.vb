@@ -4,6 +4,7 @@ Imports PdfSharp
 Imports PdfSharp.Drawing
 Imports PdfSharp.Drawing.Layout
 Imports PdfSharp.Pdf
+Imports PdfSharp.Fonts
 
 ''' <summary>
 ''' Builds the order PDFs with PDFsharp. Positions are in points, measured from the top left of the
@@ -21,6 +22,24 @@ Public Class PdfSharp
     Dim font11b As New XFont("Arial", 11, XFontStyleEx.Bold)
     Dim font12b As New XFont("Arial", 12, XFontStyleEx.Bold)
     Dim fontBarcode As New XFont("Code-39-25", 24, XFontStyleEx.Regular)
+
+    ''' <summary>
+    ''' PDFsharp's Core build brings no fonts: every family, "Arial" and the barcode font
+    ''' "Code-39-25" alike, is served from Liberation Sans (Debian fonts-liberation, Arial's
+    ''' metrics). Debian packages no Code-39 font, so the barcode prints as plain text.
+    ''' </summary>
+    Private Class LiberationFontResolver
+        Implements IFontResolver
+        Public Function ResolveTypeface(familyName As String, bold As Boolean, italic As Boolean) As FontResolverInfo Implements IFontResolver.ResolveTypeface
+            Return New FontResolverInfo(If(bold, "LiberationSans-Bold", "LiberationSans-Regular"))
+        End Function
+        Public Function GetFont(faceName As String) As Byte() Implements IFontResolver.GetFont
+            Return File.ReadAllBytes("/usr/share/fonts/truetype/liberation/" & faceName & ".ttf")
+        End Function
+    End Class
+    Shared Sub New()
+        GlobalFontSettings.FontResolver = New LiberationFontResolver
+    End Sub
 
     ''' <summary>
     ''' Fixed x positions in points: xInfo for the info labels, xleft for the left margin, and col1

@@ -241,7 +241,7 @@ Partial Public Class csvImport
                 d = ","
             Case Profile.csvTypelist.semikolongetrennt, Profile.csvTypelist.semikolongetrennt_kunde, Profile.csvTypelist.semikolongetrennt_Auftrag
                 d = ";"
-            Case Profile.csvTypelist.tabgetrennt, Profile.csvTypelist.tabgetrennt_kunde
+            Case Profile.csvTypelist.tabgetrennt, Profile.csvTypelist.tabgetrennt_kunde, Profile.csvTypelist.xls
                 d = vbTab
             Case Profile.csvTypelist.direktimport_komma
                 d = ","
@@ -274,7 +274,7 @@ Partial Public Class csvImport
                         .Delimiters = New String() {","}
                     Case Profile.csvTypelist.semikolongetrennt, Profile.csvTypelist.semikolongetrennt_kunde, Profile.csvTypelist.semikolongetrennt_Auftrag
                         .Delimiters = New String() {";"}
-                    Case Profile.csvTypelist.tabgetrennt, Profile.csvTypelist.tabgetrennt_kunde
+                    Case Profile.csvTypelist.tabgetrennt, Profile.csvTypelist.tabgetrennt_kunde, Profile.csvTypelist.xls
                         .Delimiters = New String() {vbTab}
                     Case Profile.csvTypelist.direktimport_komma
                         .Delimiters = New String() {","}

@@ -445,4 +445,190 @@ Partial Public Class frmSettingsEbay
         Main.selectedProfile.OrderDeliveryDateIdx = cmbLieferdatum.SelectedIndex
     End Sub
 
+    ''' <summary>
+    ''' The base address columns follow chkMobil and cmbMobil: the box writes AdresseX and switches
+    ''' cmbX and cmbXZ, the combo writes AdresseXIdx.
+    ''' </summary>
+    Private Sub chkAnrede_CheckedChanged(sender As Object, e As EventArgs) Handles chkAnrede.CheckedChanged
+        Main.selectedProfile.AdresseAnrede = chkAnrede.Checked : cmbAnrede.Enabled = chkAnrede.Checked : cmbAnredeZ.Enabled = chkAnrede.Checked
+    End Sub
+    Private Sub cmbAnrede_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbAnrede.SelectedIndexChanged
+        Main.selectedProfile.AdresseAnredeIdx = cmbAnrede.SelectedIndex
+    End Sub
+    Private Sub chkAnsprech_CheckedChanged(sender As Object, e As EventArgs) Handles chkAnsprech.CheckedChanged
+        Main.selectedProfile.AdresseAnsprech = chkAnsprech.Checked : cmbAnsprech.Enabled = chkAnsprech.Checked : cmbAnsprechZ.Enabled = chkAnsprech.Checked
+    End Sub
+    Private Sub cmbAnsprech_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbAnsprech.SelectedIndexChanged
+        Main.selectedProfile.AdresseAnsprechIdx = cmbAnsprech.SelectedIndex
+    End Sub
+    Private Sub chkEmail_CheckedChanged(sender As Object, e As EventArgs) Handles chkEmail.CheckedChanged
+        Main.selectedProfile.AdresseEmail = chkEmail.Checked : cmbEmail.Enabled = chkEmail.Checked : cmbEmailZ.Enabled = chkEmail.Checked
+    End Sub
+    Private Sub cmbEmail_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbEmail.SelectedIndexChanged
+        Main.selectedProfile.AdresseEmailIdx = cmbEmail.SelectedIndex
+    End Sub
+    Private Sub chkFax_CheckedChanged(sender As Object, e As EventArgs) Handles chkFax.CheckedChanged
+        Main.selectedProfile.AdresseFax = chkFax.Checked : cmbFax.Enabled = chkFax.Checked : cmbFaxZ.Enabled = chkFax.Checked
+    End Sub
+    Private Sub cmbFax_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbFax.SelectedIndexChanged
+        Main.selectedProfile.AdresseFaxIdx = cmbFax.SelectedIndex
+    End Sub
+    Private Sub chkFirma_CheckedChanged(sender As Object, e As EventArgs) Handles chkFirma.CheckedChanged
+        Main.selectedProfile.AdresseFirma = chkFirma.Checked : cmbFirma.Enabled = chkFirma.Checked : cmbFirmaZ.Enabled = chkFirma.Checked
+    End Sub
+    Private Sub cmbFirma_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbFirma.SelectedIndexChanged
+        Main.selectedProfile.AdresseFirmaIdx = cmbFirma.SelectedIndex
+    End Sub
+    Private Sub chkHausnummer_CheckedChanged(sender As Object, e As EventArgs) Handles chkHausnummer.CheckedChanged
+        Main.selectedProfile.AdresseHausnummer = chkHausnummer.Checked : cmbHausnummer.Enabled = chkHausnummer.Checked : cmbHausnummerZ.Enabled = chkHausnummer.Checked
+    End Sub
+    Private Sub cmbHausnummer_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbHausnummer.SelectedIndexChanged
+        Main.selectedProfile.AdresseHausnummerIdx = cmbHausnummer.SelectedIndex
+    End Sub
+    Private Sub chkLand_CheckedChanged(sender As Object, e As EventArgs) Handles chkLand.CheckedChanged
+        Main.selectedProfile.AdresseLand = chkLand.Checked : cmbLand.Enabled = chkLand.Checked : cmbLandZ.Enabled = chkLand.Checked
+    End Sub
+    Private Sub cmbLand_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbLand.SelectedIndexChanged
+        Main.selectedProfile.AdresseLandIdx = cmbLand.SelectedIndex
+    End Sub
+    Private Sub chkName_CheckedChanged(sender As Object, e As EventArgs) Handles chkName.CheckedChanged
+        Main.selectedProfile.AdresseName = chkName.Checked : cmbName.Enabled = chkName.Checked : cmbNameZ.Enabled = chkName.Checked
+    End Sub
+    Private Sub cmbName_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbName.SelectedIndexChanged
+        Main.selectedProfile.AdresseNameIdx = cmbName.SelectedIndex
+    End Sub
+    Private Sub chkOrt_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrt.CheckedChanged
+        Main.selectedProfile.AdresseOrt = chkOrt.Checked : cmbOrt.Enabled = chkOrt.Checked : cmbOrtZ.Enabled = chkOrt.Checked
+    End Sub
+    Private Sub cmbOrt_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbOrt.SelectedIndexChanged
+        Main.selectedProfile.AdresseOrtIdx = cmbOrt.SelectedIndex
+    End Sub
+    Private Sub chkPLZ_CheckedChanged(sender As Object, e As EventArgs) Handles chkPLZ.CheckedChanged
+        Main.selectedProfile.AdressePLZ = chkPLZ.Checked : cmbPLZ.Enabled = chkPLZ.Checked : cmbPLZZ.Enabled = chkPLZ.Checked
+    End Sub
+    Private Sub cmbPLZ_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbPLZ.SelectedIndexChanged
+        Main.selectedProfile.AdressePLZIdx = cmbPLZ.SelectedIndex
+    End Sub
+    Private Sub chkStrasse_CheckedChanged(sender As Object, e As EventArgs) Handles chkStrasse.CheckedChanged
+        Main.selectedProfile.AdresseStrasse = chkStrasse.Checked : cmbStrasse.Enabled = chkStrasse.Checked : cmbStrasseZ.Enabled = chkStrasse.Checked
+    End Sub
+    Private Sub cmbStrasse_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbStrasse.SelectedIndexChanged
+        Main.selectedProfile.AdresseStrasseIdx = cmbStrasse.SelectedIndex
+    End Sub
+    Private Sub chkTel1_CheckedChanged(sender As Object, e As EventArgs) Handles chkTel1.CheckedChanged
+        Main.selectedProfile.AdresseTel1 = chkTel1.Checked : cmbTel1.Enabled = chkTel1.Checked : cmbTel1Z.Enabled = chkTel1.Checked
+    End Sub
+    Private Sub cmbTel1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTel1.SelectedIndexChanged
+        Main.selectedProfile.AdresseTel1Idx = cmbTel1.SelectedIndex
+    End Sub
+    Private Sub chkTel2_CheckedChanged(sender As Object, e As EventArgs) Handles chkTel2.CheckedChanged
+        Main.selectedProfile.AdresseTel2 = chkTel2.Checked : cmbTel2.Enabled = chkTel2.Checked : cmbTel2Z.Enabled = chkTel2.Checked
+    End Sub
+    Private Sub cmbTel2_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTel2.SelectedIndexChanged
+        Main.selectedProfile.AdresseTel2Idx = cmbTel2.SelectedIndex
+    End Sub
+    Private Sub chkTel3_CheckedChanged(sender As Object, e As EventArgs) Handles chkTel3.CheckedChanged
+        Main.selectedProfile.AdresseTel3 = chkTel3.Checked : cmbTel3.Enabled = chkTel3.Checked : cmbTel3Z.Enabled = chkTel3.Checked
+    End Sub
+    Private Sub cmbTel3_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbTel3.SelectedIndexChanged
+        Main.selectedProfile.AdresseTel3Idx = cmbTel3.SelectedIndex
+    End Sub
+    Private Sub chkVorname_CheckedChanged(sender As Object, e As EventArgs) Handles chkVorname.CheckedChanged
+        Main.selectedProfile.AdresseVorname = chkVorname.Checked : cmbVorname.Enabled = chkVorname.Checked : cmbVornameZ.Enabled = chkVorname.Checked
+    End Sub
+    Private Sub cmbVorname_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbVorname.SelectedIndexChanged
+        Main.selectedProfile.AdresseVornameIdx = cmbVorname.SelectedIndex
+    End Sub
+    Private Sub chkWeb_CheckedChanged(sender As Object, e As EventArgs) Handles chkWeb.CheckedChanged
+        Main.selectedProfile.AdresseWeb = chkWeb.Checked : cmbWeb.Enabled = chkWeb.Checked : cmbWebZ.Enabled = chkWeb.Checked
+    End Sub
+    Private Sub cmbWeb_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbWeb.SelectedIndexChanged
+        Main.selectedProfile.AdresseWebIdx = cmbWeb.SelectedIndex
+    End Sub
+    Private Sub chkZusatz_CheckedChanged(sender As Object, e As EventArgs) Handles chkZusatz.CheckedChanged
+        Main.selectedProfile.AdresseZusatz = chkZusatz.Checked : cmbZusatz.Enabled = chkZusatz.Checked : cmbZusatzZ.Enabled = chkZusatz.Checked
+    End Sub
+    Private Sub cmbZusatz_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbZusatz.SelectedIndexChanged
+        Main.selectedProfile.AdresseZusatzIdx = cmbZusatz.SelectedIndex
+    End Sub
+
+    Private Sub chkClientNo_CheckedChanged(sender As Object, e As EventArgs) Handles chkClientNo.CheckedChanged
+        Main.selectedProfile.OrderClientIdChk = chkClientNo.Checked : cmbClientNo.Enabled = chkClientNo.Checked
+    End Sub
+    Private Sub cmbClientNo_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbClientNo.SelectedIndexChanged
+        Main.selectedProfile.OrderClientIdIdx = cmbClientNo.SelectedIndex
+    End Sub
+    Private Sub chkItemNo_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemNo.CheckedChanged
+        Main.selectedProfile.OrderItemNoChk = chkItemNo.Checked : cmbItemNo.Enabled = chkItemNo.Checked
+    End Sub
+    Private Sub cmbItemNo_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbItemNo.SelectedIndexChanged
+        Main.selectedProfile.OrderItemNoIdx = cmbItemNo.SelectedIndex
+    End Sub
+    Private Sub chkQty_CheckedChanged(sender As Object, e As EventArgs) Handles chkQty.CheckedChanged
+        Main.selectedProfile.OrderItemQtyChk = chkQty.Checked : cmbQty.Enabled = chkQty.Checked
+    End Sub
+    Private Sub cmbQty_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbQty.SelectedIndexChanged
+        Main.selectedProfile.OrderItemQtyIdx = cmbQty.SelectedIndex
+    End Sub
+    Private Sub chkOrdersZusammenfassen_CheckedChanged(sender As Object, e As EventArgs) Handles chkOrdersZusammenfassen.CheckedChanged
+        Main.selectedProfile.OrdersZusammenfassen = chkOrdersZusammenfassen.Checked : cmbZusammenfassen.Enabled = chkOrdersZusammenfassen.Checked
+    End Sub
+    Private Sub chkCreateClient_CheckedChanged(sender As Object, e As EventArgs) Handles chkCreateClient.CheckedChanged
+        Main.selectedProfile.CreateClient = chkCreateClient.Checked
+    End Sub
+    Private Sub chkCreateStammartikel_CheckedChanged(sender As Object, e As EventArgs) Handles chkCreateStammartikel.CheckedChanged
+        Main.selectedProfile.CreateArtikel = chkCreateStammartikel.Checked
+    End Sub
+    Private Sub chkLieferanschrift_CheckedChanged(sender As Object, e As EventArgs) Handles chkLieferanschrift.CheckedChanged
+        Main.selectedProfile.LieferAnschrift = chkLieferanschrift.Checked
+    End Sub
+    Private Sub chkSteuerbarUmsatz_CheckedChanged(sender As Object, e As EventArgs) Handles chkSteuerbarUmsatz.CheckedChanged
+        Main.selectedProfile.WebOrdersUmsatzsteuerbar = chkSteuerbarUmsatz.Checked
+    End Sub
+
+    Private Sub cmbImportAbZeile_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbImportAbZeile.SelectedIndexChanged
+        ' The first item is row 1: ImportStartZeile is the record number, one above the position.
+        Main.selectedProfile.ImportStartZeile = cmbImportAbZeile.SelectedIndex + 1
+    End Sub
+    Private Sub cmbArtikelabstand_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbArtikelabstand.SelectedIndexChanged
+        Main.selectedProfile.OrderItemAbstand = cmbArtikelabstand.SelectedIndex
+    End Sub
+    Private Sub cmb_brutto_netto_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmb_brutto_netto.SelectedIndexChanged
+        Main.selectedProfile.Preisangaben = cmb_brutto_netto.SelectedIndex
+    End Sub
+
+    ''' <summary>
+    ''' These two store the item text, not the position. A value that is not in the list leaves
+    ''' the combo without selection, and that keeps the profile value as it was.
+    ''' </summary>
+    Private Sub cmb_Standardsteueer_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmb_Standardsteueer.SelectedIndexChanged
+        If cmb_Standardsteueer.SelectedIndex >= 0 Then Main.selectedProfile.Standardsteuer = Val(cmb_Standardsteueer.Text)
+    End Sub
+    Private Sub cmbLexwareDatabase_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbLexwareDatabase.SelectedIndexChanged
+        If cmbLexwareDatabase.SelectedIndex >= 0 Then Main.selectedProfile.LexwareDatabase = cmbLexwareDatabase.Text
+    End Sub
+
+    ''' <summary>
+    ''' Each group of radio buttons shares one handler that reads the whole group, so the profile
+    ''' follows whichever button is checked after the switch.
+    ''' </summary>
+    Private Sub rbnPos_CheckedChanged(sender As Object, e As EventArgs) Handles rbnStammArtikelOnly.CheckedChanged, rbnManuelPosOnly.CheckedChanged, rbnCheckAddManuellePos.CheckedChanged
+        If rbnStammArtikelOnly.Checked Then Main.selectedProfile.CreateOrderPosAs = Profile.OrderPosFormat.nur_Stammartikel
+        If rbnManuelPosOnly.Checked Then Main.selectedProfile.CreateOrderPosAs = Profile.OrderPosFormat.nur_manuelle_Positionen
+        If rbnCheckAddManuellePos.Checked Then Main.selectedProfile.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position
+    End Sub
+    Private Sub rbnImport_CheckedChanged(sender As Object, e As EventArgs) Handles rbnImportOrders.CheckedChanged, rbnImportAdress.CheckedChanged, rbnImportItems.CheckedChanged
+        Main.selectedProfile.ImportOrders = rbnImportOrders.Checked : Main.selectedProfile.ImportAdress = rbnImportAdress.Checked : Main.selectedProfile.ImportItems = rbnImportItems.Checked
+    End Sub
+    Private Sub rdOrderEx_CheckedChanged(sender As Object, e As EventArgs) Handles rdOrderExOne.CheckedChanged, rdOrderExRow.CheckedChanged
+        Main.selectedProfile.TableFormat = If(rdOrderExRow.Checked, Profile.tblFormat.AuftragProExcelZeile, Profile.tblFormat.AuftragProExcelDatei)
+    End Sub
+    Private Sub rbnClientNoStatic_CheckedChanged(sender As Object, e As EventArgs) Handles rbnClientNoStatic.CheckedChanged, rbnKundendatenVerwenden.CheckedChanged
+        ' A static customer number overrides the one read from the file (csvImportEbay.GetOrder).
+        Main.selectedProfile.OrderClientIDStaticChk = rbnClientNoStatic.Checked : txtClientNoStatic.Enabled = rbnClientNoStatic.Checked
+    End Sub
+    Private Sub txtClientNoStatic_TextChanged(sender As Object, e As EventArgs) Handles txtClientNoStatic.TextChanged
+        Main.selectedProfile.OrderClientIDStatic = txtClientNoStatic.Text
+    End Sub
+
 End Class

@@ -22,10 +22,6 @@ Public Class frmTransferExportgallatec
     Private oType As Type
     Private WithEvents lx As New Lexware
     Private WithEvents sec As New securpharm
-    ''' <summary>
-    ''' The status handlers create their own local securpharm instances, so this field is not the
-    ''' one they use.
-    ''' </summary>
     Private Sub frmTransfer_FormClosed(sender As Object, e As EventArgs) Handles Me.FormClosed
         Me.sec = Nothing
     End Sub
@@ -90,7 +86,7 @@ Public Class frmTransferExportgallatec
         Return Convert.ToString(value).Replace("'", "''")
     End Function
 
-    Private Sub sec_Message(message As String, zeile As String, icon As LogIcons)
+    Private Sub sec_Message(message As String, zeile As String, icon As LogIcons) Handles sec.Message
         AddLog(message, zeile, icon)
 
 
@@ -304,8 +300,6 @@ Public Class frmTransferExportgallatec
     End Function
 
     Private Sub btnStatusSetzen_Click(sender As Object, e As EventArgs) Handles btnStatusSetzen.Click
-        Dim sec As New securpharm
-
         Dim ntxt As String = String.Empty
         Dim reftxt As String = String.Empty
         Dim reftx As String = String.Empty
@@ -399,7 +393,6 @@ Public Class frmTransferExportgallatec
     ''' row that fails without text is skipped: not counted, no note, no effect on the result.
     ''' </summary>
     Private Function OrderExport(ByVal dt As DataTable) As Boolean
-        Dim sec As New securpharm
         Dim ntxt As String = String.Empty
         Dim reftxt As String = String.Empty
         Dim i As Integer = 0

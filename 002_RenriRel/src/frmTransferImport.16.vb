@@ -28,7 +28,7 @@ Partial Public Class frmTransferImport
         Dim selectedOutputFolder = Main.selectedProfile.AuftragsExPDFDir
         Dim p = New Process()
         If String.IsNullOrEmpty(pdfÜberschrift) Then
-            pdfÜberschrift = Main.lc.GetValue("SELECT Bezeichnung FROM FK_Nummerkreis WHERE Kennung = '" & AuftragsKennung & "'").ToString.Replace("a", "ae")
+            pdfÜberschrift = Main.lc.GetValue("SELECT Bezeichnung FROM FK_Nummerkreis WHERE Kennung = '" & AuftragsKennung & "'").ToString.Replace("ä", "ae")
         End If
 
         ' Either the lookup result gets a "-" and becomes the file name prefix, or no prefix is
@@ -79,8 +79,8 @@ Partial Public Class frmTransferImport
             p.StartInfo.FileName = "java" 'Name of the file. 
             ' fop.jar and fop.xconf are relative paths, so they are resolved against the current
             ' working directory. The output name is prefix & number & ".pdf", e.g.
-            ' "Rechnung-10023.pdf".
-            p.StartInfo.Arguments = "-jar fop.jar -c fop.xconf -xsl " & ControlChars.Quote & Vorlage & ControlChars.Quote & " -xml " & ControlChars.Quote & selectedOutputFilexml & ControlChars.Quote & " -pdf " & ControlChars.Quote & selectedOutputFolder & "\" & pdfÜberschrift & AuftragsNr & ".pdf" & ControlChars.Quote
+            ' "Rechnung-10023.pdf". Java needs the system's path separator.
+            p.StartInfo.Arguments = ("-jar fop.jar -c fop.xconf -xsl " & ControlChars.Quote & Vorlage & ControlChars.Quote & " -xml " & ControlChars.Quote & selectedOutputFilexml & ControlChars.Quote & " -pdf " & ControlChars.Quote & selectedOutputFolder & "\" & pdfÜberschrift & AuftragsNr & ".pdf" & ControlChars.Quote).Replace("\"c, Path.DirectorySeparatorChar)
             p.StartInfo.ErrorDialog = True
             p.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             AddLog("Datei " & pdfÜberschrift & AuftragsNr & ".pdf wird erstellt", "", LogIcons.Info)
@@ -207,7 +207,7 @@ Partial Public Class frmTransferImport
     ''' Replaces DBNull in place by type: DateTime becomes 1970-01-01, numeric types 0, anything
     ''' else "". Returns the same row; Nothing passes through.
     ''' </summary>
-    Function FixRow(ByVal row As DataRow) As DataRow
+    Shared Function FixRow(ByVal row As DataRow) As DataRow
         If Not row Is Nothing Then
             For i = 0 To row.ItemArray.Count - 1
                 If IsDBNull(row(i)) Then

@@ -136,7 +136,7 @@ Partial Public Class frmTransferImport
         Next
         Return items
     End Function
-    Private Function Trimleft(ByVal src As String, ByVal digits As Integer) As String
+    Friend Shared Function Trimleft(ByVal src As String, ByVal digits As Integer) As String
         If Not String.IsNullOrEmpty(src) AndAlso src.Length > digits Then
             src = src.Substring(src.Length - digits)
         End If

@@ -342,6 +342,8 @@ Partial Public Class frmTransferImport
         ' The CheckedChanged handler runs only if this actually changes the box, so restoring the
         ' same state leaves the Dat lists and ImportTimer untouched.
         chkImportautomatik.Checked = CBool(rw.Read("Automatik", CStr(False), ""))
+        ' The daily import checks the licence type on each tick.
+        timerImport1XamTag.Start()
 
         ' Columns added by name are String columns, so Kennung comes back as text such as "15" and
         ' CInt turns it into the enum value.

@@ -237,7 +237,7 @@ Partial Public Class frmTransfercsvExport
         End Select
     End Sub
 
-    Private Sub btnExportDirBox_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub btnExportDirBox_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnExportDirBox.Click
         ' A local folder is chosen without asking. An ftp target is only replaced if the user does
         ' not answer No.
         If Not txtExportDir.Text.Contains("ftp://") OrElse MessageBox.Show("Es is eine ftp Verbindung hinterlegt. Wollen sie ein lokales Verzeichnis wählen? Benutzer und Passwort gehen dabei verloren", "ftp Verbindung wird entfernt", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.No Then
@@ -246,11 +246,11 @@ Partial Public Class frmTransfercsvExport
             End If
         End If
     End Sub
-    Private Sub txtExportDir_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub txtExportDir_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtExportDir.TextChanged
         ' Saved on every text change, including each keystroke.
         rw.Save("ExportDir", txtExportDir.Text, "")
     End Sub
-    Private Sub cmbClient_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub cmbClient_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbClient.TextChanged
     End Sub
     Private Sub cmbClient_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Keeps the number list on the same ID. Its own handler is detached while setting the
@@ -286,6 +286,10 @@ Partial Public Class frmTransfercsvExport
         ' suppliers. This also resets the selection before the count.
         SetClientData()
 
+        AddLog(GetOrderCount() & " Aufträge vom " & dateFrom.Value & " bis " & dateTo.Value & " ermittelt", Now.ToString("HH:mm:ss"), LogIcons.Info)
+    End Sub
+    Private Sub cmbZusatzprüfung_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+        rw.Save("SelectedExportOrderTypeZusatz", cmbZusatzprüfung.SelectedIndex, "")
         AddLog(GetOrderCount() & " Aufträge vom " & dateFrom.Value & " bis " & dateTo.Value & " ermittelt", Now.ToString("HH:mm:ss"), LogIcons.Info)
     End Sub
     Private Sub dateFrom_ValueChanged(ByVal sender As Object, ByVal e As System.EventArgs)

@@ -360,6 +360,7 @@ Partial Public Class frmTransfercsvExport
                     End If
                 Case Type.Lagermiete
                     rw.Save("CmbAuftragsartMiete", CmbAuftragsartMiete.SelectedIndex, "")
+                    rw.Save("txtArtikelNrMiete", txtArtikelNrMiete.Text, "")
                     ' There is one pass per customer linked to the chosen supplier through
                     ' KundenNr_beim_Lieferanten, and each pass can create one order. The
                     ' chosen order type is saved before the run.

@@ -218,7 +218,7 @@ Public Class sqlite
 
 #Region "Data export"
 
-    Function CreateDBInvoice2go(file As String, taxes As DataTable, Bearbeiterserial As String, AG As String, AB As String, RG As String, GS As String) As Boolean
+    Function CreateDBInvoice2go(file As String, Optional taxes As DataTable = Nothing, Optional Bearbeiterserial As String = "", Optional AG As String = "0", Optional AB As String = "0", Optional RG As String = "0", Optional GS As String = "0") As Boolean
         If IO.File.Exists(file) Then
             Try
                 IO.File.Delete(file)
@@ -803,19 +803,11 @@ Public Class sqlite
 
         IO.File.Copy(path, AppDataPath & "\tmp\tmp.zip")
 
-        Dim oShell As Shell32.IShellDispatch2
-        Dim oFolder As Shell32.Folder
-
-        oShell = CreateObject("Shell.Application")
-        oFolder = oShell.NameSpace(AppDataPath & "\tmp\")
-
-        If Not oFolder Is Nothing Then
-            Try
-                oFolder.CopyHere(oShell.NameSpace(AppDataPath & "\tmp\tmp.zip").Items, Reflection.Missing.Value)
-            Catch ex As Exception
-                Return Nothing
-            End Try
-        End If
+        Try
+            IO.Compression.ZipFile.ExtractToDirectory(AppDataPath & "\tmp\tmp.zip", AppDataPath & "\tmp\")
+        Catch ex As Exception
+            Return Nothing
+        End Try
         IO.File.Delete(AppDataPath & "\tmp\tmp.zip")
 
         Dim oDir As New IO.DirectoryInfo(AppDataPath & "\tmp\")

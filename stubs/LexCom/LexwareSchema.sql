@@ -629,7 +629,9 @@ CREATE TABLE "FK_PosSumNeben" (
 );
 CREATE TABLE "FK_Preis" (
   "lArtikelID" INTEGER,
-  "lKundenID" INTEGER
+  "lKundenID" INTEGER,
+  "Menge" DOUBLE,
+  "Vk_preis_eur" DOUBLE
 );
 CREATE TABLE "FK_Preisgruppe" (
   "lID" INTEGER

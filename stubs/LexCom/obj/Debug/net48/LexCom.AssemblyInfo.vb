@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("LexCom"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+b9b5ae69a7339fe25ef9b083ac986547495f9e09"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+adfb9e45b7932d67b6ffba25972b86ae2ed508dc"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("LexCom"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("LexCom"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 

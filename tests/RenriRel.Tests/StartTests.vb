@@ -1,0 +1,34 @@
+Imports LexLicUpd
+Imports RenriRel.My
+
+Public Class StartTests
+    <Fact>
+    Public Sub WithoutLicenceTheMainWindowSaysSoAndOpensNoPage()
+        MyProject.Forms.frmMain = Nothing
+        lic.License = Nothing
+        Dim window = MyProject.Forms.frmMain
+        window.Show()
+        Assert.Equal("keine gültige Lizenz gefunden", window.lblStatus.Text)
+        Assert.Empty(window.pnlPage.Controls)
+        window.Close()
+    End Sub
+
+    <Fact>
+    Public Sub WithALicenceTheMainWindowLoadsTheProfileConnectsTheCompanyAndHostsTheImportPage()
+        Dim company = "Start" & Guid.NewGuid.ToString("N")
+        Dim profile As New Profile With {.LexwareDatabase = company}
+        Serializer.SerializeProfile(profile, Serializer.ProfilePath & "\start.xml", GetType(Profile))
+        Serializer.SerializeProfile(New ProfileGlobal With {.Standardprofildatei = "start.xml"}, Serializer.ProfilePath & "\" & CInt(Main.FileType.csvOhneExcelImport), GetType(ProfileGlobal))
+        selectedProfile = Nothing
+
+        Dim window = TestProgram.Start(Main.FileType.csvOhneExcelImport, Nothing)
+
+        Assert.Equal(company, selectedProfile.LexwareDatabase)
+        Assert.Equal(company, lc.Company)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Firma"))
+        Assert.Same(MyProject.Forms.frmTransferImport, Lictype.FormImport)
+        Assert.True(Lictype.FormImport.Visible)
+        Assert.Contains(Lictype.FormImport, window.pnlPage.Controls.Cast(Of Control))
+        window.Close()
+    End Sub
+End Class
