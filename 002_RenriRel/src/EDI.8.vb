@@ -80,7 +80,6 @@ Partial Public Class EDI
                 PositionCount += 1
 
                 stream.write(MultiLineTrimTextExpert("IMD+F++:::", dr("Bezeichnung"), 5, "'", PositionCount, 2))
-                PositionCount += 1
 
                 ' MEA is only written for a non-zero weight.
                 If dr("Gewicht") <> 0 Then

@@ -88,6 +88,7 @@ Public Class XMLAldavel
         adr.City = GetNodeValue(AdrNode, "Ort")
         adr.Country = GetNodeValue(AdrNode, "Land")
         adr.eMail = GetNodeValue(AdrNode, "Email")
+        adr.SteuerbareUmsaetze = True
         Return adr
     End Function
 

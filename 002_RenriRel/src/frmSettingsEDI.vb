@@ -74,11 +74,16 @@ Partial Public Class frmSettingsEDI
     End Sub
 
     ''' <summary>
-    ''' Fills the controls from selectedProfile. Each assignment raises the control's handler, which
-    ''' writes the same value back. chkEDIExportBearbeiter is set last, after the two boxes that
-    ''' enable it, so their handlers do not clear it.
+    ''' Fills the lists and the controls from selectedProfile (again after Laden). Each assignment
+    ''' raises the control's handler, which writes the same value back. chkEDIExportBearbeiter is
+    ''' set last, after the two boxes that enable it, so their handlers do not clear it.
     ''' </summary>
     Private Sub frmSettingsEDI_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
+        IO.Directory.CreateDirectory(Serializer.ProfilePath)
+        FileSystemWatcher.Path = Serializer.ProfilePath.Replace("\"c, IO.Path.DirectorySeparatorChar)
+        FileSystemWatcher_Changed(sender, e)
+        cmbStandardbearbeiter.Items.Clear()
+        clbKundengruppe.Items.Clear()
         For Each row As DataRow In lc.GetTable("SELECT Text FROM FK_Bearbeiter ORDER BY Text").Rows
             cmbStandardbearbeiter.Items.Add(row("Text"))
         Next
@@ -273,4 +278,37 @@ Partial Public Class frmSettingsEDI
         Next
         selectedProfile.Export_nach_Kundengruppen = ids.ToArray
     End Sub
+
+#Region "Profilverwaltung"
+    ''' <summary>
+    ''' lstProfile lists the profiles, the files &lt;name&gt;.xml in Serializer.ProfilePath. Laden makes the
+    ''' selected one the active profile (frmMain.LoadProfile, as at start) and shows it; Speichern
+    ''' writes selectedProfile to its file, neues Profil (or a profile without a file) to a new name.
+    ''' </summary>
+    Private Sub FileSystemWatcher_Changed(sender As Object, e As EventArgs) Handles FileSystemWatcher.Created, FileSystemWatcher.Deleted, FileSystemWatcher.Renamed
+        lstProfile.Items.Clear()
+        For Each f In IO.Directory.GetFiles(Serializer.ProfilePath, "*.xml")
+            lstProfile.Items.Add(IO.Path.GetFileNameWithoutExtension(f))
+        Next
+    End Sub
+
+    Private Sub lstProfile_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lstProfile.SelectedIndexChanged
+        btnLaden.Enabled = lstProfile.SelectedIndex >= 0
+    End Sub
+
+    Private Sub btnLaden_Click(sender As Object, e As EventArgs) Handles btnLaden.Click, lstProfile.MouseDoubleClick
+        If lstProfile.SelectedIndex < 0 Then Return
+        frmMain.LoadProfile(lstProfile.SelectedItem & ".xml")
+        frmSettingsEDI_Load(sender, e)
+    End Sub
+
+    Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click, btnSaveNew.Click
+        If sender Is btnSaveNew OrElse String.IsNullOrEmpty(selectedProfilePath) Then
+            Dim name As String = InputBox("Name des neuen Profils:", "neues Profil anlegen")
+            If name = "" Then Return
+            selectedProfilePath = Serializer.ProfilePath & "\" & name & ".xml"
+        End If
+        Serializer.SerializeProfile(selectedProfile, selectedProfilePath, GetType(Profile))
+    End Sub
+#End Region
 End Class

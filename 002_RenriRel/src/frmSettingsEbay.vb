@@ -24,7 +24,8 @@ Partial Public Class frmSettingsEbay
             cmbLexwareDatabase.Items.Add(lc.CompanyPaths(i))
         Next
         IO.Directory.CreateDirectory(Serializer.ProfilePath)
-        FileSystemWatcher.Path = Serializer.ProfilePath
+        ' The watcher takes the path as it is: Mono maps "\" in file calls (MONO_IOMAP) but not here.
+        FileSystemWatcher.Path = Serializer.ProfilePath.Replace("\"c, IO.Path.DirectorySeparatorChar)
         FileSystemWatcher.EnableRaisingEvents = True
         FileSystemWatcher_ProfileListChanged(Nothing, Nothing)
         If String.IsNullOrEmpty(selectedProfilePath) Then LoadStandard()
@@ -143,8 +144,7 @@ Partial Public Class frmSettingsEbay
 
     Private Sub btnLaden_Click(sender As Object, e As EventArgs) Handles btnLaden.Click, lstProfile.MouseDoubleClick
         If lstProfile.SelectedIndex < 0 Then Return
-        selectedProfilePath = ProfileFile(lstProfile.SelectedItem)
-        selectedProfile = Serializer.DeserializeProfile(selectedProfilePath, GetType(Profile))
+        frmMain.LoadProfile(ProfileFile(lstProfile.SelectedItem))
         ShowProfile()
     End Sub
 

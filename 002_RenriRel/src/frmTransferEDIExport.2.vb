@@ -104,7 +104,7 @@ Partial Public Class frmTransferEDIExport
             chkLieferKWExport.Visible = True
             chkLieferKWExport.Checked = rw.Read("chkLieferKWExport", False, "")
         End If
-        If rw.Read("ExportDir", "", "").Contains("ftp://") Then AddLog("Es wurde eine FTP Verbindung angegeben, diese wird bei einem Export verwendet. Um diese zu löschen muss die Verbindung entfernt werden", "", LogIcons.Exclamation)
+        If rw.Read("ExportOrderFolder", "", "").Contains("ftp://") Then AddLog("Es wurde eine FTP Verbindung angegeben, diese wird bei einem Export verwendet. Um diese zu löschen muss die Verbindung entfernt werden", "", LogIcons.Exclamation)
 
         If selectedProfile.OrderEDIExportKennungFreifeld > 0 Then
             cmbEDIFreifeldkennung.Visible = True

@@ -28,6 +28,7 @@ Partial Public Class frmTransferEDIExport
             If Not System.IO.Directory.Exists(ftp) Then
                 System.IO.Directory.CreateDirectory(ftp)
             End If
+            file = ftp & "\" & IO.Path.GetFileName(file)
             ' A trailing slash is trimmed so that exactly one "/" joins the base and the
             ' subfolder.
             If Directoryserver.EndsWith("/") Then Directoryserver = Directoryserver.TrimEnd("/"c)

@@ -800,6 +800,7 @@ Public Class FTP
                 Else
                     RaiseEvent Message("Datei " & localFile & " existiert bereits auf dem Server und kann nicht überschrieben werden", "", frmTransferImport.LogIcons.Error)
                 End If
+                fStream.Close()
 
             Catch e As FileNotFoundException
                 RaiseEvent Message("Open Local File " & e.Message, "", frmTransferImport.LogIcons.Error)

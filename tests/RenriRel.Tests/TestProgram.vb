@@ -22,4 +22,55 @@ Module TestProgram
         IO.Directory.CreateDirectory(path)
         Return path
     End Function
+
+    ''' <summary>
+    ''' A profile for an import test: its own company, import and archive folders, no question
+    ''' before a file that was already imported (special code 1058).
+    ''' </summary>
+    Function ImportProfile() As Profile
+        Return New Profile With {.LexwareDatabase = "Imp" & Guid.NewGuid.ToString("N"), .Importpath = NewFolder() & "/", .Exportpath = NewFolder() & "/", .ImportOrders = True, .SpecialCode = "1058"}
+    End Function
+
+    ''' <summary>
+    ''' Imports one file as the user does: the program starts with a licence of that FileType and
+    ''' the profile, the file lies in the profile's import folder, the import page lists it and its
+    ''' button starts the import. Returns the import page.
+    ''' </summary>
+    Function Import(fileType As Main.FileType, profile As Profile, fileName As String, content As String, Optional importType As Integer = -1) As frmTransferImport
+        Start(fileType, profile)
+        IO.File.WriteAllText(IO.Path.Combine(profile.Importpath, fileName), content)
+        Dim page = MyProject.Forms.frmTransferImport
+        If importType >= 0 Then page.cmbImportType.SelectedIndex = importType
+        page.UpdateFileList()
+        Dialogs = Answer(Sub() page.btnImport.PerformClick())
+        Return page
+    End Function
+
+    ''' <summary>The texts of the dialogs the last Import answered.</summary>
+    Public Dialogs As List(Of String)
+
+    ''' <summary>
+    ''' Runs the action while a user answers every modal dialog it opens with its default button
+    ''' (OK), and returns the dialogs' texts.
+    ''' </summary>
+    Function Answer(action As Action) As List(Of String)
+        Dim texts As New List(Of String)
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
+                                       texts.Add(If(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f), f.Text))
+                                       If f.AcceptButton IsNot Nothing Then f.AcceptButton.PerformClick() Else f.Close()
+                                   Next
+                               End Sub
+            t.Start()
+            action()
+            Application.DoEvents()
+        End Using
+        Return texts
+    End Function
+
+    ''' <summary>The texts the page logged, one a line.</summary>
+    Function Log(page As frmTransferImport) As String
+        Return String.Join(vbLf, page.lstLog.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text))
+    End Function
 End Module

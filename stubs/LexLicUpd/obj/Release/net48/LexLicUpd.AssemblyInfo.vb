@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("LexLicUpd"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Release"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+adfb9e45b7932d67b6ffba25972b86ae2ed508dc"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+67742644a37bf2242a52bf8619d25f22d3b9edb9"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("LexLicUpd"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("LexLicUpd"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 

@@ -1,0 +1,264 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports RenriRel.My
+
+Public Class EdiTests
+    Const Own = "4000000000017", Buyer = "4000000000024", Invoicee = "4000000000031", Delivery = "4000000000048", Ean = "4012345678901"
+
+    ''' <summary>Inserts one row with the program's LexCommandBuilder: field, value, field, value, ….</summary>
+    Private Sub Insert(table As String, ParamArray fv() As Object)
+        Dim b As New LexCommandBuilder
+        For i = 0 To fv.Length - 1 Step 2
+            b.AddParameter(fv(i), fv(i + 1))
+        Next
+        lc.ExecuteNonQuery(b.InsertCommand(table))
+    End Sub
+
+    ''' <summary>
+    ''' Starts the program for FileType EDI (by default with a profile whose parties' GLNs come from the
+    ''' order's free field 6, special code 1006), writes customer K1, article A1 and document 1000 of the
+    ''' kennung into the company and opens the export page with the settings it restores. The export
+    ''' timer is on (as for unattended exports), so exporting all documents asks for no folder.
+    ''' </summary>
+    Private Function StartExport(folder As String, kennung As Integer, Optional glns As String = "B:" & Buyer & ";I:" & Invoicee & ";D:" & Delivery, Optional p As Profile = Nothing, Optional all As Boolean = True) As frmTransferEDIExport
+        Dim settings = {"exall", CStr(all), "akennung", CStr(kennung - 1), "cmbExportartEDI", "0", "ExportOrderFolder", folder, "ExportOrderTimeStart", Today.ToString, "LSNrAus", "7", "EAN", "0", "glnL", "0", "chkeinEDIFile", "False", "chkGLNonly", "False"}
+        For i = 0 To settings.Length - 1 Step 2
+            rw.Save(settings(i), settings(i + 1), "")
+        Next
+        p = If(p, New Profile With {.SpecialCode = "1006", .GLNFirma = Own})
+        p.LexwareDatabase = "Edi" & Guid.NewGuid.ToString("N") : p.TimerExportSek = 3600
+        p.OrderExportmarkierungsfreifeldChk = True : p.OrderExportmarkierungsfreifeld = 5
+        Dim window = TestProgram.Start(Main.FileType.EDI, p)
+        Insert("FK_Kunde", "KundenNr", "K1", "Anschrift_Firma", "Muster GmbH", "szUserdefined1", Invoicee)
+        Insert("FK_Artikel", "ArtikelNr", "A1", "Bezeichnung", "Artikel eins", "szHauptbarcode", Ean, "SheetNr", 1)
+        Insert("FK_Auftrag", "AuftragsKennung", kennung, "AuftragsNr", "1000", "SheetNr", 7, "VorgangNr", 7, "KundenNr", "K1", "BestellNr", "B-77", "Anschrift_Ort", "Ort",
+               "Datum_erfassung", Now, "tsLieferTermin", Today.AddDays(3), "Summen_netto_haupt", 20, "Summen_ust_gesamt", 3.8, "Summen_gesamt", 23.8, "Konditionen_Ziel_Tage", 30, "szUserdefined6", glns)
+        Insert("FK_AuftragPos", "AuftragsKennung", kennung, "AuftragsNr", "1000", "ArtikelNr", "A1", "Artikel_Bezeichnung", "Artikel eins", "Artikel_Menge", 2, "PosTyp", 0, "szPosNr", "1", "LNr", 1, "PosText", "",
+               "dftArtikelpreisNetto", 10, "Summen_netto", 20, "Summen_netto_nach_Aufrab", 20, "Summen_ust_proz", 19, "Summen_rabatt", 0, "Summen_rabatt_proz", 0)
+        Insert("FK_PosSum", "AuftragsKennung", kennung, "AuftragsNr", "1000", "UstSatz", 19, "Summe_netto", 20, "UstSumme", 3.8)
+        window.ExportToolStripMenuItem.PerformClick()
+        Return MyProject.Forms.frmTransferEDIExport
+    End Function
+
+    Private Function Log(page As frmTransferEDIExport) As String
+        Return String.Concat(page.lstLog.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text))
+    End Function
+
+    ''' <summary>The segments of a written EDIFACT file; UNT must count the segments from UNH to UNT.</summary>
+    Private Function Segments(file As String) As String()
+        Dim s = IO.File.ReadAllText(file).Split("'"c)
+        Dim unh = Array.FindIndex(s, Function(x) x.StartsWith("UNH+")), unt = Array.FindIndex(s, Function(x) x.StartsWith("UNT+"))
+        Assert.StartsWith($"UNT+{unt - unh + 1}+", s(unt))
+        Return s
+    End Function
+
+    <Theory>
+    <InlineData(1, "AB-", "UNH+7+ORDRSP:D:96A:UN:EAN008", "BGM+231+7+9", "NAD+BY+" & Buyer & "::9")>
+    <InlineData(2, "LS-", "UNH+7+DESADV:D:96A:UN:EAN008", "BGM+351+1000+9", "NAD+BY+" & Buyer & "::9")>
+    <InlineData(3, "RG-", "UNH+7+INVOIC:D:96A:UN:EAN008", "BGM+380+1000+9", "NAD+IV+" & Invoicee & "::9")>
+    Public Sub ExportButtonWritesTheDocumentAsEdifactAndMarksIt(kennung As Integer, prefix As String, unh As String, bgm As String, nad As String)
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, kennung)
+        Try
+            page.btnExport.PerformClick()
+
+            Dim s = Segments(Path.Combine(folder, prefix & "1000.edi"))
+            Assert.StartsWith("UNB+UNOC:3+" & Own & ":14+" & Invoicee & ":14+", s(1))
+            Assert.Equal({unh, bgm}, {s(2), s(3)})
+            Assert.Contains(nad, s)
+            Assert.Contains(s, Function(x) x.StartsWith("NAD+SU+" & Own & "::9"))
+            Assert.Contains("LIN+1++" & Ean & ":EN", s)
+            Assert.StartsWith(prefix & Today.ToString("yyyy-MM-dd"), CStr(lc.GetValue("SELECT szUserdefined5 FROM FK_Auftrag")))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceWithoutTheInvoiceRecipientsGlnIsNotWrittenNorMarkedAndTheLogSaysWhy()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 3, glns:="B:" & Buyer & ";D:" & Delivery)
+        Try
+            page.btnExport.PerformClick()
+
+            Assert.Contains("Rechnungsempfänger GLN Nummer wurde nicht angegeben", Log(page))
+            Assert.Contains("RG-1000.edi konnte aufgrund falscher Angaben nicht mit Daten gefüllt werden, Datei wird gelöscht", Log(page))
+            Assert.Empty(Directory.GetFiles(folder))
+            Assert.Equal("", lc.GetValue("SELECT szUserdefined5 FROM FK_Auftrag"))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The settings page loads a saved profile, takes the own GLN and the customer free field with the
+    ''' invoice recipient's GLN, saves the profile, and the next export writes these GLNs.
+    ''' </summary>
+    <Fact>
+    Public Sub ASettingMadeOnTheSettingsPageIsSavedAndIsWhatTheNextExportWrites()
+        Dim folder = TestProgram.NewFolder(), name = "Edi" & Guid.NewGuid.ToString("N")
+        Dim page = StartExport(folder, 3, p:=New Profile With {.GLNFirma = "4000000000099"})
+        Serializer.SerializeProfile(selectedProfile, Serializer.ProfilePath & "\" & name & ".xml", GetType(Profile))
+        Try
+            MyProject.Forms.frmMain.EinstellungenToolStripMenuItem.PerformClick()
+            Dim settings = MyProject.Forms.frmSettingsEDI
+            settings.TabControl1.SelectedTab = settings.TabPage1
+            settings.lstProfile.SelectedItem = name
+            settings.btnLaden.PerformClick()
+            Assert.EndsWith(name & ".xml", selectedProfilePath)
+            settings.txtGLN.Text = Own
+            settings.chkFreifeldGLNRG.Checked = True
+            settings.cmbFreifeldGLNRG.SelectedIndex = 1
+            settings.btnSave.PerformClick()
+            MyProject.Forms.frmMain.ExportToolStripMenuItem.PerformClick()
+            page.btnExport.PerformClick()
+
+            Dim s = Segments(Path.Combine(folder, "RG-1000.edi"))
+            Assert.StartsWith("UNB+UNOC:3+" & Own & ":14+" & Invoicee & ":14+", s(1))
+            Assert.Contains("NAD+IV+" & Invoicee & "::9", s)
+            Dim saved As Profile = Serializer.DeserializeProfile(selectedProfilePath, GetType(Profile))
+            Assert.Equal({Own, "1"}, {saved.GLNFirma, CStr(saved.OrderClientIdIdx)})
+        Finally
+            MyProject.Forms.frmMain.Close()
+            File.Delete(Serializer.ProfilePath & "\" & name & ".xml") : selectedProfilePath = Nothing
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CatalogueExportWritesTheArticlesAsPricat()
+        Dim folder = TestProgram.NewFolder()
+        rw.Save("ExportItemFolder", folder, "")
+        Dim page = StartExport(folder, 3)
+        Insert("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 12.5)
+        ' The save dialog is confirmed as it opens, with the file name the page proposes.
+        Dim t As New Timer With {.Interval = 50, .Enabled = True}
+        AddHandler t.Tick, Sub()
+                               For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
+                                   f.AcceptButton?.PerformClick()
+                               Next
+                           End Sub
+        Try
+            page.cmbExportartEDI.SelectedIndex = 1
+            page.txtEmpfängerGLN.Text = Buyer
+            page.btnExport.PerformClick()
+            Dim s = Segments(Path.Combine(folder, "Katalog_" & Today.ToString("yyyy-MM-dd") & ".edi"))
+            Assert.Equal("UNH+1+PRICAT:D:01B:UN:EAN009", s(2))
+            Assert.Contains("NAD+BY+" & Buyer & "::9", s)
+            Assert.Contains("LIN+1++" & Ean & ":SRV:9", s)
+            Assert.Contains("PRI+AAA:12.5:LIU:1:PCE", s)
+        Finally
+            t.Dispose()
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A small FTP server on 127.0.0.1 for the commands ftp.vb sends (USER, PASS, CWD, TYPE, PASV, STOR,
+    ''' NOOP, QUIT); CWD takes a local absolute folder, STOR stores the file there.
+    ''' </summary>
+    Private Function StartFtpServer() As TcpListener
+        Dim server As New TcpListener(IPAddress.Loopback, 0)
+        server.Start()
+        Dim t As New Threading.Thread(
+            Sub()
+                Try
+                    Do
+                        Using c = server.AcceptTcpClient(), r As New StreamReader(c.GetStream), w As New StreamWriter(c.GetStream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                            Dim cwd = "/", data As TcpListener = Nothing
+                            w.WriteLine("220 bereit")
+                            Do
+                                Dim line = r.ReadLine()
+                                If line Is Nothing Then Exit Do
+                                Dim arg = If(line.Contains(" "), line.Substring(line.IndexOf(" ") + 1), "")
+                                Select Case line.Split(" "c)(0)
+                                    Case "USER" : w.WriteLine("331 Passwort")
+                                    Case "PASS" : w.WriteLine(If(arg = "geheim", "230 angemeldet", "530 falsch"))
+                                    Case "CWD" : cwd = arg : w.WriteLine(If(Directory.Exists(cwd), "250 ok", "550 fehlt"))
+                                    Case "PASV"
+                                        data = New TcpListener(IPAddress.Loopback, 0) : data.Start()
+                                        Dim port = CType(data.LocalEndpoint, IPEndPoint).Port
+                                        w.WriteLine($"227 Entering Passive Mode (127,0,0,1,{port \ 256},{port Mod 256})")
+                                    Case "STOR"
+                                        w.WriteLine("150 ok")
+                                        Using d = data.AcceptTcpClient(), f = File.Create(Path.Combine(cwd, arg))
+                                            d.GetStream.CopyTo(f)
+                                        End Using
+                                        data.Stop() : w.WriteLine("226 gespeichert")
+                                    Case "QUIT" : w.WriteLine("221 tschüss") : Exit Do
+                                    Case Else : w.WriteLine("200 ok")
+                                End Select
+                            Loop
+                        End Using
+                    Loop
+                Catch ex As Exception
+                End Try
+            End Sub) With {.IsBackground = True}
+        t.Start()
+        Return server
+    End Function
+
+    <Fact>
+    Public Sub ExportOfOneDocumentIsUploadedToTheFtpFolderOfTheProfile()
+        Dim remote = TestProgram.NewFolder()
+        Directory.CreateDirectory(Path.Combine(remote, "rg"))
+        Dim server = StartFtpServer()
+        Dim p As New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .EDIINVOICEPath = "rg",
+            .ExportpathExportmodul = $"ftp://renri:geheim@127.0.0.1:{CType(server.LocalEndpoint, IPEndPoint).Port}{remote}"}
+        Dim page = StartExport(TestProgram.NewFolder(), 3, p:=p, all:=False)
+        Try
+            page.btnExport.PerformClick()
+            Assert.Contains("BGM+380+1000+9", Segments(Path.Combine(remote, "rg", "RG-1000.edi")))
+            Assert.Contains(Directory.GetFiles(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "RG-1000.edi", SearchOption.AllDirectories), Function(f) f.Contains("EDI_ftp"))
+        Finally
+            MyProject.Forms.frmMain.Close()
+            server.Stop()
+        End Try
+    End Sub
+
+    Private Sub Bash(command As String)
+        Using p = Process.Start(New ProcessStartInfo("bash", "-c """ & command & """") With {.UseShellExecute = False})
+            p.WaitForExit()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Exports all documents to the SFTP server the test starts on 127.0.0.1 (Debian's sshd with a
+    ''' temporary host key, password login of a temporary local user; the test runs as root), then,
+    ''' after the partner fetched the file, the document by itself again from the same local copy.
+    ''' </summary>
+    <Fact>
+    Public Sub ExportUploadsAllDocumentsToTheSftpServerAndOneAgainAfterThePartnerFetchedIt()
+        Dim dir = TestProgram.NewFolder(), remote = TestProgram.NewFolder(), l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start() : Dim port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
+        Bash($"id renrisftp >/dev/null 2>&1 || useradd -M -s /usr/sbin/nologin renrisftp; echo renrisftp:geheim | chpasswd; mkdir -p /run/sshd; chmod 777 {remote}; ssh-keygen -q -t ed25519 -N '' -f {dir}/key")
+        File.WriteAllText(dir & "/sshd_config", $"ListenAddress 127.0.0.1{vbLf}UsePAM no{vbLf}PasswordAuthentication yes{vbLf}AllowUsers renrisftp{vbLf}Subsystem sftp internal-sftp{vbLf}PidFile none{vbLf}")
+        Dim sshd = Process.Start("/usr/sbin/sshd", $"-D -p {port} -f {dir}/sshd_config -h {dir}/key")
+        Dim page As frmTransferEDIExport = Nothing, listening = False
+        Try
+            For i = 1 To 50
+                Try
+                    Using New TcpClient("127.0.0.1", port)
+                    End Using
+                    listening = True : Exit For
+                Catch ex As SocketException
+                    Threading.Thread.Sleep(100)
+                End Try
+            Next
+            Assert.True(listening, "sshd läuft nicht") ' else the program's SFTP login would show a message box
+            page = StartExport(TestProgram.NewFolder(), 2, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .ExportpathExportmodul = $"sftp://renrisftp:geheim@127.0.0.1:{port}{remote}"})
+            page.btnExport.PerformClick()
+            Assert.Contains("BGM+351+1000+9", Segments(Path.Combine(remote, "LS-1000.edi")))
+
+            ' The partner has fetched the file; the document is sent again by itself.
+            File.Delete(Path.Combine(remote, "LS-1000.edi"))
+            page.chkEDIExportAll.Checked = False
+            page.btnExport.PerformClick()
+            Assert.True(File.Exists(Path.Combine(remote, "LS-1000.edi")), Log(page))
+        Finally
+            If page IsNot Nothing Then MyProject.Forms.frmMain.Close()
+            sshd.Kill() : sshd.WaitForExit()
+            Bash("userdel renrisftp")
+        End Try
+    End Sub
+End Class
