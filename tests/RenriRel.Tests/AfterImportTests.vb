@@ -39,7 +39,7 @@ Public Class AfterImportTests
         File.WriteAllText(Path.Combine(dir, "fop.xconf"), "<fop version=""1.0""/>")
         File.WriteAllText(Path.Combine(dir, "lieferschein.xsl"), "<xsl:stylesheet version=""1.0"" xmlns:xsl=""http://www.w3.org/1999/XSL/Transform"" xmlns:fo=""http://www.w3.org/1999/XSL/Format""><xsl:template match=""/"">" &
             "<fo:root><fo:layout-master-set><fo:simple-page-master master-name=""A4"" page-width=""210mm"" page-height=""297mm""><fo:region-body margin=""20mm""/></fo:simple-page-master></fo:layout-master-set>" &
-            "<fo:page-sequence master-reference=""A4""><fo:flow flow-name=""xsl-region-body""><fo:block>Lieferschein</fo:block></fo:flow></fo:page-sequence></fo:root></xsl:template></xsl:stylesheet>")
+            "<fo:page-sequence master-reference=""A4""><fo:flow flow-name=""xsl-region-body""><fo:block><xsl:value-of select=""//Betreff_NR""/></fo:block></fo:flow></fo:page-sequence></fo:root></xsl:template></xsl:stylesheet>")
         Environment.CurrentDirectory = dir
         Return Path.Combine(dir, "lieferschein.xsl")
     End Function
@@ -100,26 +100,29 @@ Public Class AfterImportTests
     End Sub
 
     <Fact>
-    Public Sub WithTheSmtpServerLeftEmptyTheMailFailureIsLoggedAndTheDocumentNotMarkedMailed()
+    Public Sub WithTheSenderLeftEmptyTheMailFailureIsLoggedAndTheDocumentNotMarkedMailed()
         Dim cwd = Environment.CurrentDirectory
-        Dim p = PdfProfile()
-        p.createPDF = True
-        p.FOPLieferscheinVorlage = FopFolder()
-        p.chkSendPDFMail = True
-        p.smtpserver = ""
-        p.smtpport = "25"
-        p.Mailfrom = "renrirel@example.test"
-        Dim page = TestProgram.Import(Main.FileType.OpentransXMLImport, p, "b.xml", Xml, importType:=2)
-        Try
-            Dim log = TestProgram.Log(page)
-            Assert.True(File.Exists(Path.Combine(p.AuftragsExPDFDir, Nr(2) & ".pdf")), log)
-            Assert.Contains("Sendmail ", log)
-            Assert.Contains(Nr(2) & ", Mailversand fehlgeschlagen", log)
-            Assert.Equal(0, CInt(lc.GetValue("SELECT bStatus_gemailt FROM FK_Auftrag WHERE AuftragsKennung = 2")))
-        Finally
-            Environment.CurrentDirectory = cwd
-            MyProject.Forms.frmMain.Close()
-        End Try
+        Using smtp As New SmtpSink
+            Dim p = PdfProfile()
+            p.createPDF = True
+            p.FOPLieferscheinVorlage = FopFolder()
+            p.chkSendPDFMail = True
+            p.smtpserver = "127.0.0.1"
+            p.smtpport = CStr(smtp.Port)
+            p.Mailfrom = ""
+            Dim page = TestProgram.Import(Main.FileType.OpentransXMLImport, p, "b.xml", Xml, importType:=2)
+            Try
+                Dim log = TestProgram.Log(page)
+                Assert.True(File.Exists(Path.Combine(p.AuftragsExPDFDir, Nr(2) & ".pdf")), log)
+                Assert.Contains("Sendmail ", log)
+                Assert.Contains(Nr(2) & ", Mailversand fehlgeschlagen", log)
+                Assert.Empty(smtp.Mails)
+                Assert.Equal(0, CInt(lc.GetValue("SELECT bStatus_gemailt FROM FK_Auftrag WHERE AuftragsKennung = 2")))
+            Finally
+                Environment.CurrentDirectory = cwd
+                MyProject.Forms.frmMain.Close()
+            End Try
+        End Using
     End Sub
 
     <Fact>

@@ -5,8 +5,8 @@ Public Class EbaySettingsTests
     Const Header = "Bestellnr;KdNr;Name;Straße;PLZ;Ort;Datum;ArtikelNr;Bezeichnung;Menge;Preis" & vbCrLf
 
     ''' <summary>
-    ''' Opens the eBay settings page in frmMain on a new profile (eBay defaults, saved as name.xml, company, folders; 1026
-    ''' keeps printing off, 1058 the "schon importiert" prompt) and sets the mapping of Header on it.
+    ''' Opens the eBay settings page in frmMain on a new profile (eBay defaults, to be saved as name.xml;
+    ''' 1026 keeps printing off, 1058 the "schon importiert" prompt) and sets the mapping of Header on it.
     ''' </summary>
     Private Function StartWithMapping(name As String) As frmSettingsEbay
         Dim p As New Profile With {.LexwareDatabase = "Ebay" & Guid.NewGuid.ToString("N"), .Importpath = TestProgram.NewFolder(), .Exportpath = TestProgram.NewFolder(), .SpecialCode = "1026,1058"}
@@ -39,34 +39,27 @@ Public Class EbaySettingsTests
     Public Sub AMappingSetOnThePageSavedAndLoadedAgainIsWhatTheImportOfAnEbayOrderListUses()
         Dim name = "ebay" & Guid.NewGuid.ToString("N")
         Dim page = StartWithMapping(name)
-        Dim t As New Timer With {.Interval = 500}
-        AddHandler t.Tick, Sub()
-                               For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
-                                   If f.Modal Then IO.File.AppendAllText("/tmp/tebay-out.txt", vbLf & "DIALOG: " & f.Text & CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f)) & New Diagnostics.StackTrace().ToString) : f.Close()
-                               Next
-                           End Sub
-        t.Start()
         Try
             Assert.True(page.Visible)
             Assert.Equal(Profile.tblFormat.AuftragProExcelZeile, selectedProfile.TableFormat)
             page.btnSave.PerformClick()
             Assert.True(File.Exists(selectedProfilePath))
-            For i = 1 To 30
+            For i = 1 To 30 ' the profile folder's watcher fills lstProfile through the form
                 Threading.Thread.Sleep(100) : Application.DoEvents()
+                If page.lstProfile.Items.Contains(name) Then Exit For
             Next
-            page.cmbName.SelectedIndex = 5
+            page.cmbItemNo.SelectedIndex = 8
             page.TabControl1.SelectedTab = page.TabPage1 : page.lstProfile.SelectedItem = name : page.btnLaden.Enabled = True
             page.btnLaden.PerformClick()
-            Assert.Equal({2, 2}, {selectedProfile.AdresseNameIdx, page.cmbName.SelectedIndex})
+            Assert.Equal({7, 7}, {selectedProfile.OrderItemNoIdx, page.cmbItemNo.SelectedIndex})
             Assert.Equal(selectedProfile.LexwareDatabase, lc.Company)
 
             ' An existing customer with a delivery address (Lexware.9.vb:420 fails on one without), and the
             ' goods group of the standard tax, whose creation asks to check its accounts (Lexware.7.vb:111).
-            lc.ExecuteNonQuery("INSERT INTO FK_Kunde (KundenNr, Anschrift_Name, Liefer_Ort) VALUES ('K900', 'Mustermann', 'Ort')")
+            lc.ExecuteNonQuery("INSERT INTO FK_Kunde (KundenNr, Anschrift_Name, Liefer_Ort, bKontierung_Umsaetze_Steuerbar) VALUES ('K900', 'Mustermann', 'Ort', 1)")
             lc.ExecuteNonQuery("INSERT INTO FK_Warengruppe (WarengrpNr, Bezeichnung) VALUES (1, 'RenriRel 19%')")
             Dim imp = Import("E-100;K900;Erika Mustermann;Weg 1;12345;Ort;01.12.2026;A1;Tasse;2;4,50" & vbCrLf & "E-100;K900;Erika Mustermann;Weg 1;12345;Ort;01.12.2026;B2;Teller;1;3,00" & vbCrLf)
             Dim log = String.Concat(imp.lstLog.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text))
-            IO.File.AppendAllText("/tmp/tebay-out.txt", log)
             Assert.Contains("Auftrag zusammengefasst, Bestellnummer: E-100", log)
             Dim auftrag = lc.GetTable("SELECT * FROM FK_Auftrag").Rows
             Assert.Equal(1, auftrag.Count)

@@ -1,0 +1,154 @@
+Imports System.Data.SQLite
+Imports System.IO
+Imports RenriRel.My
+
+''' <summary>
+''' The imports of Invoice2go databases, EDIFACT and VDA files, opencofakt, Telvolia and AT
+''' Frischeservice XML: each file goes from its reader to the rows in the company database.
+''' </summary>
+Public Class ImportOtherTests
+    Const Gln = "4000000000024", Ean = "4012345678901"
+
+    ''' <summary>
+    ''' Imports one file as TestProgram.Import does, after customer K1 (GLN in szUserdefined1) and
+    ''' article A1 (barcode Ean) are in the company; write makes the file at the given path.
+    ''' </summary>
+    Private Function Run(fileType As Main.FileType, p As Profile, fileName As String, write As Action(Of String), Optional importType As Integer = -1) As frmTransferImport
+        p.OrderItemNoChk = True : p.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position
+        TestProgram.Start(fileType, p)
+        For Each cmd In {"FK_Kunde|KundenNr|K1|Anschrift_Firma|Kunde eins|szUserdefined1|" & Gln, "FK_Artikel|ArtikelNr|A1|Bezeichnung|Artikel eins|szHauptbarcode|" & Ean}
+            Dim f = cmd.Split("|"c), b As New LexCommandBuilder
+            For i = 1 To f.Length - 1 Step 2
+                b.AddParameter(f(i), f(i + 1))
+            Next
+            lc.ExecuteNonQuery(b.InsertCommand(f(0)))
+        Next
+        write(Path.Combine(p.Importpath, fileName))
+        Dim page = MyProject.Forms.frmTransferImport
+        If importType >= 0 Then page.cmbImportType.SelectedIndex = importType
+        page.UpdateFileList()
+        TestProgram.Dialogs = TestProgram.Answer(Sub() page.btnImport.PerformClick())
+        Return page
+    End Function
+
+    Private Function Text(content As String) As Action(Of String)
+        Return Sub(f) File.WriteAllText(f, content)
+    End Function
+
+    ''' <summary>Asserts one document of that Kennung for customer K1, its quantity sum and the archived file.</summary>
+    Private Sub AssertWritten(page As frmTransferImport, p As Profile, fileName As String, kennung As Integer, menge As Double, Optional kunde As String = "K1")
+        Dim log = TestProgram.Log(page) & vbLf & String.Join(vbLf, TestProgram.Dialogs)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = " & kennung), log)
+        If kunde IsNot Nothing Then Assert.Equal(kunde, CStr(lc.GetValue("SELECT KundenNr FROM FK_Auftrag")))
+        Assert.Equal(menge, CDbl(lc.GetValue("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE ArtikelNr = 'A1' AND PosTyp = 0")))
+        Assert.False(File.Exists(Path.Combine(p.Importpath, fileName)), log)
+        Assert.NotEmpty(Directory.GetFiles(p.Exportpath, fileName, SearchOption.AllDirectories))
+    End Sub
+
+    <Fact>
+    Public Sub AnInvoice2goDatabaseOfAKnownDeviceBecomesItsDocumentsWithTheDevicesBearbeiter()
+        Dim p = TestProgram.ImportProfile()
+        Dim page = Run(Main.FileType.Invoice2go, p, "i2g.sqlite",
+            Sub(f)
+                globalProfile.Bearbeiterliste.Add("dev1;Anna")
+                Using c As New SQLiteConnection("Data Source=" & f)
+                    c.Open()
+                    Using cmd As New SQLiteCommand("CREATE TABLE keyValue(keyID TEXT, value TEXT); INSERT INTO keyValue VALUES('renrirel','dev1');" &
+                        "CREATE TABLE document(documentID TEXT, type TEXT, documentNumber INTEGER, documentDate INTEGER, fromdevicename TEXT, contactName TEXT, addressLine1 TEXT, addressLine2 TEXT, addressLine3 TEXT, emailRecipient TEXT, shippingAddressLine1 TEXT, shippingAddressLine2 TEXT, shippingAddressLine3 TEXT);" &
+                        "INSERT INTO document VALUES('d1','po',17,9831,NULL,'Muster GmbH','Max Muster','Weg 1','12345 Berlin','m@example.org','Max Muster','Weg 1','12345 Berlin');" &
+                        "INSERT INTO document VALUES('d0','inv',16,9830,'Lexware','x','','','','','','','');" &
+                        "CREATE TABLE contact(listID TEXT, billingaddress1 TEXT, billingaddress2 TEXT, billingaddress3 TEXT, phone TEXT, mobile TEXT, fax TEXT, website TEXT); INSERT INTO contact VALUES('K1','Max Muster','Weg 1','12345 Berlin','030 1',NULL,NULL,NULL);" &
+                        "CREATE TABLE item(documentID TEXT, code TEXT, description TEXT, rate REAL, quantity REAL, checktax1 TEXT, checktax2 TEXT); INSERT INTO item VALUES('d1','A1','Artikel eins',10,2,'Y','N');", c)
+                        cmd.ExecuteNonQuery()
+                    End Using
+                End Using
+            End Sub)
+
+        AssertWritten(page, p, "i2g.sqlite", 1, 2)
+        Assert.Equal(1, CInt(lc.GetValue("SELECT COUNT(*) FROM FK_Auftrag")))
+        Assert.Equal("Anna", CStr(lc.GetValue("SELECT Bearbeiter FROM FK_Auftrag")))
+    End Sub
+
+    <Fact>
+    Public Sub AnEdifactOrderFindsItsBuyerByGlnAndItsArticleByEan()
+        Dim p = TestProgram.ImportProfile()
+        p.OrderClientIdChk = True : p.OrderClientIdIdx = 1
+        Dim edi = "UNB+UNOC:3+" & Gln & ":14+4000000000017:14+261201:1200+1'UNH+1+ORDERS:D:96A:UN:EAN008'BGM+220+PO-4711+9'DTM+137:20261201:102'DTM+2:20261210:102'" &
+                  "NAD+BY+" & Gln & "::9++Muster GmbH+Weg 1+Berlin++12345+DE'NAD+DP+4000000000048::9++Lager Muster+Hof 2+Hamburg++20095+DE'" &
+                  "LIN+1++" & Ean & ":EN'QTY+21:3'PRI+AAA:2.5'UNS+S'UNT+10+1'UNZ+1+1'"
+
+        Dim page = Run(Main.FileType.EDI, p, "order.edi", Text(edi), importType:=1)
+
+        AssertWritten(page, p, "order.edi", 1, 3)
+        Assert.Equal("A1", CStr(lc.GetValue("SELECT ArtikelNr FROM FK_AuftragPos")))
+        Assert.Equal("PO-4711", CStr(lc.GetValue("SELECT BestellNr FROM FK_Auftrag")))
+    End Sub
+
+    ''' <summary>A 128-character VDA record of that type, with texts at the given offsets: offset, text, ….</summary>
+    Private Shared Function Vda(type As String, ParamArray f() As Object) As String
+        Dim s = (type & "01").PadRight(128).ToCharArray
+        For i = 0 To f.Length - 1 Step 2
+            CStr(f(i + 1)).CopyTo(0, s, CInt(f(i)), CStr(f(i + 1)).Length)
+        Next
+        Return New String(s) & vbCrLf
+    End Function
+
+    <Fact>
+    Public Sub AVdaDeliveryScheduleBecomesOnePositionPerCallOff()
+        Dim p = TestProgram.ImportProfile()
+        p.OrderClientIdChk = True : p.OrderClientIdIdx = EDIVDA.CombotToRecordtypes.Type_511 : p.OrderClientIdZIdx = EDIVDA.itemtypes.CustomerNumber
+        p.OrderIDChk = True : p.OrderIDIdx = EDIVDA.CombotToRecordtypes.Type_512 : p.OrderIDLIdx = EDIVDA.itemtypes.DeliveryCallOffnumberNEW
+        p.OrderItemNoChk = True : p.OrderItemNoIdx = EDIVDA.CombotToRecordtypes.Type_512 : p.OrderItemNoLIdx = EDIVDA.itemtypes.ArticlenumberSupplier
+        Dim vdaFile = Vda("511", 5, "K1", 14, "L7") & Vda("512", 8, "LAB-1", 60, "A1") & Vda("513", 47, "261215000000005261222000000007") & Vda("519")
+
+        Dim page = Run(Main.FileType.EDIVDA, p, "abruf.vda", Text(vdaFile), importType:=1)
+
+        ' The reader leaves the document type at 0, Angebot.
+        AssertWritten(page, p, "abruf.vda", 0, 12)
+        Assert.Equal(2, CInt(lc.GetValue("SELECT COUNT(*) FROM FK_AuftragPos WHERE ArtikelNr = 'A1'")))
+    End Sub
+
+    <Fact>
+    Public Sub AnOpencofaktOrderCreatesItsCustomerAndPricesPerPriceUnit()
+        Dim p = TestProgram.ImportProfile()
+        p.CreateClient = True
+        Dim xml = "<auftraege><auftrag><kundenbestellnr>OC-1</kundenbestellnr><datum>2026-12-01</datum><lieferdatum>2026-12-10</lieferdatum><bemerkung>bitte klingeln</bemerkung>" &
+                  "<rechnungsanschrift><name1>Muster GmbH</name1><name2>Muster</name2><strasse>Weg 1</strasse><plz>12345</plz><ort>Berlin</ort><land_kz>DE</land_kz></rechnungsanschrift>" &
+                  "<positionen><position><artikelnr>A1</artikelnr><katalognr>K-1</katalognr><artikeltext>Schraube</artikeltext><auftragsmenge>4</auftragsmenge><vk>250</vk><preiseinheit>100</preiseinheit></position></positionen></auftrag></auftraege>"
+
+        Dim page = Run(Main.FileType.opencofakt, p, "auftrag.xml", Text(xml), importType:=1)
+
+        AssertWritten(page, p, "auftrag.xml", 1, 4, Nothing)
+        Assert.Equal("Muster GmbH", CStr(lc.GetValue("SELECT Anschrift_Firma FROM FK_Kunde WHERE KundenNr <> 'K1'")))
+        Assert.Equal(2.5, CDbl(lc.GetValue("SELECT dftArtikelpreisNetto FROM FK_AuftragPos WHERE ArtikelNr = 'A1'")))
+    End Sub
+
+    <Fact>
+    Public Sub ATelvoliaPrintJobBecomesTheArticleAndTwoAddressTexts()
+        Dim p = TestProgram.ImportProfile()
+        p.OrderClientIdDefaultChk = True : p.OrderClientIdDefault = "K1"
+        Dim adr = "<Firma>Muster GmbH</Firma><Name>Max Muster</Name><Strasse>Weg 1</Strasse><PLZ>12345</PLZ><Ort>Berlin</Ort><Land>DE</Land>"
+        Dim xml = "<daten><Auftrag><Auftragsnummer>T-1</Auftragsnummer><Artikelnummer>A1</Artikelnummer><Produktbezeichnung>Flyer A5</Produktbezeichnung>" &
+                  "<Freigabedatum>01.12.2026</Freigabedatum><Versanddatum>10.12.2026</Versanddatum><Menge>500</Menge>" &
+                  "<Rechnungsadresse>" & adr & "</Rechnungsadresse><Lieferadresse>" & adr & "</Lieferadresse><Absendeadresse>" & adr & "</Absendeadresse>" &
+                  "<Preise><VK>0,10</VK><Zahlart>Rechnung</Zahlart></Preise></Auftrag></daten>"
+
+        Dim page = Run(Main.FileType.TelvoliaXML, p, "job.xml", Text(xml), importType:=1)
+
+        AssertWritten(page, p, "job.xml", 1, 500)
+        Assert.Equal(3, CInt(lc.GetValue("SELECT COUNT(*) FROM FK_AuftragPos")))
+    End Sub
+
+    <Fact>
+    Public Sub AnAtFrischeserviceStockOutOrderBecomesAnOrderConfirmationOfItsCustomer()
+        Dim p = TestProgram.ImportProfile()
+        Dim xml = "<AuftragData xmlns=""http://tempuri.org/AuftragImport.xsd""><Auftrag><AuftragArt>Auslagerung</AuftragArt><AuftragLiefertermin>2026-12-10T00:00:00</AuftragLiefertermin>" &
+                  "<AuftragLieferscheinNummer>LS-9</AuftragLieferscheinNummer><Kundennummer>K1</Kundennummer>" &
+                  "<AuftragEmpfaenger><Name1>Muster GmbH</Name1><Name2>Max Muster</Name2><Strasse>Weg 1</Strasse><Lkz>DE</Lkz><Plz>12345</Plz><Ort>Berlin</Ort></AuftragEmpfaenger>" &
+                  "<AuftragArtikel><PosNummer>1</PosNummer><ArtikelNummerKunde>A1</ArtikelNummerKunde><Menge>6</Menge></AuftragArtikel></Auftrag></AuftragData>"
+
+        Dim page = Run(Main.FileType.IxneReleservice, p, "auftrag.xml", Text(xml))
+
+        AssertWritten(page, p, "auftrag.xml", 1, 6)
+    End Sub
+End Class

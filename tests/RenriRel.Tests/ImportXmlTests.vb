@@ -1,0 +1,153 @@
+Imports RenriRel.My
+
+''' <summary>One import per XML reader: the file becomes an Auftragsbestätigung in the company and is archived.</summary>
+Public Class ImportXmlTests
+    ''' <summary>Imports the file as an Auftragsbestätigung with new customers and unknown articles as manual positions.</summary>
+    Private Function Run(fileType As Main.FileType, fileName As String, xml As String, Optional setup As Action(Of Profile) = Nothing) As String
+        Dim profile = TestProgram.ImportProfile()
+        profile.CreateClient = True
+        profile.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position
+        profile.Standardsteuer = 19
+        If setup IsNot Nothing Then setup(profile)
+        Dim page = TestProgram.Import(fileType, profile, fileName, xml, importType:=1)
+        Dim log = TestProgram.Log(page) & vbLf & String.Join(vbLf, TestProgram.Dialogs)
+        Assert.False(IO.File.Exists(IO.Path.Combine(profile.Importpath, fileName)), log)
+        Return log
+    End Function
+
+    Private Function Value(sql As String) As Object
+        Dim t = lc.GetTable("SELECT PosTyp, ArtikelNr, Artikel_Bezeichnung, Artikel_Menge, Summen_preis, Summen_netto, Summen_ust_proz, PosText FROM FK_AuftragPos")
+        Dim d = String.Join(vbLf, t.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
+        Dim t2 = lc.GetTable("SELECT AuftragsNr, KundenNr, Anschrift_Name, Anschrift_Ort, BestellNr, Bearbeiter, Summen_gesamt FROM FK_Auftrag")
+        d &= vbLf & String.Join(vbLf, t2.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
+        Console.WriteLine("DUMP " & d)
+        Return lc.GetValue(sql)
+    End Function
+
+    <Fact>
+    Public Sub AStratoOrderBecomesAnOrderWithItsPositions()
+        Dim xml = "<Orders><Order><OrderNumber>S-1</OrderNumber><CreationDate>2026-12-01</CreationDate>" &
+                  "<Addresses><BillingAddress><Company>Stern GmbH</Company><FirstName>Eva</FirstName><LastName>Stern</LastName><Street>Weg 2</Street><Zipcode>10115</Zipcode><City>Berlin</City><EMail>e@example.org</EMail><Country>DE</Country></BillingAddress></Addresses>" &
+                  "<LineItems><LineItem><Id>ST-1</Id><Name>Tasse</Name><Quantity>2</Quantity><UnitPrice>5.00</UnitPrice><TotalPrice>10.00</TotalPrice><TaxRate>19</TaxRate><OrderUnit>piece</OrderUnit></LineItem>" &
+                  "<LineItemShipping><Id>DHL</Id><Name>DHL</Name><TotalPrice>4.90</TotalPrice><TaxRate>0.19</TaxRate></LineItemShipping></LineItems></Order></Orders>"
+        Dim log = Run(Main.FileType.epagesXML, "s.xml", xml)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Berlin'"), log)
+        Assert.Equal(2.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE ArtikelNr = 'ST-1' OR Artikel_Bezeichnung = 'Tasse'")))
+    End Sub
+
+    <Fact>
+    Public Sub AnOpentransOrderBecomesAnOrderWithItsPositions()
+        Dim party = "<PARTY><ADDRESS><NAME>Kunde AG</NAME><NAME2>Berg</NAME2><STREET>Allee 4</STREET><ZIP>01067</ZIP><CITY>Dresden</CITY><COUNTRY>DE</COUNTRY><EMAIL>b@example.org</EMAIL></ADDRESS></PARTY>"
+        Dim xml = "<ORDER><ORDER_HEADER><ORDER_INFO><ORDER_ID>OT-1</ORDER_ID><ORDER_DATE>2026-12-01</ORDER_DATE>" &
+                  "<ORDER_PARTIES><BUYER_PARTY>" & party & "</BUYER_PARTY><INVOICE_PARTY>" & party & "</INVOICE_PARTY></ORDER_PARTIES>" &
+                  "<REMARK type=""shipping_fee"">5.00</REMARK><REMARK type=""delivery_method"">DHL</REMARK></ORDER_INFO></ORDER_HEADER>" &
+                  "<ORDER_ITEM_LIST><ORDER_ITEM><ARTICLE_ID><SUPPLIER_AID>OT-A</SUPPLIER_AID><DESCRIPTION_SHORT>Kabel</DESCRIPTION_SHORT></ARTICLE_ID><QUANTITY>4</QUANTITY>" &
+                  "<ARTICLE_PRICE><PRICE_AMOUNT>2.50</PRICE_AMOUNT><PRICE_LINE_AMOUNT>10.00</PRICE_LINE_AMOUNT><TAX>0.19</TAX></ARTICLE_PRICE></ORDER_ITEM></ORDER_ITEM_LIST>" &
+                  "<ORDER_SUMMARY><TOTAL_AMOUNT>16.85</TOTAL_AMOUNT></ORDER_SUMMARY></ORDER>"
+        Dim log = Run(Main.FileType.OpentransXMLImport, "o.xml", xml)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Dresden'"), log)
+        Assert.Equal(4.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Kabel'")))
+    End Sub
+
+    <Fact>
+    Public Sub AShopfactoryFileBecomesAnOrderWithItsPositions()
+        Dim xml = "<orders><order order_id=""SF-1""><customer><customer_fields><label2>Kundennummer</label2><value2>Wenn bereits Kunde?</value2></customer_fields>" &
+                  "<address type=""billing""><organization>Blume OHG</organization><first_name>Ida</first_name><last_name>Rose</last_name><street>Gasse</street><house_number>7</house_number><postal_code>04109</postal_code><locality>Leipzig</locality><countrycode>DE</countrycode><email>i@example.org</email></address></customer>" &
+                  "<details><order_date>2026-12-01</order_date><subtotals>20.00</subtotals><total_price_inc_tax>27.80</total_price_inc_tax></details>" &
+                  "<product><name>Vase</name><catelog_num>SF-A</catelog_num><quantity>2</quantity><price>10.00</price><subtotal>20.00</subtotal><taxes><rate>19</rate><value>3.80</value></taxes></product>" &
+                  "<shipping><method>Post</method><total_costs>4.00</total_costs></shipping><payment><payment_method>Vorkasse</payment_method><payment_data><surcharge>0</surcharge></payment_data></payment></order></orders>"
+        Dim log = Run(Main.FileType.Shopfactory, "sf.xml", xml)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Leipzig'"), log)
+        Assert.Equal(2.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Vase'")))
+    End Sub
+
+    <Fact>
+    Public Sub AnAfterbuyArticleBecomesAnOrderWithItsPosition()
+        Dim xml = "<Afterbuy><Artikel><Kundennummer></Kundennummer><EbayTransID>AB-1</EbayTransID><EndeDerAuktion>01.12.2026</EndeDerAuktion><Gruppensumme>11,90</Gruppensumme>" &
+                  "<Vorname>Max</Vorname><Nachname>Mohn</Nachname><Strasse>Feld 9</Strasse><PLZ>20095</PLZ><Ort>Hamburg</Ort><Land>DE</Land><Email>m@example.org</Email>" &
+                  "<BestandANR>AB-A</BestandANR><Artikelbeschreibung>Kerze</Artikelbeschreibung><Menge>2</Menge><Epreis>5,95</Epreis><MwSt>19</MwSt>" &
+                  "<Versandart>DHL</Versandart><Versandkosten>4,90</Versandkosten><Zahlart>PayPal</Zahlart><Zahlartenaufschlag>0</Zahlartenaufschlag></Artikel></Afterbuy>"
+        Dim log = Run(Main.FileType.Afterbuy, "ab.xml", xml, Sub(p) p.ItemBezeichnungChk = True)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Hamburg'"), log)
+        Assert.Equal(2.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Kerze'")))
+    End Sub
+
+    <Fact>
+    Public Sub ALexMobilFileIsReadButGivesNoOrder()
+        Dim log = Run(Main.FileType.LexMOBIL, "lm.xml", "<data><row_A01><f0103>Anna</f0103></row_A01></data>")
+        Assert.False(lc.CheckExistance("SELECT * FROM FK_Auftrag"), log)
+    End Sub
+
+    <Fact>
+    Public Sub ALexwareXmlDocumentBecomesAnOrderWithItsPositions()
+        Dim xml = "<Auftraege><Auftrag><Betreff_NR>Auftrag Nr. 4711</Betreff_NR><Infoblock><Bestellnr>B-9</Bestellnr><Kundennr></Kundennr><Belegdatum>01.12.2026</Belegdatum></Infoblock>" &
+                  "<Adresse><Firma>Holz KG</Firma><Vorname>Jan</Vorname><Name>Holz</Name><Strasse>Wald</Strasse><Nr>3</Nr><PLZ>80331</PLZ><ORT>München</ORT><Land>Deutschland</Land></Adresse><Lieferadresse/>" &
+                  "<PosNr><PositionNr>1</PositionNr><Menge>3</Menge><Einheit>Stück</Einheit><Artikel_NR>LX-1</Artikel_NR><Artikel_Bezeichnung>Brett</Artikel_Bezeichnung><Ust-Proz>19%</Ust-Proz>" &
+                  "<Artikel_EZP>10,00</Artikel_EZP><Artikel_GSP>30,00</Artikel_GSP><Pos_Gesamt_UST>5,70</Pos_Gesamt_UST></PosNr><NBL/></Auftrag></Auftraege>"
+        Dim log = Run(Main.FileType.LexwareXML, "lx.xml", xml)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'München'"), log)
+        Assert.Equal(3.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Brett'")))
+    End Sub
+
+    <Fact>
+    Public Sub AZooplusOrderBecomesAnOrderWithAParcelLine()
+        Dim xml = "<orders><order><orderId>Z-1</orderId><orderDate>2026-12-01</orderDate>" &
+                  "<shippingAddress><salutation>Frau</salutation><firstName>Lea</firstName><lastName>Hund</lastName><street>Pfad</street><houseNumber>8</houseNumber><postalcode>50667</postalcode><town>Köln</town><country>DE</country></shippingAddress>" &
+                  "<parcel><cutOffTime>2026-12-03</cutOffTime><parcelItem><articleId>ZA-1</articleId><quantity>4</quantity></parcelItem></parcel></order></orders>"
+        Dim log = Run(Main.FileType.ZooPlusXML, "z.xml", xml)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1"), log)
+        Assert.Equal(5.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos")))
+    End Sub
+
+    <Fact>
+    Public Sub AMeiappsReportBecomesAnOrderWithMaterialAndLabour()
+        Dim xml = "<stundenbericht><berichtNr>M-1</berichtNr><datum>01.12.2026</datum><arbeiten>Heizung gewartet</arbeiten>" &
+                  "<rechnungsadresseAdressbucheintrag><nr></nr><firma>Haus AG</firma><name>Klein</name><strasseHausnr>Ring 3</strasseHausnr><plz>06108</plz><ort>Halle</ort><land>DE</land><mwst>1</mwst></rechnungsadresseAdressbucheintrag>" &
+                  "<materialeintrag><bezeichnung>Dichtung</bezeichnung><artikelnr>D-1</artikelnr><menge>3</menge><einzelpreis>2,00</einzelpreis><gesamtpreis>6,00</gesamtpreis><steuersatz>19</steuersatz></materialeintrag>" &
+                  "<taetigkeit><name>Wartung</name><arbeitszeit>2 Std</arbeitszeit><arbeitszeitStundensatz>40</arbeitszeitStundensatz></taetigkeit></stundenbericht>"
+        Dim log = Run(Main.FileType.MeiappsXML, "m.xml", xml)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Halle'"), log)
+        Assert.Equal(3.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Dichtung'")))
+        Assert.Equal(2.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung LIKE 'Arbeitszeit%'")))
+    End Sub
+
+    <Fact>
+    Public Sub AnIDealOrderOfAKnownBearbeiterBecomesAnOrder()
+        Dim globalPath = Serializer.ProfilePath & "\" & CInt(Main.FileType.iDealXML)
+        Serializer.SerializeProfile(New ProfileGlobal With {.Bearbeiterliste = New ArrayList From {"K1;Anna"}}, globalPath, GetType(ProfileGlobal))
+        Try
+            Dim xml = "<Orders><Order id=""K1"" orderNo=""I-1"" orderDate=""2026-12-01""><Partner type=""customer"" companyno="""" name=""Kiosk Nord"">" &
+                      "<MailAddress city=""Kiel"" country=""DE"" postalcode=""24103"" street=""Hafen 1""/><EmailAddress>k@example.org</EmailAddress></Partner>" &
+                      "<Item id=""1"" itemno=""I-A"" name=""Kaffee"" quantity=""2"" price=""3.00"" netto=""6.00"" brutto=""7.14"" unit=""Stk""><Tax percentage=""19"" total=""1.14""/></Item><Note>Danke</Note></Order></Orders>"
+            Dim log = Run(Main.FileType.iDealXML, "K1_orders.xml", xml)
+            Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Kiel'"), log)
+            Assert.Equal(2.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Kaffee'")))
+        Finally
+            IO.File.Delete(globalPath)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ASobOrderBecomesAnOrderWithItsPositions()
+        Dim xml = "<Orders><Order><Header><DocumentNumber type=""PurchaseOrder"">SOB-1</DocumentNumber><DateStamp type=""PurchaseOrder"">20261201</DateStamp><DateStamp type=""Delivery"">20261205</DateStamp>" &
+                  "<DocumentReference><DocumentProcessor>Anna</DocumentProcessor></DocumentReference><ShippingTerms>frei Haus</ShippingTerms>" &
+                  "<PartnerDescription type=""DeliveryParty""><PartnerName1>Laden KG</PartnerName1><PartnerAddress>Markt</PartnerAddress><PartnerAddressNumber>5</PartnerAddressNumber><PartnerPostalCode>80331</PartnerPostalCode><PartnerCity>Passau</PartnerCity><PartnerCountry>DE</PartnerCountry></PartnerDescription></Header>" &
+                  "<LineItem><Quantity type=""Request"">5</Quantity><ProductNumber type=""Distributor"">SB-1</ProductNumber><MonetaryAmount type=""NetCustomer"">25.00</MonetaryAmount></LineItem></Order></Orders>"
+        Dim log = Run(Main.FileType.SobXML, "sob.xml", xml)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1"), log)
+        Assert.Equal(5.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos")))
+    End Sub
+End Class
+Public Class ScratchTimp2
+    <Fact>
+    Public Sub Dbg()
+        selectedProfile = New Profile
+        Dim f = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(f, "<Orders><Order id=""K1"" orderNo=""I-1"" orderDate=""2026-12-01""><Partner type=""customer"" companyno="""" name=""Kiosk Nord""><MailAddress city=""Kiel"" country=""DE"" postalcode=""24103"" street=""Hafen 1""/><EmailAddress>k@example.org</EmailAddress></Partner><Item id=""1"" itemno=""I-A"" name=""Kaffee"" quantity=""2"" price=""3.00"" netto=""6.00"" brutto=""7.14"" unit=""Stk""><Tax percentage=""19"" total=""1.14""/></Item><Note>Danke</Note></Order></Orders>")
+        Dim r As New iDeal
+        r.Open(f)
+        For Each o As IPlugin.Order In r.ImportOrders("Anna")
+            Console.WriteLine("ORDER " & o.ID & "|" & o.OrderDate & "|" & o.OrderInfoNach & "|" & o.CustomerID & "|" & o.BillingAddress.eMail & "|" & o.BillingAddress.Company & "|" & o.BillingAddress.City & "|" & o.Bearbeiter & "|" & o.Items.Count)
+        Next
+    End Sub
+End Class
