@@ -276,6 +276,7 @@ Public Class EDIVDA
     ''' </summary>
     Private Function GetOrder(col As Collection) As IPlugin.Order
         Dim CurrentOrder As New IPlugin.Order
+        CurrentOrder.Ordertype = IPlugin.Ordertype.AuswahlCombobox
         CurrentOrder.Items = New Collection
         ' Fields whose profile checkbox is off stay unset on the order.
         If selectedProfile.OrderClientIdChk Then

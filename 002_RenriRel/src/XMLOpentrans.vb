@@ -125,6 +125,7 @@ Public Class XMLOpentrans
             End If
 
 
+            addressNodes = orderInfoNode.GetElementsByTagName("ORDER_PARTIES")(0)
             If Not orderInfoNode.GetElementsByTagName("INVOICE_PARTY")(0) Is Nothing Then
                 addressNodes = orderInfoNode.GetElementsByTagName("INVOICE_PARTY")(0)
             End If

@@ -671,6 +671,12 @@ Partial Public Class frmTransferImport
                             frmMain.barLines.Visible = False
                             Exit Sub
                         End If
+                    ElseIf selectedProfile.ImportAdress = True Then
+                        ' Each address read goes to Client, which creates or updates the customer
+                        ' as CreateClient and UpdateClient allow.
+                        For Each adr As IPlugin.Order In Orders
+                            Client(adr)
+                        Next
                     End If
                 End If
             Else

@@ -434,6 +434,8 @@ Public Class FTP
     'Sub to download a file from FTP server
     Public Sub ReceiveFile(ByVal sLocalFilename As String, ByVal sRemoteFilename As String, ByVal XferMode As TransferMode)
         Dim fStream As FileStream
+        ' The import downloads into its tmp folder, which nothing else creates on a new machine.
+        Directory.CreateDirectory(Path.GetDirectoryName(sLocalFilename))
 
         If _ftpType = ftpType.ftp Then
             Dim mTCPData As New TcpClient

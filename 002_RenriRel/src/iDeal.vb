@@ -222,7 +222,7 @@ Public Class iDeal
         If orderNode Is Nothing Then Return Nothing
         If String.IsNullOrEmpty(TagName) Then
             Try
-                Return orderNode.Attributes.Item(Attribute).InnerText
+                Return orderNode.Attributes(Attribute).InnerText
             Catch ex As Exception
                 Return ""
             End Try

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.IO.Compression
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
@@ -18,9 +17,10 @@ Public Class AfterImportTests
         "<ORDER_ITEM_LIST><ORDER_ITEM><ARTICLE_ID><SUPPLIER_AID>A1</SUPPLIER_AID><DESCRIPTION_SHORT>Artikel</DESCRIPTION_SHORT></ARTICLE_ID><QUANTITY>2</QUANTITY>" &
         "<ARTICLE_PRICE><PRICE_AMOUNT>10</PRICE_AMOUNT><PRICE_LINE_AMOUNT>20</PRICE_LINE_AMOUNT><TAX>0.19</TAX></ARTICLE_PRICE></ORDER_ITEM></ORDER_ITEM_LIST><ORDER_SUMMARY><TOTAL_AMOUNT>23.8</TOTAL_AMOUNT></ORDER_SUMMARY></ORDER>"
 
-    Private Shared Function PdfProfile() As Profile
+    Private Shared Function NewProfile() As Profile
         Dim p = TestProgram.ImportProfile()
         p.CreateClient = True
+        p.ItemSteuerChk = True
         p.AuftragsExPDFDir = TestProgram.NewFolder()
         Return p
     End Function
@@ -32,7 +32,12 @@ Public Class AfterImportTests
     ''' </summary>
     Private Shared Function FopFolder() As String
         Dim dir = TestProgram.NewFolder()
-        Using zip As New ZipArchive(File.Create(Path.Combine(dir, "fop.jar")), ZipArchiveMode.Create), w As New StreamWriter(zip.CreateEntry("META-INF/MANIFEST.MF").Open())
+        ' A jar is a zip file. ZipArchive is reached late-bound: the test project has no reference
+        ' to System.IO.Compression.
+        Dim zipType = Type.GetType("System.IO.Compression.ZipArchive, System.IO.Compression, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089")
+        Dim create = [Enum].ToObject(zipType.Assembly.GetType("System.IO.Compression.ZipArchiveMode"), 1)
+        Using zip As IDisposable = Activator.CreateInstance(zipType, File.Create(Path.Combine(dir, "fop.jar")), create),
+              w As New StreamWriter(CType(CObj(zip).CreateEntry("META-INF/MANIFEST.MF").Open(), Stream))
             w.Write("Manifest-Version: 1.0" & vbCrLf & "Main-Class: org.apache.fop.cli.Main" & vbCrLf & "Class-Path:" &
                     String.Concat("fop commons-io serializer xalan2 xml-apis batik-all commons-logging xercesImpl xmlgraphics-commons xml-apis-ext fontbox2".Split(" "c).Select(Function(j) " /usr/share/java/" & j & ".jar")) & vbCrLf)
         End Using
@@ -44,16 +49,49 @@ Public Class AfterImportTests
         Return Path.Combine(dir, "lieferschein.xsl")
     End Function
 
+    ''' <summary>A profile whose delivery notes FOP renders and Sendmail mails through the sink.</summary>
+    Private Shared Function MailProfile(smtp As SmtpSink, mailfrom As String) As Profile
+        Dim p = NewProfile()
+        p.createPDF = True
+        p.FOPLieferscheinVorlage = FopFolder()
+        p.chkSendPDFMail = True
+        p.smtpserver = "127.0.0.1"
+        p.smtpport = CStr(smtp.Port)
+        p.Mailfrom = mailfrom
+        p.MailBetreff = "Ihr Lieferschein"
+        Return p
+    End Function
+
+    ''' <summary>
+    ''' Starts the program on an openTRANS licence. The company gets the goods group of manual
+    ''' positions at once, since creating it shows a message box (Lexware.7.vb) that stops a test.
+    ''' </summary>
+    Private Shared Function Start(p As Profile) As frmTransferImport
+        TestProgram.Start(Main.FileType.OpentransXMLImport, p)
+        lc.ExecuteNonQuery("INSERT INTO FK_Warengruppe (WarengrpNr, Bezeichnung) VALUES (2, 'RenriRel 19%')")
+        Return MyProject.Forms.frmTransferImport
+    End Function
+
+    ''' <summary>Imports the order as that document type with the import page's button.</summary>
+    Private Shared Function Import(p As Profile, importType As Integer) As frmTransferImport
+        Dim page = Start(p)
+        File.WriteAllText(Path.Combine(p.Importpath, "b.xml"), Xml)
+        page.cmbImportType.SelectedIndex = importType
+        page.UpdateFileList()
+        page.btnImport.PerformClick()
+        Return page
+    End Function
+
     Private Shared Function Nr(kennung As Integer) As String
         Return CStr(lc.GetValue("SELECT AuftragsNr FROM FK_Auftrag WHERE AuftragsKennung = " & kennung))
     End Function
 
     <Fact>
     Public Sub AnImportedInvoiceWithoutFopTemplateIsDrawnByPdfSharpAndMarkedPrinted()
-        Dim p = PdfProfile()
+        Dim p = NewProfile()
         p.createPDFRG = True
         p.FOPRechnungVorlage = ""
-        Dim page = TestProgram.Import(Main.FileType.OpentransXMLImport, p, "b.xml", Xml, importType:=3)
+        Dim page = Import(p, 3)
         Try
             Dim pdf = Path.Combine(p.AuftragsExPDFDir, "RG" & Nr(3) & ".pdf")
             Assert.True(File.Exists(pdf), TestProgram.Log(page))
@@ -71,15 +109,8 @@ Public Class AfterImportTests
     Public Sub AnImportedDeliveryNoteIsRenderedByFopAndMailedToTheCustomer()
         Dim cwd = Environment.CurrentDirectory
         Using smtp As New SmtpSink
-            Dim p = PdfProfile()
-            p.createPDF = True
-            p.FOPLieferscheinVorlage = FopFolder()
-            p.chkSendPDFMail = True
-            p.smtpserver = "127.0.0.1"
-            p.smtpport = CStr(smtp.Port)
-            p.Mailfrom = "renrirel@example.test"
-            p.MailBetreff = "Ihr Lieferschein"
-            Dim page = TestProgram.Import(Main.FileType.OpentransXMLImport, p, "b.xml", Xml, importType:=2)
+            Dim p = MailProfile(smtp, "renrirel@example.test")
+            Dim page = Import(p, 2)
             Try
                 Dim pdf = Path.Combine(p.AuftragsExPDFDir, Nr(2) & ".pdf")
                 Assert.True(File.Exists(pdf), TestProgram.Log(page))
@@ -103,14 +134,8 @@ Public Class AfterImportTests
     Public Sub WithTheSenderLeftEmptyTheMailFailureIsLoggedAndTheDocumentNotMarkedMailed()
         Dim cwd = Environment.CurrentDirectory
         Using smtp As New SmtpSink
-            Dim p = PdfProfile()
-            p.createPDF = True
-            p.FOPLieferscheinVorlage = FopFolder()
-            p.chkSendPDFMail = True
-            p.smtpserver = "127.0.0.1"
-            p.smtpport = CStr(smtp.Port)
-            p.Mailfrom = ""
-            Dim page = TestProgram.Import(Main.FileType.OpentransXMLImport, p, "b.xml", Xml, importType:=2)
+            Dim p = MailProfile(smtp, "")
+            Dim page = Import(p, 2)
             Try
                 Dim log = TestProgram.Log(page)
                 Assert.True(File.Exists(Path.Combine(p.AuftragsExPDFDir, Nr(2) & ".pdf")), log)
@@ -127,11 +152,9 @@ Public Class AfterImportTests
 
     <Fact>
     Public Sub AFileDroppedIntoTheWatchedFolderIsImportedWithoutAClick()
-        Dim p = TestProgram.ImportProfile()
-        p.CreateClient = True
+        Dim p = NewProfile()
         rw.Save("Automatik", False, "")
-        TestProgram.Start(Main.FileType.OpentransXMLImport, p)
-        Dim page = MyProject.Forms.frmTransferImport
+        Dim page = Start(p)
         Try
             page.chkImportautomatik.Checked = True
             Dim file = Path.Combine(p.Importpath, "b.xml")
@@ -153,11 +176,9 @@ Public Class AfterImportTests
     Public Sub AnOrderOnTheFtpImportPathIsFetchedImportedAndDeletedOnTheServer()
         Using ftp As New FtpServer
             IO.File.WriteAllText(Path.Combine(ftp.Folder, "b.xml"), Xml)
-            Dim p = TestProgram.ImportProfile()
-            p.CreateClient = True
+            Dim p = NewProfile()
             p.Importpath = "ftp://renri:geheim@127.0.0.1:" & ftp.Port & "/"
-            TestProgram.Start(Main.FileType.OpentransXMLImport, p)
-            Dim page = MyProject.Forms.frmTransferImport
+            Dim page = Start(p)
             Try
                 Assert.Equal("b.xml", page.lstFiles.CheckedItems(0))
                 page.btnImport.PerformClick()

@@ -1,8 +1,10 @@
 Imports RenriRel.My
 
 Public Class ImportCsvTests
+    Private Const Head = "Nr;Firma;Name;Ort;Mail;Art;Bez;Menge;Preis;Charge"
+
     ''' <summary>
-    ''' A profile reading one order position per row: number;company;name;city;email;item;name;qty;price.
+    ''' A profile reading one order position per row, columns as in Head, the first row a header.
     ''' </summary>
     Private Shared Function CsvProfile() As Profile
         Dim p = TestProgram.ImportProfile()
@@ -17,17 +19,192 @@ Public Class ImportCsvTests
         Return p
     End Function
 
-    Private Const Head = "Nr;Firma;Name;Ort;Mail;Art;Bez;Menge;Preis" & vbLf
+    ''' <summary>
+    ''' Starts the program, lets prepare fill the import folder or the company, lists the import
+    ''' folder and presses "Import starten" as TestProgram.Import does.
+    ''' </summary>
+    Private Shared Function Run(fileType As Main.FileType, profile As Profile, prepare As Action, Optional importType As Integer = 1) As frmTransferImport
+        TestProgram.Start(fileType, profile)
+        prepare()
+        Dim page = MyProject.Forms.frmTransferImport
+        page.cmbImportType.SelectedIndex = importType
+        page.UpdateFileList()
+        TestProgram.Dialogs = TestProgram.Answer(Sub() page.btnImport.PerformClick())
+        Return page
+    End Function
+
+    ''' <summary>The page's log as one text (AddLog wraps long messages into rows).</summary>
+    Private Shared Function Log(page As frmTransferImport) As String
+        Return TestProgram.Log(page).Replace(vbLf, "")
+    End Function
+
+    Private Shared Function Count(sql As String) As Integer
+        Return CInt(lc.GetValue("SELECT COUNT(*) FROM " & sql))
+    End Function
 
     <Fact>
-    Public Sub ACsvOrderWithoutExcelBecomesADocument()
+    Public Sub ACsvFileWithoutExcelBecomesDocumentsAndIsArchivedWithItsLog()
         Dim profile = CsvProfile()
-        Dim page = TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "o.csv", Head & "7;Muster GmbH;Max Muster;Berlin;m@example.org;X1;Schraube;3;1,50" & vbLf & "7;Muster GmbH;Max Muster;Berlin;m@example.org;X2;Mutter;2;0,50" & vbLf, importType:=1)
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "o.csv", Head & vbLf & "7;Muster GmbH;Max Muster;Berlin;m@example.org;X1;Schraube;3;1,50" & vbLf &
+                           "8;Muster GmbH;Max Muster;Berlin;m@example.org;X2;Mutter;2;0,50" & vbLf, importType:=1)
 
-        Dim log = TestProgram.Log(page)
-        IO.File.WriteAllText("/tmp/timp1-log.txt", log & vbLf & "DIALOGS:" & String.Join(vbLf, TestProgram.Dialogs))
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1"), log & String.Join(vbLf, TestProgram.Dialogs))
+        Assert.Equal(2, Count("FK_Auftrag WHERE AuftragsKennung = 1"))
         Assert.Equal(5.0, CDbl(lc.GetValue("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos")))
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Kunde WHERE Anschrift_Firma = 'Muster GmbH'"))
+        Assert.Equal(1, Count("FK_Kunde WHERE Anschrift_Firma = 'Muster GmbH'"))
+        Dim archive = IO.Directory.GetDirectories(profile.Exportpath).Single
+        Assert.Matches("^\d{4}-\d\d-\d\d \d\d\.\d\d\.\d\d$", IO.Path.GetFileName(archive))
+        Assert.True(IO.File.Exists(IO.Path.Combine(archive, "o.csv")))
+        Assert.Contains("öffne Datei: o.csv", IO.File.ReadAllText(IO.Path.Combine(archive, "ImportLog.txt")))
+        Assert.Empty(IO.Directory.GetFiles(profile.Importpath))
+    End Sub
+
+    <Fact>
+    Public Sub AnExcelWorkbookAndACsvFileBecomeDocumentsUnderTheExcelModule()
+        Dim profile = CsvProfile()
+        Dim page = Run(Main.FileType.ExcelCSVImport, profile,
+            Sub()
+                Using wb As New ClosedXML.Excel.XLWorkbook
+                    Dim ws = wb.AddWorksheet("Bestellung")
+                    Dim rows = {Head, "21;Tabelle AG;Eva Zell;Hamburg;t@example.org;T1;Tisch;4;20,00"}
+                    For r = 0 To rows.Length - 1
+                        Dim f = rows(r).Split(";"c)
+                        For c = 0 To f.Length - 1
+                            ws.Cell(r + 1, c + 1).Value = f(c)
+                        Next
+                    Next
+                    wb.SaveAs(profile.Importpath & "t.xlsx")
+                End Using
+                IO.File.WriteAllText(profile.Importpath & "c.csv", Head & vbLf & "22;Text KG;Udo Text;Köln;k@example.org;C1;Stuhl;6;5,00" & vbLf)
+            End Sub)
+
+        Assert.Equal(4.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsNr = '21'")))
+        Assert.Equal(6.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsNr = '22'")))
+        Assert.Equal(1, Count("FK_Kunde WHERE Anschrift_Firma = 'Tabelle AG'"))
+        Assert.Contains("Ihr System verwendet Excel 2016", Log(page))
+    End Sub
+
+    <Fact>
+    Public Sub ScannedInputIsWrittenToAFileAndImportedAsOneOrder()
+        Dim profile = TestProgram.ImportProfile()
+        With profile
+            .csvType = Profile.csvTypelist.direktimport_komma : .TableFormat = Profile.tblFormat.AuftragProExcelDatei : .ImportStartZeile = 1
+            .CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position : .Standardsteuer = 19
+            .OrderClientIdDefaultChk = True : .OrderClientIdDefault = "D1"
+            .OrderItemNoChk = True : .OrderItemNoIdx = 0 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 1
+        End With
+        Dim page = Run(Main.FileType.csvOhneExcelImport, profile,
+            Sub()
+                lc.ExecuteNonQuery("INSERT INTO FK_Kunde (KundenNr, Anschrift_Firma, bKontierung_Umsaetze_Steuerbar) VALUES ('D1', 'Laden', 1)")
+                MyProject.Forms.frmTransferImport.txtInput.Text = "S1,2" & vbCrLf & "S2,5" & vbCrLf
+            End Sub)
+
+        Assert.True(page.grpInput.Visible)
+        Assert.Equal(7.0, CDbl(lc.GetValue("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos p, FK_Auftrag a WHERE p.AuftragsNr = a.AuftragsNr AND a.KundenNr = 'D1'")))
+        Assert.Single(IO.Directory.GetFiles(profile.Exportpath, "*.csv", IO.SearchOption.AllDirectories))
+        Assert.Equal("", page.txtInput.Text)
+    End Sub
+
+    <Fact>
+    Public Sub ArticlesAreCreatedTheirPricesUpdatedAndTheirStockBooked()
+        Dim profile = TestProgram.ImportProfile()
+        With profile
+            .ImportOrders = False : .ImportItems = True : .csvType = Profile.csvTypelist.semikolongetrennt : .TableFormat = Profile.tblFormat.AuftragProExcelZeile
+            .CreateArtikel = True : .ItemUpdateItemPrice = True : .ItemLagerstatus = True : .Standardsteuer = 19 : .Preisangaben = Profile.preise.netto
+            .OrderItemNoChk = True : .OrderItemNoIdx = 0 : .ItemBezeichnungChk = True : .ItemBezeichnungIdx = 1 : .ItemWrGrpkurzChk = True : .ItemWrGrpkurzIdx = 2
+            .ItemEinzelpreisChk = True : .ItemEinzelpreisIdx = 3 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 4
+        End With
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "a.csv", "A1;Hammer;STD;10,00;0" & vbLf)
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "b.csv", "A1;Hammer;STD;12,00;0" & vbLf)
+        profile.ItemLagerdatenimport = True
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "c.csv", "A1;Hammer;STD;12,00;4" & vbLf)
+
+        Assert.Equal("Hammer", lc.GetValue("SELECT Bezeichnung FROM FK_Artikel WHERE ArtikelNr = 'A1'"))
+        Assert.Equal(12.0, CDbl(lc.GetValue("SELECT Vk_preis_eur FROM FK_Preismatrix WHERE ArtikelNr = 'A1' AND PreisgrpNr = 1 AND MengeNr = 1")))
+        Assert.Equal(4.0, CDbl(lc.GetValue("SELECT SUM(Bestand) FROM FK_LagerBestand")))
+    End Sub
+
+    <Fact>
+    Public Sub AnAddressFileCreatesCustomers()
+        Dim profile = CsvProfile()
+        With profile
+            .ImportOrders = False : .ImportAdress = True : .OrderEmptyOrdersAllowed = True : .OrderItemNoChk = False : .OrderItemQtyChk = False : .ItemEinzelpreisChk = False
+            .OrderNumberChk = False : .OrderClientIdChk = True : .OrderClientIdIdx = 0
+        End With
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "k.csv", Head & vbLf & "K7;Adress GmbH;Ida Adress;Bonn;i@example.org" & vbLf)
+
+        Assert.Equal("Adress GmbH", lc.GetValue("SELECT Anschrift_Firma FROM FK_Kunde WHERE KundenNr = 'K7'"))
+        Assert.Equal(0, Count("FK_Auftrag"))
+    End Sub
+
+    <Fact>
+    Public Sub IDealTransactionLogsFeedTheCustomersOfTheCashierOrderFiles()
+        Dim profile = TestProgram.ImportProfile()
+        With profile
+            .csvType = Profile.csvTypelist.semikolongetrennt : .TableFormat = Profile.tblFormat.AuftragProExcelZeile : .ImportStartZeile = 1
+            .CreateClient = True : .CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position : .Standardsteuer = 19
+            .OrderNumberChk = True : .OrderNumberIdx = 0 : .OrderClientIdChk = True : .OrderClientIdIdx = 1 : .AdresseFirma = True
+            .OrderItemNoChk = True : .OrderItemNoIdx = 2 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 3 : .ItemEinzelpreisChk = True : .ItemEinzelpreisIdx = 4
+        End With
+        Run(Main.FileType.iDeal, profile,
+            Sub()
+                globalProfile.Bearbeiterliste.Add("K1;Kasse 1")
+                IO.File.WriteAllText(profile.Importpath & "TransactionLog_K1.csv", """<record Table=""""company"""" rowid=""""5"""" action=""""INSERT""""><companyNo>C9</companyNo><companyName>Kiosk Nord</companyName></record>""0" & vbLf)
+                IO.File.WriteAllText(profile.Importpath & "Bon_K1.csv", "B1;C9;I1;2;3,00" & vbLf)
+            End Sub)
+
+        Assert.Equal("Kiosk Nord", lc.GetValue("SELECT Anschrift_Firma FROM FK_Kunde WHERE KundenNr = 'C9'"))
+        Assert.Equal("C9 Kasse 1", lc.GetValue("SELECT KundenNr || ' ' || Bearbeiter FROM FK_Auftrag WHERE AuftragsNr = 'B1'"))
+        Assert.Equal(2, IO.Directory.GetFiles(profile.Exportpath, "*.csv", IO.SearchOption.AllDirectories).Length)
+    End Sub
+
+    <Fact>
+    Public Sub AnIDealFileWithoutKnownCashierIsRefused()
+        Dim profile = TestProgram.ImportProfile()
+        Dim page = TestProgram.Import(Main.FileType.iDeal, profile, "Bon_X9.csv", "B1;C9;I1;2;3,00" & vbLf)
+
+        Assert.Contains("Der Bearbeiter der Datei Bon_X9.csv wurde noch nicht erstellt, Datei kann nicht importiert werden", Log(page))
+        Assert.True(IO.File.Exists(profile.Importpath & "Bon_X9.csv"))
+    End Sub
+
+    <Fact>
+    Public Sub AnEbayOrderListBecomesADocument()
+        Dim profile = CsvProfile()
+        profile.ItemBeschreibungIdx = 6
+        TestProgram.Import(Main.FileType.ebayCSV, profile, "e.csv", Head & vbLf & "E5;;Karl Kauf;Essen;kk@example.org;B7;Buch;2;9,90" & vbLf)
+
+        Assert.Equal(2.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsNr = 'E5'")))
+        Assert.Equal("Karl", lc.GetValue("SELECT Anschrift_Vorname FROM FK_Kunde WHERE Anschrift_Name = 'Kauf'"))
+    End Sub
+
+    <Fact>
+    Public Sub GallatecPacksAreVerifiedAtTheSecurPharmServerBeforeTheyAreWritten()
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start() : Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        Using srv As New SecurPharmServer(port)
+            srv.AddPack("G1", "L1", "271231", "S1")
+            Dim profile = CsvProfile()
+            profile.ItemChargeChk = True : profile.ItemChargeIdx = 9
+            profile.securPharmauthServer = srv.AuthServer : profile.securPharmAPIServer = srv.APIServer
+            Dim page = Run(Main.FileType.gallatec, profile,
+                Sub()
+                    lc.ExecuteNonQuery("INSERT INTO FK_Artikel (ArtikelNr, Bezeichnung, szUserdefined1, SheetNr) VALUES ('G1', 'Tabletten', '01234567', 1)")
+                    IO.File.WriteAllText(profile.Importpath & "g.csv", Head & vbLf & "31;Apotheke;Anna Apo;Ulm;a@example.org;G1;Tabletten;1;4,00;010401234567890417271231" & "10L1" & ChrW(29) & "21S1" & vbLf)
+                End Sub)
+
+            Assert.Contains("Prüfung PC: G1, Ch./SN 271231|L1|S1 erfolgreich", Log(page))
+            Assert.Equal(1.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsNr = '31'")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AMalformedRowIsReportedAndTheFileIsNotImported()
+        Dim profile = CsvProfile()
+        Dim page = TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "f.csv", Head & vbLf & "7;Muster GmbH;Max Muster;Berlin;m@example.org;X1;Schraube;3;1,50" & vbLf & "8;kaputt" & vbLf)
+
+        Dim text = Log(page)
+        Assert.Contains("Zeile nicht erfolgreich gelesen, wird übersprungen", text)
+        Assert.Contains("Es wurden Fehler beim Einlesen der Datei f.csv festgestellt, Datei kann nicht importiert werden", text)
+        Assert.Equal(0, Count("FK_Auftrag"))
+        Assert.True(IO.File.Exists(profile.Importpath & "f.csv"))
     End Sub
 End Class

@@ -35,7 +35,7 @@ Public Class ImportOtherTests
         Return Sub(f) File.WriteAllText(f, content)
     End Function
 
-    ''' <summary>Asserts one document of that Kennung for customer K1, its quantity sum and the archived file.</summary>
+    ''' <summary>Asserts a document of that Kennung for that customer, the quantity of article A1 and the archived file.</summary>
     Private Sub AssertWritten(page As frmTransferImport, p As Profile, fileName As String, kennung As Integer, menge As Double, Optional kunde As String = "K1")
         Dim log = TestProgram.Log(page) & vbLf & String.Join(vbLf, TestProgram.Dialogs)
         Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = " & kennung), log)
@@ -50,6 +50,7 @@ Public Class ImportOtherTests
         Dim p = TestProgram.ImportProfile()
         Dim page = Run(Main.FileType.Invoice2go, p, "i2g.sqlite",
             Sub(f)
+                ' The database's device key dev1 is known and assigned to Anna.
                 globalProfile.Bearbeiterliste.Add("dev1;Anna")
                 Using c As New SQLiteConnection("Data Source=" & f)
                     c.Open()
@@ -62,10 +63,11 @@ Public Class ImportOtherTests
                         cmd.ExecuteNonQuery()
                     End Using
                 End Using
-            End Sub)
+            End Sub, importType:=0)
 
         AssertWritten(page, p, "i2g.sqlite", 1, 2)
-        Assert.Equal(1, CInt(lc.GetValue("SELECT COUNT(*) FROM FK_Auftrag")))
+        ' The document the Lexware export wrote into the database (fromdevicename) is not imported again.
+        Assert.Equal("17", CStr(lc.GetValue("SELECT BestellNr FROM FK_Auftrag")))
         Assert.Equal("Anna", CStr(lc.GetValue("SELECT Bearbeiter FROM FK_Auftrag")))
     End Sub
 
@@ -80,8 +82,8 @@ Public Class ImportOtherTests
         Dim page = Run(Main.FileType.EDI, p, "order.edi", Text(edi), importType:=1)
 
         AssertWritten(page, p, "order.edi", 1, 3)
-        Assert.Equal("A1", CStr(lc.GetValue("SELECT ArtikelNr FROM FK_AuftragPos")))
         Assert.Equal("PO-4711", CStr(lc.GetValue("SELECT BestellNr FROM FK_Auftrag")))
+        Assert.Equal(2.5, CDbl(lc.GetValue("SELECT dftArtikelpreisNetto FROM FK_AuftragPos")))
     End Sub
 
     ''' <summary>A 128-character VDA record of that type, with texts at the given offsets: offset, text, ….</summary>
@@ -103,9 +105,9 @@ Public Class ImportOtherTests
 
         Dim page = Run(Main.FileType.EDIVDA, p, "abruf.vda", Text(vdaFile), importType:=1)
 
-        ' The reader leaves the document type at 0, Angebot.
-        AssertWritten(page, p, "abruf.vda", 0, 12)
+        AssertWritten(page, p, "abruf.vda", 1, 12)
         Assert.Equal(2, CInt(lc.GetValue("SELECT COUNT(*) FROM FK_AuftragPos WHERE ArtikelNr = 'A1'")))
+        Assert.Equal("LAB-1", CStr(lc.GetValue("SELECT BestellNr FROM FK_Auftrag")))
     End Sub
 
     <Fact>
@@ -120,11 +122,11 @@ Public Class ImportOtherTests
 
         AssertWritten(page, p, "auftrag.xml", 1, 4, Nothing)
         Assert.Equal("Muster GmbH", CStr(lc.GetValue("SELECT Anschrift_Firma FROM FK_Kunde WHERE KundenNr <> 'K1'")))
-        Assert.Equal(2.5, CDbl(lc.GetValue("SELECT dftArtikelpreisNetto FROM FK_AuftragPos WHERE ArtikelNr = 'A1'")))
+        Assert.Equal(2.5, CDbl(lc.GetValue("SELECT dftArtikelpreisNetto FROM FK_AuftragPos")))
     End Sub
 
     <Fact>
-    Public Sub ATelvoliaPrintJobBecomesTheArticleAndTwoAddressTexts()
+    Public Sub ATelvoliaPrintJobBecomesItsArticleAndTwoAddressTexts()
         Dim p = TestProgram.ImportProfile()
         p.OrderClientIdDefaultChk = True : p.OrderClientIdDefault = "K1"
         Dim adr = "<Firma>Muster GmbH</Firma><Name>Max Muster</Name><Strasse>Weg 1</Strasse><PLZ>12345</PLZ><Ort>Berlin</Ort><Land>DE</Land>"
@@ -136,7 +138,8 @@ Public Class ImportOtherTests
         Dim page = Run(Main.FileType.TelvoliaXML, p, "job.xml", Text(xml), importType:=1)
 
         AssertWritten(page, p, "job.xml", 1, 500)
-        Assert.Equal(3, CInt(lc.GetValue("SELECT COUNT(*) FROM FK_AuftragPos")))
+        Assert.Equal(0.1, CDbl(lc.GetValue("SELECT dftArtikelpreisNetto FROM FK_AuftragPos WHERE PosTyp = 0")))
+        Assert.Equal({"Lieferadresse", "Absender"}, lc.GetTable("SELECT PosText FROM FK_AuftragPos WHERE PosTyp = 2 ORDER BY PosNr").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)).Split(vbCr)(0)))
     End Sub
 
     <Fact>
@@ -147,7 +150,7 @@ Public Class ImportOtherTests
                   "<AuftragEmpfaenger><Name1>Muster GmbH</Name1><Name2>Max Muster</Name2><Strasse>Weg 1</Strasse><Lkz>DE</Lkz><Plz>12345</Plz><Ort>Berlin</Ort></AuftragEmpfaenger>" &
                   "<AuftragArtikel><PosNummer>1</PosNummer><ArtikelNummerKunde>A1</ArtikelNummerKunde><Menge>6</Menge></AuftragArtikel></Auftrag></AuftragData>"
 
-        Dim page = Run(Main.FileType.IxneReleservice, p, "auftrag.xml", Text(xml))
+        Dim page = Run(Main.FileType.IxneReleservice, p, "auftrag.xml", Text(xml), importType:=0)
 
         AssertWritten(page, p, "auftrag.xml", 1, 6)
     End Sub

@@ -2,80 +2,95 @@ Imports RenriRel.My
 
 ''' <summary>One import per XML reader: the file becomes an Auftragsbestätigung in the company and is archived.</summary>
 Public Class ImportXmlTests
-    ''' <summary>Imports the file as an Auftragsbestätigung with new customers and unknown articles as manual positions.</summary>
-    Private Function Run(fileType As Main.FileType, fileName As String, xml As String, Optional setup As Action(Of Profile) = Nothing) As String
+    ''' <summary>
+    ''' Imports the file as an Auftragsbestätigung, with new customers and unknown articles as manual
+    ''' positions (PosText = number and name), after seeding an existing customer if given. Returns the log.
+    ''' </summary>
+    Private Function Run(fileType As Main.FileType, fileName As String, xml As String, Optional customer As String = Nothing, Optional archived As Boolean = True) As String
         Dim profile = TestProgram.ImportProfile()
         profile.CreateClient = True
         profile.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position
         profile.Standardsteuer = 19
-        If setup IsNot Nothing Then setup(profile)
+        profile.ItemBezeichnungChk = True
+        If customer IsNot Nothing Then
+            lc.Company = profile.LexwareDatabase
+            lc.ConnectToCompany()
+            lc.ExecuteNonQuery("INSERT INTO FK_Kunde (KundenNr, Anschrift_Firma) VALUES ('" & customer & "', 'Handel AG')")
+        End If
         Dim page = TestProgram.Import(fileType, profile, fileName, xml, importType:=1)
         Dim log = TestProgram.Log(page) & vbLf & String.Join(vbLf, TestProgram.Dialogs)
-        Assert.False(IO.File.Exists(IO.Path.Combine(profile.Importpath, fileName)), log)
+        Assert.True(archived <> IO.File.Exists(IO.Path.Combine(profile.Importpath, fileName)), log)
         Return log
     End Function
 
-    Private Function Value(sql As String) As Object
-        Dim t = lc.GetTable("SELECT PosTyp, ArtikelNr, Artikel_Bezeichnung, Artikel_Menge, Summen_preis, Summen_netto, Summen_ust_proz, PosText FROM FK_AuftragPos")
-        Dim d = String.Join(vbLf, t.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
-        Dim t2 = lc.GetTable("SELECT AuftragsNr, KundenNr, Anschrift_Name, Anschrift_Ort, BestellNr, Bearbeiter, Summen_gesamt FROM FK_Auftrag")
-        d &= vbLf & String.Join(vbLf, t2.Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
-        Console.WriteLine("DUMP " & d)
-        Return lc.GetValue(sql)
+    ''' <summary>Whether an Auftragsbestätigung matching the condition was written.</summary>
+    Private Function Written(where As String) As Boolean
+        Return lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND " & where)
+    End Function
+
+    ''' <summary>The quantity of the positions whose text starts with the given one.</summary>
+    Private Function Qty(posText As String) As Double
+        Return CDbl(lc.GetValue("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE PosText LIKE '" & posText & "%'"))
     End Function
 
     <Fact>
-    Public Sub AStratoOrderBecomesAnOrderWithItsPositions()
+    Public Sub AStratoOrderBecomesAnOrderWithItsPositionsAndShipping()
         Dim xml = "<Orders><Order><OrderNumber>S-1</OrderNumber><CreationDate>2026-12-01</CreationDate>" &
                   "<Addresses><BillingAddress><Company>Stern GmbH</Company><FirstName>Eva</FirstName><LastName>Stern</LastName><Street>Weg 2</Street><Zipcode>10115</Zipcode><City>Berlin</City><EMail>e@example.org</EMail><Country>DE</Country></BillingAddress></Addresses>" &
                   "<LineItems><LineItem><Id>ST-1</Id><Name>Tasse</Name><Quantity>2</Quantity><UnitPrice>5.00</UnitPrice><TotalPrice>10.00</TotalPrice><TaxRate>19</TaxRate><OrderUnit>piece</OrderUnit></LineItem>" &
                   "<LineItemShipping><Id>DHL</Id><Name>DHL</Name><TotalPrice>4.90</TotalPrice><TaxRate>0.19</TaxRate></LineItemShipping></LineItems></Order></Orders>"
         Dim log = Run(Main.FileType.epagesXML, "s.xml", xml)
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Berlin'"), log)
-        Assert.Equal(2.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE ArtikelNr = 'ST-1' OR Artikel_Bezeichnung = 'Tasse'")))
+        Assert.True(Written("BestellNr = 'S-1' AND Anschrift_Ort = 'Berlin'"), log)
+        Assert.Equal(2.0, Qty("ST-1"))
+        Assert.Equal(4.9, CDbl(lc.GetValue("SELECT Summen_preis FROM FK_AuftragPos WHERE PosText LIKE 'DHL%'")))
     End Sub
 
     <Fact>
-    Public Sub AnOpentransOrderBecomesAnOrderWithItsPositions()
+    Public Sub AnOpentransOrderBecomesAnOrderWithItsPositionsAndShipping()
         Dim party = "<PARTY><ADDRESS><NAME>Kunde AG</NAME><NAME2>Berg</NAME2><STREET>Allee 4</STREET><ZIP>01067</ZIP><CITY>Dresden</CITY><COUNTRY>DE</COUNTRY><EMAIL>b@example.org</EMAIL></ADDRESS></PARTY>"
         Dim xml = "<ORDER><ORDER_HEADER><ORDER_INFO><ORDER_ID>OT-1</ORDER_ID><ORDER_DATE>2026-12-01</ORDER_DATE>" &
-                  "<ORDER_PARTIES><BUYER_PARTY>" & party & "</BUYER_PARTY><INVOICE_PARTY>" & party & "</INVOICE_PARTY></ORDER_PARTIES>" &
+                  "<ORDER_PARTIES><BUYER_PARTY>" & party & "</BUYER_PARTY></ORDER_PARTIES>" &
                   "<REMARK type=""shipping_fee"">5.00</REMARK><REMARK type=""delivery_method"">DHL</REMARK></ORDER_INFO></ORDER_HEADER>" &
                   "<ORDER_ITEM_LIST><ORDER_ITEM><ARTICLE_ID><SUPPLIER_AID>OT-A</SUPPLIER_AID><DESCRIPTION_SHORT>Kabel</DESCRIPTION_SHORT></ARTICLE_ID><QUANTITY>4</QUANTITY>" &
                   "<ARTICLE_PRICE><PRICE_AMOUNT>2.50</PRICE_AMOUNT><PRICE_LINE_AMOUNT>10.00</PRICE_LINE_AMOUNT><TAX>0.19</TAX></ARTICLE_PRICE></ORDER_ITEM></ORDER_ITEM_LIST>" &
                   "<ORDER_SUMMARY><TOTAL_AMOUNT>16.85</TOTAL_AMOUNT></ORDER_SUMMARY></ORDER>"
         Dim log = Run(Main.FileType.OpentransXMLImport, "o.xml", xml)
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Dresden'"), log)
-        Assert.Equal(4.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Kabel'")))
+        Assert.True(Written("BestellNr = 'OT-1' AND Anschrift_Ort = 'Dresden'"), log)
+        Assert.Equal(4.0, Qty("OT-A"))
+        Assert.Equal(1.0, Qty("DHL"))
     End Sub
 
     <Fact>
-    Public Sub AShopfactoryFileBecomesAnOrderWithItsPositions()
+    Public Sub AShopfactoryFileBecomesAnOrderWithItsPositionsAndShipping()
         Dim xml = "<orders><order order_id=""SF-1""><customer><customer_fields><label2>Kundennummer</label2><value2>Wenn bereits Kunde?</value2></customer_fields>" &
                   "<address type=""billing""><organization>Blume OHG</organization><first_name>Ida</first_name><last_name>Rose</last_name><street>Gasse</street><house_number>7</house_number><postal_code>04109</postal_code><locality>Leipzig</locality><countrycode>DE</countrycode><email>i@example.org</email></address></customer>" &
                   "<details><order_date>2026-12-01</order_date><subtotals>20.00</subtotals><total_price_inc_tax>27.80</total_price_inc_tax></details>" &
                   "<product><name>Vase</name><catelog_num>SF-A</catelog_num><quantity>2</quantity><price>10.00</price><subtotal>20.00</subtotal><taxes><rate>19</rate><value>3.80</value></taxes></product>" &
                   "<shipping><method>Post</method><total_costs>4.00</total_costs></shipping><payment><payment_method>Vorkasse</payment_method><payment_data><surcharge>0</surcharge></payment_data></payment></order></orders>"
         Dim log = Run(Main.FileType.Shopfactory, "sf.xml", xml)
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Leipzig'"), log)
-        Assert.Equal(2.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Vase'")))
+        Assert.True(Written("BestellNr = 'SF-1' AND Anschrift_Ort = 'Leipzig'"), log)
+        Assert.Equal(2.0, Qty("SF-A"))
+        Assert.Equal(1.0, Qty("Post"))
     End Sub
 
     <Fact>
-    Public Sub AnAfterbuyArticleBecomesAnOrderWithItsPosition()
+    Public Sub AnAfterbuyArticleBecomesAnOrderWithItsPositionAndNetShipping()
         Dim xml = "<Afterbuy><Artikel><Kundennummer></Kundennummer><EbayTransID>AB-1</EbayTransID><EndeDerAuktion>01.12.2026</EndeDerAuktion><Gruppensumme>11,90</Gruppensumme>" &
                   "<Vorname>Max</Vorname><Nachname>Mohn</Nachname><Strasse>Feld 9</Strasse><PLZ>20095</PLZ><Ort>Hamburg</Ort><Land>DE</Land><Email>m@example.org</Email>" &
                   "<BestandANR>AB-A</BestandANR><Artikelbeschreibung>Kerze</Artikelbeschreibung><Menge>2</Menge><Epreis>5,95</Epreis><MwSt>19</MwSt>" &
                   "<Versandart>DHL</Versandart><Versandkosten>4,90</Versandkosten><Zahlart>PayPal</Zahlart><Zahlartenaufschlag>0</Zahlartenaufschlag></Artikel></Afterbuy>"
-        Dim log = Run(Main.FileType.Afterbuy, "ab.xml", xml, Sub(p) p.ItemBezeichnungChk = True)
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Hamburg'"), log)
-        Assert.Equal(2.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Kerze'")))
+        Dim log = Run(Main.FileType.Afterbuy, "ab.xml", xml)
+        Assert.True(Written("Anschrift_Name = 'Mohn' AND Anschrift_Ort = 'Hamburg'"), log)
+        Assert.Equal(2.0, Qty("AB-A"))
+        ' The gross shipping costs are stored net: 4.90 / 1.19.
+        Assert.Equal(4.12, CDbl(lc.GetValue("SELECT Summen_preis FROM FK_AuftragPos WHERE PosText LIKE 'DHL%'")))
     End Sub
 
     <Fact>
-    Public Sub ALexMobilFileIsReadButGivesNoOrder()
+    Public Sub ALexMobilFileIsReadAndArchivedWithoutAnOrder()
         Dim log = Run(Main.FileType.LexMOBIL, "lm.xml", "<data><row_A01><f0103>Anna</f0103></row_A01></data>")
         Assert.False(lc.CheckExistance("SELECT * FROM FK_Auftrag"), log)
+        Assert.Contains("Datenübertragung beendet", log)
     End Sub
 
     <Fact>
@@ -85,18 +100,19 @@ Public Class ImportXmlTests
                   "<PosNr><PositionNr>1</PositionNr><Menge>3</Menge><Einheit>Stück</Einheit><Artikel_NR>LX-1</Artikel_NR><Artikel_Bezeichnung>Brett</Artikel_Bezeichnung><Ust-Proz>19%</Ust-Proz>" &
                   "<Artikel_EZP>10,00</Artikel_EZP><Artikel_GSP>30,00</Artikel_GSP><Pos_Gesamt_UST>5,70</Pos_Gesamt_UST></PosNr><NBL/></Auftrag></Auftraege>"
         Dim log = Run(Main.FileType.LexwareXML, "lx.xml", xml)
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'München'"), log)
-        Assert.Equal(3.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Brett'")))
+        Assert.True(Written("BestellNr = 'B-9' AND Anschrift_Name = 'Holz' AND Anschrift_Ort = 'München'"), log)
+        Assert.Equal(3.0, Qty("LX-1"))
     End Sub
 
     <Fact>
-    Public Sub AZooplusOrderBecomesAnOrderWithAParcelLine()
-        Dim xml = "<orders><order><orderId>Z-1</orderId><orderDate>2026-12-01</orderDate>" &
+    Public Sub AZooplusOrderForAKnownCustomerGetsItsArticlesAndAParcelLine()
+        Dim xml = "<orders><order><orderId>Z-1</orderId><customerId>20001</customerId><orderDate>2026-12-01</orderDate>" &
                   "<shippingAddress><salutation>Frau</salutation><firstName>Lea</firstName><lastName>Hund</lastName><street>Pfad</street><houseNumber>8</houseNumber><postalcode>50667</postalcode><town>Köln</town><country>DE</country></shippingAddress>" &
                   "<parcel><cutOffTime>2026-12-03</cutOffTime><parcelItem><articleId>ZA-1</articleId><quantity>4</quantity></parcelItem></parcel></order></orders>"
-        Dim log = Run(Main.FileType.ZooPlusXML, "z.xml", xml)
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1"), log)
-        Assert.Equal(5.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos")))
+        Dim log = Run(Main.FileType.ZooPlusXML, "z.xml", xml, customer:="20001")
+        Assert.True(Written("BestellNr = 'Z-1' AND KundenNr = '20001'"), log)
+        Assert.Equal(4.0, Qty("ZA-1"))
+        Assert.Equal(1.0, Qty("pp"))
     End Sub
 
     <Fact>
@@ -106,48 +122,49 @@ Public Class ImportXmlTests
                   "<materialeintrag><bezeichnung>Dichtung</bezeichnung><artikelnr>D-1</artikelnr><menge>3</menge><einzelpreis>2,00</einzelpreis><gesamtpreis>6,00</gesamtpreis><steuersatz>19</steuersatz></materialeintrag>" &
                   "<taetigkeit><name>Wartung</name><arbeitszeit>2 Std</arbeitszeit><arbeitszeitStundensatz>40</arbeitszeitStundensatz></taetigkeit></stundenbericht>"
         Dim log = Run(Main.FileType.MeiappsXML, "m.xml", xml)
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Halle'"), log)
-        Assert.Equal(3.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Dichtung'")))
-        Assert.Equal(2.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung LIKE 'Arbeitszeit%'")))
+        Assert.True(Written("BestellNr = 'M-1' AND Anschrift_Ort = 'Halle'"), log)
+        Assert.Equal(3.0, Qty("D-1"))
+        Assert.Equal(2.0, Qty("Arbeitszeit Wartung"))
+        Assert.Equal(40.0, CDbl(lc.GetValue("SELECT Summen_preis FROM FK_AuftragPos WHERE PosText LIKE 'Arbeitszeit%'")))
     End Sub
 
-    <Fact>
-    Public Sub AnIDealOrderOfAKnownBearbeiterBecomesAnOrder()
+    ''' <summary>Imports an i-Deal XML file with the global profile's Bearbeiter list "K1;Anna".</summary>
+    Private Function RunIDeal(fileName As String, archived As Boolean) As String
         Dim globalPath = Serializer.ProfilePath & "\" & CInt(Main.FileType.iDealXML)
         Serializer.SerializeProfile(New ProfileGlobal With {.Bearbeiterliste = New ArrayList From {"K1;Anna"}}, globalPath, GetType(ProfileGlobal))
         Try
-            Dim xml = "<Orders><Order id=""K1"" orderNo=""I-1"" orderDate=""2026-12-01""><Partner type=""customer"" companyno="""" name=""Kiosk Nord"">" &
-                      "<MailAddress city=""Kiel"" country=""DE"" postalcode=""24103"" street=""Hafen 1""/><EmailAddress>k@example.org</EmailAddress></Partner>" &
-                      "<Item id=""1"" itemno=""I-A"" name=""Kaffee"" quantity=""2"" price=""3.00"" netto=""6.00"" brutto=""7.14"" unit=""Stk""><Tax percentage=""19"" total=""1.14""/></Item><Note>Danke</Note></Order></Orders>"
-            Dim log = Run(Main.FileType.iDealXML, "K1_orders.xml", xml)
-            Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND Anschrift_Ort = 'Kiel'"), log)
-            Assert.Equal(2.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE Artikel_Bezeichnung = 'Kaffee'")))
+            Return Run(Main.FileType.iDealXML, fileName, "<Orders><Order id=""K1"" orderNo=""I-1"" orderDate=""2026-12-01""><Partner type=""customer"" companyno="""" name=""Kiosk Nord"">" &
+                       "<MailAddress city=""Kiel"" country=""DE"" postalcode=""24103"" street=""Hafen 1""/><EmailAddress>k@example.org</EmailAddress></Partner>" &
+                       "<Item id=""1"" itemno=""I-A"" name=""Kaffee"" quantity=""2"" price=""3.00"" netto=""6.00"" brutto=""7.14"" unit=""Stk""><Tax percentage=""19"" total=""1.14""/></Item><Note>Danke</Note></Order></Orders>", archived:=archived)
         Finally
             IO.File.Delete(globalPath)
         End Try
+    End Function
+
+    <Fact>
+    Public Sub AnIDealOrderOfAKnownBearbeiterBecomesAnOrderOfThatBearbeiter()
+        Dim log = RunIDeal("K1_orders.xml", True)
+        Assert.True(Written("BestellNr = 'I-1' AND Anschrift_Ort = 'Kiel' AND Bearbeiter = 'Anna'"), log)
+        Assert.Equal(2.0, Qty("I-A"))
     End Sub
 
     <Fact>
-    Public Sub ASobOrderBecomesAnOrderWithItsPositions()
+    Public Sub AnIDealFileOfAnUnknownBearbeiterIsRefused()
+        Dim log = RunIDeal("X9_orders.xml", False)
+        Assert.Contains("Der Bearbeiter der Datei X9_orders.xml wurde noch nicht erstellt", log)
+        Assert.Contains("Datei kann nicht importiert werden", log)
+        Assert.False(lc.CheckExistance("SELECT * FROM FK_Auftrag"))
+    End Sub
+
+    <Fact>
+    Public Sub ASobOrderForAKnownBuyerBecomesAnOrderWithItsPositions()
         Dim xml = "<Orders><Order><Header><DocumentNumber type=""PurchaseOrder"">SOB-1</DocumentNumber><DateStamp type=""PurchaseOrder"">20261201</DateStamp><DateStamp type=""Delivery"">20261205</DateStamp>" &
                   "<DocumentReference><DocumentProcessor>Anna</DocumentProcessor></DocumentReference><ShippingTerms>frei Haus</ShippingTerms>" &
+                  "<PartnerDescription type=""Buyer""><PartnerNumber type=""Distributor"">20002</PartnerNumber></PartnerDescription>" &
                   "<PartnerDescription type=""DeliveryParty""><PartnerName1>Laden KG</PartnerName1><PartnerAddress>Markt</PartnerAddress><PartnerAddressNumber>5</PartnerAddressNumber><PartnerPostalCode>80331</PartnerPostalCode><PartnerCity>Passau</PartnerCity><PartnerCountry>DE</PartnerCountry></PartnerDescription></Header>" &
                   "<LineItem><Quantity type=""Request"">5</Quantity><ProductNumber type=""Distributor"">SB-1</ProductNumber><MonetaryAmount type=""NetCustomer"">25.00</MonetaryAmount></LineItem></Order></Orders>"
-        Dim log = Run(Main.FileType.SobXML, "sob.xml", xml)
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1"), log)
-        Assert.Equal(5.0, CDbl(Value("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos")))
-    End Sub
-End Class
-Public Class ScratchTimp2
-    <Fact>
-    Public Sub Dbg()
-        selectedProfile = New Profile
-        Dim f = IO.Path.GetTempFileName()
-        IO.File.WriteAllText(f, "<Orders><Order id=""K1"" orderNo=""I-1"" orderDate=""2026-12-01""><Partner type=""customer"" companyno="""" name=""Kiosk Nord""><MailAddress city=""Kiel"" country=""DE"" postalcode=""24103"" street=""Hafen 1""/><EmailAddress>k@example.org</EmailAddress></Partner><Item id=""1"" itemno=""I-A"" name=""Kaffee"" quantity=""2"" price=""3.00"" netto=""6.00"" brutto=""7.14"" unit=""Stk""><Tax percentage=""19"" total=""1.14""/></Item><Note>Danke</Note></Order></Orders>")
-        Dim r As New iDeal
-        r.Open(f)
-        For Each o As IPlugin.Order In r.ImportOrders("Anna")
-            Console.WriteLine("ORDER " & o.ID & "|" & o.OrderDate & "|" & o.OrderInfoNach & "|" & o.CustomerID & "|" & o.BillingAddress.eMail & "|" & o.BillingAddress.Company & "|" & o.BillingAddress.City & "|" & o.Bearbeiter & "|" & o.Items.Count)
-        Next
+        Dim log = Run(Main.FileType.SobXML, "sob.xml", xml, customer:="20002")
+        Assert.True(Written("BestellNr = 'SOB-1' AND KundenNr = '20002' AND Bearbeiter = 'Anna'"), log)
+        Assert.Equal(5.0, Qty("SB-1"))
     End Sub
 End Class
