@@ -109,18 +109,7 @@ Partial Public Class frmTransfercsvExport
                 Catch ex As Exception
                 End Try
             End If
-            For i As Integer = 0 To dt.Columns.Count - 1
-                If IsDBNull(row(i)) Then
-                    Select Case dt.Columns(i).DataType.ToString.Replace("System.", "")
-                        Case "DateTime"
-                            row(i) = #1/1/1970#
-                        Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte"
-                            row(i) = 0
-                        Case Else
-                            row(i) = ""
-                    End Select
-                End If
-            Next
+            frmTransferImport.FixRow(row)
         Next
         If progress Then
             Try

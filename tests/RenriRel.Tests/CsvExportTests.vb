@@ -136,14 +136,6 @@ Public Class CsvExportTests
         Assert.True(File.Exists(Path.Combine(dir, "paymentterms.csv")) AndAlso File.Exists(Path.Combine(dir, "Staff.csv")))
     End Sub
 
-    Private Sub Insert(table As String, ParamArray values() As Object)
-        Dim cb As New LexCommandBuilder
-        For i = 0 To values.Length - 1 Step 2
-            cb.AddParameter(values(i), values(i + 1))
-        Next
-        lc.ExecuteNonQuery(cb.InsertCommand(table))
-    End Sub
-
     ''' <summary>
     ''' Goods receipt WE1 of supplier 70000 (whose customer number there is ours) brought pallet P1
     ''' (03.05.-10.05., gone) and P2 (since 20.03., still in stock); May 2026 gives 8 + 31 days.
@@ -153,12 +145,12 @@ Public Class CsvExportTests
         rw.Save("txtArtikelNrMiete", "MIETE", "") : rw.Save("CmbAuftragsartMiete", 3, "")
         Open(Main.FileType.csvOhneExcelImport, New Profile With {.SpecialCode = "1082", .ItemBeschreibungChk = True},
              Sub()
-                 Insert("FK_Lieferant", "LieferantenNr", "70000", "Matchcode", "Lager GmbH", "KundenNr_beim_Lieferanten", kd)
-                 Insert("FK_Auftrag", "AuftragsKennung", 16, "AuftragsNr", "WE1", "LieferantenNr", "70000")
+                 TestProgram.Insert("FK_Lieferant", "LieferantenNr", "70000", "Matchcode", "Lager GmbH", "KundenNr_beim_Lieferanten", kd)
+                 TestProgram.Insert("FK_Auftrag", "AuftragsKennung", 16, "AuftragsNr", "WE1", "LieferantenNr", "70000")
                  For Each j In {({1, "2026-05-03", 1, 0}), ({2, "2026-05-10", 1, 0}), ({3, "2026-03-20", 2, 5})}
-                     Insert("FK_Lagerjournal", "lNr", j(0), "szArtikelNr", "A1", "lAuftragsKennung", 16, "szAuftragNr", "WE1", "tsAktion", j(1))
-                     If j(0) <> 2 Then Insert("FK_SerienNr", "lID", j(2), "szSerienNr", "P" & j(2), "dftMengeFrei", j(3), "lArtikelID", 1)
-                     Insert("FK_LagerjournalSerienNr", "lID", j(0), "lLagerjournalID", j(0), "lSerienNrID", j(2))
+                     TestProgram.Insert("FK_Lagerjournal", "lNr", j(0), "szArtikelNr", "A1", "lAuftragsKennung", 16, "szAuftragNr", "WE1", "tsAktion", j(1))
+                     If j(0) <> 2 Then TestProgram.Insert("FK_SerienNr", "lID", j(2), "szSerienNr", "P" & j(2), "dftMengeFrei", j(3), "lArtikelID", 1)
+                     TestProgram.Insert("FK_LagerjournalSerienNr", "lID", j(0), "lLagerjournalID", j(0), "lSerienNrID", j(2))
                  Next
              End Sub)
         page.DateTimePickerFrom.Value = #5/1/2026# : page.DateTimePickerTo.Value = #5/31/2026#

@@ -6,15 +6,6 @@ Imports RenriRel.My
 Public Class EdiTests
     Const Own = "4000000000017", Buyer = "4000000000024", Invoicee = "4000000000031", Delivery = "4000000000048", Ean = "4012345678901"
 
-    ''' <summary>Inserts one row with the program's LexCommandBuilder: field, value, field, value, ….</summary>
-    Private Sub Insert(table As String, ParamArray fv() As Object)
-        Dim b As New LexCommandBuilder
-        For i = 0 To fv.Length - 1 Step 2
-            b.AddParameter(fv(i), fv(i + 1))
-        Next
-        lc.ExecuteNonQuery(b.InsertCommand(table))
-    End Sub
-
     ''' <summary>
     ''' Starts the program for FileType EDI (by default with a profile whose parties' GLNs come from the
     ''' order's free field 6, special code 1006), writes customer K1, article A1 and document 1000 of the
@@ -30,13 +21,13 @@ Public Class EdiTests
         p.LexwareDatabase = "Edi" & Guid.NewGuid.ToString("N") : p.TimerExportSek = 3600
         p.OrderExportmarkierungsfreifeldChk = True : p.OrderExportmarkierungsfreifeld = 5
         Dim window = TestProgram.Start(Main.FileType.EDI, p)
-        Insert("FK_Kunde", "KundenNr", "K1", "Anschrift_Firma", "Muster GmbH", "szUserdefined1", Invoicee)
-        Insert("FK_Artikel", "ArtikelNr", "A1", "Bezeichnung", "Artikel eins", "szHauptbarcode", Ean, "SheetNr", 1)
-        Insert("FK_Auftrag", "AuftragsKennung", kennung, "AuftragsNr", "1000", "SheetNr", 7, "VorgangNr", 7, "KundenNr", "K1", "BestellNr", "B-77", "Anschrift_Ort", "Ort",
+        TestProgram.Insert("FK_Kunde", "KundenNr", "K1", "Anschrift_Firma", "Muster GmbH", "szUserdefined1", Invoicee)
+        TestProgram.Insert("FK_Artikel", "ArtikelNr", "A1", "Bezeichnung", "Artikel eins", "szHauptbarcode", Ean, "SheetNr", 1)
+        TestProgram.Insert("FK_Auftrag", "AuftragsKennung", kennung, "AuftragsNr", "1000", "SheetNr", 7, "VorgangNr", 7, "KundenNr", "K1", "BestellNr", "B-77", "Anschrift_Ort", "Ort",
                "Datum_erfassung", Now, "tsLieferTermin", Today.AddDays(3), "Summen_netto_haupt", 20, "Summen_ust_gesamt", 3.8, "Summen_gesamt", 23.8, "Konditionen_Ziel_Tage", 30, "szUserdefined6", glns)
-        Insert("FK_AuftragPos", "AuftragsKennung", kennung, "AuftragsNr", "1000", "ArtikelNr", "A1", "Artikel_Bezeichnung", "Artikel eins", "Artikel_Menge", 2, "PosTyp", 0, "szPosNr", "1", "LNr", 1, "PosText", "",
+        TestProgram.Insert("FK_AuftragPos", "AuftragsKennung", kennung, "AuftragsNr", "1000", "ArtikelNr", "A1", "Artikel_Bezeichnung", "Artikel eins", "Artikel_Menge", 2, "PosTyp", 0, "szPosNr", "1", "LNr", 1, "PosText", "",
                "dftArtikelpreisNetto", 10, "Summen_netto", 20, "Summen_netto_nach_Aufrab", 20, "Summen_ust_proz", 19, "Summen_rabatt", 0, "Summen_rabatt_proz", 0)
-        Insert("FK_PosSum", "AuftragsKennung", kennung, "AuftragsNr", "1000", "UstSatz", 19, "Summe_netto", 20, "UstSumme", 3.8)
+        TestProgram.Insert("FK_PosSum", "AuftragsKennung", kennung, "AuftragsNr", "1000", "UstSatz", 19, "Summe_netto", 20, "UstSumme", 3.8)
         window.ExportToolStripMenuItem.PerformClick()
         Return MyProject.Forms.frmTransferEDIExport
     End Function
@@ -130,7 +121,7 @@ Public Class EdiTests
         Dim folder = TestProgram.NewFolder()
         rw.Save("ExportItemFolder", folder, "")
         Dim page = StartExport(folder, 3)
-        Insert("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 12.5)
+        TestProgram.Insert("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 12.5)
         ' The save dialog is confirmed as it opens, with the file name the page proposes.
         Dim t As New Timer With {.Interval = 50, .Enabled = True}
         AddHandler t.Tick, Sub()

@@ -11,15 +11,6 @@ Imports RenriRel.My
 ''' </summary>
 Public Class ExportPagesTests
 
-    ''' <summary>A row through the program's LexCommandBuilder: column, value, column, value, …</summary>
-    Private Sub Row(table As String, ParamArray v() As Object)
-        Dim b As New LexCommandBuilder
-        For i = 0 To v.Length - 1 Step 2
-            b.AddParameter(v(i), v(i + 1))
-        Next
-        lc.ExecuteNonQuery(b.InsertCommand(table))
-    End Sub
-
     ''' <summary>
     ''' Customers K1 (EU VAT ID) and 083, supplier L1, article A1 with goods number and packs S1/S2,
     ''' labour L1; invoice RG 1001, confirmation AB 1002, purchase order B 2001 and delivery note
@@ -28,20 +19,20 @@ Public Class ExportPagesTests
     Private Sub Documents()
         Dim jetzt = Now.ToString("yyyy-MM-dd HH:mm:ss")
         For Each k In {({1, "K1", "Muster GmbH", "ATU1234567"}), ({2, "083", "Zentrale AG", ""})}
-            Row("FK_Kunde", "SheetNr", k(0), "KundenNr", k(1), "Matchcode", k(1), "Anschrift_Firma", k(2), "Kontierung_EG_ID_Nr", k(3), "Anschrift_Anrede", "", "Anschrift_Vorname", "Max", "Anschrift_Name", "Meier", "Anschrift_Zusatz", "", "Anschrift_Strasse", "Weg", "Anschrift_HausNr", "1", "Anschrift_Plz", "1010", "Anschrift_Ort", "Wien", "Konditionen_Zahlungsbedingung", If(k(1) = "K1", "sofort", ""), "Anschrift_Land", "Österreich")
+            TestProgram.Insert("FK_Kunde", "SheetNr", k(0), "KundenNr", k(1), "Matchcode", k(1), "Anschrift_Firma", k(2), "Kontierung_EG_ID_Nr", k(3), "Anschrift_Anrede", "", "Anschrift_Vorname", "Max", "Anschrift_Name", "Meier", "Anschrift_Zusatz", "", "Anschrift_Strasse", "Weg", "Anschrift_HausNr", "1", "Anschrift_Plz", "1010", "Anschrift_Ort", "Wien", "Konditionen_Zahlungsbedingung", If(k(1) = "K1", "sofort", ""), "Anschrift_Land", "Österreich")
         Next
-        Row("FK_Lieferant", "LieferantenNr", "L1", "Matchcode", "Lieferant")
-        Row("FK_Zahlungsbed", "Name", "sofort", "ZahlungszielTage", 10)
-        Row("FK_Artikel", "SheetNr", 7, "ArtikelNr", "A1", "Bezeichnung", "Tabletten", "Einheit", "Stk", "WarengrpNr", 1, "fSerienChargenNr", 1, "szUserdefined1", "30049000")
-        Row("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 9.5)
-        Row("FK_Lohnleistung", "szNr", "L1", "szBezeichnung", "Montage", "dftPreis", 50)
+        TestProgram.Insert("FK_Lieferant", "LieferantenNr", "L1", "Matchcode", "Lieferant")
+        TestProgram.Insert("FK_Zahlungsbed", "Name", "sofort", "ZahlungszielTage", 10)
+        TestProgram.Insert("FK_Artikel", "SheetNr", 7, "ArtikelNr", "A1", "Bezeichnung", "Tabletten", "Einheit", "Stk", "WarengrpNr", 1, "fSerienChargenNr", 1, "szUserdefined1", "30049000")
+        TestProgram.Insert("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 9.5)
+        TestProgram.Insert("FK_Lohnleistung", "szNr", "L1", "szBezeichnung", "Montage", "dftPreis", 50)
         For Each d In {({3, "1001", 11, "K1"}), ({1, "1002", 14, "K1"}), ({5, "2001", 12, "K1"}), ({2, "3001", 13, "x"})}
-            Row("FK_Auftrag", "AuftragsKennung", d(0), "AuftragsNr", d(1), "SheetNr", d(2), "szUserdefined1", d(3), "KundenNr", "K1", "LieferantenNr", "L1", "Anschrift_Firma", "Muster GmbH", "Anschrift_Name", "Meier", "Datum_erfassung", jetzt, "System_created", jetzt, "tsLieferTermin", jetzt, "Verweis_weiter_in_nr", 0, "Texte_Kopftext", "Kopf", "Texte_Fusstext", "DHL")
-            Row("FK_AuftragPos", "AuftragsKennung", d(0), "AuftragsNr", d(1), "LNr", 1, "PosTyp", 0, "ArtikelNr", "A1", "Artikel_Bezeichnung", "Tabletten", "Artikel_Menge", 2, "Artikel_kg_Einheit", 0.75, "Summen_netto_nach_Aufrab", 19, "Summen_ust_proz", 19, "Saldo_Menge_geliefert", 0.5, "tsLieferRueckstand", jetzt)
+            TestProgram.Insert("FK_Auftrag", "AuftragsKennung", d(0), "AuftragsNr", d(1), "SheetNr", d(2), "szUserdefined1", d(3), "KundenNr", "K1", "LieferantenNr", "L1", "Anschrift_Firma", "Muster GmbH", "Anschrift_Name", "Meier", "Datum_erfassung", jetzt, "System_created", jetzt, "tsLieferTermin", jetzt, "Verweis_weiter_in_nr", 0, "Texte_Kopftext", "Kopf", "Texte_Fusstext", "DHL")
+            TestProgram.Insert("FK_AuftragPos", "AuftragsKennung", d(0), "AuftragsNr", d(1), "LNr", 1, "PosTyp", 0, "ArtikelNr", "A1", "Artikel_Bezeichnung", "Tabletten", "Artikel_Menge", 2, "Artikel_kg_Einheit", 0.75, "Summen_netto_nach_Aufrab", 19, "Summen_ust_proz", 19, "Saldo_Menge_geliefert", 0.5, "tsLieferRueckstand", jetzt)
         Next
-        Row("FK_SerienNr", "lID", 1, "lArtikelID", 7, "szSerienNr", "251231|L1|S1")
-        Row("FK_SerienNr", "lID", 2, "lArtikelID", 7, "szSerienNr", "251231|L1|S2")
-        Row("FK_SerNrAuftPos", "lID", 1, "lSerienNrID", 2, "szAuftragsNr", "3001", "lAuftragsKennung", 2)
+        TestProgram.Insert("FK_SerienNr", "lID", 1, "lArtikelID", 7, "szSerienNr", "251231|L1|S1")
+        TestProgram.Insert("FK_SerienNr", "lID", 2, "lArtikelID", 7, "szSerienNr", "251231|L1|S2")
+        TestProgram.Insert("FK_SerNrAuftPos", "lID", 1, "lSerienNrID", 2, "szAuftragsNr", "3001", "lAuftragsKennung", 2)
     End Sub
 
     ''' <summary>Starts the program for ft on a new company with the documents and shows the export page.</summary>

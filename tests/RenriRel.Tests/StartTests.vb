@@ -18,10 +18,11 @@ Public Class StartTests
         Dim company = "Start" & Guid.NewGuid.ToString("N")
         Dim profile As New Profile With {.LexwareDatabase = company}
         Serializer.SerializeProfile(profile, Serializer.ProfilePath & "\start.xml", GetType(Profile))
-        Serializer.SerializeProfile(New ProfileGlobal With {.Standardprofildatei = "start.xml"}, Serializer.ProfilePath & "\" & CInt(Main.FileType.csvOhneExcelImport), GetType(ProfileGlobal))
-        selectedProfile = Nothing
+        Dim globalPath = Serializer.ProfilePath & "\" & CInt(Main.FileType.csvOhneExcelImport)
+        Serializer.SerializeProfile(New ProfileGlobal With {.Standardprofildatei = "start.xml"}, globalPath, GetType(ProfileGlobal))
 
         Dim window = TestProgram.Start(Main.FileType.csvOhneExcelImport, Nothing)
+        IO.File.Delete(globalPath)
 
         Assert.Equal(company, selectedProfile.LexwareDatabase)
         Assert.Equal(company, lc.Company)

@@ -16,6 +16,15 @@ Module TestProgram
         Return window
     End Function
 
+    ''' <summary>Inserts one row with the program's LexCommandBuilder: field, value, field, value, ….</summary>
+    Sub Insert(table As String, ParamArray values() As Object)
+        Dim cb As New LexCommandBuilder
+        For i = 0 To values.Length - 1 Step 2
+            cb.AddParameter(values(i), values(i + 1))
+        Next
+        lc.ExecuteNonQuery(cb.InsertCommand(table))
+    End Sub
+
     ''' <summary>A new empty folder under the test run's HOME.</summary>
     Function NewFolder() As String
         Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString("N"))
