@@ -35,7 +35,7 @@ Partial Public Class EDI
                 If selectedProfile.SpecialCode.Contains(1006) Then
                     GetGLN = GetClientIDFromUserdefined(order!szuserdefined6, "I")
                 Else
-                    If String.IsNullOrEmpty(selectedProfile.OrderClientIdIdx) Then
+                    If selectedProfile.OrderClientIdChk = False Then
                         ' A glnR value of "0" uses the customer number. Values below 7 pick that
                         ' free field, and anything higher uses the customer's address supplement.
                         Select Case rw.Read("glnR", "0", "")
@@ -139,7 +139,7 @@ Partial Public Class EDI
 
 
             Case GLNTyp.Lieferant
-                If String.IsNullOrEmpty(selectedProfile.OrderClientIdIdx) Then
+                If selectedProfile.OrderClientIdChk = False Then
                     Select Case rw.Read("glnR", "0", "")
                         Case "0"
                             GetGLN = RG!LieferantenNr

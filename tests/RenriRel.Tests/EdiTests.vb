@@ -116,19 +116,24 @@ Public Class EdiTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub CatalogueExportWritesTheArticlesAsPricat()
-        Dim folder = TestProgram.NewFolder()
-        rw.Save("ExportItemFolder", folder, "")
-        Dim page = StartExport(folder, 3)
-        TestProgram.Insert("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 12.5)
-        ' The save dialog is confirmed as it opens, with the file name the page proposes.
+    ''' <summary>Confirms the save dialog as it opens, with the file name the page proposes.</summary>
+    Private Function AcceptDialogs() As Timer
         Dim t As New Timer With {.Interval = 50, .Enabled = True}
         AddHandler t.Tick, Sub()
                                For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
                                    f.AcceptButton?.PerformClick()
                                Next
                            End Sub
+        Return t
+    End Function
+
+    <Fact>
+    Public Sub CatalogueExportWritesTheArticlesAsPricat()
+        Dim folder = TestProgram.NewFolder()
+        rw.Save("ExportItemFolder", folder, "")
+        Dim page = StartExport(folder, 3)
+        TestProgram.Insert("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 12.5)
+        Dim t = AcceptDialogs()
         Try
             page.cmbExportartEDI.SelectedIndex = 1
             page.txtEmpfängerGLN.Text = Buyer
@@ -250,6 +255,52 @@ Public Class EdiTests
             If page IsNot Nothing Then MyProject.Forms.frmMain.Close()
             sshd.Kill() : sshd.WaitForExit()
             Bash("userdel renrisftp")
+        End Try
+    End Sub
+
+    ''' <summary>Without the profile's invoice-recipient setting, the field chosen on the export page decides.</summary>
+    <Fact>
+    Public Sub TheInvoiceRecipientFieldChosenOnTheExportPageIsWrittenWhenTheProfileSetsNone()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 3, p:=New Profile With {.GLNFirma = Own})
+        Try
+            page.cmbFreifeldGLNRG.SelectedIndex = 1
+            page.btnExport.PerformClick()
+            Assert.Contains("NAD+IV+" & Invoicee & "::9", Segments(Path.Combine(folder, "RG-1000.edi")))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' With special code 1057 the catalogue is ottopartner XML: a Style per web article in a product
+    ''' group, with its image, the texts of the groups below the top as selling points, and its SKU.
+    ''' </summary>
+    <Fact>
+    Public Sub OttoCatalogueExportWritesTheArticleWithItsProductGroupAsXml()
+        Dim folder = TestProgram.NewFolder()
+        rw.Save("ExportItemFolder", folder, "") : rw.Save("ImagePath", folder, "") : rw.Save("cmbPrice", "0", "")
+        File.WriteAllText(Path.Combine(folder, "A1.jpg"), "")
+        Dim page = StartExport(folder, 3, p:=New Profile With {.SpecialCode = "1057", .GLNFirma = Own})
+        lc.ExecuteNonQuery("UPDATE FK_Artikel SET WarengrpNr = 5, bStatus_WebShop = 1, szUserdefined3 = '30x20x10'")
+        TestProgram.Insert("FK_Artikel_WEB", "ArtikelID", 1, "ArtikelNr", "A1")
+        TestProgram.Insert("FK_Warengruppe", "WarengrpNr", 5, "Bezeichnung", "Taschen")
+        TestProgram.Insert("FK_Artikel_Produktgruppe", "ArtikelID", 1, "`Produktgruppe-ID`", 7)
+        TestProgram.Insert("FK_Produktgruppe", "ID", 4, "`Parent-ID`", 1, "NameDt", "Taschen", "DescriptDt", "oben")
+        TestProgram.Insert("FK_Produktgruppe", "ID", 7, "`Parent-ID`", 4, "NameDt", "Leder", "DescriptDt", "Rindleder<BR>Handgenäht")
+        TestProgram.Insert("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 12.5)
+        Dim t = AcceptDialogs()
+        Try
+            page.cmbExportartEDI.SelectedIndex = 1
+            page.btnExport.PerformClick()
+            Dim x As New Xml.XmlDocument
+            x.Load(Path.Combine(folder, "products_" & Today.ToString("yyyy-MM-dd") & ".xml"))
+            Dim v = Function(xpath As String) String.Join("|", x.SelectNodes("/ottopartner/Styles/Style/" & xpath).Cast(Of Xml.XmlNode).Select(Function(n) n.InnerText))
+            Assert.Equal({"A1", "Taschen", "A1", "A1.jpg", "Rindleder|Handgenäht"}, {v("StyleNo"), v("ClassOfGoods"), v("Item/ItemNo"), v("Item/Images/MasterImage/FileName"), v("Item/EditorialAttributeValue/EditorialAttributeValue/Value")})
+            Assert.Equal({Ean, "12.5", "30", "20", "10"}, {v("Item/SKU/EAN"), v("Item/SKU/SellingPrice"), v("Item/SKU/Depth"), v("Item/SKU/Height"), v("Item/SKU/Width")})
+        Finally
+            t.Dispose()
+            MyProject.Forms.frmMain.Close()
         End Try
     End Sub
 End Class
