@@ -803,11 +803,19 @@ Public Class sqlite
 
         IO.File.Copy(path, AppDataPath & "\tmp\tmp.zip")
 
-        Try
-            IO.Compression.ZipFile.ExtractToDirectory(AppDataPath & "\tmp\tmp.zip", AppDataPath & "\tmp\")
-        Catch ex As Exception
-            Return Nothing
-        End Try
+        Dim oShell As Shell32.IShellDispatch2
+        Dim oFolder As Shell32.Folder
+
+        oShell = CreateObject("Shell.Application")
+        oFolder = oShell.NameSpace(AppDataPath & "\tmp\")
+
+        If Not oFolder Is Nothing Then
+            Try
+                oFolder.CopyHere(oShell.NameSpace(AppDataPath & "\tmp\tmp.zip").Items, Reflection.Missing.Value)
+            Catch ex As Exception
+                Return Nothing
+            End Try
+        End If
         IO.File.Delete(AppDataPath & "\tmp\tmp.zip")
 
         Dim oDir As New IO.DirectoryInfo(AppDataPath & "\tmp\")

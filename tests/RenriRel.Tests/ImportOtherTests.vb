@@ -48,8 +48,10 @@ Public Class ImportOtherTests
     <Fact>
     Public Sub AnInvoice2goDatabaseOfAKnownDeviceBecomesItsDocumentsWithTheDevicesBearbeiter()
         Dim p = TestProgram.ImportProfile()
-        Dim page = Run(Main.FileType.Invoice2go, p, "i2g.sqlite",
-            Sub(f)
+        Dim page = Run(Main.FileType.Invoice2go, p, "i2g.zip",
+            Sub(zip)
+                ' The device's backup: a zip file holding the database.
+                Dim folder = TestProgram.NewFolder(), f = Path.Combine(folder, "i2g.sqlite")
                 ' The database's device key dev1 is known and assigned to Anna.
                 globalProfile.Bearbeiterliste.Add("dev1;Anna")
                 Using c As New SQLiteConnection("Data Source=" & f)
@@ -63,9 +65,11 @@ Public Class ImportOtherTests
                         cmd.ExecuteNonQuery()
                     End Using
                 End Using
+                SQLiteConnection.ClearAllPools()
+                IO.Compression.ZipFile.CreateFromDirectory(folder, zip)
             End Sub, importType:=0)
 
-        AssertWritten(page, p, "i2g.sqlite", 1, 2)
+        AssertWritten(page, p, "i2g.zip", 1, 2)
         ' The document the Lexware export wrote into the database (fromdevicename) is not imported again.
         Assert.Equal("17", CStr(lc.GetValue("SELECT BestellNr FROM FK_Auftrag")))
         Assert.Equal("Anna", CStr(lc.GetValue("SELECT Bearbeiter FROM FK_Auftrag")))
