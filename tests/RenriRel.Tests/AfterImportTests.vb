@@ -30,7 +30,7 @@ Public Class AfterImportTests
     ''' one whose fop.jar starts Debian's FOP (package fop) with its libraries, and a delivery note
     ''' template. Returns the template.
     ''' </summary>
-    Private Shared Function FopFolder() As String
+    Friend Shared Function FopFolder() As String
         Dim dir = TestProgram.NewFolder()
         ' A jar is a zip file. ZipArchive is reached late-bound: the test project has no reference
         ' to System.IO.Compression.
