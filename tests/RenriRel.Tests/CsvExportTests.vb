@@ -1,3 +1,4 @@
+Imports PdfSharp.Pdf.IO
 Imports System.IO
 Imports RenriRel.My
 
@@ -158,5 +159,23 @@ Public Class CsvExportTests
         Dim pos = lc.GetRow("SELECT * FROM FK_Auftrag a, FK_AuftragPos p WHERE a.AuftragsKennung = 3 AND a.AuftragsNr = p.AuftragsNr AND p.AuftragsKennung = 3 AND p.ArtikelNr = 'MIETE'")
         Assert.Equal({kd, "39"}, {pos("KundenNr"), CStr(pos("Artikel_Menge"))})
         Assert.Equal("Artikel: A1|03.05.2026 - 10.05.2026, Tage: 8, Palette: P1|01.05.2026 - 31.05.2026, Tage: 31, Palette: P2|", pos("PosText").Replace(vbCrLf, "|"))
+    End Sub
+
+    ''' <summary>With createPDF the order export prints the unprinted invoice with a BestellNr by FOP and marks it printed.</summary>
+    <Fact>
+    Public Sub OrderExportWithPdfPrintsTheInvoiceByFopAndMarksItPrinted()
+        Dim cwd = Environment.CurrentDirectory
+        Try
+            Open(Main.FileType.csvOhneExcelImport, New Profile With {.createPDF = True, .FOPRechnungVorlage = AfterImportTests.FopFolder()},
+                 Sub() lc.ExecuteNonQuery("UPDATE FK_Auftrag SET BestellNr = 'B-1'"))
+            Dim log = Export(2)
+            Assert.Contains("PDF zu Auftrag 1000 erzeugt", log)
+            Using doc = PdfReader.Open(Path.Combine(dir, "1000.pdf"), PdfDocumentOpenMode.Import)
+                Assert.Equal(1, doc.PageCount)
+            End Using
+            Assert.Equal(1, CInt(lc.GetValue("SELECT bStatus_gedruckt FROM FK_Auftrag WHERE AuftragsKennung = 3")))
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
     End Sub
 End Class

@@ -1,3 +1,4 @@
+Imports PdfSharp.Pdf.IO
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -300,6 +301,29 @@ Public Class EdiTests
             Assert.Equal({Ean, "12.5", "30", "20", "10"}, {v("Item/SKU/EAN"), v("Item/SKU/SellingPrice"), v("Item/SKU/Depth"), v("Item/SKU/Height"), v("Item/SKU/Width")})
         Finally
             t.Dispose()
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' With createPDF a DESADV (special code 1026) gets a package with its NVE: the position text gets the NVE
+    ''' in place of its package marker "@1", and FOP prints the labels to Etiketten-1000.pdf.
+    ''' </summary>
+    <Fact>
+    Public Sub DesadvWithPdfWritesTheNveIntoThePositionAndPrintsTheLabels()
+        Dim folder = TestProgram.NewFolder(), cwd = Environment.CurrentDirectory
+        Dim p As New Profile With {.SpecialCode = "1006,1026", .GLNFirma = Own, .createPDF = True, .FOPEtikettenVorlage = AfterImportTests.FopFolder(), .AuftragsExPDFDir = TestProgram.NewFolder()}
+        Dim page = StartExport(folder, 2, p:=p)
+        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = '@1'")
+        Try
+            page.btnExport.PerformClick()
+            Dim nve = Text.RegularExpressions.Regex.Match(CStr(lc.GetValue("SELECT PosText FROM FK_AuftragPos")), "^NVE (34251139001000001\d)$").Groups(1).Value
+            Assert.Contains("GIN+BJ+" & nve, Segments(Path.Combine(folder, "LS-1000.edi")))
+            Using doc = PdfReader.Open(Path.Combine(p.AuftragsExPDFDir, "Etiketten-1000.pdf"), PdfDocumentOpenMode.Import)
+                Assert.Equal(1, doc.PageCount)
+            End Using
+        Finally
+            Environment.CurrentDirectory = cwd
             MyProject.Forms.frmMain.Close()
         End Try
     End Sub

@@ -167,4 +167,47 @@ Public Class ImportXmlTests
         Assert.True(Written("BestellNr = 'SOB-1' AND KundenNr = '20002' AND Bearbeiter = 'Anna'"), log)
         Assert.Equal(5.0, Qty("SB-1"))
     End Sub
+
+    ''' <summary>
+    ''' Runs the action while a user answers the tax-rate prompt (frmAskSteuer) with the rate and every other
+    ''' modal dialog with its default button, as TestProgram.Answer does.
+    ''' </summary>
+    Private Sub AnswerTax(rate As String, action As Action)
+        Using t As New Timer With {.Interval = 100}
+            AddHandler t.Tick, Sub()
+                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
+                                       Dim ask = TryCast(f, frmAskSteuer)
+                                       If ask IsNot Nothing Then ask.cmbTax.Text = rate : ask.Button1.PerformClick() Else If f.AcceptButton IsNot Nothing Then f.AcceptButton.PerformClick() Else f.Close()
+                                   Next
+                               End Sub
+            t.Start()
+            action()
+            Application.DoEvents()
+        End Using
+    End Sub
+
+    ''' <summary>With AskNLSteuer the user's 7 % becomes the standard rate and the payment surcharge's rate.</summary>
+    <Fact>
+    Public Sub AnOpentransOrderAsksForTheTaxRateOfItsSurchargeAndUsesTheAnswer()
+        Dim p = TestProgram.ImportProfile()
+        p.CreateClient = True : p.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position : p.Standardsteuer = 19 : p.AskNLSteuer = True : p.Preisangaben = Profile.preise.netto
+        Dim xml = "<ORDER><ORDER_HEADER><ORDER_INFO><ORDER_ID>OT-7</ORDER_ID><ORDER_DATE>2026-12-01</ORDER_DATE><ORDER_PARTIES><BUYER_PARTY><PARTY><ADDRESS><NAME>Kunde AG</NAME><NAME2>Berg</NAME2><STREET>Allee 4</STREET><ZIP>01067</ZIP><CITY>Dresden</CITY><COUNTRY>DE</COUNTRY></ADDRESS></PARTY></BUYER_PARTY></ORDER_PARTIES>" &
+                  "<PAYMENT><PAYMENT_TERM type=""other"">Nachnahme</PAYMENT_TERM></PAYMENT><REMARK type=""additional_costs"">10.70</REMARK></ORDER_INFO></ORDER_HEADER>" &
+                  "<ORDER_ITEM_LIST><ORDER_ITEM><ARTICLE_ID><SUPPLIER_AID>OT-A</SUPPLIER_AID><DESCRIPTION_SHORT>Buch</DESCRIPTION_SHORT></ARTICLE_ID><QUANTITY>1</QUANTITY>" &
+                  "<ARTICLE_PRICE><PRICE_AMOUNT>20</PRICE_AMOUNT><PRICE_LINE_AMOUNT>20</PRICE_LINE_AMOUNT><TAX>0.07</TAX></ARTICLE_PRICE></ORDER_ITEM></ORDER_ITEM_LIST><ORDER_SUMMARY><TOTAL_AMOUNT>32.10</TOTAL_AMOUNT></ORDER_SUMMARY></ORDER>"
+        TestProgram.Start(Main.FileType.OpentransXMLImport, p)
+        IO.File.WriteAllText(IO.Path.Combine(p.Importpath, "o.xml"), xml)
+        Dim page = MyProject.Forms.frmTransferImport
+        Try
+            page.cmbImportType.SelectedIndex = 1
+            page.UpdateFileList()
+            AnswerTax("7", Sub() page.btnImport.PerformClick())
+            Assert.Equal(7.0, selectedProfile.Standardsteuer)
+            Dim pos = lc.GetRow("SELECT * FROM FK_AuftragPos WHERE PosText LIKE 'Nachnahme%'")
+            Assert.True(pos IsNot Nothing, TestProgram.Log(page))
+            Assert.Equal({7.0, 10.0}, {CDbl(pos("Summen_ust_proz")), Math.Round(CDbl(pos("Summen_preis")), 2)})
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
 End Class

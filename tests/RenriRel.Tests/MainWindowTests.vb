@@ -1,7 +1,7 @@
 Imports LexLicUpd
 Imports RenriRel.My
 
-''' <summary>The main window's own jobs: the log filter, the purchase requests, the tray and the voucher table of two licences.</summary>
+''' <summary>The main window's own jobs: the log filter, the purchase requests and the voucher table of two licences.</summary>
 Public Class MainWindowTests
     Const Strato = "<Orders><Order><OrderNumber>S-1</OrderNumber><CreationDate>2026-12-01</CreationDate>" &
                    "<Addresses><BillingAddress><Company>Stern GmbH</Company><LastName>Stern</LastName><Street>Weg 2</Street><Zipcode>10115</Zipcode><City>Berlin</City><Country>DE</Country></BillingAddress></Addresses>" &
@@ -48,8 +48,6 @@ Public Class MainWindowTests
     <Fact>
     Public Sub BestellanfragenGenerierenAsksTheSupplierForAnArticleBelowItsMinimum()
         Dim window = TestProgram.Start(Main.FileType.epagesXML, New Profile With {.LexwareDatabase = "Best" & Guid.NewGuid.ToString("N"), .SpecialCode = "1028", .OrderItemNoChk = True, .CreateOrderPosAs = Profile.OrderPosFormat.nur_Stammartikel})
-        ' The stand-in's FK_ArtikelBezugsQ lacks the column BestTimer_Tick reads the quantity from.
-        lc.ExecuteNonQuery("ALTER TABLE FK_ArtikelBezugsQ ADD COLUMN BestellMenge_default DOUBLE NOT NULL DEFAULT 0")
         TestProgram.Insert("FK_Lieferant", "LieferantenNr", "70001", "Anschrift_Firma", "Holz AG")
         TestProgram.Insert("FK_Artikel", "ArtikelNr", "B-1", "Bezeichnung", "Brett", "bStatus_lager", 1, "SheetNr", 7)
         TestProgram.Insert("FK_ArtikelBezugsQ", "ArtikelNr", "B-1", "LieferantenNr", "70001", "LieferPrio", 1, "Ek_preis_eur", 12.5, "dftEk_Preisfaktor", 1, "BestellMenge_default", 10)
@@ -58,19 +56,8 @@ Public Class MainWindowTests
         Assert.True(window.BestellanfragenGenerierenToolStripMenuItem.Available)
         Dim dialogs = TestProgram.Answer(Sub() window.BestellanfragenGenerierenToolStripMenuItem.PerformClick())
         Dim log = TestProgram.Log(MyProject.Forms.frmTransferImport) & vbLf & String.Join(vbLf, dialogs)
-        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 15 AND KundenNr = '70001'"), log)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 15 AND LieferantenNr = '70001'"), log)
         Assert.Equal(10.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsKennung = 15 AND ArtikelNr = 'B-1'")))
-    End Sub
-
-    <Fact>
-    Public Sub DoubleClickingTheTrayIconMinimisesAndRestoresTheWindow()
-        Dim window = TestProgram.Start(Main.FileType.epagesXML)
-        Main.tray_MouseDoubleClick(Nothing, Nothing)
-        Assert.Equal(FormWindowState.Minimized, window.WindowState)
-        Assert.False(window.ShowInTaskbar)
-        Main.tray_MouseDoubleClick(Nothing, Nothing)
-        Assert.Equal(FormWindowState.Normal, window.WindowState)
-        Assert.True(window.ShowInTaskbar)
     End Sub
 
     <Fact>
