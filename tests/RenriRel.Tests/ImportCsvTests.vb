@@ -19,25 +19,6 @@ Public Class ImportCsvTests
         Return p
     End Function
 
-    ''' <summary>
-    ''' Starts the program, lets prepare fill the import folder or the company, lists the import
-    ''' folder and presses "Import starten" as TestProgram.Import does.
-    ''' </summary>
-    Private Shared Function Run(fileType As Main.FileType, profile As Profile, prepare As Action, Optional importType As Integer = 1) As frmTransferImport
-        TestProgram.Start(fileType, profile)
-        prepare()
-        Dim page = MyProject.Forms.frmTransferImport
-        page.cmbImportType.SelectedIndex = importType
-        page.UpdateFileList()
-        TestProgram.Dialogs = TestProgram.Answer(Sub() page.btnImport.PerformClick())
-        Return page
-    End Function
-
-    ''' <summary>The page's log as one text (AddLog wraps long messages into rows).</summary>
-    Private Shared Function Log(page As frmTransferImport) As String
-        Return TestProgram.Log(page).Replace(vbLf, "")
-    End Function
-
     Private Shared Function Count(sql As String) As Integer
         Return CInt(lc.GetValue("SELECT COUNT(*) FROM " & sql))
     End Function
@@ -61,7 +42,7 @@ Public Class ImportCsvTests
     <Fact>
     Public Sub AnExcelWorkbookAndACsvFileBecomeDocumentsUnderTheExcelModule()
         Dim profile = CsvProfile()
-        Dim page = Run(Main.FileType.ExcelCSVImport, profile,
+        Dim page = TestProgram.Import(Main.FileType.ExcelCSVImport, profile, Nothing, Nothing, 1,
             Sub()
                 Using wb As New ClosedXML.Excel.XLWorkbook
                     Dim ws = wb.AddWorksheet("Bestellung")
@@ -80,7 +61,7 @@ Public Class ImportCsvTests
         Assert.Equal(4.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsNr = '21'")))
         Assert.Equal(6.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsNr = '22'")))
         Assert.Equal(1, Count("FK_Kunde WHERE Anschrift_Firma = 'Tabelle AG'"))
-        Assert.Contains("Ihr System verwendet Excel 2016", Log(page))
+        Assert.Contains("Ihr System verwendet Excel 2016", TestProgram.Log(page, ""))
     End Sub
 
     <Fact>
@@ -92,7 +73,7 @@ Public Class ImportCsvTests
             .OrderClientIdDefaultChk = True : .OrderClientIdDefault = "D1"
             .OrderItemNoChk = True : .OrderItemNoIdx = 0 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 1
         End With
-        Dim page = Run(Main.FileType.csvOhneExcelImport, profile,
+        Dim page = TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, Nothing, Nothing, 1,
             Sub()
                 lc.ExecuteNonQuery("INSERT INTO FK_Kunde (KundenNr, Anschrift_Firma, bKontierung_Umsaetze_Steuerbar) VALUES ('D1', 'Laden', 1)")
                 MyProject.Forms.frmTransferImport.txtInput.Text = "S1,2" & vbCrLf & "S2,5" & vbCrLf
@@ -145,7 +126,7 @@ Public Class ImportCsvTests
             .OrderNumberChk = True : .OrderNumberIdx = 0 : .OrderClientIdChk = True : .OrderClientIdIdx = 1 : .AdresseFirma = True
             .OrderItemNoChk = True : .OrderItemNoIdx = 2 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 3 : .ItemEinzelpreisChk = True : .ItemEinzelpreisIdx = 4
         End With
-        Run(Main.FileType.iDeal, profile,
+        TestProgram.Import(Main.FileType.iDeal, profile, Nothing, Nothing, 1,
             Sub()
                 globalProfile.Bearbeiterliste.Add("K1;Kasse 1")
                 IO.File.WriteAllText(profile.Importpath & "TransactionLog_K1.csv", """<record Table=""""company"""" rowid=""""5"""" action=""""INSERT""""><companyNo>C9</companyNo><companyName>Kiosk Nord</companyName></record>""0" & vbLf)
@@ -162,7 +143,7 @@ Public Class ImportCsvTests
         Dim profile = TestProgram.ImportProfile()
         Dim page = TestProgram.Import(Main.FileType.iDeal, profile, "Bon_X9.csv", "B1;C9;I1;2;3,00" & vbLf)
 
-        Assert.Contains("Der Bearbeiter der Datei Bon_X9.csv wurde noch nicht erstellt, Datei kann nicht importiert werden", Log(page))
+        Assert.Contains("Der Bearbeiter der Datei Bon_X9.csv wurde noch nicht erstellt, Datei kann nicht importiert werden", TestProgram.Log(page, ""))
         Assert.True(IO.File.Exists(profile.Importpath & "Bon_X9.csv"))
     End Sub
 
@@ -185,13 +166,13 @@ Public Class ImportCsvTests
             Dim profile = CsvProfile()
             profile.ItemChargeChk = True : profile.ItemChargeIdx = 9
             profile.securPharmauthServer = srv.AuthServer : profile.securPharmAPIServer = srv.APIServer
-            Dim page = Run(Main.FileType.gallatec, profile,
+            Dim page = TestProgram.Import(Main.FileType.gallatec, profile, Nothing, Nothing, 1,
                 Sub()
                     lc.ExecuteNonQuery("INSERT INTO FK_Artikel (ArtikelNr, Bezeichnung, szUserdefined1, SheetNr) VALUES ('G1', 'Tabletten', '01234567', 1)")
                     IO.File.WriteAllText(profile.Importpath & "g.csv", Head & vbLf & "31;Apotheke;Anna Apo;Ulm;a@example.org;G1;Tabletten;1;4,00;010401234567890417271231" & "10L1" & ChrW(29) & "21S1" & vbLf)
                 End Sub)
 
-            Assert.Contains("Prüfung PC: G1, Ch./SN 271231|L1|S1 erfolgreich", Log(page))
+            Assert.Contains("Prüfung PC: G1, Ch./SN 271231|L1|S1 erfolgreich", TestProgram.Log(page, ""))
             Assert.Equal(1.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsNr = '31'")))
         End Using
     End Sub
@@ -201,7 +182,7 @@ Public Class ImportCsvTests
         Dim profile = CsvProfile()
         Dim page = TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "f.csv", Head & vbLf & "7;Muster GmbH;Max Muster;Berlin;m@example.org;X1;Schraube;3;1,50" & vbLf & "8;kaputt" & vbLf)
 
-        Dim text = Log(page)
+        Dim text = TestProgram.Log(page, "")
         Assert.Contains("Zeile nicht erfolgreich gelesen, wird übersprungen", text)
         Assert.Contains("Es wurden Fehler beim Einlesen der Datei f.csv festgestellt, Datei kann nicht importiert werden", text)
         Assert.Equal(0, Count("FK_Auftrag"))

@@ -1,6 +1,5 @@
 Imports System.Data.SQLite
 Imports System.IO
-Imports RenriRel.My
 
 ''' <summary>
 ''' The imports of Invoice2go databases, EDIFACT and VDA files, opencofakt, Telvolia and AT
@@ -9,31 +8,18 @@ Imports RenriRel.My
 Public Class ImportOtherTests
     Const Gln = "4000000000024", Ean = "4012345678901"
 
-    ''' <summary>
-    ''' Imports one file as TestProgram.Import does, after customer K1 (GLN in szUserdefined1) and
-    ''' article A1 (barcode Ean) are in the company; write makes the file at the given path.
-    ''' </summary>
-    Private Function Run(fileType As Main.FileType, p As Profile, fileName As String, write As Action(Of String), Optional importType As Integer = -1) As frmTransferImport
+    ''' <summary>A profile of its own company that takes unknown articles as manual positions.</summary>
+    Private Shared Function NewProfile() As Profile
+        Dim p = TestProgram.ImportProfile()
         p.OrderItemNoChk = True : p.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position
-        TestProgram.Start(fileType, p)
-        For Each cmd In {"FK_Kunde|KundenNr|K1|Anschrift_Firma|Kunde eins|szUserdefined1|" & Gln, "FK_Artikel|ArtikelNr|A1|Bezeichnung|Artikel eins|szHauptbarcode|" & Ean}
-            Dim f = cmd.Split("|"c), b As New LexCommandBuilder
-            For i = 1 To f.Length - 1 Step 2
-                b.AddParameter(f(i), f(i + 1))
-            Next
-            lc.ExecuteNonQuery(b.InsertCommand(f(0)))
-        Next
-        write(Path.Combine(p.Importpath, fileName))
-        Dim page = MyProject.Forms.frmTransferImport
-        If importType >= 0 Then page.cmbImportType.SelectedIndex = importType
-        page.UpdateFileList()
-        TestProgram.Dialogs = TestProgram.Answer(Sub() page.btnImport.PerformClick())
-        Return page
+        Return p
     End Function
 
-    Private Function Text(content As String) As Action(Of String)
-        Return Sub(f) File.WriteAllText(f, content)
-    End Function
+    ''' <summary>Puts customer K1 (GLN in szUserdefined1) and article A1 (barcode Ean) into the company.</summary>
+    Private Shared Sub Known()
+        TestProgram.Insert("FK_Kunde", "KundenNr", "K1", "Anschrift_Firma", "Kunde eins", "szUserdefined1", Gln)
+        TestProgram.Insert("FK_Artikel", "ArtikelNr", "A1", "Bezeichnung", "Artikel eins", "szHauptbarcode", Ean)
+    End Sub
 
     ''' <summary>Asserts a document of that Kennung for that customer, the quantity of article A1 and the archived file.</summary>
     Private Sub AssertWritten(page As frmTransferImport, p As Profile, fileName As String, kennung As Integer, menge As Double, Optional kunde As String = "K1")
@@ -47,9 +33,10 @@ Public Class ImportOtherTests
 
     <Fact>
     Public Sub AnInvoice2goDatabaseOfAKnownDeviceBecomesItsDocumentsWithTheDevicesBearbeiter()
-        Dim p = TestProgram.ImportProfile()
-        Dim page = Run(Main.FileType.Invoice2go, p, "i2g.zip",
-            Sub(zip)
+        Dim p = NewProfile()
+        Dim page = TestProgram.Import(Main.FileType.Invoice2go, p, Nothing, Nothing, 0,
+            Sub()
+                Known()
                 ' The device's backup: a zip file holding the database.
                 Dim folder = TestProgram.NewFolder(), f = Path.Combine(folder, "i2g.sqlite")
                 ' The database's device key dev1 is known and assigned to Anna.
@@ -66,8 +53,8 @@ Public Class ImportOtherTests
                     End Using
                 End Using
                 SQLiteConnection.ClearAllPools()
-                IO.Compression.ZipFile.CreateFromDirectory(folder, zip)
-            End Sub, importType:=0)
+                IO.Compression.ZipFile.CreateFromDirectory(folder, Path.Combine(p.Importpath, "i2g.zip"))
+            End Sub)
 
         AssertWritten(page, p, "i2g.zip", 1, 2)
         ' The document the Lexware export wrote into the database (fromdevicename) is not imported again.
@@ -77,13 +64,13 @@ Public Class ImportOtherTests
 
     <Fact>
     Public Sub AnEdifactOrderFindsItsBuyerByGlnAndItsArticleByEan()
-        Dim p = TestProgram.ImportProfile()
+        Dim p = NewProfile()
         p.OrderClientIdChk = True : p.OrderClientIdIdx = 1
         Dim edi = "UNB+UNOC:3+" & Gln & ":14+4000000000017:14+261201:1200+1'UNH+1+ORDERS:D:96A:UN:EAN008'BGM+220+PO-4711+9'DTM+137:20261201:102'DTM+2:20261210:102'" &
                   "NAD+BY+" & Gln & "::9++Muster GmbH+Weg 1+Berlin++12345+DE'NAD+DP+4000000000048::9++Lager Muster+Hof 2+Hamburg++20095+DE'" &
                   "LIN+1++" & Ean & ":EN'QTY+21:3'PRI+AAA:2.5'UNS+S'UNT+10+1'UNZ+1+1'"
 
-        Dim page = Run(Main.FileType.EDI, p, "order.edi", Text(edi), importType:=1)
+        Dim page = TestProgram.Import(Main.FileType.EDI, p, "order.edi", edi, 1, AddressOf Known)
 
         AssertWritten(page, p, "order.edi", 1, 3)
         Assert.Equal("PO-4711", CStr(lc.GetValue("SELECT BestellNr FROM FK_Auftrag")))
@@ -101,13 +88,13 @@ Public Class ImportOtherTests
 
     <Fact>
     Public Sub AVdaDeliveryScheduleBecomesOnePositionPerCallOff()
-        Dim p = TestProgram.ImportProfile()
+        Dim p = NewProfile()
         p.OrderClientIdChk = True : p.OrderClientIdIdx = EDIVDA.CombotToRecordtypes.Type_511 : p.OrderClientIdZIdx = EDIVDA.itemtypes.CustomerNumber
         p.OrderIDChk = True : p.OrderIDIdx = EDIVDA.CombotToRecordtypes.Type_512 : p.OrderIDLIdx = EDIVDA.itemtypes.DeliveryCallOffnumberNEW
         p.OrderItemNoChk = True : p.OrderItemNoIdx = EDIVDA.CombotToRecordtypes.Type_512 : p.OrderItemNoLIdx = EDIVDA.itemtypes.ArticlenumberSupplier
         Dim vdaFile = Vda("511", 5, "K1", 14, "L7") & Vda("512", 8, "LAB-1", 60, "A1") & Vda("513", 47, "261215000000005261222000000007") & Vda("519")
 
-        Dim page = Run(Main.FileType.EDIVDA, p, "abruf.vda", Text(vdaFile), importType:=1)
+        Dim page = TestProgram.Import(Main.FileType.EDIVDA, p, "abruf.vda", vdaFile, 1, AddressOf Known)
 
         AssertWritten(page, p, "abruf.vda", 1, 12)
         Assert.Equal(2, CInt(lc.GetValue("SELECT COUNT(*) FROM FK_AuftragPos WHERE ArtikelNr = 'A1'")))
@@ -116,13 +103,13 @@ Public Class ImportOtherTests
 
     <Fact>
     Public Sub AnOpencofaktOrderCreatesItsCustomerAndPricesPerPriceUnit()
-        Dim p = TestProgram.ImportProfile()
+        Dim p = NewProfile()
         p.CreateClient = True
         Dim xml = "<auftraege><auftrag><kundenbestellnr>OC-1</kundenbestellnr><datum>2026-12-01</datum><lieferdatum>2026-12-10</lieferdatum><bemerkung>bitte klingeln</bemerkung>" &
                   "<rechnungsanschrift><name1>Muster GmbH</name1><name2>Muster</name2><strasse>Weg 1</strasse><plz>12345</plz><ort>Berlin</ort><land_kz>DE</land_kz></rechnungsanschrift>" &
                   "<positionen><position><artikelnr>A1</artikelnr><katalognr>K-1</katalognr><artikeltext>Schraube</artikeltext><auftragsmenge>4</auftragsmenge><vk>250</vk><preiseinheit>100</preiseinheit></position></positionen></auftrag></auftraege>"
 
-        Dim page = Run(Main.FileType.opencofakt, p, "auftrag.xml", Text(xml), importType:=1)
+        Dim page = TestProgram.Import(Main.FileType.opencofakt, p, "auftrag.xml", xml, 1, AddressOf Known)
 
         AssertWritten(page, p, "auftrag.xml", 1, 4, Nothing)
         Assert.Equal("Muster GmbH", CStr(lc.GetValue("SELECT Anschrift_Firma FROM FK_Kunde WHERE KundenNr <> 'K1'")))
@@ -131,7 +118,7 @@ Public Class ImportOtherTests
 
     <Fact>
     Public Sub ATelvoliaPrintJobBecomesItsArticleAndTwoAddressTexts()
-        Dim p = TestProgram.ImportProfile()
+        Dim p = NewProfile()
         p.OrderClientIdDefaultChk = True : p.OrderClientIdDefault = "K1"
         Dim adr = "<Firma>Muster GmbH</Firma><Name>Max Muster</Name><Strasse>Weg 1</Strasse><PLZ>12345</PLZ><Ort>Berlin</Ort><Land>DE</Land>"
         Dim xml = "<daten><Auftrag><Auftragsnummer>T-1</Auftragsnummer><Artikelnummer>A1</Artikelnummer><Produktbezeichnung>Flyer A5</Produktbezeichnung>" &
@@ -139,7 +126,7 @@ Public Class ImportOtherTests
                   "<Rechnungsadresse>" & adr & "</Rechnungsadresse><Lieferadresse>" & adr & "</Lieferadresse><Absendeadresse>" & adr & "</Absendeadresse>" &
                   "<Preise><VK>0,10</VK><Zahlart>Rechnung</Zahlart></Preise></Auftrag></daten>"
 
-        Dim page = Run(Main.FileType.TelvoliaXML, p, "job.xml", Text(xml), importType:=1)
+        Dim page = TestProgram.Import(Main.FileType.TelvoliaXML, p, "job.xml", xml, 1, AddressOf Known)
 
         AssertWritten(page, p, "job.xml", 1, 500)
         Assert.Equal(0.1, CDbl(lc.GetValue("SELECT dftArtikelpreisNetto FROM FK_AuftragPos WHERE PosTyp = 0")))
@@ -148,13 +135,13 @@ Public Class ImportOtherTests
 
     <Fact>
     Public Sub AnAtFrischeserviceStockOutOrderBecomesAnOrderConfirmationOfItsCustomer()
-        Dim p = TestProgram.ImportProfile()
+        Dim p = NewProfile()
         Dim xml = "<AuftragData xmlns=""http://tempuri.org/AuftragImport.xsd""><Auftrag><AuftragArt>Auslagerung</AuftragArt><AuftragLiefertermin>2026-12-10T00:00:00</AuftragLiefertermin>" &
                   "<AuftragLieferscheinNummer>LS-9</AuftragLieferscheinNummer><Kundennummer>K1</Kundennummer>" &
                   "<AuftragEmpfaenger><Name1>Muster GmbH</Name1><Name2>Max Muster</Name2><Strasse>Weg 1</Strasse><Lkz>DE</Lkz><Plz>12345</Plz><Ort>Berlin</Ort></AuftragEmpfaenger>" &
                   "<AuftragArtikel><PosNummer>1</PosNummer><ArtikelNummerKunde>A1</ArtikelNummerKunde><Menge>6</Menge></AuftragArtikel></Auftrag></AuftragData>"
 
-        Dim page = Run(Main.FileType.IxneReleservice, p, "auftrag.xml", Text(xml), importType:=0)
+        Dim page = TestProgram.Import(Main.FileType.IxneReleservice, p, "auftrag.xml", xml, 0, AddressOf Known)
 
         AssertWritten(page, p, "auftrag.xml", 1, 6)
     End Sub

@@ -1,4 +1,3 @@
-Imports LexLicUpd
 Imports RenriRel.My
 
 ''' <summary>The main window's own jobs: the log filter, the purchase requests and the voucher table of two licences.</summary>
@@ -8,34 +7,21 @@ Public Class MainWindowTests
                    "<LineItems><LineItem><Id>ST-1</Id><Name>Tasse</Name><Quantity>2</Quantity><UnitPrice>5.00</UnitPrice><TotalPrice>10.00</TotalPrice><TaxRate>19</TaxRate></LineItem>" &
                    "<LineItemSalesDiscount><Id>GS-77</Id><TotalPrice>-1.00</TotalPrice></LineItemSalesDiscount></LineItems></Order></Orders>"
 
-    ''' <summary>
-    ''' Starts the program as TestProgram.Start does, but with a licence of the given name, runs the
-    ''' setup on the open window, writes the files (name, content, …) and presses btnImport.
-    ''' </summary>
-    Private Function Import(licName As String, setup As Action, ParamArray files() As String) As frmTransferImport
-        Dim profile = TestProgram.ImportProfile()
-        profile.CreateClient = True
-        profile.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position
-        profile.Standardsteuer = 19
-        MyProject.Forms.frmMain = Nothing
-        lic.License = New License With {.Name = licName, .Code = StrDup(23, "A"c), .LicenseType = Main.FileType.epagesXML, .UseCounter = 1000, .GUID = "test"}
-        selectedProfile = profile
-        MyProject.Forms.frmMain.Show()
-        Application.DoEvents()
-        setup()
-        For i = 0 To files.Length - 1 Step 2
-            IO.File.WriteAllText(profile.Importpath & files(i), files(i + 1))
-        Next
-        Dim page = MyProject.Forms.frmTransferImport
-        page.cmbImportType.SelectedIndex = 1
-        page.UpdateFileList()
-        TestProgram.Dialogs = TestProgram.Answer(Sub() page.btnImport.PerformClick())
-        Return page
+    ''' <summary>A profile of its own company that creates the customers and takes unknown articles as manual positions.</summary>
+    Private Shared Function NewProfile() As Profile
+        Dim p = TestProgram.ImportProfile()
+        p.CreateClient = True : p.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position : p.Standardsteuer = 19
+        Return p
     End Function
 
     <Fact>
     Public Sub SwitchingOffErfolgeAnzeigenHidesOnlyTheSuccessRows()
-        Dim page = Import("Test", Sub() MyProject.Forms.frmMain.ErfolgeAnzeigenToolStripMenuItem.PerformClick(), "a.xml", Strato, "b.xml", "<Orders><Order>")
+        Dim p = NewProfile()
+        Dim page = TestProgram.Import(Main.FileType.epagesXML, p, "a.xml", Strato, 1,
+            Sub()
+                MyProject.Forms.frmMain.ErfolgeAnzeigenToolStripMenuItem.PerformClick()
+                IO.File.WriteAllText(p.Importpath & "b.xml", "<Orders><Order>")
+            End Sub)
         Dim icons = page.lstLog.Items.Cast(Of ListViewItem).Select(Function(i) i.ImageIndex).ToList
         Dim log = TestProgram.Log(page) & vbLf & String.Join(vbLf, TestProgram.Dialogs)
         Assert.False(MyProject.Forms.frmMain.ErfolgeAnzeigenToolStripMenuItem.Checked)
@@ -70,7 +56,7 @@ Public Class MainWindowTests
             wb.SaveAs(xlsx)
         End Using
         rw.Save("LFXMLS001", xlsx)
-        Dim page = Import("LFXMLS001", Sub() TestProgram.Insert("FK_Vertreter", "lID", 4, "szBezeichnung", "Meier"), "s.xml", Strato)
+        Dim page = TestProgram.Import(Main.FileType.epagesXML, NewProfile(), "s.xml", Strato, 1, Sub() TestProgram.Insert("FK_Vertreter", "lID", 4, "szBezeichnung", "Meier"), "LFXMLS001")
         Dim log = TestProgram.Log(page) & vbLf & String.Join(vbLf, TestProgram.Dialogs)
         Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE BestellNr = 'S-1' AND lVertreterID = 4"), log)
     End Sub

@@ -3,12 +3,12 @@ Imports RenriRel.My
 
 ''' <summary>
 ''' Starts the program as its application framework does, behind the licence check: the test hands
-''' the program a License of the FileType under test, sets the profile, then opens frmMain.
+''' the program a License of the FileType under test (named licName), sets the profile, then opens frmMain.
 ''' </summary>
 Module TestProgram
-    Function Start(fileType As Main.FileType, Optional profile As Profile = Nothing) As frmMain
+    Function Start(fileType As Main.FileType, Optional profile As Profile = Nothing, Optional licName As String = "Test") As frmMain
         MyProject.Forms.frmMain = Nothing
-        lic.License = New License With {.Name = "Test", .Code = StrDup(23, "A"c), .LicenseType = fileType, .UseCounter = 1000, .GUID = "test"}
+        lic.License = New License With {.Name = licName, .Code = StrDup(23, "A"c), .LicenseType = fileType, .UseCounter = 1000, .GUID = "test"}
         selectedProfile = If(profile, New Profile With {.LexwareDatabase = "Test" & Guid.NewGuid.ToString("N")})
         Dim window = MyProject.Forms.frmMain
         window.Show()
@@ -42,12 +42,13 @@ Module TestProgram
 
     ''' <summary>
     ''' Imports one file as the user does: the program starts with a licence of that FileType and
-    ''' the profile, the file lies in the profile's import folder, the import page lists it and its
-    ''' button starts the import. Returns the import page.
+    ''' the profile, prepare (if given) fills the company or import folder, the file (if named) lies in
+    ''' the import folder, the import page lists it and its button starts the import. Returns the page.
     ''' </summary>
-    Function Import(fileType As Main.FileType, profile As Profile, fileName As String, content As String, Optional importType As Integer = -1) As frmTransferImport
-        Start(fileType, profile)
-        IO.File.WriteAllText(IO.Path.Combine(profile.Importpath, fileName), content)
+    Function Import(fileType As Main.FileType, profile As Profile, fileName As String, content As String, Optional importType As Integer = -1, Optional prepare As Action = Nothing, Optional licName As String = "Test") As frmTransferImport
+        Start(fileType, profile, licName)
+        prepare?.Invoke()
+        If fileName IsNot Nothing Then IO.File.WriteAllText(IO.Path.Combine(profile.Importpath, fileName), content)
         Dim page = MyProject.Forms.frmTransferImport
         If importType >= 0 Then page.cmbImportType.SelectedIndex = importType
         page.UpdateFileList()
@@ -78,8 +79,8 @@ Module TestProgram
         Return texts
     End Function
 
-    ''' <summary>The texts the page logged, one a line.</summary>
-    Function Log(page As frmTransferImport) As String
-        Return String.Join(vbLf, page.lstLog.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text))
+    ''' <summary>The texts the page logged, one row a line (sep "" joins the rows AddLog wrapped a long message into).</summary>
+    Function Log(page As frmTransferImport, Optional sep As String = vbLf) As String
+        Return String.Join(sep, page.lstLog.Items.Cast(Of ListViewItem).Select(Function(i) i.SubItems(1).Text))
     End Function
 End Module
