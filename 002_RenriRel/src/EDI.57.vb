@@ -129,7 +129,7 @@ Partial Public Class EDI
                 ' which is not set here. Paths are quoted so spaces survive. With heading
                 ' "Rechnung" and number 12345 the output is
                 ' "<AuftragsExPDFDir>\Rechnung-12345.pdf".
-                cmd.StartInfo.Arguments = "-jar fop.jar -c fop.xconf -xsl """ & Vorlage & """ -xml """ & xmldateiname & """ -pdf """ & selectedProfile.AuftragsExPDFDir & "\" & pdfÜberschrift & "-" & AuftragsNr & ".pdf" & """"
+                cmd.StartInfo.Arguments = ("-jar fop.jar -c fop.xconf -xsl """ & Vorlage & """ -xml """ & xmldateiname & """ -pdf """ & selectedProfile.AuftragsExPDFDir & "\" & pdfÜberschrift & "-" & AuftragsNr & ".pdf" & """").Replace("\"c, Path.DirectorySeparatorChar)
                 cmd.StartInfo.ErrorDialog = True
                 cmd.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
 

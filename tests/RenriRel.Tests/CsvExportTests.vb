@@ -166,8 +166,9 @@ Public Class CsvExportTests
     Public Sub OrderExportWithPdfPrintsTheInvoiceByFopAndMarksItPrinted()
         Dim cwd = Environment.CurrentDirectory
         Try
-            Open(Main.FileType.csvOhneExcelImport, New Profile With {.createPDF = True, .FOPRechnungVorlage = AfterImportTests.FopFolder()},
+            Open(Main.FileType.csvOhneExcelImport, New Profile With {.FOPRechnungVorlage = AfterImportTests.FopFolder()},
                  Sub() lc.ExecuteNonQuery("UPDATE FK_Auftrag SET BestellNr = 'B-1'"))
+            selectedProfile.createPDF = True ' after Open, whose documents would be printed as they are written
             Dim log = Export(2)
             Assert.Contains("PDF zu Auftrag 1000 erzeugt", log)
             Using doc = PdfReader.Open(Path.Combine(dir, "1000.pdf"), PdfDocumentOpenMode.Import)

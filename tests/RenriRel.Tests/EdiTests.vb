@@ -314,7 +314,7 @@ Public Class EdiTests
         Dim folder = TestProgram.NewFolder(), cwd = Environment.CurrentDirectory
         Dim p As New Profile With {.SpecialCode = "1006,1026", .GLNFirma = Own, .createPDF = True, .FOPEtikettenVorlage = AfterImportTests.FopFolder(), .AuftragsExPDFDir = TestProgram.NewFolder()}
         Dim page = StartExport(folder, 2, p:=p)
-        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = '@1'")
+        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = '@1'") : lc.ExecuteNonQuery("UPDATE FK_Auftrag SET Texte_Fusstext = 'Track-ID 12345'")
         Try
             page.btnExport.PerformClick()
             Dim nve = Text.RegularExpressions.Regex.Match(CStr(lc.GetValue("SELECT PosText FROM FK_AuftragPos")), "^NVE (34251139001000001\d)$").Groups(1).Value
