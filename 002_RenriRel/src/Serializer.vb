@@ -7,7 +7,7 @@ Imports System.Xml.Serialization
 ''' written text, e.g. "Ust_Proz" → "Ust-Proz" for a name XmlSerializer cannot write.
 ''' </summary>
 Public Class Serializer
-    Public Shared ReadOnly Property ProfilePath As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\TormeLio\RenriRel\Profiles"
+    Public Shared ReadOnly Property ProfilePath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "TormeLio", "RenriRel", "Profiles")
 
     Public Shared Sub SerializeProfile(obj As Object, path As String, type As System.Type, Optional ns As String = "", Optional find As String = "", Optional replace As String = "", Optional enc As Encoding = Nothing)
         If enc Is Nothing Then enc = Encoding.UTF8

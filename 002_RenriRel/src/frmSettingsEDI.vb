@@ -80,7 +80,7 @@ Partial Public Class frmSettingsEDI
     ''' </summary>
     Private Sub frmSettingsEDI_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
         IO.Directory.CreateDirectory(Serializer.ProfilePath)
-        FileSystemWatcher.Path = Serializer.ProfilePath.Replace("\"c, IO.Path.DirectorySeparatorChar)
+        FileSystemWatcher.Path = Serializer.ProfilePath
         FileSystemWatcher_Changed(sender, e)
         cmbStandardbearbeiter.Items.Clear()
         clbKundengruppe.Items.Clear()

@@ -24,8 +24,7 @@ Partial Public Class frmSettingsEbay
             cmbLexwareDatabase.Items.Add(lc.CompanyPaths(i))
         Next
         IO.Directory.CreateDirectory(Serializer.ProfilePath)
-        ' The watcher takes the path as it is: Mono maps "\" in file calls (MONO_IOMAP) but not here.
-        FileSystemWatcher.Path = Serializer.ProfilePath.Replace("\"c, IO.Path.DirectorySeparatorChar)
+        FileSystemWatcher.Path = Serializer.ProfilePath
         FileSystemWatcher.EnableRaisingEvents = True
         FileSystemWatcher_ProfileListChanged(Nothing, Nothing)
         If String.IsNullOrEmpty(selectedProfilePath) Then LoadStandard()
