@@ -68,18 +68,17 @@ Public Class AfterImportTests
     ''' </summary>
     Private Shared Function Start(p As Profile) As frmTransferImport
         TestProgram.Start(Main.FileType.OpentransXMLImport, p)
-        lc.ExecuteNonQuery("INSERT INTO FK_Warengruppe (WarengrpNr, Bezeichnung) VALUES (2, 'RenriRel 19%')")
+        GoodsGroup()
         Return MyProject.Forms.frmTransferImport
     End Function
 
+    Private Shared Sub GoodsGroup()
+        lc.ExecuteNonQuery("INSERT INTO FK_Warengruppe (WarengrpNr, Bezeichnung) VALUES (2, 'RenriRel 19%')")
+    End Sub
+
     ''' <summary>Imports the order as that document type with the import page's button.</summary>
     Private Shared Function Import(p As Profile, importType As Integer) As frmTransferImport
-        Dim page = Start(p)
-        File.WriteAllText(Path.Combine(p.Importpath, "b.xml"), Xml)
-        page.cmbImportType.SelectedIndex = importType
-        page.UpdateFileList()
-        page.btnImport.PerformClick()
-        Return page
+        Return TestProgram.Import(Main.FileType.OpentransXMLImport, p, "b.xml", Xml, importType, AddressOf GoodsGroup)
     End Function
 
     Private Shared Function Nr(kennung As Integer) As String
