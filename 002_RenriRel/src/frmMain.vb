@@ -67,8 +67,6 @@ Public Class frmMain
                 lt.FormExport = My.Forms.frmTransfercsvExport
             Case FileType.Invoice2go
                 lt.FormExport = My.Forms.frmTransferSQLiteExport
-            Case FileType.LexMOBIL
-                lt.FormExport = My.Forms.frmTransferMobilExport
             Case FileType.MeiappsXML
                 lt.FormExport = My.Forms.frmTransferMeiappsExport
             Case FileType.IDEV

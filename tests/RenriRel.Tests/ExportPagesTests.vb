@@ -217,25 +217,15 @@ Public Class ExportPagesTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' J60: frmTransferMobilExport exports only under licence type 5 (Invoice2go), whose page is
+    ''' frmTransferSQLiteExport, so LexMOBIL offers no export.
+    ''' </summary>
     <Fact>
-    Public Sub OlderMobileExportRunsOnlyUnderAnInvoice2goLicenceAndWritesTheAndroidTables()
-        Dim file = Path.Combine(TestProgram.NewFolder(), "mobil.sqlite")
-        Dim frm = Open(Main.FileType.LexMOBIL, New Profile With {.MobilAndroid = True})
-        Dim page = MyProject.Forms.frmTransferMobilExport
+    Public Sub LexMobilOffersNoExportPage()
+        Dim frm = TestProgram.Start(Main.FileType.LexMOBIL)
         Try
-            Assert.Same(page, Lictype.FormExport)
-            page.chkExportItems.Checked = True : page.chkOrderExport.Checked = True : page.chkClientExport.Checked = True
-            page.chkRG.Checked = True : page.chkAG.Checked = False
-            page.cmbItemPriceGroup.SelectedIndex = 0 : page.DateTimePicker.Value = Today.AddDays(-1)
-            page.btnImport.PerformClick()
-            Assert.Contains("Lizenztyp unbekannt", Log(page.lstLog))
-            lic.License.LicenseType = Main.FileType.Invoice2go
-            Answer(page.SaveFileDialog, file)
-            page.btnImport.PerformClick()
-            Assert.Contains("Datenbankexport für Invoice2go erfolgreich abgeschlossen", Log(page.lstLog))
-            Assert.Equal("Tabletten", Table(file, "SELECT description FROM product WHERE code = 'A1'").Rows(0)(0))
-            Assert.Equal("1", Table(file, "SELECT checktax1 FROM item WHERE code = 'A1'").Rows(0)(0))
-            Assert.Equal("K1", Table(file, "SELECT listID FROM client").Rows(0)(0))
+            Assert.False(frm.ExportToolStripMenuItem.Available)
         Finally
             frm.Close()
         End Try
