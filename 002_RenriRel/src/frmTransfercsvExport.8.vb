@@ -19,7 +19,8 @@ Partial Public Class frmTransfercsvExport
 
     ''' <summary>
     ''' All main goods groups start selected. Tag holds every goods group number for the
-    ''' WarengrpNr IN (...) filters, so subgroups are included. It runs before SetImportTypes,
+    ''' WarengrpNr IN (...) filters, so subgroups are included; a change of the selection
+    ''' rebuilds it (lstWarengrp_SelectedIndexChanged). It runs before SetImportTypes,
     ''' whose restored export type already counts articles.
     ''' </summary>
     Private Sub frmTransfer_Load(sender As Object, e As EventArgs) Handles Me.Load
@@ -33,12 +34,33 @@ Partial Public Class frmTransfercsvExport
             If Not String.IsNullOrEmpty(lstWarengrp.Tag) Then lstWarengrp.Tag &= ","
             lstWarengrp.Tag &= row("WarengrpNr").ToString
         Next
+        AddHandler lstWarengrp.SelectedIndexChanged, AddressOf lstWarengrp_SelectedIndexChanged
 
         txtExportDir.Text = rw.Read("ExportDir", Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\TormeLio\" & Application.ProductName & "\tmp\", "")
         SetImportTypes()
         ' Brings the group of the restored export type to the front, also when the stored index
         ' equals the current one and the handler did not run.
         If cmbExportType.SelectedIndex >= 0 Then cmbImportType_SelectedIndexChanged(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' The selected main goods groups and all their subgroups form the Tag, as in frmTransferCSExport.
+    ''' </summary>
+    Private Sub lstWarengrp_SelectedIndexChanged(sender As Object, e As EventArgs)
+        Dim gruppen As DataTable = lc.GetTable("SELECT WarengrpNr, Parent FROM FK_Warengruppe")
+        Dim nummern As New List(Of String)
+        For Each item As DataRowView In lstWarengrp.SelectedItems
+            nummern.Add(item("WarengrpNr").ToString)
+        Next
+        Dim i As Integer = 0
+        Do While i < nummern.Count
+            For Each row As DataRow In gruppen.Rows
+                If row("Parent").ToString = nummern(i) Then nummern.Add(row("WarengrpNr").ToString)
+            Next
+            i += 1
+        Loop
+        lstWarengrp.Tag = String.Join(",", nummern)
+        cmbImportType_SelectedIndexChanged(Nothing, Nothing)
     End Sub
 
     Private Sub frmTransfer_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed

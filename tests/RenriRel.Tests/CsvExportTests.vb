@@ -62,6 +62,23 @@ Public Class CsvExportTests
         Assert.Single(Csv("artikel.csv"))
     End Sub
 
+    ''' <summary>Bücher (article B1) is deselected; subgroup Kleinteile of Standard (K1) stays with it.</summary>
+    <Fact>
+    Public Sub ArticleExportWritesOnlyTheArticlesOfTheSelectedGoodsGroups()
+        Open(Main.FileType.csvOhneExcelImport, more:=
+             Sub()
+                 TestProgram.Insert("FK_Warengruppe", "WarengrpNr", 2, "Bezeichnung", "Bücher", "Bezeichnung_kurz", "BUCH", "Kontierung_inland", 8400)
+                 TestProgram.Insert("FK_Warengruppe", "WarengrpNr", 3, "Bezeichnung", "Kleinteile", "Bezeichnung_kurz", "KLEIN", "Parent", 1, "Kontierung_inland", 8400)
+                 Dim lx As New Lexware
+                 For Each a In {({"B1", "BUCH"}), ({"K1", "KLEIN"})}
+                     lx.CreateItem(New IPlugin.Item With {.ItemNo = a(0), .Name = "Teil", .Matchcode = a(0), .Einzelpreis = 11.9, .Einheit = "Stk", .Warengruppe_kurz = a(1)})
+                 Next
+             End Sub)
+        page.lstWarengrp.SetSelected(page.lstWarengrp.FindStringExact("Bücher"), False)
+        Export(0)
+        Assert.Equal({"Artikelnummer", "A1", "K1", "MIETE"}, Csv("artikel.csv").Select(Function(l) l.Split(";"c)(0)))
+    End Sub
+
     <Fact>
     Public Sub CustomerExportWritesKundenCsv()
         Open(Main.FileType.iDeal)
