@@ -21,6 +21,7 @@ Public Class csvExport
                 sep = ";"
         End Select
         Try
+            Directory.CreateDirectory(folder)
             sw = New StreamWriter(Path.Combine(folder, fileName), False)
             Return True
         Catch ex As Exception

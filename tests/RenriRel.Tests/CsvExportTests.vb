@@ -98,13 +98,25 @@ Public Class CsvExportTests
         Assert.Equal({"3", "1000", kd, "A1", "2"}, {pos(head.IndexOf("AuftragsKennung")), pos(head.IndexOf("AuftragsNr")), pos(head.IndexOf("KundenNr")), pos(head.IndexOf("ArtikelNr")), pos(head.IndexOf("Artikel_Menge"))})
     End Sub
 
+    ''' <summary>The folder cannot be made: a file of its name's parent is in the way.</summary>
     <Fact>
-    Public Sub OrderExportIntoAMissingFolderLogsThatNothingWasExported()
+    Public Sub OrderExportIntoAFolderThatCannotBeMadeLogsThatNothingWasExported()
         Open(Main.FileType.csvOhneExcelImport)
-        page.txtExportDir.Text = Path.Combine(dir, "fehlt")
+        File.WriteAllText(Path.Combine(dir, "datei"), "")
+        page.txtExportDir.Text = Path.Combine(dir, "datei", "fehlt")
         Assert.EndsWith("Aufträge wurden nicht exportiert", Export(2))
         Assert.Equal(CInt(frmTransfercsvExport.LogIcons.Error), page.lstLog.Items(page.lstLog.Items.Count - 1).ImageIndex)
-        Assert.False(Directory.Exists(Path.Combine(dir, "fehlt")))
+    End Sub
+
+    ''' <summary>On a new installation nothing has made %AppData%\TormeLio\RenriRel\tmp yet.</summary>
+    <Fact>
+    Public Sub IDealSystemConfigurationIsWrittenIntoTheTmpFolderOfANewInstallation()
+        Dim tmp = Path.Combine(AppDataPath, "tmp")
+        If Directory.Exists(tmp) Then Directory.Delete(tmp, True)
+        Open(Main.FileType.iDealXML)
+        page.chkExportSysFiles.Checked = True
+        Export(0)
+        Assert.Contains("taxRate;19", File.ReadAllLines(Path.Combine(tmp, "SystemConfiguration.csv")))
     End Sub
 
     ''' <summary>orders.csv goes back through the i-Deal order import (csvImport.ImportOrdersiDeal).</summary>
