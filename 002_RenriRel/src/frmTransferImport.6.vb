@@ -608,6 +608,8 @@ Partial Public Class frmTransferImport
                             frmMain.barLines.Visible = False
                             Exit Sub
                         End If
+                        ' The moved file's orders are not written; the run goes on with the next file.
+                        Continue For
                     Else
                         AddLog("Es wurden Fehler beim Einlesen der Datei " & ifile & " festgestellt, Datei kann nicht importiert werden", "", LogIcons.Error)
                         AddLog("Vorgang abgebrochen", "", LogIcons.Info)

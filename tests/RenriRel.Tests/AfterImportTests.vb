@@ -150,6 +150,29 @@ Public Class AfterImportTests
     End Sub
 
     <Fact>
+    Public Sub UnderChkMailAFileWithReadErrorsIsMailedNotWrittenAndTheNextFileIsImported()
+        Using smtp As New SmtpSink
+            Dim p = NewProfile()
+            p.chkMail = True : p.smtpserver = "127.0.0.1" : p.smtpport = CStr(smtp.Port) : p.Mailfrom = "renrirel@example.test" : p.Mailto = "admin@example.test"
+            ' a.xml, listed before b.xml, has an order date the reader refuses.
+            Dim page = TestProgram.Import(Main.FileType.OpentransXMLImport, p, "b.xml", Xml, 2,
+                Sub()
+                    GoodsGroup()
+                    File.WriteAllText(Path.Combine(p.Importpath, "a.xml"), Xml.Replace("K1", "K0").Replace("2026-12-01", "1980-12-01"))
+                End Sub)
+            Try
+                Dim log = TestProgram.Log(page)
+                Assert.False(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE KundenNr = 'K0'"), log)
+                Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE KundenNr = 'K1'"), log)
+                Assert.Contains("name=a.xml", Assert.Single(smtp.Mails))
+                Assert.Empty(Directory.GetFiles(p.Importpath))
+            Finally
+                MyProject.Forms.frmMain.Close()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AFileDroppedIntoTheWatchedFolderIsImportedWithoutAClick()
         Dim p = NewProfile()
         rw.Save("Automatik", False, "")
