@@ -121,8 +121,27 @@ Public Class XMLIxneRel
         Return o
     End Function
 
+    ''' <summary>
+    ''' A status report names no document type, so the type chosen on the page is used. Its
+    ''' stock movements become the items.
+    ''' </summary>
     Private Function GetStatusOrder(Auftrag As ATStatus) As Object
         Dim o As New IPlugin.Order
+        o.ID = Auftrag.Lieferschein
+        o.OrderNumber = Auftrag.AuftragNummer
+        o.CustomerID = Auftrag.Kunde
+        o.Ordertype = IPlugin.Ordertype.AuswahlCombobox
+        o.OrderInfoNach = Auftrag.Sendungsnummer
+        o.Items = New Collection
+        For Each b In Auftrag.Lagerbewegung
+            Dim i As New IPlugin.Item
+            i.ItemNo = b.VorgangArtikel
+            i.OrderQuantity = b.VorgangMenge
+            ' Lexware keeps a batch or a serial number in one field: the serial number if given,
+            ' else the first batch given.
+            i.Charge = If(String.IsNullOrEmpty(b.VorgangSeriennummer), If(String.IsNullOrEmpty(b.VorgangCharge1), b.VorgangCharge2, b.VorgangCharge1), b.VorgangSeriennummer)
+            o.Items.Add(i)
+        Next
         Return o
     End Function
 

@@ -145,4 +145,24 @@ Public Class ImportOtherTests
 
         AssertWritten(page, p, "auftrag.xml", 1, 6)
     End Sub
+
+    <Fact>
+    Public Sub AnAtFrischeserviceStatusBecomesADeliveryNoteOfTheMovedBatch()
+        Dim p = NewProfile()
+        p.ItemChargeChk = True : p.OrderNumberChk = True
+        Dim xml = "<StatusData xmlns=""http://tempuri.org/AuftragStatus.xsd""><Status><Kunde>K1</Kunde><Lieferschein>LS-7</Lieferschein><AuftragNummer>4711</AuftragNummer><Sendungsnummer>SN-0815</Sendungsnummer>" &
+                  "<Lagerbewegung><VorgangArt>Auslagerung</VorgangArt><VorgangArtikel>A1</VorgangArtikel><VorgangMenge>4</VorgangMenge><VorgangCharge1>L-1</VorgangCharge1></Lagerbewegung></Status></StatusData>"
+
+        ' A1 is kept in batches; a position without its batch is refused.
+        Dim page = TestProgram.Import(Main.FileType.IxneReleservice, p, "status.xml", xml, 2,
+            Sub()
+                Known()
+                lc.ExecuteNonQuery("UPDATE FK_Artikel SET fSerienChargenNr = 1 WHERE ArtikelNr = 'A1'")
+                lc.ExecuteNonQuery("INSERT INTO FK_SerienNr (lID, lArtikelID, szSerienNr, fChargenNr, dftMengeFrei) SELECT 1, SheetNr, 'L-1', 1, 10 FROM FK_Artikel WHERE ArtikelNr = 'A1'")
+            End Sub)
+
+        AssertWritten(page, p, "status.xml", 2, 4)
+        Assert.Equal("4711 LS-7", CStr(lc.GetValue("SELECT AuftragsNr || ' ' || BestellNr FROM FK_Auftrag")))
+        Assert.Contains("SN-0815", CStr(lc.GetValue("SELECT Texte_Fusstext FROM FK_Auftrag")))
+    End Sub
 End Class
