@@ -1,7 +1,7 @@
 ''' <summary>
-''' Input box of the "MP" button (special code 1025): with OK, mpText holds one direct-input line
-''' "MP,Bezeichnung,Menge,,Preis" as typed after "MP," (the manual position columns of csvImport),
-''' ending in a line break; with Abbrechen it stays empty.
+''' Input box of the "MP" button (special code 1025): the user types "Bezeichnung,Menge,,Preis";
+''' with OK, mpText holds one direct-input line with "MP" and these fields in the columns csvImport
+''' reads a manual position from, ending in a line break; with Abbrechen it stays empty.
 ''' </summary>
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Public Class frmMPInputBox
@@ -14,7 +14,14 @@ Public Class frmMPInputBox
     End Sub
 
     Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click
-        mpText = "MP," & txtMP.Text & vbCrLf
+        Dim p = selectedProfile
+        Dim typed = Split(txtMP.Text & ",,,", ",")
+        ' The columns csvImport reads "MP", Bezeichnung, Menge and Preis from: the profile's item
+        ' number (or EAN), description, quantity and price columns, else 0, 1, 2 and 4.
+        Dim cols = {If(p.OrderItemNoChk, p.OrderItemNoIdx, p.ItemEANIdx), If(p.ItemBeschreibungChk, p.ItemBeschreibungIdx, 1), If(p.OrderItemQtyChk, p.OrderItemQtyIdx, 2), If(p.ItemEinzelpreisChk, p.ItemEinzelpreisIdx, 4)}
+        Dim line(cols.Max) As String
+        line(cols(0)) = "MP" : line(cols(1)) = typed(0) : line(cols(2)) = typed(1) : line(cols(3)) = typed(3)
+        mpText = Join(line, ",") & vbCrLf
     End Sub
 
     <System.Diagnostics.DebuggerStepThrough()> _

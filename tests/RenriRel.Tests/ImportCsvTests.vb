@@ -86,6 +86,34 @@ Public Class ImportCsvTests
     End Sub
 
     <Fact>
+    Public Sub AManualPositionEnteredWithTheMpButtonIsImportedWithItsQuantity()
+        Dim profile = TestProgram.ImportProfile()
+        With profile
+            .SpecialCode &= " 1025" : .csvType = Profile.csvTypelist.direktimport_komma : .TableFormat = Profile.tblFormat.AuftragProExcelDatei : .ImportStartZeile = 1
+            .CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position : .Standardsteuer = 19 : .OrderClientIdDefaultChk = True : .OrderClientIdDefault = "D1"
+            .OrderItemNoChk = True : .OrderItemNoIdx = 0 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 1
+            .ItemBeschreibungChk = True : .ItemBeschreibungIdx = 2 : .ItemEinzelpreisChk = True : .ItemEinzelpreisIdx = 3
+        End With
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, Nothing, Nothing, 1,
+            Sub()
+                lc.ExecuteNonQuery("INSERT INTO FK_Kunde (KundenNr, Anschrift_Firma, bKontierung_Umsaetze_Steuerbar) VALUES ('D1', 'Laden', 1)")
+                ' The user types the position into the MP button's box as its label asks and confirms it.
+                Using t As New Timer With {.Interval = 50}
+                    AddHandler t.Tick, Sub()
+                                           For Each box In Application.OpenForms.OfType(Of frmMPInputBox).ToList
+                                               box.txtMP.Text = "Montage,3,,45"
+                                               box.btnOK.PerformClick()
+                                           Next
+                                       End Sub
+                    t.Start()
+                    MyProject.Forms.frmTransferImport.btnExtraPosmP.PerformClick()
+                End Using
+            End Sub)
+
+        Assert.Equal(3.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE PosTyp = 1 AND szArtikel_Kurzbezeichnung = 'Montage'")))
+    End Sub
+
+    <Fact>
     Public Sub ArticlesAreCreatedTheirPricesUpdatedAndTheirStockBooked()
         Dim profile = TestProgram.ImportProfile()
         With profile
