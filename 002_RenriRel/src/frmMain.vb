@@ -99,11 +99,12 @@ Public Class frmMain
 
     ''' <summary>
     ''' Picks the profile for an import file: a Dateikennung in the file name gives its Profildatei
-    ''' and Auftragsart, else the Standardprofildatei and Standardauftragsart.
+    ''' and Auftragsart, else the file keeps the active profile and Auftragsart (its company is
+    ''' connected again).
     ''' </summary>
     Public Sub ChangeProfile(importFile As String)
-        Dim datei As String = globalProfile.Standardprofildatei
-        Dim auftragsart As Integer = globalProfile.Standardauftragsart
+        Dim datei As String = Nothing
+        Dim auftragsart As Integer
         If globalProfile.Profilwechsel IsNot Nothing Then
             For Each p In globalProfile.Profilwechsel
                 If Not String.IsNullOrEmpty(p.Dateikennung) AndAlso Path.GetFileName(importFile).Contains(p.Dateikennung) Then
@@ -113,8 +114,8 @@ Public Class frmMain
                 End If
             Next
         End If
-        If String.IsNullOrEmpty(datei) Then Return
         LoadProfile(datei)
+        If String.IsNullOrEmpty(datei) Then Return
         For Each r As DataRowView In frmTransferImport.cmbImportType.Items
             If CInt(r("Kennung")) = auftragsart Then frmTransferImport.cmbImportType.SelectedItem = r
         Next

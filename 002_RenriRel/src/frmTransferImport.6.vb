@@ -74,7 +74,11 @@ Partial Public Class frmTransferImport
         End If
 
 
+        Dim runProfile = selectedProfile, runPath = selectedProfilePath, runArt = cmbImportType.SelectedItem
         For Each ifile As String In files
+            ' Each file starts from the profile and Auftragsart the run started with; only a
+            ' Profilwechsel rule switches them for this file.
+            selectedProfile = runProfile : selectedProfilePath = runPath : cmbImportType.SelectedItem = runArt
             ' Called before the licence check and before selectedProfile and Lictype are read for
             ' this file.
             frmMain.ChangeProfile(ifile)

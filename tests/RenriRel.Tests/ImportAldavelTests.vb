@@ -26,7 +26,7 @@ Public Class ImportAldavelTests
     End Sub
 
     <Fact>
-    Public Sub AFileWhoseNameCarriesADateikennungIsImportedWithItsProfileAndDocumentType()
+    Public Sub AFileWhoseNameCarriesADateikennungIsImportedWithItsProfileAndDocumentTypeTheNextWithTheUsers()
         Dim other = NewProfile()
         Dim profile = NewProfile()
         other.Importpath = profile.Importpath
@@ -34,9 +34,11 @@ Public Class ImportAldavelTests
         Dim globalPath = Serializer.ProfilePath & "\" & CInt(Main.FileType.AldavelXML)
         Serializer.SerializeProfile(New ProfileGlobal With {.Profilwechsel = {New ProfileGlobal.Profil With {.Dateikennung = "LS_", .Profildatei = "lieferung.xml", .Auftragsart = 2}}}, globalPath, GetType(ProfileGlobal))
         Try
-            TestProgram.Import(Main.FileType.AldavelXML, profile, "LS_1.xml", Xml, importType:=1)
+            TestProgram.Import(Main.FileType.AldavelXML, profile, "LS_1.xml", Xml, importType:=3, prepare:=Sub() IO.File.WriteAllText(profile.Importpath & "z.xml", Xml))
 
-            Assert.Equal(other.LexwareDatabase, lc.Company)
+            Assert.Equal(profile.LexwareDatabase, lc.Company)
+            Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 3"))
+            lc.Company = other.LexwareDatabase : lc.ConnectToCompany()
             Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 2"))
         Finally
             IO.File.Delete(globalPath)
