@@ -130,9 +130,6 @@ Public Class Encryption
             Dim writed As Integer
             Dim i As Integer
 
-            ' If decryptor is not initialized, initialize it
-            If m_Decryptor Is Nothing Then initCrypt()
-
             ' If Encrypted String length is not a multplis of 8, exit
             If crypt_length Mod 8 <> 0 Then Return "Encode String not Valid"
 
@@ -159,6 +156,8 @@ Public Class Encryption
                 crypt_blocks -= 1
                 ' Save current encrypted 8 Byte block
                 memcpy(m_XorTemp, plain_temp, 0, 0, 8)
+                ' A fresh decryptor for each block: under Mono a reused CBC transform keeps its chain
+                initCrypt()
                 plain_temp = m_Decryptor.TransformFinalBlock(plain_temp, 0, plain_temp.Length)
                 ' Decrypt 8 Byte Block
 
@@ -219,9 +218,6 @@ Public Class Encryption
         Dim lastpadding As Integer
         Dim i As Integer
 
-        ' If encryptor is not initialized, initialize it
-        If m_Decryptor Is Nothing Then initCrypt()
-
         If key_len = 0 Then Return ""
 
         writed = 0
@@ -258,6 +254,8 @@ Public Class Encryption
                 crypt_temp.SetValue(crypt_temp.GetValue(i) Xor m_Xor.GetValue(i), i)
             Next i
 
+            ' A fresh encryptor for each block: under Mono a reused CBC transform keeps its chain
+            initCrypt()
             ' Encrypt Block
             crypt_temp = m_Encryptor.TransformFinalBlock(crypt_temp, 0, crypt_temp.Length)
 

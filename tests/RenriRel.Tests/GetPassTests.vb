@@ -11,7 +11,8 @@ Public Class GetPassTests
         End Using
         Dim stored = CStr(Registry.CurrentUser.OpenSubKey("Software\TormeLio\RenriRel").GetValue("master"))
         Dim enc As New Encryption
-        Assert.Equal(enc.encodeString(enc.encodeString("geheim")), rw.ReadC("master", ""))
+        Assert.Equal("0d2cf9c88b12993acc5ff8bc4981f156fbb81fab841579aa", rw.ReadC("master", "")) ' the value .NET stores
+        Assert.Equal("geheim", enc.decodeString(enc.decodeString(rw.ReadC("master", ""))))
         Assert.NotEqual(rw.ReadC("master", ""), stored)
     End Sub
 
