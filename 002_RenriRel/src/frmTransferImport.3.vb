@@ -231,9 +231,9 @@ Partial Public Class frmTransferImport
 
         If Main.selectedProfile.SpecialCode.Contains("1028") Then
             My.Forms.frmMain.BestellanfragenGenerierenToolStripMenuItem.Visible = True
+            Me.BestTimer.Enabled = True
         Else
-            ' With the special code, BestTimer is not touched here. Without it, the timer is
-            ' always switched off along with the menu item.
+            ' Without the special code, the timer is switched off along with the menu item.
             Me.BestTimer.Enabled = False
             My.Forms.frmMain.BestellanfragenGenerierenToolStripMenuItem.Visible = False
         End If

@@ -47,6 +47,18 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub WithSpecialCode1028ThePurchaseRequestsRunOnTheirOwn()
+        TestProgram.Start(Main.FileType.epagesXML, New Profile With {.LexwareDatabase = "Best" & Guid.NewGuid.ToString("N"), .SpecialCode = "1028"})
+        Dim page = MyProject.Forms.frmTransferImport
+        page.BestTimer.Interval = 100
+        Dim until = Now.AddSeconds(10)
+        Do Until TestProgram.Log(page).Contains("Bestellautomatik :: Ende") OrElse Now > until
+            Application.DoEvents()
+        Loop
+        Assert.Contains("Bestellautomatik :: Ende", TestProgram.Log(page))
+    End Sub
+
+    <Fact>
     Public Sub TheVoucherTableOfLfxmls001GivesTheOrderItsRepresentative()
         Dim xlsx = TestProgram.NewFolder() & "/codes.xlsx"
         Using wb As New ClosedXML.Excel.XLWorkbook
