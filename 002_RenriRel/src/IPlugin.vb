@@ -151,7 +151,10 @@ Public Class IPlugin
         Dim Web As String
         Dim Umsatzsteuerident As String
         Dim FreifeldText1 As String
-        Dim SteuerbareUmsaetze As Boolean
+        ''' <summary>
+        ''' True or False as the file says; Nothing when it says nothing, then the country rules decide.
+        ''' </summary>
+        Dim SteuerbareUmsaetze As Object
         Dim GLN As String
         ''' <summary>
         ''' OSS ist nach Umsatzliste B und kein Dienstleistungsgeschäft

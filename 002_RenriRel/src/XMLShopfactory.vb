@@ -558,9 +558,8 @@ Public Class XMLShopfactory
             perk.Tax = selectedProfile.Standardsteuer
             Try
                 ' The surcharge is gross and is turned into a net amount. For example, surcharge
-                ' 2.38 at 19 % gives 2.38 / 1.19 = 2.00. A non-numeric surcharge makes the
-                ' division throw, and the amount becomes 0.
-                perk.Amount = Math.Round(GetNodeValue(paydataEl, "surcharge", 0) / ((100 + perk.Tax) / 100), 4)
+                ' 2.38 at 19 % gives 2.38 / 1.19 = 2.00.
+                perk.Amount = Math.Round(Val(GetNodeValue(paydataEl, "surcharge", 0)) / ((100 + perk.Tax) / 100), 4)
             Catch ex As Exception
                 perk.Amount = 0
             End Try

@@ -352,20 +352,18 @@ Public Class XMLStratoBusiness
     ''' <summary>
     ''' The count includes matches at any depth, but the indexer returns only the first direct child
     ''' of that name. Callers must ask only for names that are direct children or absent, because a
-    ''' name found only deeper yields Nothing and the InnerXml call then throws.
+    ''' name found only deeper yields Nothing and the InnerText call then throws.
     ''' </summary>
     Private Function GetNodeValue(orderNode As XmlElement, name As String) As Object
         Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return ""
             Case 1
-                ' InnerXml keeps escapes and child markup, so a value written as "A &amp; B" comes
-                ' back as "A &amp; B", not "A & B".
-                Return orderNode(name).InnerXml
+                Return orderNode(name).InnerText
             Case Else
 
                 ' With duplicate children, the first direct child wins.
-                Return orderNode(name).InnerXml
+                Return orderNode(name).InnerText
 
         End Select
     End Function

@@ -101,8 +101,9 @@ Partial Public Class frmTransferImport
                     Else
                         If Not String.IsNullOrEmpty(item.Lager) Then
                             If Main.lc.CheckExistance("SELECT lId FROM FK_Lager WHERE Name = '" & Replace(item.Lager, "'", "''") & "'") Then
-                                AddLog("Lager " & item.Lager & " is unbekannt, Hauptlager wird verwendet", 2, LogIcons.Info)
+                                lagerID = Main.lc.GetValue("SELECT lId FROM FK_Lager WHERE Name = '" & Replace(item.Lager, "'", "''") & "'")
                             Else
+                                AddLog("Lager " & item.Lager & " is unbekannt, Hauptlager wird verwendet", 2, LogIcons.Info)
                                 lagerID = 1
                             End If
                         Else

@@ -105,6 +105,23 @@ Public Class ImportCsvTests
     End Sub
 
     <Fact>
+    Public Sub StockIsBookedIntoTheWarehouseOfTheGivenName()
+        Dim profile = TestProgram.ImportProfile()
+        With profile
+            .ImportOrders = False : .ImportItems = True : .ItemLagerdatenimport = True : .csvType = Profile.csvTypelist.semikolongetrennt : .TableFormat = Profile.tblFormat.AuftragProExcelZeile
+            .OrderItemNoChk = True : .OrderItemNoIdx = 0 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 1 : .ItemLagernameChk = True : .ItemLagernameIdx = 2
+        End With
+        Dim page = TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "l.csv", "A1;4;Nebenlager" & vbLf, prepare:=
+            Sub()
+                TestProgram.Insert("FK_Artikel", "ArtikelNr", "A1", "Bezeichnung", "Hammer", "bStatus_lager", 1)
+                TestProgram.Insert("FK_Lager", "lId", 2, "Name", "Nebenlager")
+            End Sub)
+
+        Assert.DoesNotContain("unbekannt", TestProgram.Log(page, ""))
+        Assert.Equal(2, CInt(lc.GetValue("SELECT lLagerId FROM FK_Lagerjournal WHERE szArtikelNr = 'A1'")))
+    End Sub
+
+    <Fact>
     Public Sub AnAddressFileCreatesCustomers()
         Dim profile = CsvProfile()
         With profile

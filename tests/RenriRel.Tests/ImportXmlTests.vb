@@ -4,14 +4,15 @@ Imports RenriRel.My
 Public Class ImportXmlTests
     ''' <summary>
     ''' Imports the file as an Auftragsbestätigung, with new customers and unknown articles as manual
-    ''' positions (PosText = number and name), after seeding an existing customer if given. Returns the log.
+    ''' positions (PosText = number and name), after seeding an existing customer if given, with net prices if asked. Returns the log.
     ''' </summary>
-    Private Function Run(fileType As Main.FileType, fileName As String, xml As String, Optional customer As String = Nothing, Optional archived As Boolean = True) As String
+    Private Function Run(fileType As Main.FileType, fileName As String, xml As String, Optional customer As String = Nothing, Optional archived As Boolean = True, Optional netto As Boolean = False) As String
         Dim profile = TestProgram.ImportProfile()
         profile.CreateClient = True
         profile.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position
         profile.Standardsteuer = 19
         profile.ItemBezeichnungChk = True
+        If netto Then profile.Preisangaben = Profile.preise.netto
         If customer IsNot Nothing Then
             lc.Company = profile.LexwareDatabase
             lc.ConnectToCompany()
@@ -42,7 +43,30 @@ Public Class ImportXmlTests
         Dim log = Run(Main.FileType.epagesXML, "s.xml", xml)
         Assert.True(Written("BestellNr = 'S-1' AND Anschrift_Ort = 'Berlin'"), log)
         Assert.Equal(2.0, Qty("ST-1"))
-        Assert.Equal(4.9, CDbl(lc.GetValue("SELECT Summen_preis FROM FK_AuftragPos WHERE PosText LIKE 'DHL%'")))
+        ' The customer is taxable, so the gross shipping costs are stored net: 4.90 / 1.19.
+        Assert.Equal(4.12, CDbl(lc.GetValue("SELECT Summen_preis FROM FK_AuftragPos WHERE PosText LIKE 'DHL%'")))
+    End Sub
+
+    ''' <summary>A Strato order of one Tasse at 10.00 for a new German customer of that company name.</summary>
+    Private Shared Function StratoXml(company As String) As String
+        Return "<Orders><Order><OrderNumber>S-2</OrderNumber><CreationDate>2026-12-01</CreationDate>" &
+               "<Addresses><BillingAddress><Company>" & company & "</Company><LastName>Stern</LastName><Street>Weg 2</Street><Zipcode>10115</Zipcode><City>Berlin</City><Country>DE</Country></BillingAddress></Addresses>" &
+               "<LineItems><LineItem><Id>ST-1</Id><Name>Tasse</Name><Quantity>1</Quantity><UnitPrice>10.00</UnitPrice><TotalPrice>10.00</TotalPrice><TaxRate>19</TaxRate></LineItem></LineItems></Order></Orders>"
+    End Function
+
+    ''' <summary>The file does not say whether the customer is taxable, so the country (DE) decides.</summary>
+    <Fact>
+    Public Sub ANewGermanCustomerOfAFileWithoutTaxFlagIsTaxableAndItsOrderCarriesVat()
+        Run(Main.FileType.epagesXML, "s.xml", StratoXml("Stern GmbH"))
+        Assert.Equal(1, CInt(lc.GetValue("SELECT bKontierung_Umsaetze_Steuerbar FROM FK_Kunde WHERE Anschrift_Firma = 'Stern GmbH'")))
+        ' 19 % of the gross 10.00.
+        Assert.Equal(1.6, CDbl(lc.GetValue("SELECT Summen_ust_gesamt FROM FK_Auftrag WHERE BestellNr = 'S-2'")), 2)
+    End Sub
+
+    <Fact>
+    Public Sub AStratoCompanyNameWithAnEntityIsStoredAsItsText()
+        Run(Main.FileType.epagesXML, "s.xml", StratoXml("Müller &amp; Söhne GmbH"))
+        Assert.Equal("Müller & Söhne GmbH", lc.GetValue("SELECT Anschrift_Firma FROM FK_Kunde"))
     End Sub
 
     <Fact>
@@ -60,17 +84,28 @@ Public Class ImportXmlTests
         Assert.Equal(1.0, Qty("DHL"))
     End Sub
 
-    <Fact>
-    Public Sub AShopfactoryFileBecomesAnOrderWithItsPositionsAndShipping()
-        Dim xml = "<orders><order order_id=""SF-1""><customer><customer_fields><label2>Kundennummer</label2><value2>Wenn bereits Kunde?</value2></customer_fields>" &
+    ''' <summary>A Shopfactory order of two vases, shipping by Post and payment Vorkasse with that gross surcharge.</summary>
+    Private Shared Function ShopfactoryXml(surcharge As String) As String
+        Return "<orders><order order_id=""SF-1""><customer><customer_fields><label2>Kundennummer</label2><value2>Wenn bereits Kunde?</value2></customer_fields>" &
                   "<address type=""billing""><organization>Blume OHG</organization><first_name>Ida</first_name><last_name>Rose</last_name><street>Gasse</street><house_number>7</house_number><postal_code>04109</postal_code><locality>Leipzig</locality><countrycode>DE</countrycode><email>i@example.org</email></address></customer>" &
                   "<details><order_date>2026-12-01</order_date><subtotals>20.00</subtotals><total_price_inc_tax>27.80</total_price_inc_tax></details>" &
                   "<product><name>Vase</name><catelog_num>SF-A</catelog_num><quantity>2</quantity><price>10.00</price><subtotal>20.00</subtotal><taxes><rate>19</rate><value>3.80</value></taxes></product>" &
-                  "<shipping><method>Post</method><total_costs>4.00</total_costs></shipping><payment><payment_method>Vorkasse</payment_method><payment_data><surcharge>0</surcharge></payment_data></payment></order></orders>"
-        Dim log = Run(Main.FileType.Shopfactory, "sf.xml", xml)
+                  "<shipping><method>Post</method><total_costs>4.00</total_costs></shipping><payment><payment_method>Vorkasse</payment_method><payment_data><surcharge>" & surcharge & "</surcharge></payment_data></payment></order></orders>"
+    End Function
+
+    <Fact>
+    Public Sub AShopfactoryFileBecomesAnOrderWithItsPositionsAndShipping()
+        Dim log = Run(Main.FileType.Shopfactory, "sf.xml", ShopfactoryXml("0"))
         Assert.True(Written("BestellNr = 'SF-1' AND Anschrift_Ort = 'Leipzig'"), log)
         Assert.Equal(2.0, Qty("SF-A"))
         Assert.Equal(1.0, Qty("Post"))
+    End Sub
+
+    ''' <summary>The gross surcharge 5.95 is read with its decimal point whatever the locale and becomes 5.95 / 1.19 net.</summary>
+    <Fact>
+    Public Sub AShopfactoryPaymentSurchargeIsStoredNet()
+        Run(Main.FileType.Shopfactory, "sf.xml", ShopfactoryXml("5.95"), netto:=True)
+        Assert.Equal(5.0, CDbl(lc.GetValue("SELECT Summen_preis FROM FK_AuftragPos WHERE PosText LIKE 'Vorkasse%'")), 2)
     End Sub
 
     <Fact>
@@ -79,10 +114,10 @@ Public Class ImportXmlTests
                   "<Vorname>Max</Vorname><Nachname>Mohn</Nachname><Strasse>Feld 9</Strasse><PLZ>20095</PLZ><Ort>Hamburg</Ort><Land>DE</Land><Email>m@example.org</Email>" &
                   "<BestandANR>AB-A</BestandANR><Artikelbeschreibung>Kerze</Artikelbeschreibung><Menge>2</Menge><Epreis>5,95</Epreis><MwSt>19</MwSt>" &
                   "<Versandart>DHL</Versandart><Versandkosten>4,90</Versandkosten><Zahlart>PayPal</Zahlart><Zahlartenaufschlag>0</Zahlartenaufschlag></Artikel></Afterbuy>"
-        Dim log = Run(Main.FileType.Afterbuy, "ab.xml", xml)
+        Dim log = Run(Main.FileType.Afterbuy, "ab.xml", xml, netto:=True)
         Assert.True(Written("Anschrift_Name = 'Mohn' AND Anschrift_Ort = 'Hamburg'"), log)
         Assert.Equal(2.0, Qty("AB-A"))
-        ' The gross shipping costs are stored net: 4.90 / 1.19.
+        ' The reader stores the gross shipping costs net (4.90 / 1.19), and the net profile keeps them.
         Assert.Equal(4.12, CDbl(lc.GetValue("SELECT Summen_preis FROM FK_AuftragPos WHERE PosText LIKE 'DHL%'")))
     End Sub
 
