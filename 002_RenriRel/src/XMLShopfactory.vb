@@ -39,7 +39,9 @@ Public Class XMLShopfactory
                 Return False
             End If
 
-            url = "https://www.globecharge.com/webshop/sale_manager_xml.cgi?username=" & selectedProfile.ShopfactoryUsername & "&password=" & selectedProfile.ShopfactoryPassword & "&start_orderno=" & orderID
+            ' The shop's address is the setting ShopfactoryURL of the program's .config, read from the file:
+            ' under Mono, System.Web (HtmlDecode below) takes ConfigurationManager.AppSettings over.
+            url = If(System.Configuration.ConfigurationManager.OpenExeConfiguration(System.Configuration.ConfigurationUserLevel.None).AppSettings.Settings("ShopfactoryURL")?.Value, "https://www.globecharge.com/webshop/sale_manager_xml.cgi") & "?username=" & selectedProfile.ShopfactoryUsername & "&password=" & selectedProfile.ShopfactoryPassword & "&start_orderno=" & orderID
             With New System.Net.WebClient()
                 tmpdir = System.IO.Path.GetTempFileName()
                 .DownloadFile(url, tmpdir)

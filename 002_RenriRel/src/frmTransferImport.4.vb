@@ -594,6 +594,7 @@ Partial Public Class frmTransferImport
                 If orders.Count > 0 Then
                     AddLog("Sicherung und Log speichern", , LogIcons.Info)
                     SaveShopfactoryFileIncLog()
+                    rw.Save("maxOrderID", orders.Cast(Of IPlugin.Order).Max(Function(o) Val(o.ID)))
                 End If
             End If
         End If

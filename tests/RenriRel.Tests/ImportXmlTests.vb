@@ -73,6 +73,46 @@ Public Class ImportXmlTests
         Assert.Equal(1.0, Qty("Post"))
     End Sub
 
+    ''' <summary>
+    ''' With ShopfactoryUseURL "Import starten" downloads the shop's orders from the address of the
+    ''' setting ShopfactoryURL; a later run fetches only the orders after the last one written.
+    ''' </summary>
+    <Fact>
+    Public Sub AShopfactoryDownloadWritesEachOrderOfTheShopOnce()
+        Dim profile = TestProgram.ImportProfile()
+        profile.CreateClient = True : profile.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position : profile.Standardsteuer = 19
+        profile.ShopfactoryUseURL = True : profile.ShopfactoryUsername = "shop" : profile.ShopfactoryPassword = "geheim"
+        Dim importRun = Function()
+                          Dim page = TestProgram.Import(Main.FileType.Shopfactory, profile, Nothing, Nothing, importType:=1)
+                          Return String.Join(",", lc.GetTable("SELECT BestellNr FROM FK_Auftrag WHERE AuftragsKennung = 1 ORDER BY BestellNr").Rows.Cast(Of DataRow).Select(Function(r) r(0))) & vbLf & TestProgram.Log(page)
+                      End Function
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        ' The setting goes into the .config of the running program (here the tests') as a user writes it there.
+        Dim config = Configuration.ConfigurationManager.OpenExeConfiguration(Configuration.ConfigurationUserLevel.None)
+        Dim original = IO.File.ReadAllText(config.FilePath)
+        config.AppSettings.Settings.Add("ShopfactoryURL", "http://127.0.0.1:" & port & "/webshop/sale_manager_xml.cgi")
+        config.Save()
+        rw.Save("maxOrderID", 0)
+        Try
+            Using server As New ShopfactoryServer(port, "shop", "geheim")
+                server.AddOrder(1001, "Rose", "rose@example.org", "Leipzig", "SF-A", 2, 10D)
+                server.AddOrder(1002, "Klee", "klee@example.org", "Halle", "SF-B", 1, 5D)
+                Dim log As String = importRun()
+                Assert.True(log.StartsWith("1001,1002" & vbLf), log)
+                log = importRun()
+                Assert.True(log.StartsWith("1001,1002" & vbLf), log)
+                server.AddOrder(1003, "Mohn", "mohn@example.org", "Jena", "SF-C", 3, 4D)
+                log = importRun()
+                Assert.True(log.StartsWith("1001,1002,1003" & vbLf), log)
+            End Using
+        Finally
+            IO.File.WriteAllText(config.FilePath, original)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AnAfterbuyArticleBecomesAnOrderWithItsPositionAndNetShipping()
         Dim xml = "<Afterbuy><Artikel><Kundennummer></Kundennummer><EbayTransID>AB-1</EbayTransID><EndeDerAuktion>01.12.2026</EndeDerAuktion><Gruppensumme>11,90</Gruppensumme>" &
