@@ -76,7 +76,8 @@ Partial Public Class frmSettingsEDI
     ''' <summary>
     ''' Fills the lists and the controls from selectedProfile (again after Laden). Each assignment
     ''' raises the control's handler, which writes the same value back. chkEDIExportBearbeiter is
-    ''' set last, after the two boxes that enable it, so their handlers do not clear it.
+    ''' set last, after the two boxes that enable it, so their handlers do not clear it. A radio
+    ''' group's handler writes the whole group, so the groups are set from the values read before.
     ''' </summary>
     Private Sub frmSettingsEDI_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
         IO.Directory.CreateDirectory(Serializer.ProfilePath)
@@ -84,6 +85,17 @@ Partial Public Class frmSettingsEDI
         FileSystemWatcher_Changed(sender, e)
         cmbStandardbearbeiter.Items.Clear()
         clbKundengruppe.Items.Clear()
+        cmbLexwareDatabase.Items.Clear() : cmbDebit.Items.Clear() : cmbClientNoDefault.Items.Clear()
+        For i = 1 To lc.CompanyPaths.Count
+            cmbLexwareDatabase.Items.Add(lc.CompanyPaths(i))
+        Next
+        ' Debtor accounts are the ones Lexware.CreateDebtorsAccount makes: category 128.
+        For Each row As DataRow In lc.GetTable("SELECT lNr FROM BH_Kontenplan WHERE ulKategorie = 128 ORDER BY lNr").Rows
+            cmbDebit.Items.Add(CStr(row("lNr")))
+        Next
+        For Each row As DataRow In lc.GetTable("SELECT KundenNr FROM FK_Kunde ORDER BY KundenNr").Rows
+            cmbClientNoDefault.Items.Add(row("KundenNr"))
+        Next
         For Each row As DataRow In lc.GetTable("SELECT Text FROM FK_Bearbeiter ORDER BY Text").Rows
             cmbStandardbearbeiter.Items.Add(row("Text"))
         Next
@@ -91,6 +103,14 @@ Partial Public Class frmSettingsEDI
         For Each row As DataRowView In lc.GetTable("SELECT lID, szBezeichnung FROM FK_Kundengruppen ORDER BY szBezeichnung").DefaultView
             clbKundengruppe.Items.Add(row, selectedProfile.Export_nach_Kundengruppen IsNot Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Contains(CInt(row("lID"))))
         Next
+        cmbLexwareDatabase.SelectedIndex = cmbLexwareDatabase.FindStringExact(selectedProfile.LexwareDatabase)
+        txtInput.Text = selectedProfile.Importpath : txtOutput.Text = selectedProfile.Exportpath
+        cmbEDIDaticodierung.SelectedIndex = selectedProfile.Dateicodierung
+        Dim importData = {selectedProfile.ImportOrders, selectedProfile.ImportAdress, selectedProfile.ImportItems}, pos = selectedProfile.CreateOrderPosAs
+        rbnImportOrders.Checked = importData(0) : rbnImportAdress.Checked = importData(1) : rbnImportItems.Checked = importData(2)
+        rbnStammArtikelOnly.Checked = (pos = Profile.OrderPosFormat.nur_Stammartikel) : rbnManuelPosOnly.Checked = (pos = Profile.OrderPosFormat.nur_manuelle_Positionen) : rbnCheckAddManuellePos.Checked = (pos = Profile.OrderPosFormat.unbekannte_als_manuelle_Position)
+        chkDebit.Checked = selectedProfile.DebitorenkontoFestChk : cmbDebit.SelectedIndex = cmbDebit.FindStringExact(selectedProfile.DebitorenkontoFest)
+        chkClientNoDefault.Checked = selectedProfile.OrderClientIdDefaultChk : cmbClientNoDefault.SelectedIndex = cmbClientNoDefault.FindStringExact(selectedProfile.OrderClientIdDefault)
         txtGLN.Text = selectedProfile.GLNFirma
         chkFreifeldGLNRG.Checked = selectedProfile.OrderClientIdChk
         cmbFreifeldGLNRG.SelectedIndex = selectedProfile.OrderClientIdIdx
@@ -129,6 +149,66 @@ Partial Public Class frmSettingsEDI
         chkStandardbearbeiter.Checked = selectedProfile.OrderBearbeiterChk
         chkKundengruppe.Checked = selectedProfile.chkExport_nach_Kundengruppen
         chkEDIExportBearbeiter.Checked = selectedProfile.OrderEDIExportBearbeiter
+    End Sub
+
+    Private Sub cmbLexwareDatabase_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbLexwareDatabase.SelectedIndexChanged
+        If cmbLexwareDatabase.SelectedIndex >= 0 Then selectedProfile.LexwareDatabase = cmbLexwareDatabase.Text
+        ' The chosen company is connected at once, as frmMain.LoadProfile connects a loaded profile's.
+        lc.Company = selectedProfile.LexwareDatabase
+        If lc.ConnectToCompany() Then frmMain.LexwareCheck()
+    End Sub
+
+    Private Sub txtInput_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtInput.TextChanged
+        selectedProfile.Importpath = txtInput.Text
+    End Sub
+
+    Private Sub txtOutput_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtOutput.TextChanged
+        selectedProfile.Exportpath = txtOutput.Text
+    End Sub
+
+    Private Sub cmdBrowseInput_Click(sender As System.Object, e As System.EventArgs) Handles cmdBrowseInput.Click
+        If fbdFolder.ShowDialog() = DialogResult.OK Then txtInput.Text = fbdFolder.SelectedPath
+    End Sub
+
+    Private Sub cmdBrowseOutput_Click(sender As System.Object, e As System.EventArgs) Handles cmdBrowseOutput.Click
+        If fbdFolder.ShowDialog() = DialogResult.OK Then txtOutput.Text = fbdFolder.SelectedPath
+    End Sub
+
+    ''' <summary>
+    ''' The list is in the order of Dateicodierung as EDI.Open reads it: 0 = UTF-8, 1 = ISO-8859-1.
+    ''' </summary>
+    Private Sub cmbEDIDaticodierung_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbEDIDaticodierung.SelectedIndexChanged
+        selectedProfile.Dateicodierung = cmbEDIDaticodierung.SelectedIndex
+    End Sub
+
+    Private Sub rbnImport_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles rbnImportOrders.CheckedChanged, rbnImportAdress.CheckedChanged, rbnImportItems.CheckedChanged
+        selectedProfile.ImportOrders = rbnImportOrders.Checked : selectedProfile.ImportAdress = rbnImportAdress.Checked : selectedProfile.ImportItems = rbnImportItems.Checked
+    End Sub
+
+    Private Sub rbnPos_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles rbnStammArtikelOnly.CheckedChanged, rbnManuelPosOnly.CheckedChanged, rbnCheckAddManuellePos.CheckedChanged
+        If rbnStammArtikelOnly.Checked Then selectedProfile.CreateOrderPosAs = Profile.OrderPosFormat.nur_Stammartikel
+        If rbnManuelPosOnly.Checked Then selectedProfile.CreateOrderPosAs = Profile.OrderPosFormat.nur_manuelle_Positionen
+        If rbnCheckAddManuellePos.Checked Then selectedProfile.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position
+    End Sub
+
+    ''' <summary>
+    ''' A fixed debtor account and a default customer; a value not in the list keeps the profile's.
+    ''' </summary>
+    Private Sub chkDebit_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkDebit.CheckedChanged
+        selectedProfile.DebitorenkontoFestChk = chkDebit.Checked
+    End Sub
+
+    Private Sub cmbDebit_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbDebit.SelectedIndexChanged
+        If cmbDebit.SelectedIndex >= 0 Then selectedProfile.DebitorenkontoFest = cmbDebit.Text
+    End Sub
+
+    Private Sub chkClientNoDefault_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkClientNoDefault.CheckedChanged
+        selectedProfile.OrderClientIdDefaultChk = chkClientNoDefault.Checked
+        cmbClientNoDefault.Enabled = chkClientNoDefault.Checked
+    End Sub
+
+    Private Sub cmbClientNoDefault_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbClientNoDefault.SelectedIndexChanged
+        If cmbClientNoDefault.SelectedIndex >= 0 Then selectedProfile.OrderClientIdDefault = cmbClientNoDefault.Text
     End Sub
 
     Private Sub txtGLN_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtGLN.TextChanged
@@ -290,10 +370,12 @@ Partial Public Class frmSettingsEDI
         For Each f In IO.Directory.GetFiles(Serializer.ProfilePath, "*.xml")
             lstProfile.Items.Add(IO.Path.GetFileNameWithoutExtension(f))
         Next
+        lstProfile_SelectedIndexChanged(sender, e)
     End Sub
 
     Private Sub lstProfile_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lstProfile.SelectedIndexChanged
         btnLaden.Enabled = lstProfile.SelectedIndex >= 0
+        btnExport.Enabled = btnLaden.Enabled : btnRename.Enabled = btnLaden.Enabled : btnDelete.Enabled = btnLaden.Enabled
     End Sub
 
     Private Sub btnLaden_Click(sender As Object, e As EventArgs) Handles btnLaden.Click, lstProfile.MouseDoubleClick
@@ -309,6 +391,32 @@ Partial Public Class frmSettingsEDI
             selectedProfilePath = Serializer.ProfilePath & "\" & name & ".xml"
         End If
         Serializer.SerializeProfile(selectedProfile, selectedProfilePath, GetType(Profile))
+    End Sub
+
+    Private Sub btnRename_Click(sender As Object, e As EventArgs) Handles btnRename.Click
+        Dim alt As String = Serializer.ProfilePath & "\" & lstProfile.SelectedItem & ".xml"
+        Dim name As String = InputBox("neuer Name des Profils:", "Profil umbenennen", lstProfile.SelectedItem)
+        If name = "" Then Return
+        IO.File.Move(alt, Serializer.ProfilePath & "\" & name & ".xml")
+        If alt = selectedProfilePath Then selectedProfilePath = Serializer.ProfilePath & "\" & name & ".xml"
+    End Sub
+
+    Private Sub btnDelete_Click(sender As Object, e As EventArgs) Handles btnDelete.Click
+        If MessageBox.Show("Profil " & lstProfile.SelectedItem & " löschen?", "Profil löschen", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
+            IO.File.Delete(Serializer.ProfilePath & "\" & lstProfile.SelectedItem & ".xml")
+        End If
+    End Sub
+
+    Private Sub btnImport_Click(sender As Object, e As EventArgs) Handles btnImport.Click
+        If OpenFileDialog.ShowDialog() = DialogResult.OK Then
+            IO.File.Copy(OpenFileDialog.FileName, IO.Path.Combine(Serializer.ProfilePath, IO.Path.GetFileName(OpenFileDialog.FileName)))
+        End If
+    End Sub
+
+    Private Sub btnExport_Click(sender As Object, e As EventArgs) Handles btnExport.Click
+        If FolderBrowserDialog.ShowDialog() = DialogResult.OK Then
+            IO.File.Copy(Serializer.ProfilePath & "\" & lstProfile.SelectedItem & ".xml", IO.Path.Combine(FolderBrowserDialog.SelectedPath, lstProfile.SelectedItem & ".xml"), True)
+        End If
     End Sub
 #End Region
 End Class

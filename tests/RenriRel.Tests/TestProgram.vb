@@ -61,14 +61,15 @@ Module TestProgram
 
     ''' <summary>
     ''' Runs the action while a user answers every modal dialog it opens with its default button
-    ''' (OK), and returns the dialogs' texts.
+    ''' (OK), after typing input (if given) into its text box, and returns the dialogs' texts.
     ''' </summary>
-    Function Answer(action As Action) As List(Of String)
+    Function Answer(action As Action, Optional input As String = Nothing) As List(Of String)
         Dim texts As New List(Of String)
         Using t As New Timer With {.Interval = 100}
             AddHandler t.Tick, Sub()
                                    For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
                                        texts.Add(If(f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(f), f.Text))
+                                       If input IsNot Nothing Then f.Controls.OfType(Of TextBox).ToList.ForEach(Sub(tb) tb.Text = input)
                                        If f.AcceptButton IsNot Nothing Then f.AcceptButton.PerformClick() Else f.Close()
                                    Next
                                End Sub

@@ -1,0 +1,85 @@
+Imports System.IO
+Imports RenriRel.My
+
+''' <summary>The EDI settings page (FileType EDI, menu Einstellungen): its general settings and its profile list.</summary>
+Public Class EdiSettingsTests
+
+    ''' <summary>
+    ''' The page shows the profile's company, folders, charset, import data, order positions, fixed
+    ''' debtor account and default customer as saved, when it opens and when the profile is loaded
+    ''' again after changes, and writes what the user chooses there into the profile; a chosen company
+    ''' is connected at once.
+    ''' </summary>
+    <Fact>
+    Public Sub TheGeneralSettingsShowTheProfileAsSavedAndTakeWhatTheUserChooses()
+        Dim other = "EdiB" & Guid.NewGuid.ToString("N"), name = "Edi" & Guid.NewGuid.ToString("N")
+        lc.Company = other : lc.ConnectToCompany()
+        Dim p As New Profile With {.LexwareDatabase = "EdiA" & Guid.NewGuid.ToString("N"), .Importpath = TestProgram.NewFolder(), .Exportpath = TestProgram.NewFolder(), .Dateicodierung = 1,
+            .ImportOrders = False, .ImportAdress = True, .CreateOrderPosAs = Profile.OrderPosFormat.nur_manuelle_Positionen,
+            .DebitorenkontoFestChk = True, .DebitorenkontoFest = "10001", .OrderClientIdDefaultChk = True, .OrderClientIdDefault = "K1"}
+        Serializer.SerializeProfile(p, Serializer.ProfilePath & "\" & name & ".xml", GetType(Profile))
+        Dim window = TestProgram.Start(Main.FileType.EDI, p)
+        Try
+            TestProgram.Insert("BH_Kontenplan", "lNr", 10001, "ulKategorie", 128, "szBezeichnung", "Standard-Debitorenkonto")
+            TestProgram.Insert("FK_Kunde", "KundenNr", "K1", "Anschrift_Firma", "Muster GmbH")
+            window.EinstellungenToolStripMenuItem.PerformClick()
+            Dim page = MyProject.Forms.frmSettingsEDI
+            ' What the page shows, and the profile's values behind the radio buttons.
+            Dim shown = Function() {page.cmbLexwareDatabase.Text, page.txtInput.Text, page.txtOutput.Text, page.cmbEDIDaticodierung.Text, page.cmbDebit.Text, page.cmbClientNoDefault.Text,
+                                     CStr(page.rbnImportAdress.Checked), CStr(page.rbnManuelPosOnly.Checked), CStr(page.chkDebit.Checked), CStr(page.chkClientNoDefault.Checked),
+                                     CStr(selectedProfile.ImportOrders), CStr(selectedProfile.ImportAdress), selectedProfile.CreateOrderPosAs.ToString}
+            Dim saved = {p.LexwareDatabase, p.Importpath, p.Exportpath, "ISO-8859-1", "10001", "K1", "True", "True", "True", "True", "False", "True", "nur_manuelle_Positionen"}
+            Assert.Equal(saved, shown())
+
+            Dim folder = TestProgram.NewFolder()
+            page.fbdFolder.SelectedPath = folder
+            TestProgram.Answer(Sub() page.cmdBrowseOutput.PerformClick())
+            page.cmbEDIDaticodierung.SelectedIndex = 0 : page.rbnImportOrders.Checked = True : page.rbnCheckAddManuellePos.Checked = True : page.chkDebit.Checked = False
+            page.cmbLexwareDatabase.SelectedItem = other
+            Assert.Equal({folder, "0", "True", "False", "unbekannte_als_manuelle_Position", "False", other}, {selectedProfile.Exportpath, CStr(selectedProfile.Dateicodierung), CStr(selectedProfile.ImportOrders), CStr(selectedProfile.ImportAdress), selectedProfile.CreateOrderPosAs.ToString, CStr(selectedProfile.DebitorenkontoFestChk), selectedProfile.LexwareDatabase})
+            Assert.Equal(other, lc.Company)
+            Assert.False(lc.CheckExistance("SELECT * FROM FK_Kunde WHERE KundenNr = 'K1'"))
+
+            page.TabControl1.SelectedTab = page.TabPage1
+            page.lstProfile.SelectedItem = name
+            page.btnLaden.PerformClick()
+            Assert.Equal(saved, shown())
+        Finally
+            window.Close()
+            File.Delete(Serializer.ProfilePath & "\" & name & ".xml") : selectedProfilePath = Nothing
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A profile selected in the list is renamed ("umbenennen", the active profile's file follows)
+    ''' and deleted ("löschen") through the list's buttons.
+    ''' </summary>
+    <Fact>
+    Public Sub AProfileIsRenamedAndDeletedThroughTheButtonsOfTheProfileList()
+        Dim name = "Edi" & Guid.NewGuid.ToString("N"), renamed = name & "neu"
+        selectedProfilePath = Serializer.ProfilePath & "\" & name & ".xml"
+        Dim window = TestProgram.Start(Main.FileType.EDI)
+        Serializer.SerializeProfile(selectedProfile, selectedProfilePath, GetType(Profile))
+        Try
+            window.EinstellungenToolStripMenuItem.PerformClick()
+            Dim page = MyProject.Forms.frmSettingsEDI
+            page.TabControl1.SelectedTab = page.TabPage1
+            page.lstProfile.SelectedItem = name
+            Assert.True(page.btnRename.Enabled And page.btnDelete.Enabled)
+            TestProgram.Answer(Sub() page.btnRename.PerformClick(), renamed)
+            Assert.Equal({False, True}, {File.Exists(Serializer.ProfilePath & "\" & name & ".xml"), File.Exists(Serializer.ProfilePath & "\" & renamed & ".xml")})
+            Assert.Equal(Serializer.ProfilePath & "\" & renamed & ".xml", selectedProfilePath)
+
+            For i = 1 To 30 ' the profile folder's watcher fills lstProfile through the form
+                Threading.Thread.Sleep(100) : Application.DoEvents()
+                If page.lstProfile.Items.Contains(renamed) Then Exit For
+            Next
+            page.lstProfile.SelectedItem = renamed
+            TestProgram.Answer(Sub() page.btnDelete.PerformClick())
+            Assert.False(File.Exists(Serializer.ProfilePath & "\" & renamed & ".xml"))
+        Finally
+            window.Close()
+            File.Delete(Serializer.ProfilePath & "\" & renamed & ".xml") : selectedProfilePath = Nothing
+        End Try
+    End Sub
+End Class
