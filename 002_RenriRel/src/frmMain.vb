@@ -128,6 +128,15 @@ Public Class frmMain
         Return CStr(lexV)
     End Function
 
+    ''' <summary>
+    ''' Makes the profile a settings page loaded or newly saved the one the next start opens: the
+    ''' global profile's Standardprofildatei, saved where frmMain_Load reads it.
+    ''' </summary>
+    Public Sub SaveStandardProfile()
+        globalProfile.Standardprofildatei = selectedProfilePath
+        Serializer.SerializeProfile(globalProfile, Serializer.ProfilePath & "\" & lic.License.LicenseType, GetType(ProfileGlobal))
+    End Sub
+
     Private Sub ShowPage(page As Form)
         For Each f As Form In pnlPage.Controls
             If f IsNot page Then f.Hide()

@@ -364,6 +364,7 @@ Partial Public Class frmSettingsEDI
     ''' lstProfile lists the profiles, the files &lt;name&gt;.xml in Serializer.ProfilePath. Laden makes the
     ''' selected one the active profile (frmMain.LoadProfile, as at start) and shows it; Speichern
     ''' writes selectedProfile to its file, neues Profil (or a profile without a file) to a new name.
+    ''' A profile loaded or saved under a new name is the one the next start opens.
     ''' </summary>
     Private Sub FileSystemWatcher_Changed(sender As Object, e As EventArgs) Handles FileSystemWatcher.Created, FileSystemWatcher.Deleted, FileSystemWatcher.Renamed
         lstProfile.Items.Clear()
@@ -381,6 +382,7 @@ Partial Public Class frmSettingsEDI
     Private Sub btnLaden_Click(sender As Object, e As EventArgs) Handles btnLaden.Click, lstProfile.MouseDoubleClick
         If lstProfile.SelectedIndex < 0 Then Return
         frmMain.LoadProfile(lstProfile.SelectedItem & ".xml")
+        frmMain.SaveStandardProfile()
         frmSettingsEDI_Load(sender, e)
     End Sub
 
@@ -389,6 +391,7 @@ Partial Public Class frmSettingsEDI
             Dim name As String = InputBox("Name des neuen Profils:", "neues Profil anlegen")
             If name = "" Then Return
             selectedProfilePath = Serializer.ProfilePath & "\" & name & ".xml"
+            frmMain.SaveStandardProfile()
         End If
         Serializer.SerializeProfile(selectedProfile, selectedProfilePath, GetType(Profile))
     End Sub

@@ -144,6 +144,7 @@ Partial Public Class frmSettingsEbay
     Private Sub btnLaden_Click(sender As Object, e As EventArgs) Handles btnLaden.Click, lstProfile.MouseDoubleClick
         If lstProfile.SelectedIndex < 0 Then Return
         frmMain.LoadProfile(ProfileFile(lstProfile.SelectedItem))
+        frmMain.SaveStandardProfile()
         ShowProfile()
     End Sub
 
@@ -156,13 +157,15 @@ Partial Public Class frmSettingsEbay
     End Sub
 
     ''' <summary>
-    ''' Saves the current settings under a new name, which then becomes the active profile file.
+    ''' Saves the current settings under a new name, which then becomes the active profile file and
+    ''' the one the next start opens (as a loaded profile does).
     ''' </summary>
     Private Sub btnSaveNew_Click(sender As Object, e As EventArgs) Handles btnSaveNew.Click
         Dim name As String = InputBox("Name des neuen Profils:", "neues Profil anlegen")
         If name = "" Then Return
         selectedProfilePath = ProfileFile(name)
         Serializer.SerializeProfile(selectedProfile, selectedProfilePath, GetType(Profile))
+        frmMain.SaveStandardProfile()
     End Sub
 
     Private Sub btnRename_Click(sender As Object, e As EventArgs) Handles btnRename.Click

@@ -69,6 +69,7 @@ Public Class EbaySettingsTests
             Assert.Empty(Directory.GetFiles(selectedProfile.Importpath))
         Finally
             MyProject.Forms.frmMain.Close()
+            File.Delete(Path.Combine(Serializer.ProfilePath, name & ".xml")) : File.Delete(Serializer.ProfilePath & "\" & CInt(Main.FileType.ebayCSV))
         End Try
     End Sub
 

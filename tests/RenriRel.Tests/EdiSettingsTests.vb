@@ -46,7 +46,7 @@ Public Class EdiSettingsTests
             Assert.Equal(saved, shown())
         Finally
             window.Close()
-            File.Delete(Serializer.ProfilePath & "\" & name & ".xml") : selectedProfilePath = Nothing
+            File.Delete(Serializer.ProfilePath & "\" & name & ".xml") : File.Delete(Serializer.ProfilePath & "\" & CInt(Main.FileType.EDI)) : selectedProfilePath = Nothing
         End Try
     End Sub
 

@@ -113,7 +113,7 @@ Public Class EdiTests
             Assert.Equal({Own, "1"}, {saved.GLNFirma, CStr(saved.OrderClientIdIdx)})
         Finally
             MyProject.Forms.frmMain.Close()
-            File.Delete(Serializer.ProfilePath & "\" & name & ".xml") : selectedProfilePath = Nothing
+            File.Delete(Serializer.ProfilePath & "\" & name & ".xml") : File.Delete(Serializer.ProfilePath & "\" & CInt(Main.FileType.EDI)) : selectedProfilePath = Nothing
         End Try
     End Sub
 

@@ -60,4 +60,36 @@ Public Class MainWindowTests
         Dim log = TestProgram.Log(page) & vbLf & String.Join(vbLf, TestProgram.Dialogs)
         Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE BestellNr = 'S-1' AND lVertreterID = 4"), log)
     End Sub
+
+    ''' <summary>
+    ''' A profile saved under a new name on the settings page, and then one loaded there, is the
+    ''' profile the next start opens.
+    ''' </summary>
+    <Theory>
+    <InlineData(CInt(Main.FileType.EDI))>
+    <InlineData(CInt(Main.FileType.ebayCSV))>
+    Public Sub TheProfileNewlySavedOrLoadedOnTheSettingsPageIsTheOneTheNextStartOpens(fileType As Integer)
+        Dim neu = "neu" & Guid.NewGuid.ToString("N"), alt = "alt" & Guid.NewGuid.ToString("N")
+        Dim globalPath = Serializer.ProfilePath & "\" & fileType
+        Serializer.SerializeProfile(New Profile With {.LexwareDatabase = alt}, IO.Path.Combine(Serializer.ProfilePath, alt & ".xml"), GetType(Profile))
+        selectedProfilePath = Nothing
+        Dim find = Function(name As String) Lictype.FormSettings.Controls.Find(name, True)(0)
+        Try
+            TestProgram.Start(fileType, New Profile With {.LexwareDatabase = neu}).EinstellungenToolStripMenuItem.PerformClick()
+            TestProgram.Answer(Sub() CType(find("btnSaveNew"), Button).PerformClick(), neu)
+            TestProgram.Start(fileType).EinstellungenToolStripMenuItem.PerformClick()
+            Assert.Equal(neu, selectedProfile.LexwareDatabase)
+
+            Dim laden = CType(find("btnLaden"), Button)
+            CType(find("TabControl1"), TabControl).SelectedTab = laden.Parent
+            CType(find("lstProfile"), ListBox).SelectedItem = alt : laden.Enabled = True ' as a click into the list does
+            laden.PerformClick()
+            TestProgram.Start(fileType)
+            Assert.Equal(alt, selectedProfile.LexwareDatabase)
+        Finally
+            MyProject.Forms.frmMain.Close()
+            IO.File.Delete(IO.Path.Combine(Serializer.ProfilePath, neu & ".xml")) : IO.File.Delete(IO.Path.Combine(Serializer.ProfilePath, alt & ".xml")) : IO.File.Delete(globalPath)
+            selectedProfilePath = Nothing
+        End Try
+    End Sub
 End Class
