@@ -47,16 +47,18 @@ Partial Public Class frmSettingsEbay
     ''' <summary>
     ''' Shows Main.selectedProfile in the controls. Each assignment raises the control's handler,
     ''' which writes the same value back (see frmSettingsEbay.2.vb). ImportStartZeile,
-    ''' ItemNrFreifeldIdx and AdresseText1toFreifeld are stored one above the combo position.
+    ''' ItemNrFreifeldIdx and AdresseText1toFreifeld are stored one above the combo position. A radio
+    ''' group's handler writes the whole group, so the groups are set from the values read before.
     ''' </summary>
     Private Sub ShowProfile()
         With selectedProfile
             cmbLexwareDatabase.SelectedIndex = cmbLexwareDatabase.FindStringExact(.LexwareDatabase)
             txtInput.Text = .Importpath : txtOutput.Text = .Exportpath
             cmbCSVType.SelectedIndex = .csvType : cmbImportAbZeile.SelectedIndex = .ImportStartZeile - 1
-            rbnImportOrders.Checked = .ImportOrders : rbnImportAdress.Checked = .ImportAdress : rbnImportItems.Checked = .ImportItems
-            rdOrderExOne.Checked = (.TableFormat = Profile.tblFormat.AuftragProExcelDatei) : rdOrderExRow.Checked = (.TableFormat = Profile.tblFormat.AuftragProExcelZeile)
-            rbnStammArtikelOnly.Checked = (.CreateOrderPosAs = Profile.OrderPosFormat.nur_Stammartikel) : rbnManuelPosOnly.Checked = (.CreateOrderPosAs = Profile.OrderPosFormat.nur_manuelle_Positionen) : rbnCheckAddManuellePos.Checked = (.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position)
+            Dim importData = {.ImportOrders, .ImportAdress, .ImportItems}, tableFormat = .TableFormat, pos = .CreateOrderPosAs
+            rbnImportOrders.Checked = importData(0) : rbnImportAdress.Checked = importData(1) : rbnImportItems.Checked = importData(2)
+            rdOrderExOne.Checked = (tableFormat = Profile.tblFormat.AuftragProExcelDatei) : rdOrderExRow.Checked = (tableFormat = Profile.tblFormat.AuftragProExcelZeile)
+            rbnStammArtikelOnly.Checked = (pos = Profile.OrderPosFormat.nur_Stammartikel) : rbnManuelPosOnly.Checked = (pos = Profile.OrderPosFormat.nur_manuelle_Positionen) : rbnCheckAddManuellePos.Checked = (pos = Profile.OrderPosFormat.unbekannte_als_manuelle_Position)
             chkCreateStammartikel.Checked = .CreateArtikel : chkArtikelnummer.Checked = .CheckArtikelnummer : chkArtikelbestand.Checked = .CheckArtikelLagerbestand
             cmb_Standardsteueer.SelectedIndex = cmb_Standardsteueer.FindStringExact(CStr(.Standardsteuer)) : cmb_brutto_netto.SelectedIndex = .Preisangaben : chkSteuerbarUmsatz.Checked = .WebOrdersUmsatzsteuerbar
             chkAnrede.Checked = .AdresseAnrede : cmbAnrede.SelectedIndex = .AdresseAnredeIdx : cmbAnredeZ.SelectedIndex = .AdresseAnredeZIdx

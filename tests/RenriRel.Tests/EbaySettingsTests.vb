@@ -90,4 +90,33 @@ Public Class EbaySettingsTests
             MyProject.Forms.frmMain.Close()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Loading the per-row profile "shop" after the per-file profile "alt" shows it and keeps it as it
+    ''' was saved: per row, addresses to import.
+    ''' </summary>
+    <Fact>
+    Public Sub AProfileLoadedOnThePageIsShownAndKeptAsSaved()
+        Dim company = "Ebay" & Guid.NewGuid.ToString("N"), alt = "alt" & Guid.NewGuid.ToString("N"), shop = "shop" & Guid.NewGuid.ToString("N")
+        Serializer.SerializeProfile(New Profile With {.LexwareDatabase = company, .TableFormat = Profile.tblFormat.AuftragProExcelDatei, .ImportOrders = True}, Path.Combine(Serializer.ProfilePath, alt & ".xml"), GetType(Profile))
+        Serializer.SerializeProfile(New Profile With {.LexwareDatabase = company, .TableFormat = Profile.tblFormat.AuftragProExcelZeile, .ImportOrders = False, .ImportAdress = True}, Path.Combine(Serializer.ProfilePath, shop & ".xml"), GetType(Profile))
+        selectedProfilePath = Nothing
+        TestProgram.Start(Main.FileType.ebayCSV, New Profile With {.LexwareDatabase = company}).EinstellungenToolStripMenuItem.PerformClick()
+        Dim page = MyProject.Forms.frmSettingsEbay
+        Try
+            page.TabControl1.SelectedTab = page.TabPage1
+            For Each name In {alt, shop}
+                page.lstProfile.SelectedItem = name : page.btnLaden.Enabled = True
+                page.btnLaden.PerformClick()
+            Next
+            Assert.Equal({Profile.tblFormat.AuftragProExcelZeile.ToString, "False", "True"}, {selectedProfile.TableFormat.ToString, CStr(selectedProfile.ImportOrders), CStr(selectedProfile.ImportAdress)})
+            Assert.Equal({True, True}, {page.rdOrderExRow.Checked, page.rbnImportAdress.Checked})
+        Finally
+            MyProject.Forms.frmMain.Close()
+            For Each name In {alt, shop}
+                File.Delete(Path.Combine(Serializer.ProfilePath, name & ".xml"))
+            Next
+            File.Delete(Serializer.ProfilePath & "\" & CInt(Main.FileType.ebayCSV)) : selectedProfilePath = Nothing
+        End Try
+    End Sub
 End Class
