@@ -606,6 +606,9 @@ Partial Public Class frmSettingsEbay
     End Sub
     Private Sub cmbLexwareDatabase_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbLexwareDatabase.SelectedIndexChanged
         If cmbLexwareDatabase.SelectedIndex >= 0 Then Main.selectedProfile.LexwareDatabase = cmbLexwareDatabase.Text
+        ' The chosen company is connected at once, as frmMain.LoadProfile connects a loaded profile's.
+        lc.Company = Main.selectedProfile.LexwareDatabase
+        If lc.ConnectToCompany() Then frmMain.LexwareCheck()
     End Sub
 
     ''' <summary>

@@ -119,4 +119,21 @@ Public Class EbaySettingsTests
             File.Delete(Serializer.ProfilePath & "\" & CInt(Main.FileType.ebayCSV)) : selectedProfilePath = Nothing
         End Try
     End Sub
+
+    ''' <summary>The company chosen on the page is the one the program works in from then on.</summary>
+    <Fact>
+    Public Sub ACompanyChosenOnThePageIsConnected()
+        Dim other = "Ebay" & Guid.NewGuid.ToString("N")
+        lc.Company = other : lc.ConnectToCompany()
+        selectedProfilePath = Nothing
+        TestProgram.Start(Main.FileType.ebayCSV).EinstellungenToolStripMenuItem.PerformClick()
+        Try
+            TestProgram.Insert("FK_Kunde", "KundenNr", "K1")
+            MyProject.Forms.frmSettingsEbay.cmbLexwareDatabase.SelectedItem = other
+            Assert.Equal({other, other}, {selectedProfile.LexwareDatabase, lc.Company})
+            Assert.False(lc.CheckExistance("SELECT * FROM FK_Kunde WHERE KundenNr = 'K1'"))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
 End Class
