@@ -141,7 +141,7 @@ Partial Public Class EDI
 
 
             ' This uses the running counter pos, even when LIN takes szPosNr from the file.
-            stream.write("RFF+ON+" & order("AuftragsNr") & ":" & pos & "'")
+            stream.write("RFF+ON:" & order("AuftragsNr") & ":" & pos & "'")
 
             count += 1
 

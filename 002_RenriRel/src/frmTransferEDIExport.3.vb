@@ -54,6 +54,7 @@ Partial Public Class frmTransferEDIExport
             If edi.Open(path, True) Then
                 Try
                     Dim success As Boolean = False
+                    Dim written As Integer = 0
 
                     For Each row As DataRowView In cmbEDIAuftragsnummer.Items
                         If Not Main.lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsNr = '" & EscapeSqlLiteral(row.Item("AuftragsNr")) & "' AND szUserdefined" & Main.selectedProfile.OrderExportmarkierungsfreifeld & " LIKE '%" & EscapeSqlLiteral(cmbAuftrasKennung.SelectedItem("präfix")) & "%' AND AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung")) Then
@@ -74,6 +75,7 @@ Partial Public Class frmTransferEDIExport
                                 Return
                             Else
                                 AddLog("Auftrag " & row.Item("AuftragsNr") & " wurde in die Datei geschrieben", "", LogIcons.Success)
+                                written += 1
                             End If
 
                         Else
@@ -87,7 +89,7 @@ Partial Public Class frmTransferEDIExport
                         File.Delete(path)
                         Exit Try
                     Else
-                        edi.WriteOrdersEnd(cmbEDIAuftragsnummer.Items.Count)
+                        edi.WriteOrdersEnd(written)
                         edi.close()
                     End If
 

@@ -80,6 +80,7 @@ Partial Public Class frmTransferEDIExport
                         Catch ex As Exception
                             AddLog(ex.Message, "", LogIcons.Error)
                             AddLog("Datei " & file & " konnte nicht auf den ftp geladen werden", "", LogIcons.Error)
+                            Return
                         End Try
                     End If
 
@@ -165,7 +166,7 @@ Partial Public Class frmTransferEDIExport
         End If
     End Sub
 
-    Private Sub sqlite_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles edi.Message, otto.Message
+    Private Sub sqlite_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles edi.Message, otto.Message, ftpserver.Message
         AddLog(message, zeile, icon)
     End Sub
 

@@ -181,8 +181,8 @@ Partial Public Class frmTransferEDIExport
                 Me.AddLog(GetOrderCount() & " Aufträge gefunden", "", LogIcons.Info)
             End If
 
-            ' Export is enabled only when at least one document matches.
-            If GetOrderCount() > 0 Then
+            ' Export is enabled when at least one document matches, and always for the catalogue.
+            If GetOrderCount() > 0 OrElse cmbExportartEDI.SelectedIndex > 0 Then
                 btnExport.Enabled = True
             Else
                 btnExport.Enabled = False

@@ -206,21 +206,21 @@ Partial Public Class frmTransferEDIExport
 
     Private Sub btnftp_Click(sender As Object, e As EventArgs) Handles btnftp.Click
         Dim ftpRegex As New Regex(":\S*:(?<string>(.*))@")
-        Dim ftpBackUser As String = Main.rw.Read("ExportOrderFolder", "", "").Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString(), "")
-        Main.selectedProfile.ExportpathExportmodul = ftpBackUser
+        ' The shown address leaves out the password; one without a password is shown as it is.
+        Dim ftpBackUser As String = Main.rw.Read("ExportOrderFolder", "", "").Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString() + "@", "@")
 
         ' InputBox returns an empty string on Cancel, so Cancel falls into the delete branch
         ' below.
         Dim usersuchbegriff As String = InputBox("Bei Klick auf Abbruch wird der Zugang gelöscht!" & vbNewLine & vbNewLine & "FTP Zugang: ", "FTP Zugangsdaten", ftpBackUser)
         ' The input is masked with the stored password before comparing. Confirming the shown
         ' value unchanged therefore counts as "nothing changed" and keeps the stored password.
-        If usersuchbegriff.Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString(), "") <> ftpBackUser Then
+        If usersuchbegriff.Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString() + "@", "@") <> ftpBackUser Then
             If usersuchbegriff.Contains("ftp://") Then
                 Main.selectedProfile.ExportpathExportmodul = usersuchbegriff
                 Main.rw.Save("ExportOrderFolder", usersuchbegriff, "")
                 ' The logged address is masked using the value just saved, so the new password is
                 ' not written to the log.
-                AddLog("neue FTP Verbindung hinterlegt " & usersuchbegriff.Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString(), ""), "", LogIcons.Info)
+                AddLog("neue FTP Verbindung hinterlegt " & usersuchbegriff.Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString() + "@", "@"), "", LogIcons.Info)
             ElseIf String.IsNullOrEmpty(usersuchbegriff) Then
                 Main.selectedProfile.ExportpathExportmodul = ""
                 Main.rw.Save("ExportOrderFolder", "", "")
@@ -238,7 +238,7 @@ Partial Public Class frmTransferEDIExport
         If Me.Visible AndAlso cmbAuftrasKennung.SelectedIndex >= 0 Then
 
 
-            If GetOrderCount() > 0 Then
+            If GetOrderCount() > 0 OrElse cmbExportartEDI.SelectedIndex > 0 Then
                 btnExport.Enabled = True
             Else
                 btnExport.Enabled = False
@@ -382,7 +382,7 @@ Partial Public Class frmTransferEDIExport
 
             ShowLogInfo()
 
-            If GetOrderCount() > 0 Then
+            If GetOrderCount() > 0 OrElse cmbExportartEDI.SelectedIndex > 0 Then
                 btnExport.Enabled = True
             Else
                 btnExport.Enabled = False

@@ -11,10 +11,7 @@ Partial Public Class frmTransferEDIExport
     Friend WithEvents tExport As Timer
 
     Private oType As Type
-    ''' <summary>
-    ''' This field is not WithEvents, so Handles clauses cannot bind to FTP events.
-    ''' </summary>
-    Dim ftpserver As New FTP
+    Dim WithEvents ftpserver As New FTP
     ''' <summary>
     ''' The EDI and XMLOtto instances are built with the form, before InitializeComponent, and their
     ''' events can be caught with Handles clauses.

@@ -184,9 +184,9 @@ Public Class FTP
     Public ReadOnly Property connected() As Boolean
         Get
             Try
-                ' Reading this property calls Open. That sends NOOP on FTP and may reconnect, so
-                ' it is not a side-effect-free check.
-                Open()
+                ' Only an open connection is checked by Open (NOOP on FTP), which may reconnect it; a
+                ' closed one stays closed, so the next connection takes the address set then.
+                If _connected Then Open()
             Catch e As Exception
                 _connected = False
             End Try

@@ -68,6 +68,38 @@ Public Class EdiTests
     End Sub
 
     <Fact>
+    Public Sub OrderResponseRefersToTheOrderLineAsOrderNumberColonLine()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 1)
+        Try
+            page.btnExport.PerformClick()
+            Assert.Contains("RFF+ON:1000:1", Segments(Path.Combine(folder, "AB-1000.edi")))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>All invoices in one file (special code 1055): one was exported before and is skipped; UNZ counts the one written.</summary>
+    <Fact>
+    Public Sub BatchInvoiceFileCountsInItsUnzOnlyTheInvoicesWritten()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 3, p:=New Profile With {.SpecialCode = "1006,1055", .GLNFirma = Own})
+        TestProgram.Insert("FK_Auftrag", "AuftragsKennung", 3, "AuftragsNr", "1001", "SheetNr", 8, "KundenNr", "K1", "Anschrift_Ort", "Ort", "Datum_erfassung", Now, "tsLieferTermin", Today, "szUserdefined5", "RG-2020-01-01 ")
+        TestProgram.Insert("FK_Auftrag", "AuftragsKennung", 2, "AuftragsNr", "900", "SheetNr", 9, "KundenNr", "K1", "Anschrift_Firma", "Muster GmbH", "Anschrift_Ort", "Ort")
+        lc.ExecuteNonQuery("UPDATE FK_Auftrag SET Verweis_weiter_aus_nr = 9 WHERE AuftragsNr = '1000'")
+        Try
+            page.chkeinEDIFile.Checked = True
+            page.btnEDIAktualisieren.PerformClick()
+            page.btnExport.PerformClick()
+            Dim s = Segments(Directory.GetFiles(folder, "RG-_*.edi").Single)
+            Assert.Equal(1, s.Count(Function(x) x.StartsWith("UNH+")))
+            Assert.StartsWith("UNZ+1+", s(s.Length - 2))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub InvoiceWithoutTheInvoiceRecipientsGlnIsNotWrittenNorMarkedAndTheLogSaysWhy()
         Dim folder = TestProgram.NewFolder()
         Dim page = StartExport(folder, 3, glns:="B:" & Buyer & ";D:" & Delivery)
@@ -131,7 +163,7 @@ Public Class EdiTests
     <Fact>
     Public Sub CatalogueExportWritesTheArticlesAsPricat()
         Dim folder = TestProgram.NewFolder()
-        rw.Save("ExportItemFolder", folder, "")
+        rw.Save("ExportItemFolder", folder, "") : rw.Save("lfNrItemEx", "0", "") ' the first catalogue
         Dim page = StartExport(folder, 3)
         TestProgram.Insert("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 12.5)
         Dim t = AcceptDialogs()
@@ -150,9 +182,31 @@ Public Class EdiTests
         End Try
     End Sub
 
+    ''' <summary>The catalogue does not depend on documents: without any, "Export starten" stays enabled after its export.</summary>
+    <Fact>
+    Public Sub CatalogueExportStaysEnabledWithoutDocuments()
+        Dim folder = TestProgram.NewFolder()
+        rw.Save("ExportItemFolder", folder, "")
+        Dim page = StartExport(folder, 3)
+        lc.ExecuteNonQuery("DELETE FROM FK_Auftrag")
+        TestProgram.Insert("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 12.5)
+        Dim t = AcceptDialogs()
+        Try
+            page.cmbExportartEDI.SelectedIndex = 1
+            page.txtEmpfängerGLN.Text = Buyer
+            page.btnExport.PerformClick()
+            Assert.True(File.Exists(Path.Combine(folder, "Katalog_" & Today.ToString("yyyy-MM-dd") & ".edi")))
+            Assert.True(page.btnExport.Enabled)
+        Finally
+            t.Dispose()
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
     ''' <summary>
     ''' A small FTP server on 127.0.0.1 for the commands ftp.vb sends (USER, PASS, CWD, TYPE, PASV, STOR,
-    ''' NOOP, QUIT); CWD takes a local absolute folder, STOR stores the file there.
+    ''' NOOP, QUIT); it takes the password "geheim", or any for user anonymous; CWD takes a local
+    ''' absolute folder, STOR stores the file there.
     ''' </summary>
     Private Function StartFtpServer() As TcpListener
         Dim server As New TcpListener(IPAddress.Loopback, 0)
@@ -162,15 +216,15 @@ Public Class EdiTests
                 Try
                     Do
                         Using c = server.AcceptTcpClient(), r As New StreamReader(c.GetStream), w As New StreamWriter(c.GetStream) With {.AutoFlush = True, .NewLine = vbCrLf}
-                            Dim cwd = "/", data As TcpListener = Nothing
+                            Dim cwd = "/", user = "", data As TcpListener = Nothing
                             w.WriteLine("220 bereit")
                             Do
                                 Dim line = r.ReadLine()
                                 If line Is Nothing Then Exit Do
                                 Dim arg = If(line.Contains(" "), line.Substring(line.IndexOf(" ") + 1), "")
                                 Select Case line.Split(" "c)(0)
-                                    Case "USER" : w.WriteLine("331 Passwort")
-                                    Case "PASS" : w.WriteLine(If(arg = "geheim", "230 angemeldet", "530 falsch"))
+                                    Case "USER" : user = arg : w.WriteLine("331 Passwort")
+                                    Case "PASS" : w.WriteLine(If(arg = "geheim" OrElse user = "anonymous", "230 angemeldet", "530 falsch"))
                                     Case "CWD" : cwd = arg : w.WriteLine(If(Directory.Exists(cwd), "250 ok", "550 fehlt"))
                                     Case "PASV"
                                         data = New TcpListener(IPAddress.Loopback, 0) : data.Start()
@@ -213,6 +267,78 @@ Public Class EdiTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Clicks the page's "ftp" button as the user does: notes the address its box shows, types the
+    ''' new address (if given) and confirms each dialog. Returns the address shown.
+    ''' </summary>
+    Private Function FtpButton(page As frmTransferEDIExport, Optional typed As String = Nothing) As String
+        Dim shown As String = Nothing
+        Using t As New Timer With {.Interval = 50, .Enabled = True}
+            AddHandler t.Tick, Sub()
+                                   For Each f In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal).ToList
+                                       Dim box = f.Controls.OfType(Of TextBox).FirstOrDefault()
+                                       If box IsNot Nothing Then shown = box.Text : box.Text = If(typed, box.Text)
+                                       If f.AcceptButton IsNot Nothing Then f.AcceptButton.PerformClick() Else f.Close()
+                                   Next
+                               End Sub
+            page.btnftp.PerformClick()
+        End Using
+        Return shown
+    End Function
+
+    ''' <summary>
+    ''' The "ftp" button shows the stored address without its password (an address with an empty
+    ''' password as it is), and confirming it unchanged keeps the password for the next upload.
+    ''' </summary>
+    <Theory>
+    <InlineData("renri:geheim", "renri")>
+    <InlineData("anonymous:", "anonymous")>
+    Public Sub TheFtpButtonShowsTheAddressWithoutItsPasswordAndConfirmedUnchangedKeepsIt(login As String, shown As String)
+        Dim remote = TestProgram.NewFolder(), server = StartFtpServer()
+        Dim address = $"127.0.0.1:{CType(server.LocalEndpoint, IPEndPoint).Port}{remote}"
+        Dim page = StartExport($"ftp://{login}@{address}", 3, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .ExportpathExportmodul = $"ftp://{login}@{address}"}, all:=False)
+        Try
+            Assert.Equal($"ftp://{shown}@{address}", FtpButton(page))
+            page.btnExport.PerformClick()
+            Assert.True(File.Exists(Path.Combine(remote, "RG-1000.edi")), Log(page))
+        Finally
+            MyProject.Forms.frmMain.Close()
+            server.Stop()
+        End Try
+    End Sub
+
+    ''' <summary>After an upload, the "ftp" button sets a new address, and the next upload goes there.</summary>
+    <Fact>
+    Public Sub AfterTheFtpButtonSetANewAddressTheNextUploadGoesThere()
+        Dim remote = TestProgram.NewFolder(), other = TestProgram.NewFolder(), server = StartFtpServer()
+        Dim address = Function(folder As String) $"ftp://renri:geheim@127.0.0.1:{CType(server.LocalEndpoint, IPEndPoint).Port}{folder}"
+        Dim page = StartExport(address(remote), 3, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .ExportpathExportmodul = address(remote)}, all:=False)
+        Try
+            page.btnExport.PerformClick()
+            Assert.True(File.Exists(Path.Combine(remote, "RG-1000.edi")), Log(page))
+            FtpButton(page, address(other))
+            page.btnExport.PerformClick()
+            Assert.True(File.Exists(Path.Combine(other, "RG-1000.edi")), Log(page))
+        Finally
+            MyProject.Forms.frmMain.Close()
+            server.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ADocumentWhoseUploadFailedIsNotMarkedExported()
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start() : Dim port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
+        Dim page = StartExport(TestProgram.NewFolder(), 3, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .ExportpathExportmodul = $"ftp://renri:geheim@127.0.0.1:{port}/"})
+        Try
+            page.btnExport.PerformClick()
+            Assert.Contains("konnte nicht auf den ftp geladen werden", Log(page))
+            Assert.Equal("", lc.GetValue("SELECT szUserdefined5 FROM FK_Auftrag"))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
     Private Sub Bash(command As String)
         Using p = Process.Start(New ProcessStartInfo("bash", "-c """ & command & """") With {.UseShellExecute = False})
             p.WaitForExit()
@@ -220,29 +346,42 @@ Public Class EdiTests
     End Sub
 
     ''' <summary>
-    ''' Exports all documents to the SFTP server the test starts on 127.0.0.1 (Debian's sshd with a
-    ''' temporary host key, password login of a temporary local user; the test runs as root), then,
-    ''' after the partner fetched the file, the document by itself again from the same local copy.
+    ''' Starts Debian's sshd on 127.0.0.1 with a temporary host key and password login of a temporary
+    ''' local user renrisftp (the test runs as root), who may write to remote; port is its port.
     ''' </summary>
-    <Fact>
-    Public Sub ExportUploadsAllDocumentsToTheSftpServerAndOneAgainAfterThePartnerFetchedIt()
-        Dim dir = TestProgram.NewFolder(), remote = TestProgram.NewFolder(), l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start() : Dim port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
+    Private Function StartSshd(remote As String, ByRef port As Integer) As Process
+        Dim dir = TestProgram.NewFolder(), l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start() : port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
         Bash($"id renrisftp >/dev/null 2>&1 || useradd -M -s /usr/sbin/nologin renrisftp; echo renrisftp:geheim | chpasswd; mkdir -p /run/sshd; chmod 777 {remote}; ssh-keygen -q -t ed25519 -N '' -f {dir}/key")
         File.WriteAllText(dir & "/sshd_config", $"ListenAddress 127.0.0.1{vbLf}UsePAM no{vbLf}PasswordAuthentication yes{vbLf}AllowUsers renrisftp{vbLf}Subsystem sftp internal-sftp{vbLf}PidFile none{vbLf}")
         Dim sshd = Process.Start("/usr/sbin/sshd", $"-D -p {port} -f {dir}/sshd_config -h {dir}/key")
-        Dim page As frmTransferEDIExport = Nothing, listening = False
+        For i = 1 To 50
+            Try
+                Using New TcpClient("127.0.0.1", port)
+                End Using
+                Return sshd
+            Catch ex As SocketException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        StopSshd(sshd)
+        Throw New Xunit.Sdk.XunitException("sshd läuft nicht") ' else the program's SFTP login would show a message box
+    End Function
+
+    Private Sub StopSshd(sshd As Process)
+        sshd.Kill() : sshd.WaitForExit()
+        Bash("userdel renrisftp")
+    End Sub
+
+    ''' <summary>
+    ''' Exports all documents to the SFTP server, then, after the partner fetched the file, the
+    ''' document by itself again from the same local copy.
+    ''' </summary>
+    <Fact>
+    Public Sub ExportUploadsAllDocumentsToTheSftpServerAndOneAgainAfterThePartnerFetchedIt()
+        Dim remote = TestProgram.NewFolder(), port As Integer, page As frmTransferEDIExport = Nothing
+        Dim sshd = StartSshd(remote, port)
         Try
-            For i = 1 To 50
-                Try
-                    Using New TcpClient("127.0.0.1", port)
-                    End Using
-                    listening = True : Exit For
-                Catch ex As SocketException
-                    Threading.Thread.Sleep(100)
-                End Try
-            Next
-            Assert.True(listening, "sshd läuft nicht") ' else the program's SFTP login would show a message box
             page = StartExport(TestProgram.NewFolder(), 2, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .ExportpathExportmodul = $"sftp://renrisftp:geheim@127.0.0.1:{port}{remote}"})
             page.btnExport.PerformClick()
             Assert.Contains("BGM+351+1000+9", Segments(Path.Combine(remote, "LS-1000.edi")))
@@ -254,8 +393,23 @@ Public Class EdiTests
             Assert.True(File.Exists(Path.Combine(remote, "LS-1000.edi")), Log(page))
         Finally
             If page IsNot Nothing Then MyProject.Forms.frmMain.Close()
-            sshd.Kill() : sshd.WaitForExit()
-            Bash("userdel renrisftp")
+            StopSshd(sshd)
+        End Try
+    End Sub
+
+    ''' <summary>While the partner has not fetched the file yet, the SFTP server keeps it, and the page logs that.</summary>
+    <Fact>
+    Public Sub AnUploadTheSftpServerRefusesIsLogged()
+        Dim remote = TestProgram.NewFolder(), port As Integer, page As frmTransferEDIExport = Nothing
+        Dim sshd = StartSshd(remote, port)
+        Try
+            File.WriteAllText(Path.Combine(remote, "LS-1000.edi"), "")
+            page = StartExport(TestProgram.NewFolder(), 2, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .ExportpathExportmodul = $"sftp://renrisftp:geheim@127.0.0.1:{port}{remote}"})
+            page.btnExport.PerformClick()
+            Assert.Contains("LS-1000.edi existiert bereits auf dem Server und kann nicht überschrieben werden", Log(page))
+        Finally
+            If page IsNot Nothing Then MyProject.Forms.frmMain.Close()
+            StopSshd(sshd)
         End Try
     End Sub
 
