@@ -120,9 +120,11 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Reads the Lexware version of the company database into lexV.
+    ''' Reads the Lexware version of the company database into lexV. Without a company (a first
+    ''' start) it answers an empty version and leaves lexV as it is.
     ''' </summary>
     Public Function LexwareCheck() As String
+        If String.IsNullOrEmpty(lc.Company) Then Return ""
         lexV = Val(lc.GetValue("SELECT lState FROM FK_Config WHERE szName = 'Version'"))
         Return CStr(lexV)
     End Function

@@ -26,7 +26,7 @@ Public Class ImportAldavelTests
     End Sub
 
     <Fact>
-    Public Sub AFileWhoseNameCarriesADateikennungIsImportedWithItsProfileAndDocumentTypeTheNextWithTheUsers()
+    Public Sub AFileWhoseNameCarriesADateikennungIsImportedWithItsProfileAndDocumentTypeTheNextWithTheUsersAndTheRunEndsWithTheUsers()
         Dim other = NewProfile()
         Dim profile = NewProfile()
         other.Importpath = profile.Importpath
@@ -34,9 +34,14 @@ Public Class ImportAldavelTests
         Dim globalPath = Serializer.ProfilePath & "\" & CInt(Main.FileType.AldavelXML)
         Serializer.SerializeProfile(New ProfileGlobal With {.Profilwechsel = {New ProfileGlobal.Profil With {.Dateikennung = "LS_", .Profildatei = "lieferung.xml", .Auftragsart = 2}}}, globalPath, GetType(ProfileGlobal))
         Try
-            TestProgram.Import(Main.FileType.AldavelXML, profile, "LS_1.xml", Xml, importType:=3, prepare:=Sub() IO.File.WriteAllText(profile.Importpath & "z.xml", Xml))
+            Dim page = TestProgram.Import(Main.FileType.AldavelXML, profile, "LS_1.xml", Xml, importType:=3, prepare:=
+                Sub()
+                    IO.File.WriteAllText(profile.Importpath & "z.xml", Xml)
+                    IO.File.WriteAllText(profile.Importpath & "zz_LS_2.xml", "<") ' unreadable: ends the run under its rule's profile
+                End Sub)
 
             Assert.Equal(profile.LexwareDatabase, lc.Company)
+            Assert.Equal(3, CInt(page.cmbImportType.SelectedItem("Kennung")))
             Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 3"))
             lc.Company = other.LexwareDatabase : lc.ConnectToCompany()
             Assert.True(lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 2"))

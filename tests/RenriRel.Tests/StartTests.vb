@@ -32,4 +32,13 @@ Public Class StartTests
         Assert.Contains(Lictype.FormImport, window.pnlPage.Controls.Cast(Of Control))
         window.Close()
     End Sub
+
+    <Fact>
+    Public Sub AFirstStartWithoutProfileAndCompanyOpensTheWindowAndTheImportPage()
+        lc = New LexCom.LexComm("") ' as on a first start: no company connected
+        Dim window = TestProgram.Start(Main.FileType.csvOhneExcelImport, New Profile)
+        Assert.False(window.IsDisposed)
+        Assert.Contains("Lexware Version:  ", TestProgram.Log(MyProject.Forms.frmTransferImport))
+        window.Close()
+    End Sub
 End Class
