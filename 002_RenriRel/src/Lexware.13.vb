@@ -74,9 +74,9 @@ Partial Public Class Lexware
             lc.ExecuteNonQuery("UPDATE FK_Artikel SET Menge_bestand = Menge_bestand + " & Replace(Menge.ToString, ",", ".") & " WHERE ArtikelNr = '" & Replace(ArtikelNr, "'", "''") & "'")
             bestand = CDbl(lc.GetValue("SELECT Menge_bestand FROM FK_Artikel WHERE ArtikelNr = '" & Replace(ArtikelNr, "'", "''") & "'"))
         Else
-            ' The per-warehouse row of warehouse 1 is changed here; LagerID only goes into the
-            ' journal row. Type.WE adds Menge as given, so a negative Menge lowers the stock.
-            UpdateLagerbestand2018(ArtikelNr, Menge, Type.WE, 1)
+            ' The per-warehouse row of LagerID is changed here, as in the journal row. Type.WE
+            ' adds Menge as given, so a negative Menge lowers the stock.
+            UpdateLagerbestand2018(ArtikelNr, Menge, Type.WE, LagerID)
             cmdl.AddParameter("lLagerId", LagerID, SADbType.VarChar)
             ' The journal keeps the total over all warehouses after the booking, not the level of
             ' one warehouse.

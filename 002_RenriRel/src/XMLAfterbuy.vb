@@ -171,7 +171,6 @@ Public Class XMLAfterbuy
         Return singleAddress
     End Function
     Private Function GetShipping(ByVal ShipEl As XmlElement) As Object
-        Dim tax As Double
         Dim singlePerk As New IPlugin.Perk
         If ShipEl Is Nothing Then
             Return Nothing
@@ -179,19 +178,13 @@ Public Class XMLAfterbuy
             singlePerk.Title = GetNodeValue(ShipEl, "Versandart")
             singlePerk.Key = GetNodeValue(ShipEl, "Versandart")
             singlePerk.Tax = GetNodeValue(ShipEl, "MwSt")
-            If singlePerk.Tax > 1 Then
-                tax = Math.Round(singlePerk.Tax / 100, 6)
-            Else
-                tax = singlePerk.Tax
-            End If
-            ' The export gives gross costs, and Amount is stored net. For example, 5.95 at MwSt 19
-            ' gives 5.95 / 1.19 = 5.00.
-            singlePerk.Amount = GetNodeValue(ShipEl, "Versandkosten") / (1 + tax)
+            ' The export gives gross costs; they are passed as given and AddPerk nets them under a
+            ' gross-price profile.
+            singlePerk.Amount = GetNodeValue(ShipEl, "Versandkosten")
             Return singlePerk
         End If
     End Function
     Private Function GetPayment(ByVal PayEl As XmlElement) As Object
-        Dim tax As Double
         Dim singlePerk As New IPlugin.Perk
         If PayEl Is Nothing Then
             Return Nothing
@@ -199,12 +192,7 @@ Public Class XMLAfterbuy
             singlePerk.Title = GetNodeValue(PayEl, "Zahlart")
             singlePerk.Key = GetNodeValue(PayEl, "Zahlart")
             singlePerk.Tax = GetNodeValue(PayEl, "MwSt")
-            If singlePerk.Tax > 1 Then
-                tax = Math.Round(singlePerk.Tax / 100, 6)
-            Else
-                tax = singlePerk.Tax
-            End If
-            singlePerk.Amount = GetNodeValue(PayEl, "Zahlartenaufschlag") / (1 + tax)
+            singlePerk.Amount = GetNodeValue(PayEl, "Zahlartenaufschlag")
             Return singlePerk
         End If
     End Function

@@ -129,7 +129,9 @@ Public Class XMLIxneRel
         Dim o As New IPlugin.Order
         o.ID = Auftrag.Lieferschein
         o.OrderNumber = Auftrag.AuftragNummer
-        o.CustomerID = Auftrag.Kunde
+        ' Kunde names the partner's own client; the customer number is the Referenz, else the
+        ' VorgangReferenz of the first stock movement.
+        o.CustomerID = If(String.IsNullOrEmpty(Auftrag.Referenz), Auftrag.Lagerbewegung(0).VorgangReferenz, Auftrag.Referenz)
         o.Ordertype = IPlugin.Ordertype.AuswahlCombobox
         o.OrderInfoNach = Auftrag.Sendungsnummer
         o.Items = New Collection

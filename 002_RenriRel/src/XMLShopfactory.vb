@@ -445,7 +445,7 @@ Public Class XMLShopfactory
         If tmpObj IsNot Nothing Then Bestellung.Perks.Add(tmpObj)
         tmpObj = GetPayment(Payment)
         If tmpObj IsNot Nothing Then
-            ' The payment charge is added only when its net amount is above 0. The method text is
+            ' The payment charge is added only when its amount is above 0. The method text is
             ' set in every case.
             If tmpObj.Amount > 0 Then
                 Bestellung.Perks.Add(tmpObj)
@@ -559,9 +559,9 @@ Public Class XMLShopfactory
         If paydataEl IsNot Nothing Then
             perk.Tax = selectedProfile.Standardsteuer
             Try
-                ' The surcharge is gross and is turned into a net amount. For example, surcharge
-                ' 2.38 at 19 % gives 2.38 / 1.19 = 2.00.
-                perk.Amount = Math.Round(Val(GetNodeValue(paydataEl, "surcharge", 0)) / ((100 + perk.Tax) / 100), 4)
+                ' The surcharge is gross and is passed as given; AddPerk nets it under a gross-price
+                ' profile.
+                perk.Amount = Val(GetNodeValue(paydataEl, "surcharge", 0))
             Catch ex As Exception
                 perk.Amount = 0
             End Try

@@ -934,12 +934,8 @@ nextItem:
         ' A tax of 0 falls back to the profile's standard tax.
         If perk.Tax = 0 Then perk.Tax = selectedProfile.Standardsteuer
 
-        ' Gross amounts are converted to net: 11.90 at 19 % gives 10.00.
-        If selectedProfile.Preisangaben = Profile.preise.Brutto Then
-            perk.Amount = GetDbl(line(selectedProfile.OrderNLIdx)) / (1 + perk.Tax / 100)
-        Else
-            perk.Amount = GetDbl(line(selectedProfile.OrderNLIdx))
-        End If
+        ' The amount is passed as the file gives it; under a gross-price profile AddPerk nets it.
+        perk.Amount = GetDbl(line(selectedProfile.OrderNLIdx))
         If perk.Amount = 0 Then Return Nothing
         Return perk
     End Function

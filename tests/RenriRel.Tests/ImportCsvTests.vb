@@ -147,6 +147,7 @@ Public Class ImportCsvTests
 
         Assert.DoesNotContain("unbekannt", TestProgram.Log(page, ""))
         Assert.Equal(2, CInt(lc.GetValue("SELECT lLagerId FROM FK_Lagerjournal WHERE szArtikelNr = 'A1'")))
+        Assert.Equal(2, CInt(lc.GetValue("SELECT lLagerId FROM FK_Lagerbestand")))
     End Sub
 
     <Fact>
@@ -196,10 +197,13 @@ Public Class ImportCsvTests
     Public Sub AnEbayOrderListBecomesADocument()
         Dim profile = CsvProfile()
         profile.ItemBeschreibungIdx = 6
-        TestProgram.Import(Main.FileType.ebayCSV, profile, "e.csv", Head & vbLf & "E5;;Karl Kauf;Essen;kk@example.org;B7;Buch;2;9,90" & vbLf)
+        profile.OrderNLChk = True : profile.OrderNLIdx = 9
+        TestProgram.Import(Main.FileType.ebayCSV, profile, "e.csv", Head & vbLf & "E5;;Karl Kauf;Essen;kk@example.org;B7;Buch;2;9,90;4,90" & vbLf)
 
-        Assert.Equal(2.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsNr = 'E5'")))
+        Assert.Equal(2.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsNr = 'E5' AND PosTyp <> 3")))
         Assert.Equal("Karl", lc.GetValue("SELECT Anschrift_Vorname FROM FK_Kunde WHERE Anschrift_Name = 'Kauf'"))
+        ' The gross-price profile stores the gross shipping net once: 4.90 / 1.19.
+        Assert.Equal(4.12, CDbl(lc.GetValue("SELECT Summen_preis FROM FK_AuftragPos WHERE PosTyp = 3")), 2)
     End Sub
 
     <Fact>

@@ -150,8 +150,8 @@ Public Class ImportOtherTests
     Public Sub AnAtFrischeserviceStatusBecomesADeliveryNoteOfTheMovedBatch()
         Dim p = NewProfile()
         p.ItemChargeChk = True : p.OrderNumberChk = True
-        Dim xml = "<StatusData xmlns=""http://tempuri.org/AuftragStatus.xsd""><Status><Kunde>K1</Kunde><Lieferschein>LS-7</Lieferschein><AuftragNummer>4711</AuftragNummer><Sendungsnummer>SN-0815</Sendungsnummer>" &
-                  "<Lagerbewegung><VorgangArt>Auslagerung</VorgangArt><VorgangArtikel>A1</VorgangArtikel><VorgangMenge>4</VorgangMenge><VorgangCharge1>L-1</VorgangCharge1></Lagerbewegung></Status></StatusData>"
+        Dim xml = "<StatusData xmlns=""http://tempuri.org/AuftragStatus.xsd""><Status><Kunde>AT-100</Kunde><Lieferschein>LS-7</Lieferschein><Referenz>K1</Referenz><AuftragNummer>4711</AuftragNummer><Sendungsnummer>SN-0815</Sendungsnummer>" &
+                  "<Lagerbewegung><VorgangArt>Auslagerung</VorgangArt><VorgangReferenz>K1</VorgangReferenz><VorgangArtikel>A1</VorgangArtikel><VorgangMenge>4</VorgangMenge><VorgangCharge1>L-1</VorgangCharge1></Lagerbewegung></Status></StatusData>"
 
         ' A1 is kept in batches; a position without its batch is refused.
         Dim page = TestProgram.Import(Main.FileType.IxneReleservice, p, "status.xml", xml, 2,

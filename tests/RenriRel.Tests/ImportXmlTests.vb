@@ -101,10 +101,10 @@ Public Class ImportXmlTests
         Assert.Equal(1.0, Qty("Post"))
     End Sub
 
-    ''' <summary>The gross surcharge 5.95 is read with its decimal point whatever the locale and becomes 5.95 / 1.19 net.</summary>
+    ''' <summary>The gross surcharge 5.95 is read with its decimal point whatever the locale and the gross-price profile stores it net once: 5.95 / 1.19.</summary>
     <Fact>
     Public Sub AShopfactoryPaymentSurchargeIsStoredNet()
-        Run(Main.FileType.Shopfactory, "sf.xml", ShopfactoryXml("5.95"), netto:=True)
+        Run(Main.FileType.Shopfactory, "sf.xml", ShopfactoryXml("5.95"))
         Assert.Equal(5.0, CDbl(lc.GetValue("SELECT Summen_preis FROM FK_AuftragPos WHERE PosText LIKE 'Vorkasse%'")), 2)
     End Sub
 
@@ -153,12 +153,12 @@ Public Class ImportXmlTests
         Dim xml = "<Afterbuy><Artikel><Kundennummer></Kundennummer><EbayTransID>AB-1</EbayTransID><EndeDerAuktion>01.12.2026</EndeDerAuktion><Gruppensumme>11,90</Gruppensumme>" &
                   "<Vorname>Max</Vorname><Nachname>Mohn</Nachname><Strasse>Feld 9</Strasse><PLZ>20095</PLZ><Ort>Hamburg</Ort><Land>DE</Land><Email>m@example.org</Email>" &
                   "<BestandANR>AB-A</BestandANR><Artikelbeschreibung>Kerze</Artikelbeschreibung><Menge>2</Menge><Epreis>5,95</Epreis><MwSt>19</MwSt>" &
-                  "<Versandart>DHL</Versandart><Versandkosten>4,90</Versandkosten><Zahlart>PayPal</Zahlart><Zahlartenaufschlag>0</Zahlartenaufschlag></Artikel></Afterbuy>"
-        Dim log = Run(Main.FileType.Afterbuy, "ab.xml", xml, netto:=True)
+                  "<Versandart>DHL</Versandart><Versandkosten>4,90</Versandkosten><Zahlart>PayPal</Zahlart><Zahlartenaufschlag>1,19</Zahlartenaufschlag></Artikel></Afterbuy>"
+        Dim log = Run(Main.FileType.Afterbuy, "ab.xml", xml)
         Assert.True(Written("Anschrift_Name = 'Mohn' AND Anschrift_Ort = 'Hamburg'"), log)
         Assert.Equal(2.0, Qty("AB-A"))
-        ' The reader stores the gross shipping costs net (4.90 / 1.19), and the net profile keeps them.
-        Assert.Equal(4.12, CDbl(lc.GetValue("SELECT Summen_preis FROM FK_AuftragPos WHERE PosText LIKE 'DHL%'")))
+        ' The gross-price profile stores the gross shipping and surcharge net once: 4.90 / 1.19 + 1.19 / 1.19.
+        Assert.Equal(5.12, CDbl(lc.GetValue("SELECT SUM(Summen_preis) FROM FK_AuftragPos WHERE PosTyp = 3")), 2)
     End Sub
 
     <Fact>
