@@ -68,6 +68,14 @@ Partial Public Class frmSettingsEDI
 
     End Sub
 
+    Private Sub chkArtikelnummer_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkArtikelnummer.CheckedChanged
+        selectedProfile.CheckArtikelnummer = chkArtikelnummer.Checked
+    End Sub
+
+    Private Sub chkLagerbuchung_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkLagerbuchung.CheckedChanged
+        selectedProfile.OrderLagerbuchung = chkLagerbuchung.Checked
+    End Sub
+
     Private Sub ChkEDIArtikelNrOnly_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles ChkEDIArtikelNrOnly.CheckedChanged
         selectedProfile.ChkEDIArtikelNrOnly = ChkEDIArtikelNrOnly.Checked
 
@@ -83,26 +91,11 @@ Partial Public Class frmSettingsEDI
         IO.Directory.CreateDirectory(Serializer.ProfilePath)
         FileSystemWatcher.Path = Serializer.ProfilePath
         FileSystemWatcher_Changed(sender, e)
-        cmbStandardbearbeiter.Items.Clear()
-        clbKundengruppe.Items.Clear()
-        cmbLexwareDatabase.Items.Clear() : cmbDebit.Items.Clear() : cmbClientNoDefault.Items.Clear()
+        cmbLexwareDatabase.Items.Clear()
         For i = 1 To lc.CompanyPaths.Count
             cmbLexwareDatabase.Items.Add(lc.CompanyPaths(i))
         Next
-        ' Debtor accounts are the ones Lexware.CreateDebtorsAccount makes: category 128.
-        For Each row As DataRow In lc.GetTable("SELECT lNr FROM BH_Kontenplan WHERE ulKategorie = 128 ORDER BY lNr").Rows
-            cmbDebit.Items.Add(CStr(row("lNr")))
-        Next
-        For Each row As DataRow In lc.GetTable("SELECT KundenNr FROM FK_Kunde ORDER BY KundenNr").Rows
-            cmbClientNoDefault.Items.Add(row("KundenNr"))
-        Next
-        For Each row As DataRow In lc.GetTable("SELECT Text FROM FK_Bearbeiter ORDER BY Text").Rows
-            cmbStandardbearbeiter.Items.Add(row("Text"))
-        Next
-        clbKundengruppe.DisplayMember = "szBezeichnung"
-        For Each row As DataRowView In lc.GetTable("SELECT lID, szBezeichnung FROM FK_Kundengruppen ORDER BY szBezeichnung").DefaultView
-            clbKundengruppe.Items.Add(row, selectedProfile.Export_nach_Kundengruppen IsNot Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Contains(CInt(row("lID"))))
-        Next
+        FillCompanyLists()
         cmbLexwareDatabase.SelectedIndex = cmbLexwareDatabase.FindStringExact(selectedProfile.LexwareDatabase)
         txtInput.Text = selectedProfile.Importpath : txtOutput.Text = selectedProfile.Exportpath
         cmbEDIDaticodierung.SelectedIndex = selectedProfile.Dateicodierung
@@ -145,10 +138,32 @@ Partial Public Class frmSettingsEDI
         ChkPositionMitCharge.Checked = selectedProfile.ItemChargeChk
         ChkImportAsNotiz.Checked = selectedProfile.Importfile2Notiz
         ChkEDIArtikelNrOnly.Checked = selectedProfile.ChkEDIArtikelNrOnly
+        chkArtikelnummer.Checked = selectedProfile.CheckArtikelnummer : chkLagerbuchung.Checked = selectedProfile.OrderLagerbuchung
         cmbStandardbearbeiter.SelectedItem = selectedProfile.OrderBearbeiter
         chkStandardbearbeiter.Checked = selectedProfile.OrderBearbeiterChk
         chkKundengruppe.Checked = selectedProfile.chkExport_nach_Kundengruppen
         chkEDIExportBearbeiter.Checked = selectedProfile.OrderEDIExportBearbeiter
+    End Sub
+
+    ''' <summary>
+    ''' The lists that come from the connected company, again when another company is chosen.
+    ''' </summary>
+    Private Sub FillCompanyLists()
+        cmbStandardbearbeiter.Items.Clear() : clbKundengruppe.Items.Clear() : cmbDebit.Items.Clear() : cmbClientNoDefault.Items.Clear()
+        ' Debtor accounts are the ones Lexware.CreateDebtorsAccount makes: category 128.
+        For Each row As DataRow In lc.GetTable("SELECT lNr FROM BH_Kontenplan WHERE ulKategorie = 128 ORDER BY lNr").Rows
+            cmbDebit.Items.Add(CStr(row("lNr")))
+        Next
+        For Each row As DataRow In lc.GetTable("SELECT KundenNr FROM FK_Kunde ORDER BY KundenNr").Rows
+            cmbClientNoDefault.Items.Add(row("KundenNr"))
+        Next
+        For Each row As DataRow In lc.GetTable("SELECT Text FROM FK_Bearbeiter ORDER BY Text").Rows
+            cmbStandardbearbeiter.Items.Add(row("Text"))
+        Next
+        clbKundengruppe.DisplayMember = "szBezeichnung"
+        For Each row As DataRowView In lc.GetTable("SELECT lID, szBezeichnung FROM FK_Kundengruppen ORDER BY szBezeichnung").DefaultView
+            clbKundengruppe.Items.Add(row, selectedProfile.Export_nach_Kundengruppen IsNot Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Contains(CInt(row("lID"))))
+        Next
     End Sub
 
     Private Sub cmbLexwareDatabase_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles cmbLexwareDatabase.SelectedIndexChanged
@@ -156,6 +171,7 @@ Partial Public Class frmSettingsEDI
         ' The chosen company is connected at once, as frmMain.LoadProfile connects a loaded profile's.
         lc.Company = selectedProfile.LexwareDatabase
         If lc.ConnectToCompany() Then frmMain.LexwareCheck()
+        FillCompanyLists()
     End Sub
 
     Private Sub txtInput_TextChanged(sender As System.Object, e As System.EventArgs) Handles txtInput.TextChanged
@@ -402,6 +418,10 @@ Partial Public Class frmSettingsEDI
         If name = "" Then Return
         IO.File.Move(alt, Serializer.ProfilePath & "\" & name & ".xml")
         If alt = selectedProfilePath Then selectedProfilePath = Serializer.ProfilePath & "\" & name & ".xml"
+        If alt = globalProfile.Standardprofildatei Then
+            globalProfile.Standardprofildatei = Serializer.ProfilePath & "\" & name & ".xml"
+            Serializer.SerializeProfile(globalProfile, Serializer.ProfilePath & "\" & lic.License.LicenseType, GetType(ProfileGlobal))
+        End If
     End Sub
 
     Private Sub btnDelete_Click(sender As Object, e As EventArgs) Handles btnDelete.Click

@@ -176,6 +176,10 @@ Partial Public Class frmSettingsEbay
         If name = "" Then Return
         IO.File.Move(alt, ProfileFile(name))
         If alt = selectedProfilePath Then selectedProfilePath = ProfileFile(name)
+        If alt = globalProfile.Standardprofildatei Then
+            globalProfile.Standardprofildatei = ProfileFile(name)
+            Serializer.SerializeProfile(globalProfile, Serializer.ProfilePath & "\" & lic.License.LicenseType, GetType(ProfileGlobal))
+        End If
     End Sub
 
     Private Sub btnDelete_Click(sender As Object, e As EventArgs) Handles btnDelete.Click

@@ -93,7 +93,7 @@ Public Class EbaySettingsTests
 
     ''' <summary>
     ''' Loading the per-row profile "shop" after the per-file profile "alt" shows it and keeps it as it
-    ''' was saved: per row, addresses to import.
+    ''' was saved: per row, addresses to import. Renamed there, it stays the profile the next start opens.
     ''' </summary>
     <Fact>
     Public Sub AProfileLoadedOnThePageIsShownAndKeptAsSaved()
@@ -111,9 +111,12 @@ Public Class EbaySettingsTests
             Next
             Assert.Equal({Profile.tblFormat.AuftragProExcelZeile.ToString, "False", "True"}, {selectedProfile.TableFormat.ToString, CStr(selectedProfile.ImportOrders), CStr(selectedProfile.ImportAdress)})
             Assert.Equal({True, True}, {page.rdOrderExRow.Checked, page.rbnImportAdress.Checked})
+            page.btnRename.Enabled = True
+            TestProgram.Answer(Sub() page.btnRename.PerformClick(), shop & "neu")
+            Assert.Equal(Path.Combine(Serializer.ProfilePath, shop & "neu.xml"), Serializer.DeserializeProfile(Serializer.ProfilePath & "\" & CInt(Main.FileType.ebayCSV), GetType(ProfileGlobal)).Standardprofildatei)
         Finally
             MyProject.Forms.frmMain.Close()
-            For Each name In {alt, shop}
+            For Each name In {alt, shop, shop & "neu"}
                 File.Delete(Path.Combine(Serializer.ProfilePath, name & ".xml"))
             Next
             File.Delete(Serializer.ProfilePath & "\" & CInt(Main.FileType.ebayCSV)) : selectedProfilePath = Nothing

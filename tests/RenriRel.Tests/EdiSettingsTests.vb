@@ -6,9 +6,9 @@ Public Class EdiSettingsTests
 
     ''' <summary>
     ''' The page shows the profile's company, folders, charset, import data, order positions, fixed
-    ''' debtor account and default customer as saved, when it opens and when the profile is loaded
-    ''' again after changes, and writes what the user chooses there into the profile; a chosen company
-    ''' is connected at once.
+    ''' debtor account, default customer and the article checks as saved, when it opens and when the
+    ''' profile is loaded again after changes, and writes what the user chooses there into the profile;
+    ''' a chosen company is connected at once and its lists are shown.
     ''' </summary>
     <Fact>
     Public Sub TheGeneralSettingsShowTheProfileAsSavedAndTakeWhatTheUserChooses()
@@ -27,17 +27,20 @@ Public Class EdiSettingsTests
             ' What the page shows, and the profile's values behind the radio buttons.
             Dim shown = Function() {page.cmbLexwareDatabase.Text, page.txtInput.Text, page.txtOutput.Text, page.cmbEDIDaticodierung.Text, page.cmbDebit.Text, page.cmbClientNoDefault.Text,
                                      CStr(page.rbnImportAdress.Checked), CStr(page.rbnManuelPosOnly.Checked), CStr(page.chkDebit.Checked), CStr(page.chkClientNoDefault.Checked),
+                                     CStr(page.chkArtikelnummer.Checked), CStr(page.chkLagerbuchung.Checked),
                                      CStr(selectedProfile.ImportOrders), CStr(selectedProfile.ImportAdress), selectedProfile.CreateOrderPosAs.ToString}
-            Dim saved = {p.LexwareDatabase, p.Importpath, p.Exportpath, "ISO-8859-1", "10001", "K1", "True", "True", "True", "True", "False", "True", "nur_manuelle_Positionen"}
+            Dim saved = {p.LexwareDatabase, p.Importpath, p.Exportpath, "ISO-8859-1", "10001", "K1", "True", "True", "True", "True", "False", "True", "False", "True", "nur_manuelle_Positionen"}
             Assert.Equal(saved, shown())
 
             Dim folder = TestProgram.NewFolder()
             page.fbdFolder.SelectedPath = folder
             TestProgram.Answer(Sub() page.cmdBrowseOutput.PerformClick())
             page.cmbEDIDaticodierung.SelectedIndex = 0 : page.rbnImportOrders.Checked = True : page.rbnCheckAddManuellePos.Checked = True : page.chkDebit.Checked = False
+            page.chkArtikelnummer.Checked = True : page.chkLagerbuchung.Checked = False
             page.cmbLexwareDatabase.SelectedItem = other
-            Assert.Equal({folder, "0", "True", "False", "unbekannte_als_manuelle_Position", "False", other}, {selectedProfile.Exportpath, CStr(selectedProfile.Dateicodierung), CStr(selectedProfile.ImportOrders), CStr(selectedProfile.ImportAdress), selectedProfile.CreateOrderPosAs.ToString, CStr(selectedProfile.DebitorenkontoFestChk), selectedProfile.LexwareDatabase})
+            Assert.Equal({folder, "0", "True", "False", "unbekannte_als_manuelle_Position", "False", "True", "False", other}, {selectedProfile.Exportpath, CStr(selectedProfile.Dateicodierung), CStr(selectedProfile.ImportOrders), CStr(selectedProfile.ImportAdress), selectedProfile.CreateOrderPosAs.ToString, CStr(selectedProfile.DebitorenkontoFestChk), CStr(selectedProfile.CheckArtikelnummer), CStr(selectedProfile.OrderLagerbuchung), selectedProfile.LexwareDatabase})
             Assert.Equal(other, lc.Company)
+            Assert.Equal({0, 0}, {page.cmbDebit.Items.Count, page.cmbClientNoDefault.Items.Count})
             Assert.False(lc.CheckExistance("SELECT * FROM FK_Kunde WHERE KundenNr = 'K1'"))
 
             page.TabControl1.SelectedTab = page.TabPage1
@@ -51,8 +54,8 @@ Public Class EdiSettingsTests
     End Sub
 
     ''' <summary>
-    ''' A profile selected in the list is renamed ("umbenennen", the active profile's file follows)
-    ''' and deleted ("löschen") through the list's buttons.
+    ''' A profile selected in the list is renamed ("umbenennen", the active profile's file and the one
+    ''' the next start opens follow) and deleted ("löschen") through the list's buttons.
     ''' </summary>
     <Fact>
     Public Sub AProfileIsRenamedAndDeletedThroughTheButtonsOfTheProfileList()
@@ -65,10 +68,12 @@ Public Class EdiSettingsTests
             Dim page = MyProject.Forms.frmSettingsEDI
             page.TabControl1.SelectedTab = page.TabPage1
             page.lstProfile.SelectedItem = name
+            page.btnLaden.PerformClick() : page.lstProfile.SelectedItem = name
             Assert.True(page.btnRename.Enabled And page.btnDelete.Enabled)
             TestProgram.Answer(Sub() page.btnRename.PerformClick(), renamed)
             Assert.Equal({False, True}, {File.Exists(Serializer.ProfilePath & "\" & name & ".xml"), File.Exists(Serializer.ProfilePath & "\" & renamed & ".xml")})
             Assert.Equal(Serializer.ProfilePath & "\" & renamed & ".xml", selectedProfilePath)
+            Assert.Equal(selectedProfilePath, Serializer.DeserializeProfile(Serializer.ProfilePath & "\" & CInt(Main.FileType.EDI), GetType(ProfileGlobal)).Standardprofildatei)
 
             For i = 1 To 30 ' the profile folder's watcher fills lstProfile through the form
                 Threading.Thread.Sleep(100) : Application.DoEvents()
@@ -79,7 +84,7 @@ Public Class EdiSettingsTests
             Assert.False(File.Exists(Serializer.ProfilePath & "\" & renamed & ".xml"))
         Finally
             window.Close()
-            File.Delete(Serializer.ProfilePath & "\" & renamed & ".xml") : selectedProfilePath = Nothing
+            File.Delete(Serializer.ProfilePath & "\" & renamed & ".xml") : File.Delete(Serializer.ProfilePath & "\" & CInt(Main.FileType.EDI)) : selectedProfilePath = Nothing
         End Try
     End Sub
 End Class
