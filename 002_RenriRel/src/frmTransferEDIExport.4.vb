@@ -73,7 +73,7 @@ Partial Public Class frmTransferEDIExport
                             If ftpserver.connected = False Then
                                 ftpserver = New FTP()
                                 ftpserver.connectionString = Directoryserver
-                                ftpserver.Open()
+                                If Not ftpserver.Open() Then Throw New Exception("ftp Verbindung konnte nicht geöffnet werden")
                             End If
                             ftpserver.Upload_Local(file, System.IO.Path.GetFileName(file))
                             AddLog("Datei " & file & " übertragen", "", LogIcons.Success)

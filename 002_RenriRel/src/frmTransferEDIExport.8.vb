@@ -124,6 +124,7 @@ Partial Public Class frmTransferEDIExport
         Main.rw.Save("cmbExportartEDI", CStr(cmbExportartEDI.SelectedIndex), "")
 
         If cmbExportartEDI.SelectedIndex > 0 Then
+            btnExport.Enabled = True
 
             ' Profiles whose SpecialCode contains "1057" get the grpOttoArtikelExport group
             ' instead of the EDI article group.
@@ -218,12 +219,14 @@ Partial Public Class frmTransferEDIExport
             If usersuchbegriff.Contains("ftp://") Then
                 Main.selectedProfile.ExportpathExportmodul = usersuchbegriff
                 Main.rw.Save("ExportOrderFolder", usersuchbegriff, "")
+                If Not String.IsNullOrEmpty(Main.selectedProfilePath) Then Serializer.SerializeProfile(Main.selectedProfile, Main.selectedProfilePath, GetType(Profile))
                 ' The logged address is masked using the value just saved, so the new password is
                 ' not written to the log.
                 AddLog("neue FTP Verbindung hinterlegt " & usersuchbegriff.Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString() + "@", "@"), "", LogIcons.Info)
             ElseIf String.IsNullOrEmpty(usersuchbegriff) Then
                 Main.selectedProfile.ExportpathExportmodul = ""
                 Main.rw.Save("ExportOrderFolder", "", "")
+                If Not String.IsNullOrEmpty(Main.selectedProfilePath) Then Serializer.SerializeProfile(Main.selectedProfile, Main.selectedProfilePath, GetType(Profile))
                 MessageBox.Show("FTP Angabe wurde entfernt", "ftp Verbindung", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Else
                 MessageBox.Show("FTP Angabe ungültig, es wurde nichts gespeichert", "ftp Verbindung", MessageBoxButtons.OK, MessageBoxIcon.Information)

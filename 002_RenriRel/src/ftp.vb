@@ -751,31 +751,34 @@ Public Class FTP
                 Throw New FTPClientException(0, "Open Local File" & vbCrLf & localFile & vbCrLf & e.Message)
             End Try
 
-            ' Now that all the information is set, send the command.
-            SendFTPCommand("TYPE I")
-            ReadReply()
+            Try
+                ' Now that all the information is set, send the command.
+                SendFTPCommand("TYPE I")
+                ReadReply()
 
-            Application.DoEvents()
-
-            ReadyDataSocketAndSendCommand("STOR " & remoteFile, "SendFile", mTCPData, mDataStream)
-
-            ' Now send the file
-
-            Dim bFileBuffer(BUFFER_SIZE) As Byte
-            Dim bBytesRead As Integer = 0
-            bBytesRead = fStream.Read(bFileBuffer, 0, BUFFER_SIZE)
-
-
-            While bBytesRead > 0
-                mDataStream.Write(bFileBuffer, 0, bBytesRead)
-
-                ' Now read the file ready for the next write
-                bBytesRead = fStream.Read(bFileBuffer, 0, BUFFER_SIZE)
                 Application.DoEvents()
-            End While
+
+                ReadyDataSocketAndSendCommand("STOR " & remoteFile, "SendFile", mTCPData, mDataStream)
+
+                ' Now send the file
+
+                Dim bFileBuffer(BUFFER_SIZE) As Byte
+                Dim bBytesRead As Integer = 0
+                bBytesRead = fStream.Read(bFileBuffer, 0, BUFFER_SIZE)
+
+
+                While bBytesRead > 0
+                    mDataStream.Write(bFileBuffer, 0, bBytesRead)
+
+                    ' Now read the file ready for the next write
+                    bBytesRead = fStream.Read(bFileBuffer, 0, BUFFER_SIZE)
+                    Application.DoEvents()
+                End While
+            Finally
+                fStream.Close()
+            End Try
 
             ' The file was uploaded, Clean up!
-            fStream.Close()
             fStream = Nothing
 
             mDataStream.Close()
@@ -802,7 +805,6 @@ Public Class FTP
                 Else
                     RaiseEvent Message("Datei " & localFile & " existiert bereits auf dem Server und kann nicht überschrieben werden", "", frmTransferImport.LogIcons.Error)
                 End If
-                fStream.Close()
 
             Catch e As FileNotFoundException
                 RaiseEvent Message("Open Local File " & e.Message, "", frmTransferImport.LogIcons.Error)
@@ -815,6 +817,8 @@ Public Class FTP
             Catch e As Exception
                 RaiseEvent Message("Open Local File " & e.Message, "", frmTransferImport.LogIcons.Error)
 
+            Finally
+                If fStream IsNot Nothing Then fStream.Close()
             End Try
         End If
     End Sub

@@ -182,6 +182,21 @@ Public Class EdiTests
         End Try
     End Sub
 
+    ''' <summary>On a company without documents "Export starten" is greyed, and choosing the catalogue enables it.</summary>
+    <Fact>
+    Public Sub ChoosingTheCatalogueEnablesExportOnACompanyWithoutDocuments()
+        rw.Save("cmbExportartEDI", "0", "")
+        TestProgram.Start(Main.FileType.EDI).ExportToolStripMenuItem.PerformClick()
+        Dim page = MyProject.Forms.frmTransferEDIExport
+        Try
+            Assert.False(page.btnExport.Enabled)
+            page.cmbExportartEDI.SelectedIndex = 1
+            Assert.True(page.btnExport.Enabled)
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
     ''' <summary>The catalogue does not depend on documents: without any, "Export starten" stays enabled after its export.</summary>
     <Fact>
     Public Sub CatalogueExportStaysEnabledWithoutDocuments()
@@ -206,7 +221,7 @@ Public Class EdiTests
     ''' <summary>
     ''' A small FTP server on 127.0.0.1 for the commands ftp.vb sends (USER, PASS, CWD, TYPE, PASV, STOR,
     ''' NOOP, QUIT); it takes the password "geheim", or any for user anonymous; CWD takes a local
-    ''' absolute folder, STOR stores the file there.
+    ''' absolute folder, STOR stores the file there (550 if the folder is missing).
     ''' </summary>
     Private Function StartFtpServer() As TcpListener
         Dim server As New TcpListener(IPAddress.Loopback, 0)
@@ -231,6 +246,7 @@ Public Class EdiTests
                                         Dim port = CType(data.LocalEndpoint, IPEndPoint).Port
                                         w.WriteLine($"227 Entering Passive Mode (127,0,0,1,{port \ 256},{port Mod 256})")
                                     Case "STOR"
+                                        If Not Directory.Exists(cwd) Then w.WriteLine("550 fehlt") : Continue Do
                                         w.WriteLine("150 ok")
                                         Using d = data.AcceptTcpClient(), f = File.Create(Path.Combine(cwd, arg))
                                             d.GetStream.CopyTo(f)
@@ -307,31 +323,37 @@ Public Class EdiTests
         End Try
     End Sub
 
-    ''' <summary>After an upload, the "ftp" button sets a new address, and the next upload goes there.</summary>
+    ''' <summary>After an upload, the "ftp" button sets a new address, and the next upload goes there, also after the profile is loaded again from its file (as at the next start).</summary>
     <Fact>
     Public Sub AfterTheFtpButtonSetANewAddressTheNextUploadGoesThere()
         Dim remote = TestProgram.NewFolder(), other = TestProgram.NewFolder(), server = StartFtpServer()
         Dim address = Function(folder As String) $"ftp://renri:geheim@127.0.0.1:{CType(server.LocalEndpoint, IPEndPoint).Port}{folder}"
         Dim page = StartExport(address(remote), 3, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .ExportpathExportmodul = address(remote)}, all:=False)
+        selectedProfilePath = Path.Combine(TestProgram.NewFolder(), "edi.xml")
+        Serializer.SerializeProfile(selectedProfile, selectedProfilePath, GetType(Profile))
         Try
             page.btnExport.PerformClick()
             Assert.True(File.Exists(Path.Combine(remote, "RG-1000.edi")), Log(page))
             FtpButton(page, address(other))
+            MyProject.Forms.frmMain.LoadProfile(selectedProfilePath)
             page.btnExport.PerformClick()
             Assert.True(File.Exists(Path.Combine(other, "RG-1000.edi")), Log(page))
         Finally
             MyProject.Forms.frmMain.Close()
-            server.Stop()
+            server.Stop() : selectedProfilePath = Nothing
         End Try
     End Sub
 
-    <Fact>
-    Public Sub ADocumentWhoseUploadFailedIsNotMarkedExported()
+    ''' <summary>With the server down, neither an FTP nor an SFTP upload marks the document (SFTP shows its error in a message box).</summary>
+    <Theory>
+    <InlineData("ftp")>
+    <InlineData("sftp")>
+    Public Sub ADocumentWhoseUploadFailedIsNotMarkedExported(scheme As String)
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start() : Dim port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
-        Dim page = StartExport(TestProgram.NewFolder(), 3, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .ExportpathExportmodul = $"ftp://renri:geheim@127.0.0.1:{port}/"})
+        Dim page = StartExport(TestProgram.NewFolder(), 3, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .ExportpathExportmodul = $"{scheme}://renri:geheim@127.0.0.1:{port}/"})
         Try
-            page.btnExport.PerformClick()
+            TestProgram.Answer(Sub() page.btnExport.PerformClick())
             Assert.Contains("konnte nicht auf den ftp geladen werden", Log(page))
             Assert.Equal("", lc.GetValue("SELECT szUserdefined5 FROM FK_Auftrag"))
         Finally
@@ -394,6 +416,24 @@ Public Class EdiTests
         Finally
             If page IsNot Nothing Then MyProject.Forms.frmMain.Close()
             StopSshd(sshd)
+        End Try
+    End Sub
+
+    ''' <summary>An upload into a folder the server lacks fails; the local file is closed again, so the document can be written once more.</summary>
+    <Theory>
+    <InlineData("ftp://renri")>
+    <InlineData("sftp://renrisftp")>
+    Public Sub AfterAFailedUploadTheDocumentCanBeExportedAgain(login As String)
+        Dim remote = TestProgram.NewFolder(), port As Integer, page As frmTransferEDIExport = Nothing, sshd As Process = Nothing, server As TcpListener = Nothing
+        If login.StartsWith("sftp") Then sshd = StartSshd(remote, port) Else server = StartFtpServer() : port = CType(server.LocalEndpoint, IPEndPoint).Port
+        Try
+            page = StartExport(TestProgram.NewFolder(), 3, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .EDIINVOICEPath = "fehlt", .ExportpathExportmodul = $"{login}:geheim@127.0.0.1:{port}{remote}"}, all:=False)
+            page.btnExport.PerformClick()
+            page.btnExport.PerformClick()
+            Assert.DoesNotContain("konnte nicht zum Scheiben geöffnet werden", Log(page))
+        Finally
+            If page IsNot Nothing Then MyProject.Forms.frmMain.Close()
+            If sshd IsNot Nothing Then StopSshd(sshd) Else server.Stop()
         End Try
     End Sub
 
