@@ -417,8 +417,9 @@ Partial Public Class frmSettingsEDI
         Dim name As String = InputBox("neuer Name des Profils:", "Profil umbenennen", lstProfile.SelectedItem)
         If name = "" Then Return
         IO.File.Move(alt, Serializer.ProfilePath & "\" & name & ".xml")
-        If alt = selectedProfilePath Then selectedProfilePath = Serializer.ProfilePath & "\" & name & ".xml"
-        If alt = globalProfile.Standardprofildatei Then
+        Dim datei = Function(p As String) p?.Substring(p.LastIndexOfAny({"\"c, "/"c}) + 1) ' the profile's file name, after "\" or "/"
+        If datei(alt) = datei(selectedProfilePath) Then selectedProfilePath = Serializer.ProfilePath & "\" & name & ".xml"
+        If datei(alt) = datei(globalProfile.Standardprofildatei) Then
             globalProfile.Standardprofildatei = Serializer.ProfilePath & "\" & name & ".xml"
             Serializer.SerializeProfile(globalProfile, Serializer.ProfilePath & "\" & lic.License.LicenseType, GetType(ProfileGlobal))
         End If

@@ -175,8 +175,9 @@ Partial Public Class frmSettingsEbay
         Dim name As String = InputBox("neuer Name des Profils:", "Profil umbenennen", lstProfile.SelectedItem)
         If name = "" Then Return
         IO.File.Move(alt, ProfileFile(name))
-        If alt = selectedProfilePath Then selectedProfilePath = ProfileFile(name)
-        If alt = globalProfile.Standardprofildatei Then
+        Dim datei = Function(p As String) p?.Substring(p.LastIndexOfAny({"\"c, "/"c}) + 1) ' the profile's file name, after "\" or "/"
+        If datei(alt) = datei(selectedProfilePath) Then selectedProfilePath = ProfileFile(name)
+        If datei(alt) = datei(globalProfile.Standardprofildatei) Then
             globalProfile.Standardprofildatei = ProfileFile(name)
             Serializer.SerializeProfile(globalProfile, Serializer.ProfilePath & "\" & lic.License.LicenseType, GetType(ProfileGlobal))
         End If

@@ -93,7 +93,8 @@ Public Class EbaySettingsTests
 
     ''' <summary>
     ''' Loading the per-row profile "shop" after the per-file profile "alt" shows it and keeps it as it
-    ''' was saved: per row, addresses to import. Renamed there, it stays the profile the next start opens.
+    ''' was saved: per row, addresses to import. Renamed there, it stays the active profile and the one the
+    ''' next start opens, also from a plain Standardprofildatei as the README writes it.
     ''' </summary>
     <Fact>
     Public Sub AProfileLoadedOnThePageIsShownAndKeptAsSaved()
@@ -111,9 +112,12 @@ Public Class EbaySettingsTests
             Next
             Assert.Equal({Profile.tblFormat.AuftragProExcelZeile.ToString, "False", "True"}, {selectedProfile.TableFormat.ToString, CStr(selectedProfile.ImportOrders), CStr(selectedProfile.ImportAdress)})
             Assert.Equal({True, True}, {page.rdOrderExRow.Checked, page.rbnImportAdress.Checked})
+            globalProfile.Standardprofildatei = shop & ".xml" : MyProject.Forms.frmMain.LoadProfile(globalProfile.Standardprofildatei) ' as a start from the README's global profile leaves it
             page.btnRename.Enabled = True
             TestProgram.Answer(Sub() page.btnRename.PerformClick(), shop & "neu")
-            Assert.Equal(Path.Combine(Serializer.ProfilePath, shop & "neu.xml"), Serializer.DeserializeProfile(Serializer.ProfilePath & "\" & CInt(Main.FileType.ebayCSV), GetType(ProfileGlobal)).Standardprofildatei)
+            Dim aktiv = selectedProfilePath : selectedProfilePath = Nothing
+            MyProject.Forms.frmMain.LoadProfile(Serializer.DeserializeProfile(Serializer.ProfilePath & "\" & CInt(Main.FileType.ebayCSV), GetType(ProfileGlobal)).Standardprofildatei) ' as the next start does
+            Assert.Equal({Path.Combine(Serializer.ProfilePath, shop & "neu.xml"), Path.Combine(Serializer.ProfilePath, shop & "neu.xml")}, {aktiv, selectedProfilePath})
         Finally
             MyProject.Forms.frmMain.Close()
             For Each name In {alt, shop, shop & "neu"}

@@ -55,7 +55,8 @@ Public Class EdiSettingsTests
 
     ''' <summary>
     ''' A profile selected in the list is renamed ("umbenennen", the active profile's file and the one
-    ''' the next start opens follow) and deleted ("löschen") through the list's buttons.
+    ''' the next start opens follow, also from a plain Standardprofildatei as the README writes it) and
+    ''' deleted ("löschen") through the list's buttons.
     ''' </summary>
     <Fact>
     Public Sub AProfileIsRenamedAndDeletedThroughTheButtonsOfTheProfileList()
@@ -69,11 +70,13 @@ Public Class EdiSettingsTests
             page.TabControl1.SelectedTab = page.TabPage1
             page.lstProfile.SelectedItem = name
             page.btnLaden.PerformClick() : page.lstProfile.SelectedItem = name
+            globalProfile.Standardprofildatei = name & ".xml" : window.LoadProfile(globalProfile.Standardprofildatei) ' as a start from the README's global profile leaves it
             Assert.True(page.btnRename.Enabled And page.btnDelete.Enabled)
             TestProgram.Answer(Sub() page.btnRename.PerformClick(), renamed)
             Assert.Equal({False, True}, {File.Exists(Serializer.ProfilePath & "\" & name & ".xml"), File.Exists(Serializer.ProfilePath & "\" & renamed & ".xml")})
-            Assert.Equal(Serializer.ProfilePath & "\" & renamed & ".xml", selectedProfilePath)
-            Assert.Equal(selectedProfilePath, Serializer.DeserializeProfile(Serializer.ProfilePath & "\" & CInt(Main.FileType.EDI), GetType(ProfileGlobal)).Standardprofildatei)
+            Dim aktiv = selectedProfilePath : selectedProfilePath = Nothing
+            window.LoadProfile(Serializer.DeserializeProfile(Serializer.ProfilePath & "\" & CInt(Main.FileType.EDI), GetType(ProfileGlobal)).Standardprofildatei) ' as the next start does
+            Assert.Equal({Serializer.ProfilePath & "\" & renamed & ".xml", Serializer.ProfilePath & "\" & renamed & ".xml"}, {aktiv, selectedProfilePath})
 
             For i = 1 To 30 ' the profile folder's watcher fills lstProfile through the form
                 Threading.Thread.Sleep(100) : Application.DoEvents()
