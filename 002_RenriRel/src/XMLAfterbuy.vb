@@ -36,7 +36,7 @@ Public Class XMLAfterbuy
             Try
                 ass = GetOrder(OrderNode)
                 If ass IsNot Nothing Then
-                    If ass.CustomerID IsNot Nothing Then
+                    If ass.CustomerID <> "" Then
 
                         ' zusammenfassen der Aufträge bei eBay
                         For x As Integer = 1 To cOrders.Count

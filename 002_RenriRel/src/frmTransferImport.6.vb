@@ -577,9 +577,15 @@ Partial Public Class frmTransferImport
                     If selectedProfile.ImportItems = True Then
                         Select Case Lictype.FileType
                             Case FileType.ExcelCSVImport
-                                Orders = Nothing
-                                Orders = ex.ImportItems
-                                ex.Close()
+                                If Path.GetExtension(filePath) = ".csv" Then
+                                    Orders = Nothing
+                                    Orders = csv.ImportItems
+                                    csv.close()
+                                Else
+                                    Orders = Nothing
+                                    Orders = ex.ImportItems
+                                    ex.Close()
+                                End If
                             Case FileType.csvOhneExcelImport
                                 Orders = Nothing
                                 Orders = csv.ImportItems

@@ -133,6 +133,20 @@ Public Class ImportCsvTests
     End Sub
 
     <Fact>
+    Public Sub AnArticleCsvFileIsImportedUnderTheExcelModule()
+        Dim profile = TestProgram.ImportProfile()
+        With profile
+            .ImportOrders = False : .ImportItems = True : .csvType = Profile.csvTypelist.semikolongetrennt : .TableFormat = Profile.tblFormat.AuftragProExcelZeile
+            .CreateArtikel = True : .Standardsteuer = 19 : .OrderItemNoChk = True : .OrderItemNoIdx = 0 : .ItemBezeichnungChk = True : .ItemBezeichnungIdx = 1
+        End With
+        TestProgram.Import(Main.FileType.ExcelCSVImport, profile, "a.csv", "A1;Hammer" & vbLf)
+
+        Assert.Equal("Hammer", lc.GetValue("SELECT Bezeichnung FROM FK_Artikel WHERE ArtikelNr = 'A1'"))
+        Assert.Single(IO.Directory.GetFiles(profile.Exportpath, "a.csv", IO.SearchOption.AllDirectories))
+        Assert.Empty(IO.Directory.GetFiles(profile.Importpath))
+    End Sub
+
+    <Fact>
     Public Sub StockIsBookedIntoTheWarehouseOfTheGivenName()
         Dim profile = TestProgram.ImportProfile()
         With profile

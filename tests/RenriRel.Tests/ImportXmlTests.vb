@@ -149,16 +149,21 @@ Public Class ImportXmlTests
     End Sub
 
     <Fact>
-    Public Sub AnAfterbuyArticleBecomesAnOrderWithItsPositionAndNetShipping()
-        Dim xml = "<Afterbuy><Artikel><Kundennummer></Kundennummer><EbayTransID>AB-1</EbayTransID><EndeDerAuktion>01.12.2026</EndeDerAuktion><Gruppensumme>11,90</Gruppensumme>" &
+    Public Sub AfterbuyArticlesOfBuyersWithoutCustomerNumberBecomeOrdersOfTheirOwnWithNetShipping()
+        Dim art = "<Artikel><Kundennummer></Kundennummer><EbayTransID>AB-1</EbayTransID><EndeDerAuktion>01.12.2026</EndeDerAuktion><Gruppensumme>11,90</Gruppensumme>" &
                   "<Vorname>Max</Vorname><Nachname>Mohn</Nachname><Strasse>Feld 9</Strasse><PLZ>20095</PLZ><Ort>Hamburg</Ort><Land>DE</Land><Email>m@example.org</Email>" &
                   "<BestandANR>AB-A</BestandANR><Artikelbeschreibung>Kerze</Artikelbeschreibung><Menge>2</Menge><Epreis>5,95</Epreis><MwSt>19</MwSt>" &
-                  "<Versandart>DHL</Versandart><Versandkosten>4,90</Versandkosten><Zahlart>PayPal</Zahlart><Zahlartenaufschlag>1,19</Zahlartenaufschlag></Artikel></Afterbuy>"
+                  "<Versandart>DHL</Versandart><Versandkosten>4,90</Versandkosten><Zahlart>PayPal</Zahlart><Zahlartenaufschlag>1,19</Zahlartenaufschlag></Artikel>"
+        ' A second buyer, Eva Linde, whose Kundennummer is missing altogether, buys one AB-B.
+        Dim eva = art.Replace("<Kundennummer></Kundennummer>", "").Replace("AB-1", "AB-2").Replace("Max</Vorname><Nachname>Mohn", "Eva</Vorname><Nachname>Linde")
+        Dim xml = "<Afterbuy>" & art & eva.Replace("m@example.org", "e@example.org").Replace("AB-A", "AB-B").Replace("<Menge>2", "<Menge>1") & "</Afterbuy>"
         Dim log = Run(Main.FileType.Afterbuy, "ab.xml", xml)
         Assert.True(Written("Anschrift_Name = 'Mohn' AND Anschrift_Ort = 'Hamburg'"), log)
         Assert.Equal(2.0, Qty("AB-A"))
-        ' The gross-price profile stores the gross shipping and surcharge net once: 4.90 / 1.19 + 1.19 / 1.19.
-        Assert.Equal(5.12, CDbl(lc.GetValue("SELECT SUM(Summen_preis) FROM FK_AuftragPos WHERE PosTyp = 3")), 2)
+        Assert.Equal("Linde", lc.GetValue("SELECT a.Anschrift_Name FROM FK_AuftragPos p, FK_Auftrag a WHERE p.AuftragsNr = a.AuftragsNr AND p.PosText LIKE 'AB-B%'"))
+        Assert.Equal(2, CInt(lc.GetValue("SELECT COUNT(DISTINCT KundenNr) FROM FK_Auftrag")))
+        ' The gross-price profile stores each order's gross shipping and surcharge net once: 2 * (4.90 / 1.19 + 1.19 / 1.19).
+        Assert.Equal(10.24, CDbl(lc.GetValue("SELECT SUM(Summen_preis) FROM FK_AuftragPos WHERE PosTyp = 3")), 2)
     End Sub
 
     <Fact>
