@@ -816,6 +816,7 @@ Public Class FTP
                 RaiseEvent Message("Open Local File " & e.Message, "", frmTransferImport.LogIcons.Error)
             Catch e As Exception
                 RaiseEvent Message("Open Local File " & e.Message, "", frmTransferImport.LogIcons.Error)
+                Throw New FTPClientException(0, "Open Local File" & vbCrLf & localFile & vbCrLf & e.Message)
 
             Finally
                 If fStream IsNot Nothing Then fStream.Close()

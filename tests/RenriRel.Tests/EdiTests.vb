@@ -419,7 +419,7 @@ Public Class EdiTests
         End Try
     End Sub
 
-    ''' <summary>An upload into a folder the server lacks fails; the local file is closed again, so the document can be written once more.</summary>
+    ''' <summary>An upload into a folder the server lacks fails and leaves the document unmarked; the local file is closed again, so the document can be written once more.</summary>
     <Theory>
     <InlineData("ftp://renri")>
     <InlineData("sftp://renrisftp")>
@@ -431,6 +431,7 @@ Public Class EdiTests
             page.btnExport.PerformClick()
             page.btnExport.PerformClick()
             Assert.DoesNotContain("konnte nicht zum Scheiben geöffnet werden", Log(page))
+            Assert.Equal("", lc.GetValue("SELECT szUserdefined5 FROM FK_Auftrag"))
         Finally
             If page IsNot Nothing Then MyProject.Forms.frmMain.Close()
             If sshd IsNot Nothing Then StopSshd(sshd) Else server.Stop()
