@@ -20,6 +20,8 @@ Namespace LexCom
         Private Const DateFormat As String = "yyyy-MM-dd HH:mm:ss.fff"
         Private _conn As SQLiteConnection
         Private ReadOnly _types As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        ' The schema alone, in memory (connected at the first read without a company).
+        Private Shared ReadOnly EmptyCompany As New LexComm("") With {.Company = ":memory:"}
 
         Public Sub New(auth As String)
         End Sub
@@ -57,7 +59,7 @@ Namespace LexCom
             Dim conn As SQLiteConnection = Nothing
             Try
                 Directory.CreateDirectory(CompanyFile())
-                conn = Open(CompanyFile(Company), False)
+                conn = Open(If(Company = ":memory:", Company, CompanyFile(Company)), False)
                 Using cmd As New SQLiteCommand("SELECT COUNT(*) FROM sqlite_master", conn)
                     If CLng(cmd.ExecuteScalar()) = 0 Then
                         Using r As New StreamReader(GetType(LexComm).Assembly.GetManifestResourceStream("LexwareSchema.sql"))
@@ -137,7 +139,9 @@ Namespace LexCom
             Return Regex.Replace(String.Concat(p), "(coalesce\((?:[^()']|'(?:[^']|'')*'|\((?:[^()']|'(?:[^']|'')*')*\))*\))(?=\s*(?:=|<>|!=))", "$1 COLLATE NOCASE")
         End Function
 
-        ' Runs one statement with positional values; any failure raises LexCommException with the SQL text.
+        ' Runs one statement with positional values; any failure raises LexCommException with the SQL text. Without
+        ' a connected company (a first start) a write raises it too, while reads answer as an empty company would:
+        ' GetTable the query's columns without rows (so GetRow and GetValue give Nothing), CheckExistance False.
         Private Function Run(Of T)(sql As String, work As Func(Of SQLiteCommand, T), ParamArray values() As Object) As T
             If _conn Is Nothing Then Throw New LexCommException("Keine Verbindung zu einem Mandanten. SQL: " & sql)
             SyncLock _conn
@@ -155,6 +159,7 @@ Namespace LexCom
         End Function
 
         Public Function GetTable(sql As String) As DataTable
+            If _conn Is Nothing Then Return If(EmptyCompany._conn IsNot Nothing OrElse EmptyCompany.ConnectToCompany(), EmptyCompany.GetTable(sql).Clone, New DataTable)
             Return Run(sql, Function(c)
                                 Dim t As New DataTable
                                 Using da As New SQLiteDataAdapter(c)
@@ -192,6 +197,7 @@ Namespace LexCom
         End Function
 
         Public Function CheckExistance(sql As String) As Boolean
+            If _conn Is Nothing Then Return False
             Return Run(sql, Function(c)
                                 Using rd = c.ExecuteReader()
                                     Return rd.Read()
