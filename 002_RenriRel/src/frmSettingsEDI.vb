@@ -102,6 +102,7 @@ Partial Public Class frmSettingsEDI
         Dim importData = {selectedProfile.ImportOrders, selectedProfile.ImportAdress, selectedProfile.ImportItems}, pos = selectedProfile.CreateOrderPosAs
         rbnImportOrders.Checked = importData(0) : rbnImportAdress.Checked = importData(1) : rbnImportItems.Checked = importData(2)
         rbnStammArtikelOnly.Checked = (pos = Profile.OrderPosFormat.nur_Stammartikel) : rbnManuelPosOnly.Checked = (pos = Profile.OrderPosFormat.nur_manuelle_Positionen) : rbnCheckAddManuellePos.Checked = (pos = Profile.OrderPosFormat.unbekannte_als_manuelle_Position)
+        rbnPos_CheckedChanged(sender, e) ' also when the shown button did not change, so OrderItemNoChk follows it
         chkDebit.Checked = selectedProfile.DebitorenkontoFestChk : cmbDebit.SelectedIndex = cmbDebit.FindStringExact(selectedProfile.DebitorenkontoFest)
         chkClientNoDefault.Checked = selectedProfile.OrderClientIdDefaultChk : cmbClientNoDefault.SelectedIndex = cmbClientNoDefault.FindStringExact(selectedProfile.OrderClientIdDefault)
         txtGLN.Text = selectedProfile.GLNFirma
@@ -205,6 +206,7 @@ Partial Public Class frmSettingsEDI
         If rbnStammArtikelOnly.Checked Then selectedProfile.CreateOrderPosAs = Profile.OrderPosFormat.nur_Stammartikel
         If rbnManuelPosOnly.Checked Then selectedProfile.CreateOrderPosAs = Profile.OrderPosFormat.nur_manuelle_Positionen
         If rbnCheckAddManuellePos.Checked Then selectedProfile.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position
+        selectedProfile.OrderItemNoChk = Not rbnManuelPosOnly.Checked ' the import links a line to a master article only under this key
     End Sub
 
     ''' <summary>

@@ -8,7 +8,8 @@ Public Class EdiSettingsTests
     ''' The page shows the profile's company, folders, charset, import data, order positions, fixed
     ''' debtor account, default customer and the article checks as saved, when it opens and when the
     ''' profile is loaded again after changes, and writes what the user chooses there into the profile;
-    ''' a chosen company is connected at once and its lists are shown.
+    ''' a chosen company is connected at once and its lists are shown; the order-position buttons decide
+    ''' whether imported EDI lines become master-article positions.
     ''' </summary>
     <Fact>
     Public Sub TheGeneralSettingsShowTheProfileAsSavedAndTakeWhatTheUserChooses()
@@ -47,6 +48,39 @@ Public Class EdiSettingsTests
             page.lstProfile.SelectedItem = name
             page.btnLaden.PerformClick()
             Assert.Equal(saved, shown())
+
+            ' EDI order lines under the position buttons: manual ones stay manual; master articles found by
+            ' EAN are written with Lexware's id, text and price; the article check refuses an unknown EAN.
+            TestProgram.Insert("FK_Artikel", "ArtikelNr", "A1", "Bezeichnung", "Artikel eins", "szHauptbarcode", "4012345678901", "SheetNr", 11)
+            TestProgram.Insert("FK_Artikel", "ArtikelNr", "A2", "Bezeichnung", "Artikel zwei", "szHauptbarcode", "4012345678902", "SheetNr", 12)
+            TestProgram.Insert("FK_Preismatrix", "ArtikelNr", "A1", "MengeNr", 1, "PreisgrpNr", 1, "Vk_preis_eur", 12.5)
+            Dim import = Sub(orders As String()) ' BestellNr, LIN and QTY segments, …
+                             For i = 0 To orders.Length - 1 Step 2
+                                 File.WriteAllText(Path.Combine(p.Importpath, orders(i) & ".edi"), "UNB+UNOC:3+4000000000024:14+4000000000017:14+261201:1200+1'UNH+1+ORDERS:D:96A:UN:EAN008'BGM+220+" & orders(i) &
+                                                   "+9'DTM+137:20261201:102'NAD+BY+4000000000024::9++Muster GmbH+Weg 1+Berlin++12345+DE'" & orders(i + 1) & "UNS+S'UNT+8+1'UNZ+1+1'")
+                             Next
+                             window.ImportToolStripMenuItem.PerformClick()
+                             MyProject.Forms.frmTransferImport.UpdateFileList()
+                             TestProgram.Answer(Sub() MyProject.Forms.frmTransferImport.btnImport.PerformClick())
+                         End Sub
+            Dim positions = Function() String.Join(";", lc.GetTable("SELECT PosTyp, ArtikelNr, lArtikelID, Artikel_Bezeichnung, Artikel_Menge, dftArtikelpreisNetto FROM FK_AuftragPos ORDER BY PosTyp, ArtikelNr").Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)))
+            page.rbnImportOrders.Checked = True
+            import({"PO-0", "LIN+1++4012345678901:EN'QTY+21:1'"})
+            Assert.Equal("1 A1 0  1 0", positions())
+            window.EinstellungenToolStripMenuItem.PerformClick()
+            page.rbnStammArtikelOnly.Checked = True : page.chkPreiseausLexware.Checked = True
+            import({"PO-1", "LIN+1++4012345678901:EN'QTY+21:3'", "PO-2", "LIN+1++4012345678902:EN'QTY+21:2'"})
+            Dim written = "0 A1 11 Artikel eins 3 12,5;0 A2 12 Artikel zwei 2 0;1 A1 0  1 0"
+            Assert.Equal(written, positions())
+            import({"PO-3", "LIN+1++4099999999999:EN'QTY+21:1'"})
+            Assert.Equal(written, positions())
+            Assert.Contains("Lexware: Artikel mit Artikelkennung  nicht vorhanden", TestProgram.Log(MyProject.Forms.frmTransferImport))
+            ' A profile whose file lacks the key (written by hand) takes it from the button shown, when loaded.
+            Serializer.SerializeProfile(New Profile With {.LexwareDatabase = p.LexwareDatabase}, Serializer.ProfilePath & "\" & name & ".xml", GetType(Profile))
+            window.EinstellungenToolStripMenuItem.PerformClick() : page.TabControl1.SelectedTab = page.TabPage1
+            page.lstProfile.SelectedItem = name
+            page.btnLaden.PerformClick()
+            Assert.Equal({"nur_Stammartikel", "True"}, {selectedProfile.CreateOrderPosAs.ToString, CStr(selectedProfile.OrderItemNoChk)})
         Finally
             window.Close()
             File.Delete(Serializer.ProfilePath & "\" & name & ".xml") : File.Delete(Serializer.ProfilePath & "\" & CInt(Main.FileType.EDI)) : selectedProfilePath = Nothing
