@@ -22,7 +22,7 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(GLNEigene) And GLNEigene.Length = 13 Then
             ' The interchange reference is SheetNr + 1 and UNZ repeats the same expression, so
             ' both must change together.
-            stream.write("UNB+UNOC:3+" & GLNEigene & ":14+" & GLNRechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
+            stream.write("UNB+UNOC:3+" & GLNEigene & ":14+" & GLNRechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
