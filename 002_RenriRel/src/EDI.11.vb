@@ -32,11 +32,11 @@ Partial Public Class EDI
             ' Both branches write the same UNB. Under 1003, buyer and invoice recipient switch to
             ' the final recipient only after the original invoice recipient has gone into UNB.
             If selectedProfile.SpecialCode.Contains("1003") Then
-                Me.stream.write("UNB+UNOC:3+" & seiteneGLN & ":14+" & rgEmpfGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & (order("SheetNr") + 1) & "++INVOIC+++EANCOM+1'")
+                Me.stream.write("UNB+UNOC:3+" & seiteneGLN & ":14+" & rgEmpfGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & (order("SheetNr") + 1) & "++INVOIC+++EANCOM+1'")
                 käufGLN = warenEndempfGLN
                 rgEmpfGLN = warenEndempfGLN
             Else
-                Me.stream.write("UNB+UNOC:3+" & seiteneGLN & ":14+" & rgEmpfGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & (order("SheetNr") + 1) & "++INVOIC+++EANCOM+1'")
+                Me.stream.write("UNB+UNOC:3+" & seiteneGLN & ":14+" & rgEmpfGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & (order("SheetNr") + 1) & "++INVOIC+++EANCOM+1'")
             End If
         Else
             ' This only logs; the export stops at the NAD+SU check further down.
