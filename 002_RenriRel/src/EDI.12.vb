@@ -28,7 +28,7 @@ Partial Public Class EDI
         ' the supplier NAD check.
         If Not String.IsNullOrEmpty(eigene) And eigene.Length = 13 Then
 
-            stream.write("UNB" & "+" & "UNOC:3" & "+" & eigene & ":14" & "+" & Rechempf & ":14" & "+" & Date.Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM'")
+            stream.write("UNB" & "+" & "UNOC:3" & "+" & eigene & ":14" & "+" & Rechempf & ":14" & "+" & Date.Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
@@ -208,8 +208,8 @@ Partial Public Class EDI
             For Each rw As DataRow In possum.Rows
                 stream.write("TAX+7+VAT+++:::" & rw("UstSatz").ToString.Replace(",", ".") & "'")
                 segmente = segmente + 1
-                ' Every tax row repeats the order-wide net rather than the row's own net.
-                stream.write("MOA+79:" & (order("Summen_netto_haupt") - order("Konditionen_Rabatt")).ToString.Replace(",", ".") & "'")
+                ' Every tax row reports the row's own net.
+                stream.write("MOA+79:" & rw("Summe_netto").ToString.Replace(",", ".") & "'")
                 segmente = segmente + 1
                 stream.write("MOA+124:" & rw("UstSumme").ToString.Replace(",", ".") & "'")
                 segmente = segmente + 1
