@@ -187,7 +187,7 @@ Partial Public Class EDI
 
             Dim dividerAr As Integer = 1
             ' Profile code 1095 replaces the EAN with szUserdefined1 when it is set. It also takes
-            ' a pack divider from szUserdefined2, but only when that value is numeric.
+            ' a pack divider from szUserdefined2, but only when that value is numeric and not zero.
             If selectedProfile.SpecialCode.Contains("1095") Then
                 Dim setean As String = lc.GetValue("SELECT szUserdefined1 FROM FK_Artikel WHERE ArtikelNr = '" & SqlText(Row("ArtikelNr")) & "'")
                 Dim divider As String = lc.GetValue("SELECT szUserdefined2 FROM FK_Artikel WHERE ArtikelNr = '" & SqlText(Row("ArtikelNr")) & "'")
@@ -198,6 +198,9 @@ Partial Public Class EDI
                 dividerAr = 1
                 If Not String.IsNullOrEmpty(divider) AndAlso IsNumeric(divider) Then
                     dividerAr = Val(divider.Trim)
+                    If dividerAr = 0 Then
+                        dividerAr = 1
+                    End If
                 End If
             End If
 
