@@ -149,7 +149,10 @@ Partial Public Class EDI
             ' 0.5 = 1.5. The product is written back into the item row.
             If selectedProfile.SpecialCode.Contains("1095") AndAlso IsNumeric(lc.GetValue("SELECT szUserdefined1 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")) Then
                 VAP = lc.GetValue("SELECT szUserdefined1 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
-                orderitem.Item("Artikel_Menge") = Math.Round(orderitem.Item("Artikel_Menge") * lc.GetValue("SELECT szUserdefined2 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'"), 2)
+                Dim Faktor As String = lc.GetValue("SELECT szUserdefined2 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
+                ' An empty or zero szUserdefined2 leaves the quantity as it is.
+                If String.IsNullOrEmpty(Faktor) OrElse CDbl(Faktor) = 0 Then Faktor = "1"
+                orderitem.Item("Artikel_Menge") = Math.Round(orderitem.Item("Artikel_Menge") * Faktor, 2)
             Else
                 ' Setting 0 uses the main barcode, and 1 to 6 use the szUserdefined column named
                 ' by the second EAN setting. Anything else uses the article number without
