@@ -25,7 +25,7 @@ Partial Public Class EDI
         If String.IsNullOrEmpty(szGLNNr_Eigene) = False And szGLNNr_Eigene.Length = 13 Then
             ' A missing or non-13-digit own GLN skips UNB here, and the same check before NAD+SU
             ' then stops the export.
-            stream.write("UNB+UNOC:3+" & szGLNNr_Eigene & ":14+" & szGLNNr_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
+            stream.write("UNB+UNOC:3+" & szGLNNr_Eigene & ":14+" & szGLNNr_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", LogIcons.Error)
         End If
