@@ -22,7 +22,7 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(ownGLN) And ownGLN.Length = 13 Then
             ' If the own GLN is missing, UNB is skipped and only logged here. The invoice is still
             ' rejected later, at the supplier NAD check.
-            stream.write("UNB+UNOC:3+" & ownGLN & ":14+" & RechnungsEmpfGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order.Item("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
+            stream.write("UNB+UNOC:3+" & ownGLN & ":14+" & RechnungsEmpfGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order.Item("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
