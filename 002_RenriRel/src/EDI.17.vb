@@ -54,10 +54,10 @@ Partial Public Class EDI
                 ' With special code 1003 the interchange is addressed to the invoice recipient
                 ' GLN. Afterwards that variable is replaced by the final goods recipient, so
                 ' NAD+IV and NAD+BY carry the final recipient instead.
-                stream.write("UNB+UNOC:3+" & sEigeneO & ":14+" & sRngsEmpfGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & sEigeneO & ":14+" & sRngsEmpfGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
                 sRngsEmpfGLN = sWarenendempfGLN
             Else
-                stream.write("UNB+UNOC:3+" & sEigeneO & ":14+" & sRngsEmpfGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & sEigeneO & ":14+" & sRngsEmpfGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
             End If
         Else
             ' Only logged here; the missing own GLN stops the export at NAD+SU, after UNH and the
@@ -142,8 +142,6 @@ Partial Public Class EDI
                 Return False
             End If
         End If
-        stream.write("DTM+171:" & CDate(order("Datum_erfassung")).ToString("yyyyMMdd") & ":102'")
-        counter = counter + 1
         If Not String.IsNullOrEmpty(sEigeneO) Then
             stream.write("NAD+SU+" & sEigeneO & "::9" & GetAdress(sEigeneO, "FK_Kunde", False) & "'")
             RaiseEvent Message("Lieferant exportiert", "", LogIcons.Success)
@@ -304,7 +302,7 @@ Partial Public Class EDI
                 stream.write("PCD+3:" & Math.Round(row("Summen_rabatt_proz"), 2).ToString.Replace(",", ".") & "'")
                 counter = counter + 1
 
-                stream.write("MOA+8:" & Math.Round(row("Summen_netto"), 2).ToString.Replace(",", ".") & "'")
+                stream.write("MOA+8:" & Math.Round(row("Summen_preis") * CDbl(row("Artikel_Menge")) * row("Summen_rabatt_proz") / 100, 2).ToString.Replace(",", ".") & "'")
                 counter = counter + 1
             End If
             RaiseEvent Message("Artikel " & row("ArtikelNr") & " exportiert", "", LogIcons.Success)
