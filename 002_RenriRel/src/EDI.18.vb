@@ -53,12 +53,12 @@ Partial Public Class EDI
             If selectedProfile.SpecialCode.Contains("1003") Then
                 ' The interchange reference is SheetNr + 1 (sheet 4711 gives 4712); UNZ repeats
                 ' the same value and the two must match.
-                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order.Item("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order.Item("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
                 ' With special code 1003, NAD+BY carries the final recipient's GLN instead of the
                 ' buyer's.
                 GLN_Käufer = GLN_Warenendempf
             Else
-                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order.Item("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order.Item("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
