@@ -47,7 +47,7 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(GLNEigene) And GLNEigene.Length = 13 Then
             ' The interchange reference is SheetNr + 1, and UNZ below repeats the same value. The
             ' two must stay equal, just as UNH and UNT both carry SheetNr.
-            stream.write("UNB+UNOC:3+" & GLNEigene & ":14+4399902061186:14+" & Now.ToString("yyMMdd:hhmm") & "+" & order.Item("SheetNr") + 1 & "++108000+++EANCOM'")
+            stream.write("UNB+UNOC:3+" & GLNEigene & ":14+4399902061186:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order.Item("SheetNr") + 1 & "++108000+++EANCOM'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", LogIcons.Error)
         End If
