@@ -22,11 +22,13 @@ Partial Public Class EDI
         Dim counter As Integer = 0
         Dim currentBestellnummer As String = ""
         Dim ChangeOrder As Boolean
+        Dim doneBestellnummern As New List(Of String)
+        Dim messageCount As Integer = 0
         Dim LieferKW As String = ""
 
         'Sender senden wird in Daten der Lieferoptionen unter "Userdefined" angegeben
         If selectedProfile.OrderAbsenderEDIChk And Not String.IsNullOrEmpty(order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF)) Then
-            stream.write("UNB+UNOC:3+" & GLNEigene & ":65+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":65+" & Now.ToString("yyMMdd:hhmm") + "+" & order("SheetNr") + 1 & "'")
+            stream.write("UNB+UNOC:3+" & GLNEigene & ":65+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":65+" & Now.ToString("yyMMdd:HHmm") + "+" & order("SheetNr") + 1 & "'")
             'fehler 1006 fehlt im Katalog
         Else
             If Not String.IsNullOrEmpty(GLNEigene) Then
@@ -37,7 +39,7 @@ Partial Public Class EDI
             Else
                 RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             End If
-
+            Return False
         End If
         Dim currentRow As DataRow
 
@@ -80,9 +82,14 @@ Partial Public Class EDI
                 LieferKW = ""
             End If
 
-            ' UNT repeats this SheetNr as the message reference, so the two must stay equal.
-            stream.write("UNH+" & order("SheetNr") & "+ORDRSP:D:96B:UN:ITEK35'")
+            doneBestellnummern.Add(currentBestellnummer)
+            messageCount += 1
+            Dim messageRef As String = order("SheetNr").ToString
+            If messageCount > 1 Then messageRef &= "-" & messageCount
+            ' UNT repeats this message reference, so the two must stay equal.
+            stream.write("UNH+" & messageRef & "+ORDRSP:D:96B:UN:ITEK35'")
             ' counter counts every segment from UNH onward. UNB and UNZ are never counted.
+            counter = 0
             counter += 1
 
             stream.write("BGM+231+" & order("AuftragsNr") & "'")
@@ -195,6 +202,7 @@ Partial Public Class EDI
             Dim positionNr As Integer = 1
             Dim positionSplitt As String
             Dim ChangeOrderTwo As Boolean = False
+            Dim nextBestellnummer As String = ""
             ChangeOrder = True
             'MERGE POSITION LOOP BECAUSE BESTELLLINIE = TRUE 
             For Each currentRow In orderitems.Rows
@@ -204,10 +212,11 @@ Partial Public Class EDI
 
                     positionSplitt = Split(currentRow("szPosNr"), ":", 2)(1)
                     ' After a row of the current order number has been written, the first row with
-                    ' another number becomes the current number and is itself not written. Rows of
-                    ' other numbers seen before any current-number row are skipped.
-                    If ChangeOrderTwo = True And Not currentBestellnummer = Split(currentRow("szPosNr"), ":", 2)(0) Then
-                        currentBestellnummer = Split(currentRow("szPosNr"), ":", 2)(0)
+                    ' another number not yet sent becomes the number of the next pass and is not
+                    ' written in this one. Rows of other numbers seen before any current-number row
+                    ' are skipped.
+                    If ChangeOrderTwo = True And Not currentBestellnummer = Split(currentRow("szPosNr"), ":", 2)(0) And Not doneBestellnummern.Contains(Split(currentRow("szPosNr"), ":", 2)(0)) Then
+                        If String.IsNullOrEmpty(nextBestellnummer) Then nextBestellnummer = Split(currentRow("szPosNr"), ":", 2)(0)
                         ChangeOrderTwo = False
                         ChangeOrder = False
                         'dadurch wird der Spalte Änderung erlaubt der Rest kann nun geschrieben werden,
@@ -295,13 +304,15 @@ Partial Public Class EDI
 
             ' The +1 counts the UNT segment itself. Example: UNH, BGM, DTM, NAD+SU, NAD+WS,
             ' NAD+ST, one line of LIN, QTY, RFF, RFF, then UNS gives counter 11 and UNT+12.
-            stream.write("UNT+" & counter + 1 & "+" & order("SheetNr") & "'")
+            stream.write("UNT+" & counter + 1 & "+" & messageRef & "'")
+            ChangeOrder = String.IsNullOrEmpty(nextBestellnummer)
             If ChangeOrder = True Then Exit Do
+            currentBestellnummer = nextBestellnummer
 
         Loop
 
         ' SheetNr + 1 is the same control reference that UNB used.
-        stream.write("UNZ+1+" & order("SheetNr") + 1 & "'")
+        stream.write("UNZ+" & messageCount & "+" & order("SheetNr") + 1 & "'")
 
         Return True
     End Function
