@@ -21,7 +21,7 @@ Partial Public Class EDI
             If Not String.IsNullOrEmpty(SellerPrt) And SellerPrt.Length = 13 Then
                 ' The interchange reference here is SheetNr + 1, and UNZ below must repeat the
                 ' same value. UNH uses SheetNr itself as the message reference.
-                stream.write("UNB+UNOC:3+" + SellerPrt + ":14+4335347000007:14+" + Now.ToString("yyMMdd:hhmm") + "+" & (order.Item("SheetNr") + 1) & "++INVOIC+++EANCOM'")
+                stream.write("UNB+UNOC:3+" + SellerPrt + ":14+4335347000007:14+" + Now.ToString("yyMMdd:HHmm") + "+" & (order.Item("SheetNr") + 1) & "++INVOIC+++EANCOM'")
             Else
                 RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             End If
