@@ -25,7 +25,7 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(GLN_Eigene) And GLN_Eigene.Length = 13 Then
             ' The interchange reference is SheetNr + 1. UNZ repeats the same value, so the two
             ' must stay in step.
-            stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnung & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" &
+            stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnung & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" &
                          order("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
