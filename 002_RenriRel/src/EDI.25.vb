@@ -41,7 +41,7 @@ Partial Public Class EDI
             ' The interchange reference is SheetNr + 1. UNZ at the end must repeat it, so SheetNr
             ' must be numeric. If the own GLN is invalid, UNB is skipped but writing goes on until
             ' the NAD+SU check returns False.
-            stream.write("UNB+UNOC:3+" & GLNEigene & ":14+" & GLNRechnungsEmpf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+            stream.write("UNB+UNOC:3+" & GLNEigene & ":14+" & GLNRechnungsEmpf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
