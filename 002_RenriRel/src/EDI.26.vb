@@ -19,7 +19,7 @@ Partial Public Class EDI
         If (Not String.IsNullOrEmpty(GLNUnserer)) And GLNUnserer.Length = 13 Then
 
             ' The interchange reference SheetNr + 1 must equal the one written in UNZ at the end.
-            stream.write("UNB+UNOC:3+" + GLNUnserer + ":14+" + GLNRechnungsempf + ":14+" + Now.ToString("yyMMdd:hhmm") + "+" & (order("SheetNr") + 1) & "++INVOIC+++EANCOM+1'")
+            stream.write("UNB+UNOC:3+" + GLNUnserer + ":14+" + GLNRechnungsempf + ":14+" + Now.ToString("yyMMdd:HHmm") + "+" & (order("SheetNr") + 1) & "++INVOIC+++EANCOM+1'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", LogIcons.Error)
         End If
