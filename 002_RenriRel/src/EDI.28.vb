@@ -22,19 +22,20 @@ Partial Public Class EDI
         Dim GLN_Käufer = GetGLN(order, RG, GLNTyp.Käufer, "")
         Dim cLineCount As Integer
 
-        ' A GLN has 13 digits. Without a valid own GLN no UNB is written and only a message is
-        ' raised.
-        If Not String.IsNullOrEmpty(GLN_Eigene) And GLN_Eigene.Length = 13 Then
+        ' A GLN has 13 digits. Without a valid own GLN no UNB is written, a message is raised
+        ' and the message is aborted.
+        If Not String.IsNullOrEmpty(GLN_Eigene) AndAlso GLN_Eigene.Length = 13 Then
             If Main.selectedProfile.SpecialCode.Contains("1003") Then
                 ' The interchange reference is SheetNr + 1 and must match the UNZ trailer at the
                 ' end.
-                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order.Item("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order.Item("SheetNr") + 1 & "'")
                 GLN_Rechnungsempf = GLN_Warenendempf
             Else
-                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order.Item("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order.Item("SheetNr") + 1 & "'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            Return False
         End If
 
         ' cLineCount starts counting here: UNB and UNZ lie outside the message and are not
