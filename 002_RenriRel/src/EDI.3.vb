@@ -56,10 +56,13 @@ Partial Public Class EDI
         Else
             referenceorder = order("BestellNr")
         End If
-        ' An empty answer here does not stop the export, unlike the prompt above.
+        ' An empty answer here stops the export, like the prompt above.
         If String.IsNullOrEmpty(referenceorder) Then
             RaiseEvent Message("die Bestellnummer wird nicht erkannt, weder im Freifeld noch in der Position/Auftrag", "", frmTransferImport.LogIcons.Error)
             referenceorder = InputBox("Bestellnummer des Auftrags " & order("AuftragsNr") & " angeben: ")
+            If String.IsNullOrEmpty(referenceorder) Then
+                Return False
+            End If
         End If
 
         'VA/AVIS
@@ -68,12 +71,12 @@ Partial Public Class EDI
             If selectedProfile.SpecialCode.Contains("1003") Then
                 ' + binds tighter than &, so the interchange reference is SheetNr plus one (41
                 ' gives 42), while UNH below uses SheetNr itself.
-                stream.write("UNB+UNOC:3+" & GLN & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'") 'Absender,profile.DBfrom
+                stream.write("UNB+UNOC:3+" & GLN & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'") 'Absender,profile.DBfrom
                 ' For profile 1003 the delivery party check uses the final recipient GLN, which
                 ' defaults to GLN_Kunde when none is found.
                 GLN_Anliefer = GLN_Warenendempf
             Else
-                stream.write("UNB+UNOC:3+" & GLN & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'") 'Absender,profile.DBfrom
+                stream.write("UNB+UNOC:3+" & GLN & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'") 'Absender,profile.DBfrom
             End If
         Else
             ' Without an own GLN no UNB is written. The method then returns False at the NAD+SU
@@ -194,7 +197,7 @@ Partial Public Class EDI
             'TrackNr
             Dim temp() As String = Split(order("Texte_Fusstext"), "Track-ID")
             Dim Trackingnumber As String = Split(temp(1).Trim, vbCrLf)(0).Trim
-            stream.write("TDT+13++30'")
+            stream.write("TDT+13+" & Trackingnumber & "+30'")
             pos += 1
             Trackingnumber = String.Empty
             For i = 1 To Split(temp(1), vbCrLf).Count - 1
@@ -205,7 +208,7 @@ Partial Public Class EDI
             Dim temp() As String = Split(order("Texte_Fusstext"), "Sendenummer")
             Dim Trackingnumber As String = Split(temp(1), vbCrLf)(0).Trim
             Trackingnumber = Replace(Trackingnumber, "?:", "").Trim
-            stream.write("TDT+13++30'")
+            stream.write("TDT+13+" & Trackingnumber & "+30'")
             pos += 1
             Trackingnumber = String.Empty
             For i = 1 To Split(temp(1), vbCrLf).Count - 1
@@ -216,7 +219,7 @@ Partial Public Class EDI
             Dim temp() As String = Split(order("Texte_Fusstext"), "Sendungsnummer")
             Dim Trackingnumber As String = Split(temp(1), vbCrLf)(0).Trim
             Trackingnumber = Replace(Trackingnumber, "?:", "").Trim
-            stream.write("TDT+13++30'")
+            stream.write("TDT+13+" & Trackingnumber & "+30'")
             pos += 1
             Trackingnumber = String.Empty
             For i = 1 To Split(temp(1), vbCrLf).Count - 1
@@ -292,7 +295,7 @@ Partial Public Class EDI
                         If lc.CheckExistance("SELECT * FROM FK_AuftragPos WHERE PosText LIKE '%@" & Paket & "%' AND LNr = '" & item("LNr").ToString.Replace("'", "''") & "'") Then
                             lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = REPLACE(PosText, '@" & Paket & "', 'NVE " & GenerateNVE("4251139500008", order("AuftragsNr"), Paket) & "') WHERE LNr = '" & item("LNr").ToString.Replace("'", "''") & "'")
                         Else
-                            lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = PosText + '" & vbCrLf & "NVE " & GenerateNVE("4251139500008", order("AuftragsNr"), Paket) & "' WHERE LNr = '" & item("LNr").ToString.Replace("'", "''") & "'")
+                            lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" & vbCrLf & "NVE " & GenerateNVE("4251139500008", order("AuftragsNr"), Paket) & "' WHERE LNr = '" & item("LNr").ToString.Replace("'", "''") & "'")
                         End If
                     End If
 
@@ -311,14 +314,11 @@ Partial Public Class EDI
                     ' the article part, so "A:B:C" gives "B:C".
                     itemean = Split(item("szPosNr"), ":", 2)(1)
                     ' Only positions whose order prefix equals the current reference are written.
-                    ' After a match, the first differing prefix switches the reference and that
-                    ' position is skipped. With reference A and positions A, A, B, B, both A are
-                    ' written, the first B is skipped and the second B is written under reference
-                    ' B.
+                    ' After a match, a differing prefix switches the reference and that position
+                    ' is written under it. With reference A and positions A, A, B, B, both A are
+                    ' written under reference A and both B under reference B.
                     If geaendert And (referenceorder <> Split(item("szPosNr"), ":", 2)(0)) Then
                         referenceorder = Split(item("szPosNr"), ":", 2)(0)
-                        geaendert = False
-                        Continue For
                     ElseIf referenceorder = Split(item("szPosNr"), ":", 2)(0) Then
                         geaendert = True
                     Else
