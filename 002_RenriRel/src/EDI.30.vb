@@ -20,7 +20,7 @@ Partial Public Class EDI
         ' UNB is written only for a 13-character own GLN. Otherwise an error is logged, but the
         ' message itself is still written from UNH on.
         If Not String.IsNullOrEmpty(EigeneGLN) And EigeneGLN.Length = 13 Then
-            stream.write("UNB" + "+" + "UNOC" + ":" + "3" + "+" + EigeneGLN + ":" + "14" + "+" + "4304449000000" + ":" + "14" + "+" + Now.ToString("yyMMdd:hhmm") + "+" & (order("SheetNr") + 1) & "+" + "+" + "+" + "+" + "+" + "EANCOM" + "'")
+            stream.write("UNB" + "+" + "UNOC" + ":" + "3" + "+" + EigeneGLN + ":" + "14" + "+" + "4304449000000" + ":" + "14" + "+" + Now.ToString("yyMMdd:HHmm") + "+" & (order("SheetNr") + 1) & "+" + "+" + "+" + "+" + "+" + "EANCOM" + "'")
         Else : RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         stream.write("UNH" + "+" & order("SheetNr") & "+" + "INVOIC" + ":" + "D" + ":" + "96A" + ":" + "UN" + ":" + "EAN008" + "'")
@@ -77,10 +77,10 @@ Partial Public Class EDI
             Else : RaiseEvent Message("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             End If
         End If
-        ' Only a missing own GLN, a buyer GLN that is not 13 characters, or an item without EAN
-        ' ends the export with False. Other missing master data is only logged. Segments written
-        ' before that point stay in the stream.
-        If Not String.IsNullOrEmpty(EigeneGLN) Then
+        ' Only an own GLN that is missing or not 13 characters, a buyer GLN that is not 13
+        ' characters, or an item without EAN ends the export with False. Other missing master data
+        ' is only logged. Segments written before that point stay in the stream.
+        If Not String.IsNullOrEmpty(EigeneGLN) AndAlso EigeneGLN.Length = 13 Then
             stream.write("NAD" & "+" & "SU" & "+" & EigeneGLN & "::9" & GetAdress(EigeneGLN, "FK_Kunde", False) & "'")
             linecounter += 1 '7
         Else
