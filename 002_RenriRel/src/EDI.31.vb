@@ -32,13 +32,13 @@ Partial Public Class EDI
         Dim strecke_lager_text As String
         If Not String.IsNullOrEmpty(signEigene) And signEigene.Length = 13 Then
             If selectedProfile.SpecialCode.Contains("1003") Then
-                stream.write("UNB+UNOC:3+" & signEigene & ":14+" & signRechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & signEigene & ":14+" & signRechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
                 ' Under special code 1003 the buyer and invoicee are switched to the final
                 ' recipient. This happens only after UNB has gone out with the original invoicee.
                 signKaeufer = signWarenendempf
                 signRechnungsempf = signWarenendempf
             Else
-                stream.write("UNB+UNOC:3+" & signEigene & ":14+" & signRechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & signEigene & ":14+" & signRechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -156,7 +156,7 @@ Partial Public Class EDI
                     ' The shipping unit number is appended only if the row's text does not already
                     ' contain it, so a repeated export adds no duplicate.
                     If Not item("PosText").ToString.Contains(GenerateNVE(signEigene, order("AuftragsNr"), Packnr)) Then
-                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = PosText + '" & vbCrLf & "NVE " & GenerateNVE(signEigene, order("AuftragsNr"), Packnr) & "'  WHERE LNr = '" & item("LNr").ToString.Replace("'", "''") & "'")
+                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" & vbCrLf & "NVE " & GenerateNVE(signEigene, order("AuftragsNr"), Packnr) & "'  WHERE LNr = '" & item("LNr").ToString.Replace("'", "''") & "'")
                     End If
                     Packnr += 1 'Anzahl kollo erhöhen
                 End If
