@@ -61,10 +61,10 @@ Partial Public Class EDI
             ' the final goods recipient. That value falls back to Empfaenger when no final
             ' recipient GLN is set.
             If Main.selectedProfile.SpecialCode.Contains("1003") Then
-                stream.write("UNB+UNOC:3+" & EigeneNummer & ":14+" & Rechnungsempfaenger & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & EigeneNummer & ":14+" & Rechnungsempfaenger & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
                 Rechnungsempfaenger = Warenempfaenger
             Else
-                stream.write("UNB+UNOC:3+" & EigeneNummer & ":14+" & Rechnungsempfaenger & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & EigeneNummer & ":14+" & Rechnungsempfaenger & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", LogIcons.Error)
@@ -142,6 +142,9 @@ Partial Public Class EDI
         ' marker becomes the TDT value, so "Sendenummer?: 123" gives "123".
         If order("Texte_Fusstext").ToString.Contains("Track-ID") Then
             Dim tmp() As String = Split(order("Texte_Fusstext"), "Track-ID" & vbNewLine)
+            If tmp.Length < 2 Then
+                tmp = Split(order("Texte_Fusstext"), "Track-ID")
+            End If
             Dim track As String = Split(tmp(1), vbNewLine)(0)
             track = track.Trim
             stream.write("TDT+13+" & track & "+30'")
@@ -191,7 +194,7 @@ Partial Public Class EDI
         For Each orderitem As DataRow In orderitems.Rows
             ' Every item must carry an NVE. The first item without one stops the whole note with
             ' Main.er set.
-            If Not orderitem("PosText").ToString.Contains("NVE:") Then
+            If Not (orderitem("PosText").ToString.Contains("NVE:") OrElse orderitem("PosText").ToString.Contains("NVE?:")) Then
                 RaiseEvent Message("in Auftrag " & order("AuftragsNr") & " Artikel " & orderitem("ArtikelNr") & " fehlt die NVE Angabe", "", LogIcons.Exclamation)
                 Main.er = True
                 Return False
