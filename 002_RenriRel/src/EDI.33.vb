@@ -47,10 +47,10 @@ Partial Public Class EDI
         ' after earlier segments are already in the stream.
         If Not String.IsNullOrEmpty(Sender) And Sender.Length = 13 Then
             If selectedProfile.SpecialCode.Contains("1003") Then
-                stream.write("UNB+UNOC:3+" & Sender & ":14+" & SenderPartner & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order.Item("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & Sender & ":14+" & SenderPartner & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order.Item("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
                 Käufer = Warenendempfänger
             Else
-                stream.write("UNB+UNOC:3+" & Sender & ":14+" & SenderPartner & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order.Item("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & Sender & ":14+" & SenderPartner & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order.Item("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", RenriRel.frmTransferImport.LogIcons.Error)
@@ -202,7 +202,7 @@ Partial Public Class EDI
                     ' The check looks for the generated code in PosText, so a repeated export does
                     ' not append the same NVE line twice as long as the same code is generated.
                     If Not OrderItem.Item("PosText").ToString.Contains(GenerateNVE(Sender, order.Item("AuftragsNr"), PackIndex)) Then
-                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = PosText + '" & vbCrLf & "NVE " & GenerateNVE(Sender, order.Item("AuftragsNr"), PackIndex) & "'  WHERE LNr = '" & OrderItem.Item("LNr").ToString.Replace("'", "''") & "'")
+                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" & vbCrLf & "NVE " & GenerateNVE(Sender, order.Item("AuftragsNr"), PackIndex) & "'  WHERE LNr = '" & OrderItem.Item("LNr").ToString.Replace("'", "''") & "'")
                     End If
 
                     PackIndex += 1
