@@ -35,14 +35,14 @@ Partial Public Class EDI
 
                 ' The interchange reference is SheetNr + 1, and UNZ must repeat it. UNH/UNT use
                 ' SheetNr itself.
-                stream.write("UNB+UNOC:3+" & eigenGLN & ":14+" & idRechnungsempfänger & ":14+" & Now().ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & eigenGLN & ":14+" & idRechnungsempfänger & ":14+" & Now().ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
 
                 ' Profile 1003 sends buyer and invoicee as the ultimate consignee. This only
                 ' happens when the own GLN is valid.
                 Kunde = idWarenEndempfänger
                 idRechnungsempfänger = idWarenEndempfänger
             Else
-                stream.write("UNB+UNOC:3+" & eigenGLN & ":14+" & idRechnungsempfänger & ":14+" & Now().ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & eigenGLN & ":14+" & idRechnungsempfänger & ":14+" & Now().ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
 
             End If
         Else
@@ -229,7 +229,7 @@ Partial Public Class EDI
                     ' the same number is not appended twice.
                     If Not OItem("PosText").ToString.Contains(GenerateNVE(eigenGLN, order("AuftragsNr"), positionPackage)) Then
 
-                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = PosText + '" & vbNewLine & "NVE " & GenerateNVE(eigenGLN, order("AuftragsNr"), positionPackage) & "'  WHERE LNr = '" & OItem("LNr").ToString.Replace("'", "''") & "'")
+                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" & vbNewLine & "NVE " & GenerateNVE(eigenGLN, order("AuftragsNr"), positionPackage) & "'  WHERE LNr = '" & OItem("LNr").ToString.Replace("'", "''") & "'")
 
                     End If
 
