@@ -28,10 +28,10 @@ Partial Public Class EDI
             If Main.selectedProfile.SpecialCode.Contains("1003") Then  'hagebau liefert direkt an Absender auslesen endempfänger
                 ' The interchange reference here is SheetNr + 1, and the UNZ at the end must
                 ' repeat this same value.
-                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_RechnungsEmpf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_RechnungsEmpf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
                 GLN_RechnungsEmpf = GLN_WarenEmpfEnd
             Else
-                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_RechnungsEmpf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_RechnungsEmpf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -92,7 +92,7 @@ Partial Public Class EDI
         End If
 
         'Absender hagebau
-        If Not String.IsNullOrEmpty(GLN_Eigene) Then
+        If Not String.IsNullOrEmpty(GLN_Eigene) AndAlso GLN_Eigene.Length = 13 Then
             stream.write("NAD+SU+" & GLN_Eigene & "::9'")  '::9 (hinzugefügt) als Pflichtfeld geändert
             SegmentCount += 1
         Else
@@ -169,10 +169,10 @@ Partial Public Class EDI
                 SegmentCount += 1
                 stream.write(Me.MultiLineTrimText("IMD+A++:::", orderL0LF("Artikel_Bezeichnung"), "'", SegmentCount))
                 If i = 1 Then   'GIVES OUT REMEINDER (ARTICELS NOT IN THE PACK SIZE)
-                    ' Worked example: Artikel_Menge 25 with a pack count of 10 gives CInt(2.5) = 2
-                    ' (CInt rounds half to even, it does not truncate) plus 25 Mod 10 = 5, so 7 is
+                    ' Worked example: Artikel_Menge 25 with a pack count of 10 gives Fix(2.5) = 2
+                    ' (Fix truncates the fraction) plus 25 Mod 10 = 5, so 7 is
                     ' written.
-                    m = CInt(Val(orderL0LF("Artikel_Menge")) / GetItemPackcount(orderL0LF, "@@", "@")) + CInt(Val(orderL0LF("Artikel_Menge"))) Mod GetItemPackcount(orderL0LF, "@@", "@")
+                    m = CInt(Fix(Val(orderL0LF("Artikel_Menge")) / GetItemPackcount(orderL0LF, "@@", "@"))) + CInt(Val(orderL0LF("Artikel_Menge"))) Mod GetItemPackcount(orderL0LF, "@@", "@")
                 Else
                     m = CInt(Val(orderL0LF("Artikel_Menge")) / GetItemPackcount(orderL0LF, "@@", "@"))
                 End If
