@@ -27,12 +27,12 @@ Partial Public Class EDI
 
         If Not String.IsNullOrEmpty(Supplier) And Supplier.Length = 13 Then
             If selectedProfile.SpecialCode.Contains("1003") Then
-                stream.write("UNB+UNOC:3+" & Supplier & ":14+" & Rechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & Supplier & ":14+" & Rechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
                 ' With code 1003 the interchange goes to the invoice recipient, but the buyer NAD
                 ' below carries the final recipient's GLN.
                 Rechnungsempf = Warenendempf
             Else
-                stream.write("UNB+UNOC:3+" & Supplier & ":14+" & Rechnungsempf & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & Supplier & ":14+" & Rechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -152,8 +152,9 @@ Partial Public Class EDI
                         ' The Contains check keeps a repeated export from appending the same NVE
                         ' to the position text twice.
                         If Not row("PosText").ToString.Contains(GenerateNVE(Supplier, order("AuftragsNr"), NVEnr)) Then
-                            lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = PosText + '" & vbCrLf & "NVE " & Replace(GenerateNVE(Supplier, order("AuftragsNr"), NVEnr), "'", "''") & "'  WHERE LNr = '" & Replace(row("LNr").ToString, "'", "''") & "'")
+                            lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" & vbCrLf & "NVE " & Replace(GenerateNVE(Supplier, order("AuftragsNr"), NVEnr), "'", "''") & "'  WHERE LNr = '" & Replace(row("LNr").ToString, "'", "''") & "'")
                         End If
+                        NVEnr += 1
                     End If
 
                     ' Non-positive pack numbers are stored as -1, so a row whose pack number is 0
