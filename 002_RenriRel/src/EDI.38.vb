@@ -28,12 +28,12 @@ Partial Public Class EDI
             If selectedProfile.SpecialCode.Contains("1003") Then
                 ' The interchange reference is SheetNr + 1 and must match UNZ. The message
                 ' reference in UNH and UNT is SheetNr itself.
-                stream.write("UNB+UNOC:3+" & sellerebosnr & ":14+4335347000007:14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM'")
+                stream.write("UNB+UNOC:3+" & sellerebosnr & ":14+4335347000007:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM'")
                 ' With special code 1003 the buyer party becomes the final recipient, which falls
                 ' back to the delivery-point number when that recipient is empty.
                 buyerebosnr = shipebosnr
             Else
-                stream.write("UNB+UNOC:3+" & sellerebosnr & ":14+4335347000007:14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM'")
+                stream.write("UNB+UNOC:3+" & sellerebosnr & ":14+4335347000007:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
