@@ -109,7 +109,7 @@ Partial Public Class EDI
         segmentsum += 1
 
         Dim LinSum As Integer = 1
-        Dim Anzahl As Integer = 1
+        Dim Anzahl As Double = 1
         For Each item As DataRow In orderitems.Rows
             '####Barcode
             Dim setting As String = rw.Read("EAN", 0, "")
