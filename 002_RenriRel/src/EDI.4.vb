@@ -70,12 +70,12 @@ Partial Public Class EDI
             ' replaced by the final recipient.
             If selectedProfile.SpecialCode.Contains("1003") Then
 
-                stream.write("UNB+UNOC:3+" & Lieferant & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & Lieferant & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
                 Käufer = Warenendempfänger
                 Rechnungsempfänger = Warenendempfänger
 
             Else
-                stream.write("UNB+UNOC:3+" & Lieferant & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & Lieferant & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
 
             End If
 
@@ -200,7 +200,7 @@ Partial Public Class EDI
             End If
         Else
             If Not String.IsNullOrEmpty(Warenendempfänger) Then
-                If Käufer.Length = 13 Then
+                If Warenendempfänger.Length = 13 Then
                     stream.write("NAD+ST+" & Warenendempfänger & "::9" & GetAdress(Warenendempfänger) & "'")
                     LinCount += 1
                 Else
@@ -320,7 +320,7 @@ Partial Public Class EDI
                 LinCount += 1
                 stream.write("PCD+3:" & Math.Round(posrow("Summen_rabatt_proz"), 2).ToString.Replace(",", ".") & "'")
                 LinCount += 1
-                stream.write("MOA+8:" & Math.Round(posrow("Summen_netto"), 2).ToString.Replace(",", ".") & "'")
+                stream.write("MOA+8:" & Math.Round(posrow("Summen_preis") * CDbl(posrow("Artikel_Menge")) * posrow("Summen_rabatt_proz") / 100, 2).ToString.Replace(",", ".") & "'")
                 LinCount += 1
             Else
 
