@@ -31,13 +31,13 @@ Partial Public Class EDI
 
             If Main.selectedProfile.SpecialCode.Contains("1003") Then
                 ' The interchange reference is SheetNr + 1 and must match the one in UNZ.
-                stream.write("UNB+UNOC:3+" & GLNEigene & ":14+" & GLNRechnungsempfänger & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & GLNEigene & ":14+" & GLNRechnungsempfänger & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
                 ' Reassigned after the UNB is written, so UNB still addresses the original invoice
                 ' recipient.
                 GLNKäufer = GLNWarenendempfänger
                 GLNRechnungsempfänger = GLNWarenendempfänger
             Else
-                stream.write("UNB+UNOC:3+" & GLNEigene & ":14+" & GLNRechnungsempfänger & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & GLNEigene & ":14+" & GLNRechnungsempfänger & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
             End If
 
         Else
