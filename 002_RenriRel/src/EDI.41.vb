@@ -35,6 +35,8 @@ Partial Public Class EDI
         Dim SatzNr As Integer = 0
         Dim bestellref As String = ""
         Dim bFinishLoops As Boolean
+        Dim doneRefs As New List(Of String)
+        Dim msgCount As Integer = 0
 
         If selectedProfile.OrderAbsenderEDIChk And Not String.IsNullOrEmpty(order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF)) Then
             ' A sender override from the free field is written with qualifier 65 instead of 14.
@@ -74,13 +76,16 @@ Partial Public Class EDI
         Else
             bestellref = order("BestellNr")
         End If
-        ' Each pass writes one UNH…UNT message. The loop repeats only while the last row that
-        ' reached the flag left bFinishLoops False.
+        ' Each pass writes one UNH…UNT message. The loop repeats while a further order
+        ' reference was found in the positions.
         Do 'jump through every pos
             If frmTransferEDIExport.chkLieferKWExport.Checked Then
                 Dim KW As String = GetLFKW(order("Texte_Kopftext"), "LiefertermincaKW")
             End If
-            stream.write("UNH+" & order("SheetNr") & "+ORDRSP:D:96A:UN:EAN005'")
+            SatzNr = 0
+            msgCount += 1
+            Dim msgRef As String = If(msgCount = 1, order("SheetNr").ToString, order("SheetNr").ToString & "-" & msgCount)
+            stream.write("UNH+" & msgRef & "+ORDRSP:D:96A:UN:EAN005'")
             SatzNr += 1
             stream.write("BGM+231+" & order("AuftragsNr") & "'")
             SatzNr += 1
@@ -155,6 +160,7 @@ Partial Public Class EDI
             ' Running LIN number, restarted at 1 for each message.
             Dim k As Integer = 1 'positionsnummer der Unterposition
             Dim bDoPosRefList As Boolean = False 'if po number was appended to next line
+            Dim nextref As String = Nothing
             bFinishLoops = True
 
 
@@ -164,13 +170,10 @@ Partial Public Class EDI
                     ' Split with limit 2 keeps later colons in the line number: "4711:10:2" gives
                     ' reference "4711" and line "10:2".
                     positionLineNo = Split(drow("szPosNr"), ":", 2)(1)
-                    ' After a run of rows for the current reference, the first row with another
-                    ' prefix switches bestellref to that prefix, is skipped, and asks for another
-                    ' pass.
-                    If bDoPosRefList = True And bestellref <> Split(drow("szPosNr"), ":", 2)(0) Then
-                        bestellref = Split(drow("szPosNr"), ":", 2)(0)
-                        bDoPosRefList = False
-                        bFinishLoops = False
+                    ' After a run of rows for the current reference, the first row with a prefix
+                    ' not yet written is remembered for the next pass and skipped here.
+                    If bDoPosRefList = True And bestellref <> Split(drow("szPosNr"), ":", 2)(0) AndAlso nextref Is Nothing AndAlso Not doneRefs.Contains(Split(drow("szPosNr"), ":", 2)(0)) Then
+                        nextref = Split(drow("szPosNr"), ":", 2)(0)
                         Continue For
                     ElseIf bestellref = Split(drow("szPosNr"), ":", 2)(0) Then
                         bDoPosRefList = True
@@ -278,15 +281,18 @@ Partial Public Class EDI
                 k += 1
 
             Next
+            doneRefs.Add(bestellref)
+            If nextref IsNot Nothing Then bestellref = nextref
+            bFinishLoops = nextref Is Nothing
 
             stream.write("UNS+S'")
             SatzNr += 1
             ' +1 because the UNT count includes UNT itself.
-            stream.write("UNT+" & SatzNr + 1 & "+" & order("SheetNr") & "'")
+            stream.write("UNT+" & SatzNr + 1 & "+" & msgRef & "'")
         Loop Until bFinishLoops
 
         ' The control reference must equal the one written in UNB.
-        stream.write("UNZ+1+" & order("SheetNr") + 1 & "'")
+        stream.write("UNZ+" & msgCount & "+" & order("SheetNr") + 1 & "'")
         Return True
 
     End Function
