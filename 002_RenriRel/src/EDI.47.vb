@@ -173,7 +173,7 @@ Partial Public Class EDI
         seg += 1
 
         ' The +1 counts this UNT segment itself.
-        stream.write("UNT+" & seg + 1 & "+" & order("AuftragsNr") & "'")
+        stream.write("UNT+" & seg + 1 & "+" & order("SheetNr") & "'")
         Return True
     End Function
     ''' <summary>
@@ -196,7 +196,7 @@ Partial Public Class EDI
                 Dim words() As String = Split(lines(i), " ", 2)
                 If IsNumeric(words(0)) Then
                     PLZ = UmlauteTauschen(words(0), Umlautetausch)
-                    Ort = UmlauteTauschen(words(1), Umlautetausch)
+                    If words.Length > 1 Then Ort = UmlauteTauschen(words(1), Umlautetausch)
                 Else
                     Return ""
                 End If
