@@ -177,6 +177,11 @@ Partial Public Class EDI
         Return ""
     End Function
 
+    Private Function EdiEscape(ByVal value As Object) As String
+        Dim text As String = Convert.ToString(value)
+        Return text.Replace("?", "??").Replace("'", "?'").Replace("+", "?+").Replace(":", "?:")
+    End Function
+
     Function WriteOrder_alt(order As DataRow, orderitems As DataTable, Rechnungsempfaenger As DataRow) As Boolean
         ' Line numbers run 10, 20, 30 and so on.
         Dim index As Integer = 10
@@ -188,7 +193,7 @@ Partial Public Class EDI
         Dim rgDate As Date
 
         ' Every NAD party number below is read from free field 6, so the export stops without it.
-        If String.IsNullOrEmpty(order!szuserdefined6) Then
+        If IsDBNull(order!szuserdefined6) OrElse String.IsNullOrEmpty(order!szuserdefined6) Then
             RaiseEvent Message("zu exportierender Auftrag enthält keine GLN im Freifeld 6", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
@@ -212,7 +217,7 @@ Partial Public Class EDI
         ' as the release character and "'" as the segment terminator.
         stream.Write("UNA:+.? '")
 
-        stream.write("UNB+UNOC:3+4000000000001:14+4000000000002:14+" & Now.ToString("yyMMdd:hhmm") & "+78++" & fileName & "+++EANCOM+1'")
+        stream.write("UNB+UNOC:3+4000000000001:14+4000000000002:14+" & Now.ToString("yyMMdd:HHmm") & "+78++" & fileName & "+++EANCOM+1'")
 
         stream.write("UNH+" & order!SheetNr & "+" & fileName & ":D:96A:UN:EAN008'")
 
@@ -233,7 +238,7 @@ Partial Public Class EDI
         End If
         ' Name and street come from the invoice recipient, but city and postcode come from the
         ' order.
-        stream.write("NAD+UC+" & GetClientIDFromUserdefined(order!szuserdefined6, "U") & "::9++" & address & "+" & def & "+" & order!Anschrift_Ort & "++" & order!Anschrift_Plz & "+DE'")
+        stream.write("NAD+UC+" & GetClientIDFromUserdefined(order!szuserdefined6, "U") & "::9++" & EdiEscape(address) & "+" & EdiEscape(def) & "+" & EdiEscape(order!Anschrift_Ort) & "++" & EdiEscape(order!Anschrift_Plz) & "+DE'")
         stream.write("NAD+BY+" & GetClientIDFromUserdefined(order!szuserdefined6, "B") & "::9'")
         stream.write("NAD+IV+" & GetClientIDFromUserdefined(order!szuserdefined6, "I") & "::9'")
         stream.write("NAD+SU+" & GetClientIDFromUserdefined(order!szuserdefined6, "S") & "::9'")
@@ -244,7 +249,7 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(order!Anschrift_HausNr) Then
             def = def & " " & order!Anschrift_HausNr
         End If
-        stream.write("NAD+DP+" & GetClientIDFromUserdefined(order!szuserdefined6, "D") & "::9++" & address & "+" & def & "+" & order!Anschrift_Ort & "++" & order!Anschrift_Plz & "+DE'")
+        stream.write("NAD+DP+" & GetClientIDFromUserdefined(order!szuserdefined6, "D") & "::9++" & EdiEscape(address) & "+" & EdiEscape(def) & "+" & EdiEscape(order!Anschrift_Ort) & "++" & EdiEscape(order!Anschrift_Plz) & "+DE'")
 
         stream.write("CUX+2:EUR:9'")
 
@@ -252,7 +257,7 @@ Partial Public Class EDI
 
             stream.write("LIN+" & index & "++" & row!szArtikel_Barcode & ":EN'")
             stream.write("PIA+1+" & row!ArtikelNr & ":SA::91+" & row!ArtikelNr & ":BP::92'")
-            stream.write("IMD+A++:::" & row!Artikel_Bezeichnung & ":" & row!PosText & "'")
+            stream.write("IMD+A++:::" & EdiEscape(row!Artikel_Bezeichnung) & ":" & EdiEscape(row!PosText) & "'")
             ' The comma is replaced so the value matches the "." decimal mark declared in UNA.
             stream.write("QTY+21:" & row!Artikel_Menge.ToString.Replace(",", ".") & ":PCE'")
             ' The unit price is net after discount divided by quantity, rounded to 2 places. For
@@ -262,9 +267,9 @@ Partial Public Class EDI
         Next
 
         stream.write("UNS+S'")
-        stream.write("UNT+17+" & order!SheetNr & "'")
+        stream.write("UNT+" & (12 + 5 * orderitems.Rows.Count) & "+" & order!SheetNr & "'")
 
-        stream.write("UNZ+" & orderitems.Rows.Count & "+78'")
+        stream.write("UNZ+1+78'")
 
         Return True
     End Function
