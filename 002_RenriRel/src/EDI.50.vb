@@ -15,7 +15,7 @@ Partial Public Class EDI
             ' Escaped apostrophes ("?'") become spaces before splitting on the segment terminator,
             ' so text containing an apostrophe stays in one segment. Trim("'") drops edge
             ' terminators so no empty segment is produced.
-            data = stream.ReadToEnd().Replace(vbNewLine, "").Replace("?'", " ").Trim("'").Split("'")
+            data = stream.ReadToEnd().Replace(vbNewLine, "").Replace(vbLf, "").Replace("?'", " ").Trim("'").Split("'")
         Catch ex As Exception
             RaiseEvent Message("Vorbereitung der Daten fehlgeschlagen", "", frmTransferImport.LogIcons.Error)
             Main.er = True
@@ -33,7 +33,7 @@ Partial Public Class EDI
             For Each seg In data
                 Select Case seg.Split(":"c, "+"c)(0)
                     Case "UNB"
-                        If seg.Split(":"c, "+"c).Length = 7 Then
+                        If seg.Split(":"c, "+"c).Length <= 8 Then
                             RaiseEvent Message("Code: " & seg.Split(":"c, "+"c)(1), "", frmTransferImport.LogIcons.Info)
                             RaiseEvent Message("Version: " & seg.Split(":"c, "+"c)(2), "", frmTransferImport.LogIcons.Info)
                             RaiseEvent Message("Sender: " & seg.Split(":"c, "+"c)(3), "", frmTransferImport.LogIcons.Info)
@@ -41,7 +41,7 @@ Partial Public Class EDI
                             RaiseEvent Message("Receiver: " & seg.Split(":"c, "+"c)(4), "", frmTransferImport.LogIcons.Info)
                             RaiseEvent Message("Date: " & seg.Split(":"c, "+"c)(5), "", frmTransferImport.LogIcons.Info)
                             RaiseEvent Message("Time: " & seg.Split(":"c, "+"c)(6), "", frmTransferImport.LogIcons.Info)
-                            RaiseEvent Message("Messagenumber: " & seg.Split(":"c, "+"c)(7), "", frmTransferImport.LogIcons.Info)
+                            RaiseEvent Message("Messagenumber: " & If(seg.Split(":"c, "+"c).Length > 7, seg.Split(":"c, "+"c)(7), ""), "", frmTransferImport.LogIcons.Info)
                         Else
                             RaiseEvent Message("Code: " & seg.Split(":"c, "+"c)(1), "", frmTransferImport.LogIcons.Info)
                             RaiseEvent Message("Version: " & seg.Split(":"c, "+"c)(2), "", frmTransferImport.LogIcons.Info)
@@ -51,7 +51,7 @@ Partial Public Class EDI
                             RaiseEvent Message("Date: " & seg.Split(":"c, "+"c)(7), "", frmTransferImport.LogIcons.Info)
                             RaiseEvent Message("Time: " & seg.Split(":"c, "+"c)(8), "", frmTransferImport.LogIcons.Info)
                             RaiseEvent Message("Messagenumber: " & seg.Split(":"c, "+"c)(9), "", frmTransferImport.LogIcons.Info)
-                            ' Only this layout sets idf, so with the 7-part layout the logged
+                            ' Only this layout sets idf, so with the shorter layout the logged
                             ' identifier stays empty.
                             idf = seg.Split(":"c, "+"c)(2)
                         End If
@@ -72,7 +72,9 @@ Partial Public Class EDI
                         If orders.Count = 0 Then
                             If command.Count > 0 Then
                                 orders.Add(command)
+                                notices.Add(notice)
                                 command = New Collection
+                                notice = String.Empty
                             End If
                         End If
                     Case "UNA"
@@ -86,7 +88,10 @@ Partial Public Class EDI
                             notice = String.Empty
                         End If
                     Case Else
-                        command.Add(SplitSegments(seg.Split("+")))
+                        ' An escaped "+" ("?+") is parked as a line feed, none being left after
+                        ' reading, and an escaped "?" ("??") as a backspace, so the split on "+"
+                        ' keeps both. SplitSegments puts "+" and "??" back.
+                        command.Add(SplitSegments(seg.Replace("??", vbBack).Replace("?+", vbLf).Split("+")))
                         ' The note keeps only the message body; UNA, UNB, UNH, UNT and UNZ
                         ' segments are not included.
                         notice &= seg & vbNewLine
@@ -118,6 +123,7 @@ Partial Public Class EDI
             RaiseEvent Message("Lesen der Daten fehlgeschlagen, Kennungen fehlen", "", frmTransferImport.LogIcons.Error)
         End If
         For i As Integer = 1 To orders.Count
+            order = Nothing
             ' Only the D96A reader is guarded here. Exceptions from the D96B and D01B readers
             ' reach the caller.
             If (ver & rel).Equals("D96A") Then
@@ -182,7 +188,7 @@ Partial Public Class EDI
 
                 Dim willAdd As Boolean = True
                 If Main.selectedProfile.OrdersZusammenfassen Then
-                    ' An exception while merging drops this order with no log message.
+                    ' An exception while merging drops this order and logs an error.
                     Try
                         Select Case Main.selectedProfile.OrdersZusammenfassenUeber
                             Case Profile.ZusammenfassenAuftraege.Auftragsnummer
@@ -217,6 +223,7 @@ Partial Public Class EDI
                                 If willAdd Then col.Add(order)
                         End Select
                     Catch ex As Exception
+                        RaiseEvent Message("Zusammenfassen des Auftrags fehlgeschlagen: " & ex.Message, "", frmTransferImport.LogIcons.Error)
                     End Try
                 Else
                     col.Add(order)
@@ -241,7 +248,7 @@ Partial Public Class EDI
             ' "ABC?:1:X" gives {"ABC:1", "X"}.
             Dim feld = Split(Replace(seg, "?:", "?'"), ":")
             For i = 0 To feld.Count - 1
-                feld(i) = Replace(feld(i), "?'", ":")
+                feld(i) = Replace(Replace(Replace(feld(i), "?'", ":"), vbLf, "+"), vbBack, "??")
             Next
             command.Add(feld)
         Next
