@@ -286,7 +286,7 @@ Partial Public Class EDI
                         ' With code 1006, no GLN lookups run here. The UD, UC, DP and billing
                         ' steps below still run.
                         If Main.selectedProfile.SpecialCode.Contains("1006") Then
-                            If Order.OrderInfo6.Contains(GetC(part, 3)) Then
+                            If Not String.IsNullOrEmpty(GetC(part, 3)) AndAlso Order.OrderInfo6.Contains(GetC(part, 3)) Then
                                 ' With code 1006, OrderInfo6 collects entries of the form "Q:ID;".
                                 ' If the ID is already listed, the first letter of the new
                                 ' qualifier goes in front of the colon before it. Example: "B:X1;"
