@@ -102,9 +102,10 @@ Partial Public Class EDI
                             End If
                         End If
                     Case "CUX"
-                        ' CUX assigns Main.er rather than only setting it, so its result replaces
-                        ' whatever flag earlier segments left.
-                        Main.er = Not CUX(myNADsegment)
+                        ' CUX only sets Main.er, so a flag left by earlier segments is kept.
+                        If Not CUX(myNADsegment) Then
+                            Main.er = True
+                        End If
                     Case "DTM"
                         'liefer/belegdatum
                         If myPos.OrderQuantity > 0 Then
@@ -115,7 +116,7 @@ Partial Public Class EDI
                                     myOrder.OrderDeliveryDate = DTM(myNADsegment, "2", myOrder.OrderDeliveryDate)
                                 End If
                                 If IsDate(DTM(myNADsegment, "17", myOrder.OrderDeliveryDate)) Then
-                                    myOrder.OrderDeliveryDate = DTM(myNADsegment, "2", myOrder.OrderDeliveryDate)
+                                    myOrder.OrderDeliveryDate = DTM(myNADsegment, "17", myOrder.OrderDeliveryDate)
                                 End If
                             End If
                             myPos.itemDeliverydate = DTM(myNADsegment, "2", myOrder.OrderDeliveryDate)
@@ -243,7 +244,7 @@ Partial Public Class EDI
                         If Main.selectedProfile.SpecialCode.Contains("1006") Then
                             ' Under 1006, field 6 collects "letter:id;" entries, one per distinct
                             ' party id.
-                            If myOrder.OrderInfo6.Contains(GetC(myNADsegment, 3)) Then
+                            If Not String.IsNullOrEmpty(GetC(myNADsegment, 3)) AndAlso myOrder.OrderInfo6.Contains(GetC(myNADsegment, 3)) Then
                                 ' The same party id seen again adds its qualifier letter in front
                                 ' of the colon of the existing entry. Example: "D:123;" plus a "S"
                                 ' party with 123 becomes "DS:123;".
