@@ -123,7 +123,7 @@ Partial Public Class EDI
                                 ' Only while no line has been flushed yet can a line date set the
                                 ' order delivery date directly.
                                 If IsDate(DTM(s, "2", order.OrderDeliveryDate)) Then order.OrderDeliveryDate = DTM(s, "2", order.OrderDeliveryDate)
-                                If IsDate(DTM(s, "17", order.OrderDeliveryDate)) Then order.OrderDeliveryDate = DTM(s, "2", order.OrderDeliveryDate)
+                                If IsDate(DTM(s, "17", order.OrderDeliveryDate)) Then order.OrderDeliveryDate = DTM(s, "17", order.OrderDeliveryDate)
                             End If
                             If IsDate(DTM(s, "76", order.OrderDeliveryDate)) Then
                                 order.OrderDeliveryDate = DTM(s, "76", order.OrderDeliveryDate)
@@ -246,7 +246,7 @@ Partial Public Class EDI
                     Case "NAD"
 
                         If selectedProfile.SpecialCode.Contains("1006") Then
-                            If order.OrderInfo6.Contains(GetC(s, 3, 0)) Then
+                            If Not String.IsNullOrEmpty(GetC(s, 3, 0)) AndAlso order.OrderInfo6.Contains(GetC(s, 3, 0)) Then
                                 ' When the GLN is already listed, the first character of the new
                                 ' qualifier goes in front of the existing colon. For example,
                                 ' "B:4000;" plus DP with 4000 becomes "BD:4000;".
@@ -355,7 +355,7 @@ Partial Public Class EDI
                                     Case Is = 0
                                     Case < 7
                                         If lc.CheckExistance("SELECT KundenNr FROM FK_Kunde WHERE Liefer_Zusatz = '" & Replace(order.ShippingAddress.GLN, "'", "''") & "' OR szUserdefined" & selectedProfile.OrderClientIdIdx & " = '" & Replace(order.ShippingAddress.GLN, "'", "''") & "'") Then
-                                            order.CustomerID = lc.GetValue("SELECT KundenNr FROM FK_Kunde WHERE Liefer_Zusatz = '" & Replace(order.CustomerID, "'", "''") & "' OR szUserdefined" & selectedProfile.OrderClientIdIdx & " = '" & Replace(order.ShippingAddress.GLN, "'", "''") & "'")
+                                            order.CustomerID = lc.GetValue("SELECT KundenNr FROM FK_Kunde WHERE Liefer_Zusatz = '" & Replace(order.ShippingAddress.GLN, "'", "''") & "' OR szUserdefined" & selectedProfile.OrderClientIdIdx & " = '" & Replace(order.ShippingAddress.GLN, "'", "''") & "'")
                                         Else
                                             RaiseEvent Message("Kundennummer zu GLN " & order.ShippingAddress.GLN & " im Kundenfreifeld nicht gefunden", "", frmTransferImport.LogIcons.Error)
                                             er = True
