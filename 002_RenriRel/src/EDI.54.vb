@@ -61,7 +61,7 @@ Partial Public Class EDI
                 ' Line breaks are removed, and the release sequence "?'" becomes a space so an
                 ' escaped apostrophe does not split a segment. Trimming the outer "'" avoids empty
                 ' first and last entries before splitting on the segment terminator.
-                lines = stream.ReadToEnd.Replace(Chr(13) + Chr(10), "").Replace("?'", " ").Trim("'").Split("'")
+                lines = stream.ReadToEnd.Replace(Chr(13) + Chr(10), "").Replace(vbLf, "").Replace("?'", " ").Trim("'").Split("'")
                 close()
             Catch ex As Exception
                 ' A failed read ends the whole search with Nothing instead of trying older files.
@@ -78,7 +78,7 @@ Partial Public Class EDI
                     ' Scans forward from the matching GIN and stops at the first CPS or PAC.
                     ' Without one, the loop runs to the end of the file and the search goes on.
                     For ii = i + 1 To lines.Count - 1
-                        col = SplitSegments(lines(ii).Split("+"))
+                        col = SplitSegments(lines(ii).Replace("??", vbBack).Replace("?+", vbLf).Split("+"))
                         Select Case GetC(col, 1, 0, -1, "")
                             Case "GIN"
                                 item.Charge = GetC(col, 3, 0, -1, "")
@@ -95,7 +95,7 @@ Partial Public Class EDI
                             Case "QTY"
                                 item.OrderQuantity = GetC(col, 2, 1, -1, "")
                             Case "DTM"
-                                item.MHD = DTM(col, "361", Now)
+                                item.MHD = DTM(col, "361", item.MHD)
 
                             Case "CPS", "PAC"
                                 Return item
@@ -249,8 +249,8 @@ Partial Public Class EDI
                 Return GetF([field], 1).Insert(6, "-").Insert(4, "-")
 
             Case "616"
-                ' Finds the first day of January for which GetKW returns 2. Week 2 yields that
-                ' day, and each further week adds 7 days. Week 05 adds 3 × 7 = 21 days.
+                ' Finds the first day of January for which GetKW returns 2. Seven days earlier is
+                ' week 1, and each further week adds 7 days. Week 05 adds 4 × 7 = 28 days.
                 Dim ln As Integer = 1
                 Dim iYear As Integer = GetF([field], 1).Substring(0, 4)
                 Dim iWeek As Integer = GetF([field], 1).Substring(4, 2)
@@ -261,7 +261,7 @@ Partial Public Class EDI
                     ln += 1
                 End While
 
-                Dim dNew As New Date(iYear, 1, ln)
+                Dim dNew As Date = New Date(iYear, 1, ln).AddDays(-7)
 
                 For i As Integer = 2 To iWeek
                     dNew.AddDays(6)
