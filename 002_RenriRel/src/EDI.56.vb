@@ -225,7 +225,7 @@ Partial Public Class EDI
             Dim s = Split(item("PosText"), Kennung)(packstück).Trim
             ' Collects the leading digits, e.g. "12 Karton" gives "12". If there are none, the
             ' result is 1.
-            Do While IsNumeric(s.First)
+            Do While Not String.IsNullOrEmpty(s) AndAlso IsNumeric(s.First)
                 out &= s.First
                 Try
                     s = s.Substring(1)
@@ -382,11 +382,13 @@ Partial Public Class EDI
         'Sonderzeichen Filter
         txt = Replace(txt, "?+", "+")
         txt = Replace(txt, "?:", ":")
+        txt = Replace(txt, "?'", "'")
         txt = Replace(txt, "??", "?")
         ' Order matters: existing escapes are undone first, and "?" is doubled before "+" and ":"
         ' are escaped. This way escaped text is not escaped twice, and the new release characters
         ' are not doubled.
         txt = Replace(txt, "?", "??")
+        txt = Replace(txt, "'", "?'")
         txt = Replace(txt, vbNewLine, " ")
         txt = Replace(txt, vbCr, " ")
         txt = Replace(txt, vbLf, " ")
@@ -400,6 +402,11 @@ Partial Public Class EDI
         For i As Integer = 0 To txt.Length - 1 Step 35
             If txt.Substring(i).Length < 35 Then
                 out &= pre & txt.Substring(i) & post
+            ElseIf (35 - txt.Substring(i, 35).TrimEnd("?"c).Length) Mod 2 = 1 Then
+                ' A release "?" left at the end of a piece goes to the next piece, so it cannot
+                ' escape the segment terminator.
+                out &= pre & txt.Substring(i, 34) & post
+                i -= 1
             Else
                 out &= pre & txt.Substring(i, 35) & post
             End If
@@ -416,8 +423,10 @@ Partial Public Class EDI
         'Sonderzeichen Filter
         txt = Replace(txt, "?+", "+")
         txt = Replace(txt, "?:", ":")
+        txt = Replace(txt, "?'", "'")
         txt = Replace(txt, "??", "?")
         txt = Replace(txt, "?", "??")
+        txt = Replace(txt, "'", "?'")
         txt = Replace(txt, vbNewLine, " ")
         txt = Replace(txt, vbCr, " ")
         txt = Replace(txt, vbLf, " ")
@@ -475,11 +484,16 @@ Partial Public Class EDI
             out = txt
         ElseIf txt.Length > length Then
             For i As Integer = 0 To txt.Length - 1 Step length
-                ' Pieces are joined with ":", and a trailing "?" is dropped so it cannot escape
-                ' the separator. Example: 80 characters, length 35, Parts 2 gives 35 ":" 35, and
-                ' the last 10 are lost.
-                If Not String.IsNullOrEmpty(out) Then out = out.TrimEnd("?") & ":"
-                out &= txt.Substring(i, Math.Min(length, txt.Substring(i).Length))
+                ' Pieces are joined with ":", and a release "?" left at the end of a piece is moved to
+                ' the next piece so it cannot escape the separator. Example: 80 characters, length
+                ' 35, Parts 2 gives 35 ":" 35, and the last 10 are lost.
+                If Not String.IsNullOrEmpty(out) Then out &= ":"
+                Dim teil As String = txt.Substring(i, Math.Min(length, txt.Substring(i).Length))
+                If teil.Length > 1 AndAlso (teil.Length - teil.TrimEnd("?"c).Length) Mod 2 = 1 AndAlso i + teil.Length < txt.Length Then
+                    teil = teil.Substring(0, teil.Length - 1)
+                    i -= 1
+                End If
+                out &= teil
                 P += 1
                 If P > Parts Then Exit For
             Next
