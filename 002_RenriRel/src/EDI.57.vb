@@ -85,10 +85,9 @@ Partial Public Class EDI
                 If Not String.IsNullOrEmpty(GetC(col, 10, 0)) Then Adresse += GetC(col, 10, 0) & vbNewLine
                 ' An empty address returns "" without the trailing newline added below.
                 If String.IsNullOrEmpty(Adresse) Then Return ""
-                ' A GLN has 13 digits. When present, this assignment replaces the collected lines
-                ' rather than appending to them.
+                ' A GLN has 13 digits. When present, it is appended to the collected lines.
                 If Not String.IsNullOrEmpty(GetC(col, 3, 0)) AndAlso GetC(col, 3, 0).Length = 13 Then
-                    Adresse = key & ":" & vbNewLine & "GLN " & GetC(col, 3, 0) & vbNewLine
+                    Adresse &= "GLN " & GetC(col, 3, 0) & vbNewLine
                 End If
             End If
         Else
@@ -137,8 +136,8 @@ Partial Public Class EDI
 
                 RaiseEvent Message("Datei " & selectedProfile.AuftragsExPDFDir & "\" & pdfÜberschrift & "-" & AuftragsNr & ".pdf wird erstellt", "", frmTransferImport.LogIcons.Success)
 
-                ' The process is not awaited. Printing assumes FOP has written the PDF within this
-                ' fixed delay.
+                ' The process is awaited before printing, followed by this fixed delay.
+                cmd.WaitForExit()
                 Threading.Thread.Sleep(5000)
 
                 ' Close only releases the process handle; it does not stop java.
@@ -156,6 +155,7 @@ Partial Public Class EDI
                     End Try
 
                 End If
+                Return True
 
             End If
 
