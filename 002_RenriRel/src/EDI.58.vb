@@ -44,7 +44,7 @@ Partial Public Class EDI
         dtAuftragPos = lc.GetTable(Query)
         If dtAuftragPos Is Nothing Then
             RaiseEvent Message("es existiert keine Positionen im Auftrag " & AuftragsNr, "", frmTransferImport.LogIcons.Error)
-            Return False
+            Return ""
         End If
         '+++ Auftragsnebenleistungen
         Query = "SELECT * FROM FK_AuftragPos WHERE PosTyp = 3" _
@@ -85,7 +85,7 @@ Partial Public Class EDI
                     objDtaData.Auftrag.Bestellnummer = dtAuftragPos.Rows(0)("szPosNr").ToString.Substring(0, dtAuftragPos.Rows(0)("szPosNr").ToString.IndexOf(":"))
                 Else 'Fehlermeldung
                     RaiseEvent Message("die Bestellnummer wird nicht erkannt, weder im Freifeld noch in der Position", "", frmTransferImport.LogIcons.Error)
-                    Return False
+                    Return ""
                 End If
             End If
         Else
@@ -121,9 +121,12 @@ Partial Public Class EDI
         For i As Integer = 0 To NVENr.Count - 1
             ' Each shipping-unit number is drawn in the "Code 128" font and saved as
             ' "<number>.bmp" under StartupPath\NVE. The folder is created on first use.
-            Dim bm As Image = Text2Bitmap(CalculateNVEBarcode(NVENr(i)), New Font("Code 128", 72), Color.Black, Color.White)
-            If Not ((Directory.Exists(Application.StartupPath & "\NVE\"))) Then Directory.CreateDirectory(Application.StartupPath & "\NVE")
-            bm.Save(Application.StartupPath & "\NVE\" + NVENr(i) & ".bmp")
+            Using fntNVE As New Font("Code 128", 72)
+                Using bm As Image = Text2Bitmap(CalculateNVEBarcode(NVENr(i)), fntNVE, Color.Black, Color.White)
+                    If Not ((Directory.Exists(Application.StartupPath & "\NVE\"))) Then Directory.CreateDirectory(Application.StartupPath & "\NVE")
+                    bm.Save(Application.StartupPath & "\NVE\" + NVENr(i) & ".bmp")
+                End Using
+            End Using
 
             objDtaData.Auftrag.NVENr(i) = NVENr(i)
         Next
@@ -169,19 +172,21 @@ Partial Public Class EDI
             ' For profile special code 1044, a marker text in the position text splits off a
             ' best-before value and a reference number. With marker "MHD:" and text "Apfel MHD:A7
             ' BZQ: 55", Pos_MHD is "A7" and Pos_Bezugsnummer is "55". The text must contain "
-            ' BZQ:" after the marker, otherwise Substring throws.
+            ' BZQ:" after the marker, otherwise the text is left as it is.
             If selectedProfile.SpecialCode.Contains("1044") Then
                 If objDtaData.Auftrag.Auftragspos(i).Artikel_Text.Contains(selectedProfile.ItemBeschreibungText) Then
                     Dim strPosText As String = objDtaData.Auftrag.Auftragspos(i).Artikel_Text
                     Dim MHDpos As Integer = strPosText.IndexOf(selectedProfile.ItemBeschreibungText) + selectedProfile.ItemBeschreibungText.Length
                     Dim MHDstring As String = strPosText.Substring(MHDpos)
-                    objDtaData.Auftrag.Auftragspos(i).Pos_MHD = MHDstring.Substring(0, MHDstring.IndexOf(" BZQ:"))
-                    MHDstring = MHDstring.Substring(MHDstring.IndexOf(" BZQ:"))
-                    objDtaData.Auftrag.Auftragspos(i).Pos_Bezugsnummer = MHDstring.Replace(" BZQ: ", "")
-                    ' Once the values are split off, the article text drops back to the plain
-                    ' description, and Artikel_Text2 keeps PosText up to " BZQ: ".
-                    objDtaData.Auftrag.Auftragspos(i).Artikel_Text = dr_Artikel("Artikel_Bezeichnung")
-                    objDtaData.Auftrag.Auftragspos(i).Artikel_Text2 = dr_Artikel("PosText").ToString.Substring(0, dr_Artikel("PosText").ToString.IndexOf(" BZQ: "))
+                    If MHDstring.Contains(" BZQ:") AndAlso dr_Artikel("PosText").ToString.Contains(" BZQ: ") Then
+                        objDtaData.Auftrag.Auftragspos(i).Pos_MHD = MHDstring.Substring(0, MHDstring.IndexOf(" BZQ:"))
+                        MHDstring = MHDstring.Substring(MHDstring.IndexOf(" BZQ:"))
+                        objDtaData.Auftrag.Auftragspos(i).Pos_Bezugsnummer = MHDstring.Replace(" BZQ: ", "")
+                        ' Once the values are split off, the article text drops back to the plain
+                        ' description, and Artikel_Text2 keeps PosText up to " BZQ: ".
+                        objDtaData.Auftrag.Auftragspos(i).Artikel_Text = dr_Artikel("Artikel_Bezeichnung")
+                        objDtaData.Auftrag.Auftragspos(i).Artikel_Text2 = dr_Artikel("PosText").ToString.Substring(0, dr_Artikel("PosText").ToString.IndexOf(" BZQ: "))
+                    End If
                 End If
             End If
             objDtaData.Auftrag.Auftragspos(i).Einheit = dr_Artikel("Artikel_Einheit")  'Einheit
@@ -227,7 +232,7 @@ Partial Public Class EDI
         ReDim objDtaData.Auftrag.NBL(0 To dtAuftragNebenleistungen.Rows.Count - 1)
         For i As Integer = 0 To dtAuftragNebenleistungen.Rows.Count - 1
             dr_Artikel = FixRow(dtAuftragNebenleistungen.Rows(i))
-            objDtaData.Auftrag.NBL(i).Nebenleistungen_Text = Val(dr_Artikel("PosText")).ToString("0.00") 'Nebenleistungen
+            objDtaData.Auftrag.NBL(i).Nebenleistungen_Text = dr_Artikel("PosText").ToString 'Nebenleistungen
             objDtaData.Auftrag.NBL(i).Nebenleistungen_Betrag = Val(dr_Artikel("Summen_netto")).ToString("0.00")
         Next
 
@@ -282,20 +287,20 @@ Partial Public Class EDI
         Dim SavePath As String = selectedProfile.AuftragsExPDFDir
         Try
             ' The file is named "<heading>-<order number>.xml" in the profile's export folder.
-            ' Write errors are reported through the Message event, not thrown.
+            ' Write errors are reported through the Message event, not thrown, and return "".
             Serializer.SerializeProfile(objDtaData, SavePath & "\" & pdfÜberschrift & "-" & AuftragsNr & ".xml", GetType(Data), "", "Ust_Proz", "Ust-Proz", System.Text.Encoding.UTF8)
         Catch ex As Exception
             RaiseEvent Message(ex.Message, "", frmTransferImport.LogIcons.Error)
+            Return ""
         End Try
-        ' The path is returned even when writing failed. Returning here also keeps the normal path
-        ' from falling into the not-found label.
+        ' Returning here keeps the normal path from falling into the not-found label.
         Return SavePath & "\" & pdfÜberschrift & "-" & AuftragsNr & ".xml"
 
 ' This label is reached only through the GoTo when the order header is missing.
 AuftragNotFound:
         RaiseEvent Message("XML Export " & pdfÜberschrift & " " & AuftragsNr & " existiert nicht", "", frmTransferImport.LogIcons.Error)
 
-        Return False
+        Return ""
     End Function
 
 End Class
