@@ -84,6 +84,7 @@ Partial Public Class EDI
                 End If
             Catch ex As Exception
             End Try
+            MyProcess.Dispose()
         Next
 
     End Sub
