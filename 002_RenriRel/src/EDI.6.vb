@@ -17,7 +17,7 @@ Partial Public Class EDI
         If String.IsNullOrEmpty(GLN_Eigene) = False Then
             ' A missing own GLN only logs here. The missing-GLN check before NAD+SU then ends the
             ' message with False.
-            stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempfänger & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+            stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempfänger & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
