@@ -51,10 +51,9 @@ Partial Public Class EDI
 
         Dim Helper As String = String.Empty
 
-        ' CInt rounds half to even, so an odd length of 5 gives 2 pairs and drops the last digit,
-        ' while a length of 3 gives 2 pairs and the second Substring throws
-        ' ArgumentOutOfRangeException.
-        For i As Integer = 1 To CInt(Code.Length / 2)
+        ' Integer division drops a trailing odd digit, so a length of 5 gives 2 pairs and a length
+        ' of 3 gives 1 pair.
+        For i As Integer = 1 To Code.Length \ 2
             Helper = Code.Substring((i - 1) * 2, 2)
             ' A pair that matches no case, such as "AB", adds nothing and is skipped without an
             ' error.
