@@ -20,7 +20,7 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(EigeneGLN) Then
             ' The interchange reference is SheetNr + 1, and UNZ must repeat the same value. UNH
             ' and UNT use SheetNr itself as the message reference.
-            stream.write("UNB+UNOC:3+" & EigeneGLN & ":14+" & RNE & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM'")
+            stream.write("UNB+UNOC:3+" & EigeneGLN & ":14+" & RNE & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM'")
         Else : RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         ' UNH is written even when UNB was skipped. A missing own GLN only stops the export at the
