@@ -36,7 +36,7 @@ Partial Public Class EDI
             ' separator, '.' as the decimal mark, '?' as the release character and an apostrophe
             ' as the segment terminator. Every value written below has to follow it.
             stream.Write("UNA:+.? '")
-            stream.write("UNB+UNOC:3+" & Main.selectedProfile.GLNFirma & ":14+" & receiver_GLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & lfNrItemEx & "'")
+            stream.write("UNB+UNOC:3+" & Main.selectedProfile.GLNFirma & ":14+" & receiver_GLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & lfNrItemEx & "'")
             ' The message reference equals the interchange reference, and UNT at the end repeats
             ' it.
             stream.write("UNH+" & lfNrItemEx & "+PRICAT:D:01B:UN:EAN009'")
@@ -76,7 +76,7 @@ Partial Public Class EDI
                     RaiseEvent Message("Artikel " & dr("ArtikelNr") & " enthält keine EAN Nummer", "", frmTransferImport.LogIcons.Error)
                 End If
 
-                stream.write("PIA+1+" & dr("ArtikelNr") & ":SA'")
+                stream.write("PIA+1+" & dr("ArtikelNr").ToString.Replace("?", "??").Replace("'", "?'").Replace("+", "?+").Replace(":", "?:") & ":SA'")
                 PositionCount += 1
 
                 stream.write(MultiLineTrimTextExpert("IMD+F++:::", dr("Bezeichnung"), 5, "'", PositionCount, 2))
@@ -136,18 +136,18 @@ Partial Public Class EDI
                     ' Orders go to the supplier, so the invoice-recipient GLN read above is
                     ' replaced.
                     AdressGLN = GetGLN(order, RG, EDI.GLNTyp.Lieferant, "")
-                    stream.write("UNB+UNOC:3+" & FirmenGLN & ":14+" & AdressGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++ORDERS+++EANCOM'")
+                    stream.write("UNB+UNOC:3+" & FirmenGLN & ":14+" & AdressGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++ORDERS+++EANCOM'")
                 Case "3"
                     If Main.selectedProfile.SpecialCode.Contains("1048") Then
                         ' With profile 1048 the own GLN must be exactly 13 characters. Otherwise
                         ' only the error is raised and no UNB is written.
                         If Not String.IsNullOrEmpty(FirmenGLN) And FirmenGLN.Length = 13 Then
-                            stream.write("UNB+UNOC:3+" & FirmenGLN & ":14+4399902061186:14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++108000+++EANCOM'")
+                            stream.write("UNB+UNOC:3+" & FirmenGLN & ":14+4399902061186:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++108000+++EANCOM'")
                         Else
                             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
                         End If
                     Else
-                        stream.write("UNB+UNOC:3+" & FirmenGLN & ":14+" & AdressGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
+                        stream.write("UNB+UNOC:3+" & FirmenGLN & ":14+" & AdressGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM+1'")
                     End If
                 Case Else
                     RaiseEvent Message("Falsche Auftragskennung für den Export", "", frmTransferImport.LogIcons.Error)
