@@ -31,17 +31,17 @@ Partial Public Class EDI
         Dim startpos As Integer = 0
 
         If Main.selectedProfile.OrderAbsenderEDIChk = True And Not String.IsNullOrEmpty(order("szUserdefined" & Main.selectedProfile.OrderAbsenderEDIFF)) Then
-            stream.write("UNB+UNOC:3+" & Empfängercode & ":14+" & order("szUserdefined" & Main.selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++ORDERS+++EANCOM'")
+            stream.write("UNB+UNOC:3+" & Empfängercode & ":14+" & order("szUserdefined" & Main.selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++ORDERS+++EANCOM'")
         Else
 
             If String.IsNullOrEmpty(Empfängercode) = False Then
                 If Main.selectedProfile.SpecialCode.Contains("1003") = True Then
-                    stream.write("UNB+UNOC:3+" & Empfängercode & ":14+" & Lieferantencode & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++ORDERS+++EANCOM'")
+                    stream.write("UNB+UNOC:3+" & Empfängercode & ":14+" & Lieferantencode & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++ORDERS+++EANCOM'")
                     ' With code 1003 the UNB recipient is the original supplier code. From here
                     ' on, NAD+SU uses Orderendcode instead.
                     Lieferantencode = Orderendcode
                 Else
-                    stream.write("UNB+UNOC:3+" & Empfängercode & ":14+" & Lieferantencode & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++ORDERS+++EANCOM'")
+                    stream.write("UNB+UNOC:3+" & Empfängercode & ":14+" & Lieferantencode & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++ORDERS+++EANCOM'")
                 End If
             Else
                 ' Without an own GLN no UNB is written, but the message segments are still written
@@ -175,7 +175,7 @@ Partial Public Class EDI
         stream.write("UNS+S'") : startpos += 1
         ' The segment count in UNT covers UNH through UNS, and the +1 adds UNT itself. UNB and UNZ
         ' sit outside the message and are never counted.
-        stream.write("UNT+" & startpos + 1 & "+" & order("AuftragsNr") & "'")
+        stream.write("UNT+" & startpos + 1 & "+" & order("SheetNr") & "'")
         ' The interchange reference here must be the same as in UNB, which is SheetNr + 1.
         stream.write("UNZ+1+" & order("SheetNr") + 1 & "'")
         Return True
