@@ -235,6 +235,7 @@ Public Class EDIVDA
                             If cold.Count > 0 Then
                                 cold.Add(rowstring, "519")
                                 coll.Add(cold)
+                                cold = New Collection
                             End If
                         ' Other codes, such as 517, are skipped.
                         Case Else
@@ -408,7 +409,7 @@ Public Class EDIVDA
     ''' call-off date becomes the import day.
     ''' </summary>
     Private Function DateFormat(src As String) As String
-        If src.Length = 6 Then
+        If src.Length = 6 AndAlso IsDate("20" & src.Substring(0, 2) & "." & src.Substring(2, 2) & "." & src.Substring(4, 2)) Then
             Return "20" & src.Substring(0, 2) & "." & src.Substring(2, 2) & "." & src.Substring(4, 2)
         Else
             Return Now.ToString("yyyy-MM-dd")
@@ -647,7 +648,7 @@ Public Class EDIVDA
     Private Function Get519(src As String) As String
         ' Get519Record
         For Each zeile As String In Split(src, vbCrLf)
-            If zeile.Substring(0, 3) = "519" Then
+            If zeile.StartsWith("519") Then
                 Get519 = zeile
                 Exit Function
             End If
