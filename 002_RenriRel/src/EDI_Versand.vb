@@ -24,13 +24,13 @@ Partial Public Class EDI
         ' An invalid own GLN only logs here; the NAD+SU check further down returns False.
         If Not String.IsNullOrEmpty(OwnGLN) And OwnGLN.Length = 13 Then
             If selectedProfile.SpecialCode.Contains("1003") Then
-                stream.write("UNB+UNOC:3+" & OwnGLN & ":14+" & ReGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & OwnGLN & ":14+" & ReGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
                 ' Under code 1003 the buyer NAD uses the final recipient GLN. This happens after
                 ' UNB has already been written with the invoice recipient.
                 KundenGLN = WENGLN
                 ReGLN = WENGLN
             Else
-                stream.write("UNB+UNOC:3+" & OwnGLN & ":14+" & ReGLN & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "'")
+                stream.write("UNB+UNOC:3+" & OwnGLN & ":14+" & ReGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -119,7 +119,7 @@ Partial Public Class EDI
                     ' Skips appending the same shipping code again when the order is exported more
                     ' than once.
                     If Not Itemrow("PosText").ToString.Contains(GenerateNVE(OwnGLN, order("AuftragsNr"), PackCountAct)) Then
-                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = PosText + '" + vbNewLine + "NVE " + GenerateNVE(OwnGLN, order("AuftragsNr"), PackCountAct) + "' " + " WHERE LNr = '" & Itemrow("LNr").ToString.Replace("'", "''") & "'")
+                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" + vbNewLine + "NVE " + GenerateNVE(OwnGLN, order("AuftragsNr"), PackCountAct) + "' " + " WHERE LNr = '" & Itemrow("LNr").ToString.Replace("'", "''") & "'")
                     End If
                     PackCountAct = PackCountAct + 1
                 End If
