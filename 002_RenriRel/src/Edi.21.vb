@@ -21,7 +21,7 @@ Partial Public Class EDI
 
         ' An invalid own GLN only logs here and skips UNB; the invoice is aborted later at NAD+SU.
         If Not String.IsNullOrEmpty(GLNrUnser) And GLNrUnser.Length = 13 Then
-            stream.write("UNB+UNOC:3+" & GLNrUnser & ":14+4335347000007:14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++INVOICWS+++EANCOM'")
+            stream.write("UNB+UNOC:3+" & GLNrUnser & ":14+4335347000007:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++INVOICWS+++EANCOM'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
