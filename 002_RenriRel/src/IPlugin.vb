@@ -164,7 +164,7 @@ Public Class IPlugin
                 ' The leading and trailing commas force a whole-code match. An empty code becomes
                 ' ",," and never matches. DE is not in the list, so domestic addresses never count
                 ' as OSS.
-                If ",BE,BG,DK,EE,FI,FR,EL,IE,IT,HR,LV,LT,LU,MT,NL,VI,AT,PL,PT,RO,SE,SK,SI,ES,CZ,HU,CY,".Contains("," & Me.CountryISOCode2 & ",") And SteuerbareUmsaetze = True Then Return True
+                If ",BE,BG,DK,EE,FI,FR,EL,GR,IE,IT,HR,LV,LT,LU,MT,NL,AT,PL,PT,RO,SE,SK,SI,ES,CZ,HU,CY,".Contains("," & Me.CountryISOCode2 & ",") And SteuerbareUmsaetze = True Then Return True
                 Return False
             End Get
         End Property
