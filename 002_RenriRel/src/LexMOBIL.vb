@@ -32,7 +32,9 @@ Public Class LexMOBIL
     Private Function GetOrder(ByVal stream As String)
         Dim OrderString As String
 
-        OrderString = ReadNodes(stream, "row_A01")(0)
+        Dim nodes() As String = ReadNodes(stream, "row_A01")
+        If nodes.Count = 0 Then Return Nothing
+        OrderString = nodes(0)
 
         Dim ass As New IPlugin.Order
 
@@ -62,7 +64,8 @@ Public Class LexMOBIL
         temp = Split(stream, stopp)
         ReDim res(temp.Count - 2)
         For x As Integer = 0 To temp.Count - 2
-            res(x) = Trim(Split(temp(x), sstart)(1))
+            Dim parts() As String = Split(temp(x), sstart)
+            If parts.Count > 1 Then res(x) = Trim(parts(1)) Else res(x) = ""
         Next
         Return res
     End Function
@@ -81,7 +84,9 @@ Public Class LexMOBIL
         If temp.Count = 1 Then
             Return ""
         Else
-            Return Trim(Split(temp(0), sstart)(1))
+            Dim parts() As String = Split(temp(0), sstart)
+            If parts.Count = 1 Then Return ""
+            Return Trim(parts(1))
         End If
     End Function
 
