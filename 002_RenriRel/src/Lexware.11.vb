@@ -40,6 +40,7 @@ Partial Public Class Lexware
                 ' Billing addresses are inserted with lAnschriftArt 1 and delivery addresses with
                 ' 2.
                 c.AddParameter("lAnschriftArt", 1, SADbType.Integer)
+                c.AddParameter("lKundeID", dr.Item("SheetNr"), SADbType.Integer)
                 ' The new id is the current highest lID plus one. For example, a maximum of 41
                 ' gives 42. It is read right before the insert that uses it.
                 anschriftID = lc.GetMax("FK_Anschrift", "lID") + 1
@@ -109,6 +110,7 @@ Partial Public Class Lexware
                         c.AddParameter("Anschrift_Web", dr2.Item("Liefer_Web"), SADbType.VarChar)
                         c.AddParameter("Anschrift_Zusatz", dr2.Item("Liefer_Zusatz"), SADbType.VarChar)
                         c.AddParameter("lAnschriftArt", 2, SADbType.Integer)
+                        c.AddParameter("lKundeID", dr.Item("SheetNr"), SADbType.Integer)
                         anschriftIDLieferschein = lc.GetMax("FK_Anschrift", "lID") + 1
                         c.AddParameter("lID", anschriftIDLieferschein, SADbType.Integer)
                         Dim lcc As SACommand = c.InsertCommand("FK_Anschrift")
@@ -169,6 +171,7 @@ Partial Public Class Lexware
                     c.AddParameter("Anschrift_Web", order.ShippingAddress.Web, SADbType.VarChar)
                     c.AddParameter("Anschrift_Zusatz", order.ShippingAddress.MiddleName, SADbType.VarChar)
                     c.AddParameter("lAnschriftArt", 2, SADbType.Integer)
+                    c.AddParameter("lKundeID", dr.Item("SheetNr"), SADbType.Integer)
                     anschriftIDLieferschein = lc.GetMax("FK_Anschrift", "lID") + 1
                     c.AddParameter("lID", anschriftIDLieferschein, SADbType.Integer)
                     Dim lcc As SACommand = c.InsertCommand("FK_Anschrift")
