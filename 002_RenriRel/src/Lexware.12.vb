@@ -7,8 +7,9 @@ Partial Public Class Lexware
 
     ''' <summary>
     ''' Adds one position to document appNo of type appType, then books the stock movement that type
-    ''' calls for. It returns 0 only when a batch-managed article arrives without a charge for LS,
-    ''' WE, GS, or RG with direct-invoice stock posting. In that case nothing is written. Every
+    ''' calls for. It returns 0 when the article is unknown, when the position insert keeps failing,
+    ''' or when a batch-managed article arrives without a charge for LS, WE, GS, or RG with
+    ''' direct-invoice stock posting. In these cases no position is written. Every
     ''' other path returns 1, including runs where er was set. Rabatt enters only as (1 - Rabatt) in
     ''' the three _nach_Aufrab sums. With the default 1.0 these sums are 0; with 0.98 they get 2% of
     ''' each amount.
@@ -92,6 +93,10 @@ Partial Public Class Lexware
 
         ' All master data used from here on (group, unit, flags, SheetNr) comes from this row.
         Dim artikel_drow As DataRow = lc.GetRow("SELECT * FROM FK_Artikel WHERE ArtikelNr='" & Replace(orderItem.ItemNo, "'", "''") & "'")
+        If artikel_drow Is Nothing Then
+            RaiseEvent Message("Artikel " & orderItem.ItemNo & " ist unbekannt und wird nicht hinzugefügt", LogIcons.Error)
+            Return 0
+        End If
 
         ' Batch articles need a charge on these types. For RG this holds only when stock is booked
         ' on direct invoices; otherwise the jump skips the check.
@@ -545,7 +550,7 @@ ltsbug:
 
         cmd = lexcmd.InsertCommand("FK_AuftragPos")
         ' A failed insert is retried up to 10 times, one second apart. After the tenth failure er
-        ' is set and execution still goes on to the stock posting below.
+        ' is set and the function returns 0 without any stock posting.
         Try
             lc.ExecuteNonQuery(cmd)
             RaiseEvent Message("Auftragsposition Artikelnummer " & orderItem.ItemNo & ", " & orderItem.OrderQuantity & " Stück hinzugefügt", LogIcons.Success)
@@ -558,7 +563,7 @@ ltsbug:
             Else
                 RaiseEvent Message("Error 1218, Hinzufügen Stammartikel " & orderItem.ItemNo & ", Abbruch", LogIcons.Error)
                 er = True
-                Exit Try
+                Return 0
             End If
         End Try
 
