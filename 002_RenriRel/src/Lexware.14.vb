@@ -239,8 +239,8 @@ Jump:
     End Function
 
     ''' <summary>
-    ''' Links a new contact entry to the order. It returns the link ID, or 0 if the link insert
-    ''' fails. The contact is inserted first and remains even when linking fails.
+    ''' Links a new contact entry to the order. It returns the link ID, or 0 if the contact or link
+    ''' insert fails. The contact is inserted first and remains even when linking fails.
     ''' </summary>
     Public Function AuftragNotizKontakt(typ As Type, AuftragsNr As String, Notiz As IPlugin.Notiz) As Integer
         Dim LfdNr As Integer
@@ -250,7 +250,9 @@ Jump:
         LfdNr = lc.GetMax("FK_AuftragNotizKontakt", "lID") + 1
         lCom.AddParameter("lID", LfdNr, SADbType.Integer)
         lCom.AddParameter("lAuftragID", lc.GetValue("SELECT SheetNr FROM FK_Auftrag WHERE AuftragsKennung = " & typ & " AND AuftragsNr = '" & SqlText(AuftragsNr) & "'"), SADbType.Integer)
-        lCom.AddParameter("lKontaktID", AddNotiz(Notiz), SADbType.Integer)
+        Dim kontaktID As Integer = AddNotiz(Notiz)
+        If kontaktID = 0 Then Return 0
+        lCom.AddParameter("lKontaktID", kontaktID, SADbType.Integer)
         cmd = lCom.InsertCommand("FK_AuftragNotizKontakt")
         Try
             lc.ExecuteNonQuery(cmd)
@@ -268,21 +270,24 @@ Jump:
         lCom.AddParameter("lID", LfdNr, SADbType.Integer)
         lCom.AddParameter("lAuftragID", lc.GetValue("SELECT SheetNr FROM FK_Auftrag WHERE AuftragsKennung = " & typ & " AND AuftragsNr = '" & SqlText(AuftragsNr) & "'"), SADbType.Integer)
 
+        Dim kontaktID As Integer
         If Text_is_File And String.IsNullOrEmpty(bezeichnung) Then
             If Not String.IsNullOrEmpty(Path.GetFileName(text)) Then
-                lCom.AddParameter("lKontaktID", AddNotizFile(text, "Datei " & Path.GetFileName(text)), SADbType.Integer)
+                kontaktID = AddNotizFile(text, "Datei " & Path.GetFileName(text))
             Else
-                lCom.AddParameter("lKontaktID", AddNotizFile(text, typ.ToString & " " & AuftragsNr), SADbType.Integer)
+                kontaktID = AddNotizFile(text, typ.ToString & " " & AuftragsNr)
             End If
         ElseIf Text_is_File And Not String.IsNullOrEmpty(bezeichnung) Then
             If Not String.IsNullOrEmpty(Path.GetFileName(text)) Then
-                lCom.AddParameter("lKontaktID", AddNotizFile(text, bezeichnung), SADbType.Integer)
+                kontaktID = AddNotizFile(text, bezeichnung)
             Else
-                lCom.AddParameter("lKontaktID", AddNotizFile(text, bezeichnung), SADbType.Integer)
+                kontaktID = AddNotizFile(text, bezeichnung)
             End If
         Else
-            lCom.AddParameter("lKontaktID", AddNotiz(bezeichnung, text), SADbType.Integer)
+            kontaktID = AddNotiz(bezeichnung, text)
         End If
+        If kontaktID = 0 Then Return 0
+        lCom.AddParameter("lKontaktID", kontaktID, SADbType.Integer)
         cmd = lCom.InsertCommand("FK_AuftragNotizKontakt")
         Try
             lc.ExecuteNonQuery(cmd)
@@ -302,7 +307,7 @@ Jump:
         Dim cmd As SACommand
         lCom.AddParameter("lID", lfdnr, SADbType.Integer)
         lCom.AddParameter("tsKontakt", Now, SADbType.TimeStamp)
-        lCom.AddParameter("lKennung", IIf(notiz.Art = 0, 2, notiz.Art = 0), SADbType.Integer)
+        lCom.AddParameter("lKennung", IIf(notiz.Art = 0, 2, notiz.Art), SADbType.Integer)
         lCom.AddParameter("lArt", 0, SADbType.Integer)
         lCom.AddParameter("szBemerkung", notiz.Bezeichnung, SADbType.VarChar)
         If Not String.IsNullOrEmpty(notiz.Text) Then
@@ -417,7 +422,9 @@ fnc:
         Dim cmd As SACommand
         lfdnr = lc.GetMax("FK_KontaktDokument", "lID") + 1
         lCom.AddParameter("lID", lfdnr, SADbType.Integer)
-        lCom.AddParameter("lDokumentID", AddFile(file), SADbType.Integer)
+        Dim dokumentID As Integer = AddFile(file)
+        If dokumentID = 0 Then Return 0
+        lCom.AddParameter("lDokumentID", dokumentID, SADbType.Integer)
         lCom.AddParameter("lKontaktID", kontaktid, SADbType.Integer)
         cmd = lCom.InsertCommand("FK_KontaktDokument")
         Try
