@@ -273,7 +273,7 @@ Partial Public Class Lexware
                 builder.AddParameter("Anschrift_Anrede", Address.Title, SADbType.VarChar)
                 builder.AddParameter("Anschrift_Name", Address.LastName, SADbType.VarChar)
                 builder.AddParameter("Anschrift_Vorname", Address.FirstName, SADbType.VarChar)
-                builder.AddParameter("Anschrift_Zusatz", Address.MiddleName, SADbType.VarChar)
+                builder.AddParameter("Anschrift_Zusatz", Address.GLN, SADbType.VarChar)
                 builder.AddParameter("Anschrift_Ansprech", Address.Ansprech, SADbType.VarChar)
                 If Not Address.Street Is Nothing Then
                     Address.Street = Address.Street.Replace(". ", ".")
