@@ -36,14 +36,14 @@ Partial Public Class Lexware
             item.Tax = selectedProfile.Standardsteuer
         End If
         ' In this mode the product group comes from the first two characters of ItemNo.
-        ' Substring(0, 2) needs an ItemNo at least two characters long. The item is skipped when
+        ' A shorter ItemNo uses the characters it has. The item is skipped when
         ' no group has that short name.
         If selectedProfile.SpecialCode.Contains("1016") Then
-            If lc.CheckExistance("SELECT * FROM FK_Warengruppe WHERE Bezeichnung_kurz = '" & item.ItemNo.Substring(0, 2).Replace("'", "''") & "'") Then
-                lkzNr = lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung_kurz = '" & item.ItemNo.Substring(0, 2).Replace("'", "''") & "'")
+            If lc.CheckExistance("SELECT * FROM FK_Warengruppe WHERE Bezeichnung_kurz = '" & Microsoft.VisualBasic.Left(item.ItemNo, 2).Replace("'", "''") & "'") Then
+                lkzNr = lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung_kurz = '" & Microsoft.VisualBasic.Left(item.ItemNo, 2).Replace("'", "''") & "'")
             Else
                 er = True
-                RaiseEvent Message("Warengruppe mit Kurzbezeichnung '" & item.ItemNo.Substring(0, 2) & "' nicht angelegt", frmTransferImport.LogIcons.Error)
+                RaiseEvent Message("Warengruppe mit Kurzbezeichnung '" & Microsoft.VisualBasic.Left(item.ItemNo, 2) & "' nicht angelegt", frmTransferImport.LogIcons.Error)
                 Exit Sub
             End If
         ElseIf selectedProfile.ItemWrGrpkurzChk Or selectedProfile.ItemWrGrpChk Then
@@ -67,7 +67,7 @@ Partial Public Class Lexware
                 ' now for its domestic account. If it differs from the item's rate, the article
                 ' moves to the "RenriRel <rate>%" group so the chosen group does not change the
                 ' tax.
-                If CDbl(lc.GetValue("SELECT dftProzent FROM BH_STEUERSCHLUESSEL s WHERE lNr = (SELECT lSteuer FROM BH_STEUERAUTOMATIK WHERE lKonto = (SELECT Kontierung_inland FROM FK_Warengruppe w WHERE WarengrpNr = '" & lkzNr & "') AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC)")) <> item.Tax Then
+                If CDbl(lc.GetValue("SELECT dftProzent FROM BH_STEUERSCHLUESSEL s WHERE lNr = (SELECT FIRST(lSteuer) FROM BH_STEUERAUTOMATIK WHERE lKonto = (SELECT Kontierung_inland FROM FK_Warengruppe w WHERE WarengrpNr = '" & lkzNr & "') AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC)")) <> item.Tax Then
                     If lc.CheckExistance("SELECT * FROM FK_Warengruppe WHERE Bezeichnung='RenriRel " & CStr(item.Tax) & "%'") Then
                         lkzNr = CInt(lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung='RenriRel " & CStr(item.Tax) & "%'"))
                     Else
@@ -169,11 +169,13 @@ Partial Public Class Lexware
                 cb.AddParameter("Menge_minbestand", Math.Round(item.StockQuantityMin, ConfigNachkommastellen_Menge), SADbType.Double)
             End If
             command = cb.InsertCommand("FK_Artikel")
+            Dim inserted As Boolean = False
             Try
                 lc.ExecuteNonQuery(command)
+                inserted = True
                 RaiseEvent Message("Artikel " & item.ItemNo & " angelegt", frmTransferImport.LogIcons.Success)
-                ' Exceptions from prices or stock also land in the Catch below and count as
-                ' retries.
+                ' Exceptions from prices or stock also land in the Catch below; they are logged
+                ' and not retried.
                 UpdateItemPrice(item, False, False)
                 RaiseEvent Message("Artikelpreise " & item.ItemNo & " angelegt", frmTransferImport.LogIcons.Success)
 
@@ -183,7 +185,7 @@ Partial Public Class Lexware
                 End If
                 Exit While
             Catch ex As Exception
-                If counter < 1000 Then
+                If counter < 1000 AndAlso Not inserted Then
                     counter = counter + 1
                 Else
                     er = True
