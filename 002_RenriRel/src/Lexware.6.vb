@@ -75,7 +75,7 @@ Partial Public Class Lexware
         ' written again. A deselected group then ends up with no matrix rows at all.
         If update_complete Then
             lc.ExecuteNonQuery("DELETE FROM FK_Preismatrix WHERE ArtikelNr='" & Replace(item.ItemNo, "'", "''") & "'")
-        Else
+        ElseIf Not String.IsNullOrEmpty(allegruppen) Then
             lc.ExecuteNonQuery("DELETE FROM FK_Preismatrix WHERE ArtikelNr='" & Replace(item.ItemNo, "'", "''") & "' AND PreisgrpNr IN (" & allegruppen & ")")
         End If
 
