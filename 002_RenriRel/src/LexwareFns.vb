@@ -263,7 +263,7 @@ Partial Public Class Lexware
             ' #Datum/Skonto1 and the level-2 placeholders stay as they are.
             skontoText = Replace(skontoText, "#Skontobetrag1", Math.Round(rowFAuftrag.Item("Summen_gesamt") * (rowFZahlungsbed.Item("Skonto_Proz") / 100), 2) & " EUR")
             skontoText = Replace(skontoText, "#Schlussbetrag1", rowFAuftrag.Item("Summen_gesamt") - Math.Round(rowFAuftrag.Item("Summen_gesamt") * (rowFZahlungsbed.Item("Skonto_Proz") / 100), 2) & " EUR")
-            skontoText = Replace(skontoText, "#Schlussbetrag", rowFAuftrag.Item("Summen_gesamt") & " EUR")
+            skontoText = System.Text.RegularExpressions.Regex.Replace(skontoText, "#Schlussbetrag(?!2)", rowFAuftrag.Item("Summen_gesamt") & " EUR")
         End If
 
         ' The invoice text follows the same rules as the order text above.
@@ -284,7 +284,7 @@ Partial Public Class Lexware
             End If
             skontoTextRec = Replace(skontoTextRec, "#Skontobetrag1", Math.Round(rowFAuftrag.Item("Summen_gesamt") * (rowFZahlungsbed.Item("Skonto_Proz") / 100), 2) & " EUR")
             skontoTextRec = Replace(skontoTextRec, "#Schlussbetrag1", rowFAuftrag.Item("Summen_gesamt") - Math.Round(rowFAuftrag.Item("Summen_gesamt") * (rowFZahlungsbed.Item("Skonto_Proz") / 100), 2) & " EUR")
-            skontoTextRec = Replace(skontoTextRec, "#Schlussbetrag", rowFAuftrag.Item("Summen_gesamt") & " EUR")
+            skontoTextRec = System.Text.RegularExpressions.Regex.Replace(skontoTextRec, "#Schlussbetrag(?!2)", rowFAuftrag.Item("Summen_gesamt") & " EUR")
         End If
 
         ' Both texts are written back with single quotes doubled, whether or not any placeholder
