@@ -107,8 +107,10 @@ Module Main
 
         Dim ImageText As New Bitmap(width, height)
         Using g = Graphics.FromImage(ImageText)
-            g.FillRectangle(New SolidBrush(BackColor), 0, 0, width, height)
-            g.DrawString(Text, Font, New SolidBrush(ForeColor), Padding, Padding)
+            Using backBrush As New SolidBrush(BackColor), foreBrush As New SolidBrush(ForeColor)
+                g.FillRectangle(backBrush, 0, 0, width, height)
+                g.DrawString(Text, Font, foreBrush, Padding, Padding)
+            End Using
         End Using
 
         Return ImageText
@@ -172,7 +174,7 @@ Module Main
         ' Only values containing the separator are wrapped in quotes. Null or empty input gives an
         ' empty string.
         If src.Contains(separator) Then
-            Return """" + src + """"
+            Return """" + src.Replace("""", """""") + """"
         End If
 
         Return src
@@ -214,7 +216,12 @@ Module Main
         For Each dr As DataRow In dt.Rows
             For i As Integer = 0 To dt.Columns.Count - 1
                 ' DBNull values come out as empty cells.
-                CSV.Append(dr(i).ToString())
+                Dim cell As String = dr(i).ToString()
+                If cell.Contains(vbCr) OrElse cell.Contains(vbLf) Then
+                    CSV.Append("""" + cell.Replace("""", """""") + """")
+                Else
+                    CSV.Append(ToCsvEscapeString(cell, seperator))
+                End If
 
                 If i < dt.Columns.Count - 1 Then CSV.Append(seperator)
             Next
@@ -426,9 +433,9 @@ Module Main
     "Norwegen;NO;NOR;578;.no;NOR;NO;NO",
     "Oman;OM;OMN;512;.om;OMA;OM;OM",
     "Österreich;AT;AUT;40;.at;AUT;AT;AT",
-    "Osttimor (Timor-Leste);TL (TP[2]);TLS (TMP[2]);626;.tl (.tp[2]);TLS;TL;TL",
+    "Osttimor (Timor-Leste);TL;TLS;626;.tl;TLS;TL;TL",
     "Pakistan;PK;PAK;586;.pk;PAK;PK;PK",
-    "Staat Palästina[5];PS;PSE;275;.ps;PLE;PS;",
+    "Staat Palästina;PS;PSE;275;.ps;PLE;PS;",
     "Palau;PW;PLW;585;.pw;PLW;PW;PW",
     "Panama;PA;PAN;591;.pa;PAN;PA;PA",
     "Papua-Neuguinea;PG;PNG;598;.pg;PNG;PG;PG",
