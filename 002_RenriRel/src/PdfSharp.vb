@@ -72,6 +72,7 @@ Public Class PdfSharp
                        Optional ByVal Vorlage As Vorlage = Vorlage.Inland)
 
 
+        Dim dateien As New List(Of String)
         ' Each document type gets its own prefix in front of the base name: AB, LS, RG or Bon.
         ' Vorlage only changes the delivery note and invoice layouts. The order confirmation
         ' always uses the domestic layout.
@@ -94,8 +95,8 @@ Public Class PdfSharp
                 ' Receipt and invoice are switched on separately in the profile, so an invoice
                 ' order can give a receipt, an A4 invoice, both or neither.
                 If selectedProfile.createPDFRGBon Then
-                    filename = "Bon" & filename
-                    SaveBon(filename, Absender, ABNr, orderrow, pos)
+                    SaveBon("Bon" & filename, Absender, ABNr, orderrow, pos)
+                    dateien.Add("Bon" & filename)
                 End If
                 If selectedProfile.createPDFRG Then
                     Select Case Vorlage
@@ -106,20 +107,26 @@ Public Class PdfSharp
                             filename = "RG" & filename
                             SavePDFRGAusland(filename, Absender, ABNr, orderrow, pos)
                     End Select
+                    dateien.Add(filename)
                 End If
 
         End Select
+        If AuftragsKennung <> frmTransferImport.Type.Rechnung Then dateien.Add(filename)
         If selectedProfile.DocumentAutoopen Then
-            ' The path is built from the filename as it stands after the branches above.
+            ' Each file written by the branches above is opened by its own path.
             ' Process.Start opens it with the program registered for .pdf files.
-            System.Diagnostics.Process.Start(selectedProfile.AuftragsExPDFDir & "\" & filename & ".pdf")
+            For Each f As String In dateien
+                System.Diagnostics.Process.Start(selectedProfile.AuftragsExPDFDir & "\" & f & ".pdf")
+            Next
         End If
 
         ' Drucken
 
         If selectedProfile.PrintAuto Then
-            ' Printing runs after opening, on the same path.
-            SendToPrinter(selectedProfile.AuftragsExPDFDir & "\" & filename & ".pdf")
+            ' Printing runs after opening, on the same paths.
+            For Each f As String In dateien
+                SendToPrinter(selectedProfile.AuftragsExPDFDir & "\" & f & ".pdf")
+            Next
         End If
 
     End Sub
@@ -155,12 +162,13 @@ Public Class PdfSharp
         info.WindowStyle = ProcessWindowStyle.Normal
         Dim p As New Process()
         p.StartInfo = info
-        ' Errors are swallowed here and in the next two blocks. If the start fails, the later
-        ' calls on the unstarted process throw and are caught too, so the method returns without
-        ' printing and without a message.
+        ' A failed start is reported with a message. Errors in the next two blocks are swallowed.
+        ' If the start fails, the later calls on the unstarted process throw and are caught too, so
+        ' the method returns without printing.
         Try
             p.Start()
         Catch ex As Exception
+            MsgBox("Dokument kann nicht gedruckt werden: " & ex.Message, MsgBoxStyle.Critical, "Fehler")
         End Try
 
         Try
@@ -183,6 +191,7 @@ Public Class PdfSharp
         Catch ex As Exception
 
         End Try
+        p.Dispose()
 
     End Sub
 
@@ -193,6 +202,7 @@ Public Class PdfSharp
     Private Function DrawFormXObject(ByRef gfx As XGraphics, ByVal path As String) As XImage
         Dim img As XImage = XImage.FromFile(path)
         gfx.DrawImage(img, 8, 0)
+        img.Dispose()
         Return img
     End Function
 
@@ -284,7 +294,7 @@ Public Class PdfSharp
         Ypos += lineUp
 
 
-        gfx.DrawString("Es bediente Sie Herr Muster", font3, XBrushes.Black, xleft, Ypos)
+        gfx.DrawString("Es bediente Sie " & orderrow("Bearbeiter"), font3, XBrushes.Black, xleft, Ypos)
         Ypos += lineUp
 
         Ypos += lineUp
@@ -299,7 +309,7 @@ Public Class PdfSharp
         ' Example for 80 mm: it spans about 165 to 216.8 pt.
         rect = New XRect(page.Width.Point - page.Width.Point * 0.2725, Ypos + 4 - lineUp, page.Width.Point - page.Width.Point * 0.7275 - xleft, lineUp)
         textFormatter.Alignment = XParagraphAlignment.Right
-        textFormatter.DrawString("9999.99€", font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+        textFormatter.DrawString("Betrag", font3, XBrushes.Black, rect, XStringFormats.TopLeft)
 
         Ypos += lineUp * 0.5
         gfx.DrawLine(XPens.Black, xleft, Ypos, page.Width.Point - xleft, Ypos)
@@ -593,6 +603,13 @@ Public Class PdfSharp
         Ypos += 5
         gfx.DrawLine(XPens.Black, xleft, Ypos, page.Width.Point - xleft, Ypos)
 
+        ' A last position ending below 600 leaves no room for the footer, which then starts on a
+        ' new page.
+        If Ypos > 605 AndAlso (selectedProfile.pdfFußtxt OrElse selectedProfile.pdfUnterschrift) Then
+            page = doc.AddPage()
+            gfx = XGraphics.FromPdfPage(page)
+            Ypos = selectedProfile.PDFStartposition
+        End If
         Ypos += 20
 
         ' After the loop posindex equals the row count, so this block always runs. It runs once,
@@ -799,6 +816,11 @@ Public Class PdfSharp
         Ypos += 5
         gfx.DrawLine(XPens.Black, xleft, Ypos, page.Width.Point - xleft, Ypos)
 
+        If Ypos > 605 AndAlso (selectedProfile.pdfFußtxt OrElse selectedProfile.pdfUnterschrift) Then
+            page = doc.AddPage()
+            gfx = XGraphics.FromPdfPage(page)
+            Ypos = selectedProfile.PDFStartposition
+        End If
         Ypos += 20
 
         If posindex >= pos.Rows.Count - 1 Then
@@ -934,7 +956,7 @@ Public Class PdfSharp
             gfx.DrawString("Delivery date:", font, XBrushes.Black, xInfo, 237)
             rect = New XRect(435, 229, 100, 10)
             textFormatter.Alignment = XParagraphAlignment.Right
-            textFormatter.DrawString(Now.ToString(), font, XBrushes.Black, rect, XStringFormats.TopLeft)
+            textFormatter.DrawString(orderrow("tsLieferTermin"), font, XBrushes.Black, rect, XStringFormats.TopLeft)
             gfx.DrawString("Date:", font, XBrushes.Black, xInfo, 247)
             rect = New XRect(435, 239, 100, 10)
             textFormatter.Alignment = XParagraphAlignment.Right
@@ -998,7 +1020,7 @@ Public Class PdfSharp
             gfx.DrawLine(XPens.Black, xleft, Ypos, page.Width.Point - xleft, Ypos)
             ' In the foreign layouts the closing block is drawn inside the page loop. It ends with
             ' either the signature block or the weight, Lieferart and Fusstext, never both.
-            If posindex >= pos.Rows.Count - 1 Then
+            If posindex = pos.Rows.Count Then
                 If selectedProfile.pdfUnterschrift Then
                     Ypos = Mehrzeiler(gfx, xleft, Ypos + 40, 11, "signature of the purchaser" & vbNewLine & vbNewLine & vbNewLine & vbNewLine & vbNewLine & "_________________________________" & vbNewLine & Now.ToString("dd.MM.yyyy"), 400)
                 Else
@@ -1205,7 +1227,7 @@ Public Class PdfSharp
 
         Ypos += 5
         gfx.DrawLine(XPens.Black, xleft, Ypos, page.Width.Point - xleft, Ypos)
-        gfx.DrawLine(XPens.Black, xleft, Ypos + 1, page.Width.Point - xleft, Ypos)
+        gfx.DrawLine(XPens.Black, xleft, Ypos + 1, page.Width.Point - xleft, Ypos + 1)
 
         Ypos += 20
         ' Drawn after the loop, so the grand total appears on the last page only.
@@ -1214,6 +1236,13 @@ Public Class PdfSharp
         Wwert = Format(orderrow("Summen_gesamt"), "##,##0.00€")
         textFormatter.Alignment = XParagraphAlignment.Right
         textFormatter.DrawString(Wwert, font11b, XBrushes.Black, rect, XStringFormats.TopLeft)
+        ' The total stays under the positions. A last position ending below 600 leaves no room for
+        ' the footer, which then starts on a new page.
+        If Ypos > 625 AndAlso (selectedProfile.pdfFußtxt OrElse selectedProfile.pdfUnterschrift) Then
+            page = doc.AddPage()
+            gfx = XGraphics.FromPdfPage(page)
+            Ypos = selectedProfile.PDFStartposition
+        End If
         If posindex >= pos.Rows.Count - 1 Then
             If selectedProfile.pdfSummengewicht Then
                 Ypos += 20
@@ -1341,7 +1370,7 @@ Public Class PdfSharp
             gfx.DrawString("Delivery date:", font, XBrushes.Black, xInfo, 237)
             rect = New XRect(435, 229, 100, 10)
             textFormatter.Alignment = XParagraphAlignment.Right
-            textFormatter.DrawString(Now.ToString(), font, XBrushes.Black, rect, XStringFormats.TopLeft)
+            textFormatter.DrawString(orderrow("tsLieferTermin"), font, XBrushes.Black, rect, XStringFormats.TopLeft)
             gfx.DrawString("Date:", font, XBrushes.Black, xInfo, 247)
             rect = New XRect(435, 239, 100, 10)
             textFormatter.Alignment = XParagraphAlignment.Right
@@ -1400,7 +1429,7 @@ Public Class PdfSharp
 
             Ypos += 5
             gfx.DrawLine(XPens.Black, xleft, Ypos, page.Width.Point - xleft, Ypos)
-            If posindex >= pos.Rows.Count - 1 Then
+            If posindex = pos.Rows.Count Then
                 If selectedProfile.pdfUnterschrift Then
                     Ypos = Mehrzeiler(gfx, xleft, Ypos + 40, 11, "signature of the purchaser" & vbNewLine & vbNewLine & vbNewLine & vbNewLine & vbNewLine & "_________________________________" & vbNewLine & Now.ToString("dd.MM.yyyy"), 400)
                 Else
