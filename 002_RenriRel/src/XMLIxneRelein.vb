@@ -92,7 +92,7 @@ Public Class XMLIxneRel
         o.ID = Auftrag.AuftragLieferscheinNummer
         ' IIf evaluates both arguments and returns Object, which is then converted to the
         ' property type.
-        o.OrderDeliveryDate = IIf(IsDate(Auftrag.AuftragLiefertermin), Auftrag.AuftragLiefertermin, Now)
+        o.OrderDeliveryDate = IIf(Auftrag.AuftragLiefertermin <> Date.MinValue, Auftrag.AuftragLiefertermin, Now)
         Select Case Auftrag.AuftragArt
             ' Stock-out orders become order confirmations for the customer number the partner
             ' sends.
