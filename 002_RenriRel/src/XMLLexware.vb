@@ -120,7 +120,7 @@ Public Class XMLLexware
         result.BillingAddress.Umsatzsteuerident = GetNodeValue(InfoEl, "USTIDNR")
         result.BillingAddress.Telefax = GetNodeValue(InfoEl, "Fax")
 
-        If ShipEl.HasChildNodes Then
+        If Not ShipEl Is Nothing AndAlso ShipEl.HasChildNodes Then
             result.ShippingAddress = GetAdress(ShipEl)
         Else
             result.ShippingAddress = result.BillingAddress
@@ -140,12 +140,14 @@ Public Class XMLLexware
                 result.SubTotalBrutto += Item.OrderPrice
             End If
         Next Ps
-        Dim NLs = NLEl.GetElementsByTagName("Nebenleistungen")
         result.Perks = New Collection
-        For Each NL As Xml.XmlElement In NLs
-            Perk = GetNL(NL, SteuerEl)
-            result.Perks.Add(Perk)
-        Next
+        If Not NLEl Is Nothing Then
+            Dim NLs = NLEl.GetElementsByTagName("Nebenleistungen")
+            For Each NL As Xml.XmlElement In NLs
+                Perk = GetNL(NL, SteuerEl)
+                result.Perks.Add(Perk)
+            Next
+        End If
 
         ' Minus signs are stripped, so a printed "-12,50" becomes "12,50".
         result.DiscountAmount = GetNodeValue(TotEl, "AUFTR_RAB_GESAUFTR_DEM", 0).ToString.Replace("-", "")
@@ -240,9 +242,9 @@ Public Class XMLLexware
         Item.Einzelpreis = GetNodeValue(itemNode, "Artikel_EZP", 0) * (1 + Item.Tax)
 
 
-        ' Example: unit 11.9, quantity 2, OrderPrice 21.42 and TaxAmount 3.42 give 23.8 - 21.42 +
-        ' 3.42 = 5.8.
-        Item.DiscountAmount = Math.Round(Item.Einzelpreis * Item.OrderQuantity - Item.OrderPrice + Item.TaxAmount, 4)
+        ' Example: unit 11.9, quantity 2 and OrderPrice 21.42 give 23.8 - 21.42
+        ' = 2.38.
+        Item.DiscountAmount = Math.Round(Item.Einzelpreis * Item.OrderQuantity - Item.OrderPrice, 4)
         Item.EinzelpreisAusLexware = False
 
         Return Item
@@ -319,7 +321,7 @@ Public Class XMLLexware
             Case 0
                 Return defaultreturn
             Case 1
-                Dim res = HttpUtility.HtmlDecode(orderNode(name).InnerXml)
+                Dim res = HttpUtility.HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
                 If Trim(res) = "" Then
                     Return defaultreturn
                 Else
