@@ -118,7 +118,7 @@ Public Class XMLOpencofakt
         ' unreadable date makes CDate throw.
         If GetNodeValue(node, "vkw", , 0) > 0 AndAlso CDate(GetNodeValue(node, "vkw_start")) <= Now AndAlso CDate(GetNodeValue(node, "vkw_ende")) >= Now Then
             item.Einzelpreis = GetNodeValue(node, "vkw").ToString.Replace(".", ",")
-        ElseIf GetNodeValue(node, "vk1").ToString.Replace(".", ",") > 0 Then
+        ElseIf GetNodeValue(node, "vk1", , 0).ToString.Replace(".", ",") > 0 Then
 
             item.Einzelpreis = GetNodeValue(node, "vk1").ToString.Replace(".", ",")
 
@@ -127,7 +127,7 @@ Public Class XMLOpencofakt
             ' vk3 at min_vk3 = 50 moves tiers 3 and 4 to vk3 at 50 and 51, and vk4 at min_vk4 =
             ' 100 then sets tier 4 alone. The + 1 and + 2 add numerically, because VB turns the
             ' string into a number when the other operand is numeric.
-            If GetNodeValue(node, "vk2").ToString.Replace(".", ",") > 0 Then
+            If GetNodeValue(node, "vk2", , 0).ToString.Replace(".", ",") > 0 Then
                 item.Staffelpreis_aktiv = True
                 item.Staffelpreise.Preis2 = GetNodeValue(node, "vk2").ToString.Replace(".", ",")
                 item.Staffelpreise.Menge2 = GetNodeValue(node, "min_vk2").ToString.Replace(".", ",")
@@ -138,7 +138,7 @@ Public Class XMLOpencofakt
                 item.Staffelpreise.Preis4 = GetNodeValue(node, "vk2").ToString.Replace(".", ",")
                 item.Staffelpreise.Menge4 = GetNodeValue(node, "min_vk2").ToString.Replace(".", ",") + 2
 
-                If GetNodeValue(node, "vk3").ToString.Replace(".", ",") > 0 Then
+                If GetNodeValue(node, "vk3", , 0).ToString.Replace(".", ",") > 0 Then
 
                     item.Staffelpreise.Preis3 = GetNodeValue(node, "vk3").ToString.Replace(".", ",")
                     item.Staffelpreise.Menge3 = GetNodeValue(node, "min_vk3").ToString.Replace(".", ",")
@@ -146,7 +146,7 @@ Public Class XMLOpencofakt
                     item.Staffelpreise.Preis4 = GetNodeValue(node, "vk3").ToString.Replace(".", ",")
                     item.Staffelpreise.Menge4 = GetNodeValue(node, "min_vk3").ToString.Replace(".", ",") + 1
 
-                    If GetNodeValue(node, "vk4").ToString.Replace(".", ",") > 0 Then
+                    If GetNodeValue(node, "vk4", , 0).ToString.Replace(".", ",") > 0 Then
 
                         item.Staffelpreise.Preis4 = GetNodeValue(node, "vk4").ToString.Replace(".", ",")
                         item.Staffelpreise.Menge4 = GetNodeValue(node, "min_vk4").ToString.Replace(".", ",")
@@ -168,10 +168,10 @@ Public Class XMLOpencofakt
         If Not String.IsNullOrEmpty(GetNodeValue(node, "pznnr")) Then
             item.Desc = "PZNNr: " & GetNodeValue(node, "pznnr") & vbCrLf
         End If
-        If GetNodeValue(node, "sprechstdbedarf") = 1 Then
+        If GetNodeValue(node, "sprechstdbedarf", , 0) = 1 Then
             item.Desc &= "Sprechstundenbedarf" & vbCrLf
         End If
-        If GetNodeValue(node, "verpackgroesse") > 0 Then
+        If GetNodeValue(node, "verpackgroesse", , 0) > 0 Then
             item.Desc &= "VE = " & GetNodeValue(node, "verpackgroesse") & vbCrLf
         End If
         If Not String.IsNullOrEmpty(GetNodeValue(node, "katalogseite")) Then
@@ -962,8 +962,9 @@ Public Class XMLOpencofakt
     End Function
 
     ''' <summary>
-    ''' Counts matching elements at any depth, but reads the value from the first direct child of
-    ''' that name through the default indexer. Zero matches return defaultreturn, which is an empty
+    ''' Counts matching elements at any depth and reads the value from the first direct child of
+    ''' that name, or from the first match at any depth when there is no such child. Zero matches
+    ''' return defaultreturn, which is an empty
     ''' string unless a caller passes something else. One match returns its HTML-decoded InnerXml.
     ''' Child markup therefore stays in the text, and entities are resolved: "Müller &amp;amp; Sohn"
     ''' gives "Müller &amp; Sohn".
@@ -981,7 +982,7 @@ Public Class XMLOpencofakt
             ' 20 keep the first 20 exactly as they stand.
             Case 1 ' only one. retrieve this one
 
-                result = HttpUtility.HtmlDecode(orderNode(name).InnerXml)
+                result = HttpUtility.HtmlDecode(If(orderNode(name), orderNode.GetElementsByTagName(name).ItemOf(0)).InnerXml)
                 If maxlength = -1 Then
                     Return Trim(result)
                 ElseIf result.Length > maxlength Then
@@ -992,11 +993,12 @@ Public Class XMLOpencofakt
                 End If
 
             ' Duplicates are accepted only when erstesElement is set, and then the first direct
-            ' child wins. Otherwise an error is logged and Nothing comes back, so a caller that
+            ' child wins, or the first match at any depth when no direct child exists. Otherwise
+            ' an error is logged and Nothing comes back, so a caller that
             ' calls ToString on the result throws.
             Case Else ' several nodes.
                 If erstesElement Then
-                    result = HttpUtility.HtmlDecode(orderNode(name).InnerXml)
+                    result = HttpUtility.HtmlDecode(If(orderNode(name), orderNode.GetElementsByTagName(name).ItemOf(0)).InnerXml)
                     If maxlength = -1 Then
                         Return Trim(result)
                     ElseIf result.Length > maxlength Then
