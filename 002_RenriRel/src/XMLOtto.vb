@@ -285,7 +285,7 @@ Public Class XMLOtto
         Auftrag.BillingAddress.Umsatzsteuerident = GetNodeValue(InfoEl, "USTIDNR", "")
         Auftrag.BillingAddress.Telefax = GetNodeValue(InfoEl, "Fax", "")
         ' A Lieferadresse without child nodes means the order ships to the billing address.
-        If LSEl.HasChildNodes Then
+        If LSEl IsNot Nothing AndAlso LSEl.HasChildNodes Then
             Auftrag.ShippingAddress = GetAdress(LSEl)
         Else
             Auftrag.ShippingAddress = Auftrag.BillingAddress
@@ -303,12 +303,14 @@ Public Class XMLOtto
             End If
         Next
 
-        Dim Perks As Xml.XmlNodeList = Perknode.GetElementsByTagName("Nebenleistungen")
         Auftrag.Perks = New Collection
-        For Each PerkItem As Xml.XmlElement In Perks
-            OrderPerk = GetNL(PerkItem, Steuernode)
-            Auftrag.Perks.Add(OrderPerk)
-        Next
+        If Perknode IsNot Nothing Then
+            Dim Perks As Xml.XmlNodeList = Perknode.GetElementsByTagName("Nebenleistungen")
+            For Each PerkItem As Xml.XmlElement In Perks
+                OrderPerk = GetNL(PerkItem, Steuernode)
+                Auftrag.Perks.Add(OrderPerk)
+            Next
+        End If
 
         ' The discount arrives as a negative amount, so the minus sign is removed to store it as a
         ' positive amount.
@@ -401,9 +403,9 @@ Public Class XMLOtto
         ' Artikel_EZP is read as a net unit price and grossed up. With EZP 10 and Tax 0.19,
         ' Einzelpreis is 11.9.
         item.Einzelpreis = GetNodeValue(itemNode, "Artikel_EZP", 0) * (1 + item.Tax)
-        ' The gross list total minus the gross order price, plus the tax, gives the discount. For
-        ' example, 11.9 * 2 - 21.42 + 3.42 = 5.8.
-        item.DiscountAmount = Math.Round(item.Einzelpreis * item.OrderQuantity - item.OrderPrice + item.TaxAmount, 4)
+        ' The gross list total minus the gross order price gives the discount. For
+        ' example, 11.9 * 2 - 21.42 = 2.38.
+        item.DiscountAmount = Math.Round(item.Einzelpreis * item.OrderQuantity - item.OrderPrice, 4)
         item.EinzelpreisAusLexware = False
         Return item
     End Function
@@ -469,7 +471,7 @@ Public Class XMLOtto
             Case 0
                 Return defaultreturn
             Case 1
-                value = System.Web.HttpUtility.HtmlDecode(orderNode(name).InnerXml)
+                value = System.Web.HttpUtility.HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
                 ' A blank or whitespace-only value counts as missing and yields the default.
                 If Trim(value) = "" Then Return defaultreturn
                 If maxlength = -1 Then
