@@ -204,7 +204,7 @@ Public Class XMLSob
             Case 1
                 ' Entities such as &amp; are decoded; text that is empty or only whitespace
                 ' returns the default instead.
-                Dim s As String = HtmlDecode(orderNode(name).InnerXml)
+                Dim s As String = HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
                 If Trim(s) = "" Then Return defaultreturn
                 If maxlength = -1 Then Return Trim(s)
                 If s.Length > maxlength Then
@@ -248,7 +248,7 @@ Public Class XMLSob
                     Return orderNode.GetElementsByTagName(TagName)(i)
                 End If
             Catch
-                Return orderNode.GetElementsByTagName(TagName)
+                Return orderNode.GetElementsByTagName(TagName)(i)
             End Try
         Next
         Return Nothing
