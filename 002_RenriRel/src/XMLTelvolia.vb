@@ -130,7 +130,7 @@ Public Class XMLTelvolia
 
         ' Splits at the first space after trimming, so "Anna Maria Muster" gives first name "Anna"
         ' and last name "Maria Muster". A name without a space goes entirely into LastName.
-        If Not String.IsNullOrEmpty(Adresse.Name) AndAlso Adresse.Name.Contains(" ") Then
+        If Not String.IsNullOrEmpty(Adresse.Name) AndAlso Adresse.Name.Trim().Contains(" ") Then
             Dim Name = Split(Adresse.Name.Trim(), " ", 2)
             point.FirstName = Name(0)
             point.LastName = Name(1)
