@@ -127,7 +127,7 @@ Public Class XMLZoo
             Case 0
                 Return defaultreturn
             Case 1
-                Dim node As String = HttpUtility.HtmlDecode(orderNode(name).InnerXml)
+                Dim node As String = HttpUtility.HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
                 If Trim(node) = "" Then
                     Return defaultreturn
                 Else
