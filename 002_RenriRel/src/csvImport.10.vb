@@ -154,7 +154,7 @@ Partial Public Class csvImport
 
         If Main.selectedProfile.AdresseOrt = True Then a.City = IIf(String.IsNullOrEmpty(sqlite.GetValue("SELECT city FROM address WHERE companyRefNo = '" & KdNr & "'")), a.City, sqlite.GetValue("SELECT city FROM address WHERE companyRefNo = '" & KdNr & "'"))
         If Main.selectedProfile.AdressePLZ = True Then a.PostCode = IIf(String.IsNullOrEmpty(sqlite.GetValue("SELECT postalCode FROM address WHERE companyRefNo = '" & KdNr & "'")), a.PostCode, sqlite.GetValue("SELECT postalCode FROM address WHERE companyRefNo = '" & KdNr & "'"))
-        If Main.selectedProfile.AdresseStrasse = True Then a.Street = IIf(String.IsNullOrEmpty(sqlite.GetValue("SELECT street FROM address WHERE companyRefNo = '" & KdNr & "'")), a.Street, sqlite.GetValue("SELECT street FROM address WHERE companyRefNo = '" & KdNr & "'")) & a.Street
+        If Main.selectedProfile.AdresseStrasse = True Then a.Street = IIf(String.IsNullOrEmpty(sqlite.GetValue("SELECT street FROM address WHERE companyRefNo = '" & KdNr & "'")), a.Street, sqlite.GetValue("SELECT street FROM address WHERE companyRefNo = '" & KdNr & "'"))
 
         If Main.selectedProfile.AdresseTel1 = True Then
             a.Telephone = IIf(String.IsNullOrEmpty(sqlite.GetValue("SELECT data FROM communication WHERE type = 'tel' AND companyRefNo = '" & KdNr & "'")), a.Telephone, sqlite.GetValue("SELECT data FROM communication WHERE type = 'tel' AND companyRefNo = '" & KdNr & "'"))
@@ -256,49 +256,49 @@ Partial Public Class csvImport
             'Datum 
             If Main.selectedProfile.MandatdatCreated = True AndAlso IsDate(line(Main.selectedProfile.MandatdatCreatedIdx)) Then
                 Payment.SEPA.datCreated = CDate(line(Main.selectedProfile.MandatdatCreatedIdx))
-            Else
+            ElseIf Main.selectedProfile.MandatdatCreated = True AndAlso Not String.IsNullOrEmpty(line(Main.selectedProfile.MandatdatCreatedIdx)) Then
                 RaiseEvent Message("Datumsangabe Mandat angelegt fehlerhaft", "", frmTransferImport.LogIcons.Error)
                 Main.er = True
             End If
 
             If Main.selectedProfile.MandatdatFirstUse = True AndAlso IsDate(line(Main.selectedProfile.MandatdatFirstUseIdx)) Then
                 Payment.SEPA.datFirstUse = CDate(line(Main.selectedProfile.MandatdatFirstUseIdx))
-            Else
+            ElseIf Main.selectedProfile.MandatdatFirstUse = True AndAlso Not String.IsNullOrEmpty(line(Main.selectedProfile.MandatdatFirstUseIdx)) Then
                 RaiseEvent Message("Datumsangabe Mandat erste Verwendung fehlerhaft", "", frmTransferImport.LogIcons.Error)
                 Main.er = True
             End If
 
             If Main.selectedProfile.MandatdatLastUse = True AndAlso IsDate(line(Main.selectedProfile.MandatdatLastUseIdx)) Then
                 Payment.SEPA.datLastUse = CDate(line(Main.selectedProfile.MandatdatLastUseIdx))
-            Else
+            ElseIf Main.selectedProfile.MandatdatLastUse = True AndAlso Not String.IsNullOrEmpty(line(Main.selectedProfile.MandatdatLastUseIdx)) Then
                 RaiseEvent Message("Datumsangabe Mandat letzte Verwendung fehlerhaft", "", frmTransferImport.LogIcons.Error)
                 Main.er = True
             End If
 
             If Main.selectedProfile.MandatdatRevokedAt = True AndAlso IsDate(line(Main.selectedProfile.MandatdatRevokedAtIdx)) Then
                 Payment.SEPA.datRevokedAt = CDate(line(Main.selectedProfile.MandatdatRevokedAtIdx))
-            Else
+            ElseIf Main.selectedProfile.MandatdatRevokedAt = True AndAlso Not String.IsNullOrEmpty(line(Main.selectedProfile.MandatdatRevokedAtIdx)) Then
                 RaiseEvent Message("Datumsangabe Mandat widerrufen fehlerhaft", "", frmTransferImport.LogIcons.Error)
                 Main.er = True
             End If
 
             If Main.selectedProfile.MandatdatValidTo = True AndAlso IsDate(line(Main.selectedProfile.MandatdatValidToIdx)) Then
                 Payment.SEPA.datValidTo = CDate(line(Main.selectedProfile.MandatdatValidToIdx))
-            Else
+            ElseIf Main.selectedProfile.MandatdatValidTo = True AndAlso Not String.IsNullOrEmpty(line(Main.selectedProfile.MandatdatValidToIdx)) Then
                 RaiseEvent Message("Datumsangabe Mandat gültig bis fehlerhaft", "", frmTransferImport.LogIcons.Error)
                 Main.er = True
             End If
 
             If Main.selectedProfile.MandatdatExpiration AndAlso IsDate(line(Main.selectedProfile.MandatdatExpirationIdx)) Then
                 Payment.SEPA.datExpiration = CDate(line(Main.selectedProfile.MandatdatExpirationIdx))
-            Else
+            ElseIf Main.selectedProfile.MandatdatExpiration AndAlso Not String.IsNullOrEmpty(line(Main.selectedProfile.MandatdatExpirationIdx)) Then
                 RaiseEvent Message("Datumsangabe Mandat verwendbar bis fehlerhaft", "", frmTransferImport.LogIcons.Error)
                 Main.er = True
             End If
 
             If Main.selectedProfile.MandatdatReception AndAlso IsDate(line(Main.selectedProfile.MandatdatReceptionIdx)) Then
                 Payment.SEPA.datReception = CDate(line(Main.selectedProfile.MandatdatReceptionIdx))
-            Else
+            ElseIf Main.selectedProfile.MandatdatReception AndAlso Not String.IsNullOrEmpty(line(Main.selectedProfile.MandatdatReceptionIdx)) Then
                 RaiseEvent Message("Datumsangabe Mandat erhalten fehlerhaft", "", frmTransferImport.LogIcons.Error)
                 Main.er = True
             End If
