@@ -17,7 +17,11 @@ Partial Public Class csvImport
             stream = New StreamReader(file, Encoding.UTF8, True)
             Dim z As Integer = 2
             csDtTbl = New DataTable()
-            txt = stream.ReadToEnd
+            Try
+                txt = stream.ReadToEnd
+            Finally
+                stream.Close()
+            End Try
             Dim Spaltenüberschriften() As String = SplitCSVString(txt, 1, Trennzeichen)
             For Each spaltenüberschrift As String In Spaltenüberschriften
                 csDtTbl.Columns.Add(spaltenüberschrift)
