@@ -12,7 +12,7 @@ Partial Public Class csvImport
         Dim temporder As New Collection, both As Boolean = False,
             input As String = stream.ReadToEnd(),
             CurrentLine As Integer = Main.selectedProfile.ImportStartZeile,
-            CurrentInfo As Object = Nothing
+            CurrentInfo As Object = Nothing, fields As String() = Nothing
 
         ' The database is opened once before the loop and closed once after it, so it stays open
         ' for every row.
@@ -20,12 +20,14 @@ Partial Public Class csvImport
         sqlite.Open(LoggerSystem.AppDataPath + "\translog.sqlite")
 
         Do
-            ' Reset on every pass because the loop ends when no order is produced for the current
-            ' row.
+            ' Reset on every pass because the loop ends when the current row cannot be split, at
+            ' the end of the file or at a malformed row. A row that fails later is skipped.
             CurrentInfo = Nothing
+            fields = Nothing
             RaiseEvent Message("Zeile " & CurrentLine & " wird gelesen", CurrentLine, frmTransferImport.LogIcons.Info)
             Try
-                CurrentInfo = GetOrderiDeal(SplitCSVString(input, CurrentLine, both), CurrentLine)
+                fields = SplitCSVString(input, CurrentLine, both)
+                CurrentInfo = GetOrderiDeal(fields, CurrentLine)
                 If CurrentInfo IsNot Nothing Then
                     ' The Bearbeiter argument only overrides the row's value when it is non-empty;
                     ' Nothing or "" keeps what the row supplied.
@@ -255,7 +257,7 @@ skipThisLine:
             End Try
             ' Advanced for every row, including rows that failed or were merged.
             CurrentLine += 1
-        Loop Until CurrentInfo Is Nothing
+        Loop Until fields Is Nothing
         RaiseEvent Message("Dateiende wurde erreicht", CurrentLine, frmTransferImport.LogIcons.Info)
 
         sqlite.Close()
