@@ -15,6 +15,7 @@ Partial Public Class csvImport
 		' Stops external entities and DTDs from being fetched while loading.
 		xmldoc.XmlResolver = Nothing
 		sql.Open(LoggerSystem.AppDataPath & "\translog.sqlite")
+		Try
 		Do Until stream.EndOfStream
 
 			rline = stream.ReadLine
@@ -59,16 +60,18 @@ Partial Public Class csvImport
 				Next
 
 				If Not String.IsNullOrEmpty(tbl_name) And Not String.IsNullOrEmpty(ColString) And Not String.IsNullOrEmpty(ValueString) Then
-					If Not ColString.Contains("rowid") Then
+					If Not ("," & ColString & ",").Contains(",'rowid',") Then
 						ColString &= ",'rowid'"
 						' Without a rowid element, the record's rowid attribute must exist.
 						ValueString &= "," & QuoteLiteral(xmldoc.ChildNodes(0).Attributes("rowid").Value)
 						SetString &= ", " & QuoteIdentifier("rowid") & " = " & QuoteLiteral(xmldoc.ChildNodes(0).Attributes("rowid").Value)
 					End If
 
-					If sql.CheckExistance("SELECT * FROM " & QuoteIdentifier(tbl_name) & " WHERE rowid = " & RowIdLiteral(xmldoc.ChildNodes(0).Attributes("rowid").Value)) Then
+					Dim rowIdAttr As XmlAttribute = xmldoc.ChildNodes(0).Attributes("rowid")
+					Dim rowIdValue As String = If(rowIdAttr IsNot Nothing, rowIdAttr.Value, xmldoc.ChildNodes(0).Item("rowid").InnerXml)
+					If sql.CheckExistance("SELECT * FROM " & QuoteIdentifier(tbl_name) & " WHERE rowid = " & QuoteLiteral(rowIdValue)) Then
 
-						sql.ExecuteNonQuery("UPDATE " & QuoteIdentifier(tbl_name) & " SET " & SetString & " WHERE rowid=" & QuoteLiteral(xmldoc.ChildNodes(0).Attributes("rowid").Value))
+						sql.ExecuteNonQuery("UPDATE " & QuoteIdentifier(tbl_name) & " SET " & SetString & " WHERE rowid=" & QuoteLiteral(rowIdValue))
 					Else
 						sql.ExecuteNonQuery("REPLACE INTO " & QuoteIdentifier(tbl_name) & "(" & ColString & ") VALUES (" & ValueString & ")")
 					End If
@@ -76,7 +79,9 @@ Partial Public Class csvImport
 
 			End If
 		Loop
+		Finally
 		sql.Close()
+		End Try
 
 		Return files
 	End Function
