@@ -32,8 +32,8 @@ Partial Public Class csvImport
             'Bei eScript leider, dass es von unten nach oben gelesen wird...
 
             Try
-                ' Any failure here, such as a missing line or column, is swallowed and leaves
-                ' CustomerID unset without a message.
+                ' Any failure here, such as a missing line or column, is logged and leaves
+                ' CustomerID unset.
                 If orders IsNot Nothing Then
                     order.CustomerID = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx)
                     If selectedProfile.OrderMandantChk Then
@@ -64,7 +64,8 @@ Partial Public Class csvImport
                     End If
                 End If
             Catch ex As Exception
-
+                RaiseEvent Message("Kundennummer nicht erfolgreich gelesen: " & ex.Message, linecounter, frmTransferImport.LogIcons.Error)
+                If orders IsNot Nothing Then linecounter += 1
             End Try
         ElseIf selectedProfile.ClientNoAusDateiname Then
             ' Left empty when the customer number is to come from the file name.
@@ -204,7 +205,8 @@ Partial Public Class csvImport
                 End If
 
             Catch ex As Exception
-
+                RaiseEvent Message("Auftragsnummer nicht erfolgreich gelesen: " & ex.Message, linecounter, frmTransferImport.LogIcons.Error)
+                If orders IsNot Nothing Then linecounter += 1
             End Try
 
         ElseIf selectedProfile.OrderClientIdChk And selectedProfile.OrderPosAnhängen Then
@@ -263,7 +265,7 @@ Partial Public Class csvImport
                     order.OrderLieferart = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderVersandartIdx)
                     linecounter += 1
                 Else
-                    order.OrderLieferart = SplitCSVString(txt, selectedProfile.OrderVersandartIdx + 1, Zusammenfassen)(selectedProfile.OrderVersandartLIdx)
+                    order.OrderLieferart = SplitCSVString(txt, selectedProfile.OrderVersandartLIdx + 1, Zusammenfassen)(selectedProfile.OrderVersandartIdx)
                 End If
 
             Catch ex As Exception
@@ -278,7 +280,7 @@ Partial Public Class csvImport
                     order.ClientInfos.Kundengruppe = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderKundengruppeIdx)
                     linecounter += 1
                 Else
-                    order.ClientInfos.Kundengruppe = SplitCSVString(txt, selectedProfile.OrderKundengruppeIdx + 1, Zusammenfassen)(selectedProfile.OrderKundengruppeZIdx)
+                    order.ClientInfos.Kundengruppe = SplitCSVString(txt, selectedProfile.OrderKundengruppeZIdx + 1, Zusammenfassen)(selectedProfile.OrderKundengruppeIdx)
                 End If
 
             Catch ex As Exception
@@ -327,7 +329,7 @@ Partial Public Class csvImport
                             'am Ende der Kopfzeile Auftrag anhand der Kdnummer suchen und zuweisen
                             If lc.GetValue("SELECT COUNT(*) FROM FK_Auftrag WHERE bStatus_weitergefuehrt = 0 AND KundenNr = '" & Replace(order.CustomerID, "'", "''") & "' AND AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung").ToString & "' AND ProjektNr = '" & Replace(order.OrderProjektNr, "'", "''") & "' AND isnull(BestellNr,'',BestellNr) LIKE ('" & selectedProfile.OrderPosAnhängenKennungBestellNr & "')") = 1 Then
                                 'Aber nur, wenn es nur einen gibt, ansonsten neanlage
-                                order.OrderNumber = lc.GetValue("SELECT AuftragsNr FROM FK_Auftrag WHERE KundenNr = '" & Replace(order.CustomerID, "'", "''") & "' AND AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung").ToString & "' AND ProjektNr = '" & Replace(order.OrderProjektNr, "'", "''") & "' AND isnull(BestellNr,'',BestellNr) LIKE ('" & selectedProfile.OrderPosAnhängenKennungBestellNr & "')")
+                                order.OrderNumber = lc.GetValue("SELECT AuftragsNr FROM FK_Auftrag WHERE bStatus_weitergefuehrt = 0 AND KundenNr = '" & Replace(order.CustomerID, "'", "''") & "' AND AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung").ToString & "' AND ProjektNr = '" & Replace(order.OrderProjektNr, "'", "''") & "' AND isnull(BestellNr,'',BestellNr) LIKE ('" & selectedProfile.OrderPosAnhängenKennungBestellNr & "')")
                                 RaiseEvent Message("Auftrag " & order.OrderNumber & " zugewiesen", linecounter, frmTransferImport.LogIcons.Success)
                             Else
                                 RaiseEvent Message("kein passender Auftrag gefunden, neuer wird angelegt", linecounter, frmTransferImport.LogIcons.Success)
