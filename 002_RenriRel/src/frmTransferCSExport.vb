@@ -116,6 +116,7 @@ Public Class frmTransferCSExport
         Else
             item.SubItems.Add(row)
         End If
+        If Not txt.Replace("-", "").Trim() = "" Then item.Tag = Now
         If lstLog.Items.Count > 0 Then lstLog.Items(lstLog.Items.Count - 1).EnsureVisible()
         Update()
     End Sub
@@ -145,8 +146,8 @@ Public Class frmTransferCSExport
         log.WriteLine(Space(100).Replace(" ", "-"))
 
         For Each x As ListViewItem In lstLog.Items
-            If x.ImageIndex = LogIcons.Error Then haserror = True
             If Not x.Tag Is Nothing Then
+                If x.ImageIndex = LogIcons.Error Then haserror = True
                 log.WriteLine()
                 If x.ImageIndex >= 0 Then
                     log.WriteLine(CDate(x.Tag).ToString("dd.MM.yyyy HH:mm:ss") & " [" & Icons(x.ImageIndex) & "]")
@@ -198,6 +199,9 @@ Public Class frmTransferCSExport
             client.Send(mail)
         Catch ex As Exception
             AddLog(ex.Message, , LogIcons.Error)
+        Finally
+            mail.Dispose()
+            client.Dispose()
         End Try
     End Sub
 
@@ -386,6 +390,7 @@ Public Class frmTransferCSExport
             End If
         End If
 
+        ResetLog()
         grpStart.Enabled = False
         GroupBox1.Enabled = False
         grpOrders.Enabled = False
@@ -451,6 +456,7 @@ Public Class frmTransferCSExport
                     file.Open()
                     If file.GetFileList.Contains(ofile) Then
                         AddLog("auf dem Server befindet sich noch eine einzulesende Datei, neue Aufträge können noch nicht exportiert werden", , LogIcons.Error)
+                        file.CloseConnection()
                         Return False
                     Else
                         AddLog(foldername & "\" & ofile & " wird übertragen...", , LogIcons.Info)
@@ -465,6 +471,7 @@ Public Class frmTransferCSExport
                 Catch ex As Exception
                     AddLog(ex.Message, , LogIcons.Error)
                     AddLog("Datei " & foldername & "\" & ofile & " konnte nicht auf den ftp Server geladen werden", , LogIcons.Error)
+                    Return False
                 End Try
             Else
                 For Each order As DataRow In orders.Rows
@@ -564,11 +571,18 @@ Public Class frmTransferCSExport
 
     Private Function GetAuftragsNrs1056() As String
         Dim res As String = String.Empty
+        Dim partner As String
+        Select Case cmborderType.SelectedItem("Kennung")
+            Case "(0)", "(1)", "(2)", "(3)", "(8)", "(0,1,2,3,8)"
+                partner = "' AND a.KundenNr = '" & cmbClient.SelectedItem("KundenNr")
+            Case Else
+                partner = "' AND a.LieferantenNr LIKE '" & cmbClient.SelectedItem("LieferantenNr")
+        End Select
         Dim linematchesDate As String = "SELECT p.AuftragsNr, COUNT(p.AuftragsNr) AS Anzahl " & _
              "FROM FK_Auftragpos p, FK_Auftrag a " & _
              "WHERE a.AuftragsKennung = p.AuftragsKennung AND a.AuftragsNr = p.AuftragsNr AND a.Datum_erfassung >= '" & _
              dateFrom.Value.ToString("yyyy-MM-dd 00:00:00") & "' AND a.Datum_erfassung <= '" & _
-             dateTo.Value.ToString("yyyy-MM-dd HH:mm:ss") & "' AND a.KundenNr = '" & cmbClient.SelectedItem("KundenNr") & _
+             dateTo.Value.ToString("yyyy-MM-dd HH:mm:ss") & partner & _
              "' GROUP BY p.AuftragsNr"
         Dim t As DataTable = lc.GetTable(linematchesDate)
         For Each r As DataRow In t.Rows
@@ -577,6 +591,7 @@ Public Class frmTransferCSExport
                 res &= "'" & r("AuftragsNr") & "'"
             End If
         Next
+        If String.IsNullOrEmpty(res) Then res = "''"
         Return res
     End Function
 
