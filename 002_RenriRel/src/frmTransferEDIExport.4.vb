@@ -18,6 +18,7 @@ Partial Public Class frmTransferEDIExport
         Dim OrderExportmarkierungsfreifeldContent As String = ""
         Dim Directoryserver As String = ""
         Dim ftp As String = ""
+        Dim geschrieben As Boolean = False
 
         ftp = Main.rw.Read("ExportOrderFolder", My.Computer.FileSystem.SpecialDirectories.Desktop, "")
         ' A server URL means the file is built in a local AppData folder first and then uploaded.
@@ -64,6 +65,7 @@ Partial Public Class frmTransferEDIExport
             Try
                 If edi.WriteOrder(FixRow(GetOrder(AuftragsNr)), FixTable(GetOrderItems(AuftragsNr)), FixRow(GetRechnungsempfaenger(AuftragsNr)), FixTable(GetPosSum(AuftragsNr)), chkStorno.Checked) Then
                     edi.close()
+                    geschrieben = True
 
                     If Not String.IsNullOrEmpty(Directoryserver) Then
                         Try
@@ -97,10 +99,11 @@ Partial Public Class frmTransferEDIExport
                                 OrderExportmarkierungsfreifeldContent = ""
                             Else
                                 ' Removes the old marker, assumed to be the prefix, the
-                                ' ten-character date and a trailing space. With a three-character
-                                ' prefix that is 14 characters. IndexOf takes the first occurrence
-                                ' of the prefix.
-                                OrderExportmarkierungsfreifeldContent = OrderExportmarkierungsfreifeldContent.Remove(OrderExportmarkierungsfreifeldContent.IndexOf(cmbAuftrasKennung.SelectedItem("präfix")), 14)
+                                ' ten-character date and a trailing space. LastIndexOf takes the
+                                ' last occurrence of the prefix, where the marker is appended.
+                                Dim praefix As String = CStr(cmbAuftrasKennung.SelectedItem("präfix"))
+                                Dim pos As Integer = OrderExportmarkierungsfreifeldContent.LastIndexOf(praefix)
+                                If pos >= 0 Then OrderExportmarkierungsfreifeldContent = OrderExportmarkierungsfreifeldContent.Remove(pos, Math.Min(praefix.Length + 11, OrderExportmarkierungsfreifeldContent.Length - pos))
                             End If
 
                             ' The new marker is appended after any remaining content: prefix, date
@@ -120,9 +123,13 @@ Partial Public Class frmTransferEDIExport
                     IO.File.Delete(file)
                 End If
             Catch ex As Exception
-                AddLog(file & " konnte aufgrund falsch gelesener Angaben nicht mit Daten gefüllt werden, Datei wird gelöscht", "", LogIcons.Error)
-                edi.close()
-                IO.File.Delete(file)
+                If geschrieben Then
+                    AddLog(ex.Message, "", LogIcons.Error)
+                Else
+                    AddLog(file & " konnte aufgrund falsch gelesener Angaben nicht mit Daten gefüllt werden, Datei wird gelöscht", "", LogIcons.Error)
+                    edi.close()
+                    IO.File.Delete(file)
+                End If
             End Try
         Else
             AddLog(file & " konnte nicht zum Scheiben geöffnet werden", "", LogIcons.Error)
