@@ -20,32 +20,29 @@ Partial Public Class frmTransferEDIExport
         If selectedProfile.OrderEDIExportBearbeiter And selectedProfile.chkExport_nach_Kundengruppen Then
             ' When no customer groups are set, sSQL stays empty and every Replace below leaves it
             ' empty.
-            If selectedProfile.Export_nach_Kundengruppen IsNot Nothing Then
+            If selectedProfile.Export_nach_Kundengruppen IsNot Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Length > 0 Then
                 If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
                     sSQL = "SELECT a.AuftragsNr, a.AuftragsNr + '  ' + a.Anschrift_Ort AS Anzeige " & _
-                           "FROM FK_Auftrag a, FK_Kunde k " & _
-                           "WHERE k.KundenNr = a.KundenNr " & _
-                           "AND a.bStatus_storniert = 0 " & _
+                           "FROM FK_Auftrag a " & _
+                           "WHERE a.bStatus_storniert = 0 " & _
                            "AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & _
-                           " AND k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ") " & _
+                           " AND a.KundenNr IN (SELECT k.KundenNr FROM FK_Kunde k WHERE k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ")) " & _
                            "AND a.System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "' " & _
                            "ORDER BY a.AuftragsNr DESC"
                 ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
                     sSQL = "SELECT a.AuftragsNr, a.AuftragsNr + '  ' + a.Anschrift_Ort AS Anzeige " & _
-                           "FROM FK_Auftrag a, FK_Kunde k " & _
-                           "WHERE k.KundenNr = a.KundenNr " & _
-                           "AND a.bStatus_storniert = 0 " & _
+                           "FROM FK_Auftrag a " & _
+                           "WHERE a.bStatus_storniert = 0 " & _
                            "AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & _
-                           " AND k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ") " & _
+                           " AND a.KundenNr IN (SELECT k.KundenNr FROM FK_Kunde k WHERE k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ")) " & _
                            "AND a.System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "' " & _
                            "ORDER BY a.AuftragsNr DESC"
                 Else
                     sSQL = "SELECT a.AuftragsNr, a.AuftragsNr + '  ' + a.Anschrift_Ort AS Anzeige " & _
-                           "FROM FK_Auftrag a, FK_Kunde k " & _
-                           "WHERE k.KundenNr = a.KundenNr " & _
-                           "AND a.bStatus_storniert = 0 " & _
+                           "FROM FK_Auftrag a " & _
+                           "WHERE a.bStatus_storniert = 0 " & _
                            "AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & _
-                           " AND k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ") " & _
+                           " AND a.KundenNr IN (SELECT k.KundenNr FROM FK_Kunde k WHERE k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ")) " & _
                            "AND a.System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "' " & _
                            "ORDER BY a.AuftragsNr DESC"
                 End If
@@ -181,6 +178,13 @@ Partial Public Class frmTransferEDIExport
             ' This swaps every occurrence, so the list holds only cancelled orders, never both
             ' kinds.
             sSQL = sSQL.Replace("bStatus_storniert = 0", "bStatus_storniert = 1")
+        End If
+
+        If String.IsNullOrEmpty(sSQL) Then
+            Dim dtEmpty As New DataTable()
+            dtEmpty.Columns.Add("AuftragsNr")
+            dtEmpty.Columns.Add("Anzeige")
+            Return dtEmpty
         End If
 
         Return lc.GetTable(sSQL)
