@@ -13,7 +13,7 @@ Partial Public Class frmTransferEDIExport
         ' When both the customer-group and the clerk options are set, the customer-group branch
         ' wins.
         If selectedProfile.OrderEDIExportBearbeiter And selectedProfile.chkExport_nach_Kundengruppen Then
-            If Not selectedProfile.Export_nach_Kundengruppen Is Nothing Then
+            If Not selectedProfile.Export_nach_Kundengruppen Is Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Length > 0 Then
                 If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
                     ' Only midnight of the picked day is used, so a pick made at 14:30 still
                     ' includes that whole day.
@@ -55,6 +55,8 @@ Partial Public Class frmTransferEDIExport
                             "AND szUserdefined" & selectedProfile.OrderExportmarkierungsfreifeld & " LIKE '%" & SqlStringLiteral(cmbAuftrasKennung.SelectedItem("präfix")) & "%' " &
                             "AND AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
         End If
+
+        If String.IsNullOrEmpty(szQuery) Then Return 0
 
         If chkGLNonly.Checked Then
             If cmbFirmenlistGLN.SelectedIndex = 0 Then
@@ -107,6 +109,12 @@ Partial Public Class frmTransferEDIExport
         Return value.ToString().Replace("'", "''")
     End Function
 
+    Private Shared Function ReplaceFirst(text As String, oldValue As String, newValue As String) As String
+        Dim index As Integer = text.IndexOf(oldValue, StringComparison.Ordinal)
+        If index < 0 Then Return text
+        Return text.Substring(0, index) & newValue & text.Substring(index + oldValue.Length)
+    End Function
+
     ''' <summary>
     ''' Counts non-cancelled orders of the chosen kennung with no delivery date, entered on or after
     ''' the picked day. It uses the same profile, GLN and order-number filters but not the
@@ -117,7 +125,7 @@ Partial Public Class frmTransferEDIExport
         Dim szQuery As String = ""
 
         If selectedProfile.OrderEDIExportBearbeiter And selectedProfile.chkExport_nach_Kundengruppen Then
-            If Not selectedProfile.Export_nach_Kundengruppen Is Nothing Then
+            If Not selectedProfile.Export_nach_Kundengruppen Is Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Length > 0 Then
                 If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
                     szQuery = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.tsLieferTermin IS NULL AND a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND a.lKundengruppenID IN (" & KundengruppenlIDs_String() & ") AND a.System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
                 ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
@@ -151,16 +159,18 @@ Partial Public Class frmTransferEDIExport
         End If
 
 
+        If String.IsNullOrEmpty(szQuery) Then Return wrongDeliveryDateCount
+
         If chkGLNonly.Checked Then
             If cmbFirmenlistGLN.SelectedIndex = 0 Then
-                szQuery = szQuery.Replace("WHERE ", "WHERE Anschrift_Zusatz <> '' AND ")
+                szQuery = ReplaceFirst(szQuery, "WHERE ", "WHERE Anschrift_Zusatz <> '' AND ")
             Else
-                szQuery = szQuery.Replace("WHERE ", "WHERE Anschrift_Zusatz = '" & cmbFirmenlistGLN.Text.Replace("'", "''") & "' AND ")
+                szQuery = ReplaceFirst(szQuery, "WHERE ", "WHERE Anschrift_Zusatz = '" & cmbFirmenlistGLN.Text.Replace("'", "''") & "' AND ")
             End If
         End If
 
         If chkEDIVorauswahlBestellnummer.Checked AndAlso Not String.IsNullOrEmpty(txtEDIVorauswahlBestellnummer.Text) Then
-            szQuery = szQuery.Replace("WHERE ", "WHERE BestellNr = '" & txtEDIVorauswahlBestellnummer.Text.Replace("'", "''") & "' AND ")
+            szQuery = ReplaceFirst(szQuery, "WHERE ", "WHERE BestellNr = '" & txtEDIVorauswahlBestellnummer.Text.Replace("'", "''") & "' AND ")
         End If
 
         ' This also rewrites the aliased a.System_created, so every branch filters on
