@@ -10,16 +10,16 @@ Partial Public Class frmTransferEDIExport
         Dim sql As String = ""
         If selectedProfile.OrderEDIExportBearbeiter And selectedProfile.chkExport_nach_Kundengruppen Then
             ' If no customer groups are set, sql stays an empty string.
-            If Not selectedProfile.Export_nach_Kundengruppen Is Nothing Then
+            If Not selectedProfile.Export_nach_Kundengruppen Is Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Length > 0 Then
                 If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
-                    ' The three Kennung branches build the same statement. Its "FK_Auftrag a,
-                    ' FK_Kunde k WHERE" prefix matches neither pattern used by the Replace filters
-                    ' below, so those filters leave this query unchanged.
-                    sql = "SELECT COUNT(*) FROM FK_Auftrag a, FK_Kunde k WHERE k.KundenNr = a.KundenNr AND a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ") AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
+                    ' The three Kennung branches build the same statement. Its "FK_Auftrag a
+                    ' WHERE" prefix matches the aliased pattern used by the Replace filters
+                    ' below, so those filters apply to this query.
+                    sql = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND a.KundenNr IN (SELECT k.KundenNr FROM FK_Kunde k WHERE k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ")) AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
                 ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
-                        sql = "SELECT COUNT(*) FROM FK_Auftrag a, FK_Kunde k WHERE k.KundenNr = a.KundenNr AND a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ") AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
+                        sql = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND a.KundenNr IN (SELECT k.KundenNr FROM FK_Kunde k WHERE k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ")) AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
                 Else
-                    sql = "SELECT COUNT(*) FROM FK_Auftrag a, FK_Kunde k WHERE k.KundenNr = a.KundenNr AND a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ") AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
+                    sql = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND a.KundenNr IN (SELECT k.KundenNr FROM FK_Kunde k WHERE k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ")) AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
                 End If
             End If
         Else
@@ -41,6 +41,8 @@ Partial Public Class frmTransferEDIExport
                 sql = "SELECT COUNT(*) FROM FK_Auftrag WHERE bStatus_storniert = 0 AND AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
             End If
         End If
+
+        If String.IsNullOrEmpty(sql) Then Return 0
 
         ' Index 0 in the GLN list means any non-empty Anschrift_Zusatz. Any other entry must match
         ' the shown text exactly.
@@ -209,7 +211,7 @@ Partial Public Class frmTransferEDIExport
     Private Sub cmbAuftrasKennung_SelectedIndexChanged(sender As Object, e As System.EventArgs) Handles cmbAuftrasKennung.SelectedIndexChanged
         If Me.Visible Then
             If cmbAuftrasKennung.SelectedIndex >= 0 Then
-                If GetOrderCount() >= 0 Then
+                If GetOrderCount() > 0 Then
                     btnExport.Enabled = True
                 Else
                     btnExport.Enabled = False
