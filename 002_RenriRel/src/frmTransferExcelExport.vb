@@ -59,12 +59,10 @@ Public Class frmTransferExcelExport
         End If
         SetImportTypes()
         LoadUserSets()
-        ' Assigning a value Checked already holds raises no CheckedChanged, so in the False case
-        ' the panels and counts are refreshed explicitly.
+        ' Assigning a value Checked already holds raises no CheckedChanged, so the panels and
+        ' counts are refreshed explicitly.
         chkExpNurInternetartikel.Checked = CBool(rw.Read("internetitemsonly", False, ""))
-        If chkExpNurInternetartikel.Checked = False Then
-            cmbExportType_SelectedIndexChanged(Nothing, Nothing)
-        End If
+        cmbExportType_SelectedIndexChanged(Nothing, Nothing)
     End Sub
 
     Private Sub Excel_Message(message As String, zeile As String, icon As LogIcons) Handles ex.Message
