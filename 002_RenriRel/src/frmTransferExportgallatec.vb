@@ -361,8 +361,7 @@ Public Class frmTransferExportgallatec
 
                 ' The marker "gemeldet, yyyy-MM-dd" replaces 'x', so GetOrderCount no longer lists
                 ' this order; Button1_Click puts 'x' back. The column name is built from
-                ' SpecialCodeInfoString, while btnStatistikExport_Click reads szUserdefined1, so
-                ' it finds these orders only when that string is "1".
+                ' SpecialCodeInfoString, which btnStatistikExport_Click also reads.
                 lc.ExecuteNonQuery("UPDATE FK_Auftrag SET szUserdefined" + selectedProfile.SpecialCodeInfoString + " = 'gemeldet, " & Now.ToString("yyyy-MM-dd") & "' WHERE AuftragsNr = '" & SqlText(Me.cmbAuftragsNr.Tag.Rows(0).Item("AuftragsNr")) & "' AND AuftragsKennung = '" & SqlText(Me.cmbAuftragsNr.Tag.Rows(0).Item("AuftragsKennung")) & "'")
                 Me.dateFrom.Value = dt
                 rw.Save("ExportOrderTimeStart", Me.dateFrom.Value, "")
@@ -677,10 +676,10 @@ Public Class frmTransferExportgallatec
     Private Sub btnStatistikExport_Click(sender As Object, e As EventArgs) Handles btnStatistikExport.Click
         Dim sqlStr As String = "
 SELECT p.AuftragsNr AS Lieferschein, p.ArtikelNr AS Artikel, ar.szUserdefined5 AS PC, p.Artikel_Menge AS MENGE, 
-p.Artikel_Bezeichnung AS Bezeichnung, a.szUserdefined1 AS ngda
+p.Artikel_Bezeichnung AS Bezeichnung, a.szUserdefined" & selectedProfile.SpecialCodeInfoString & " AS ngda
 FROM FK_Auftrag a, FK_AuftragPos p, FK_Artikel ar
 WHERE length(ar.szUserdefined5) >0 AND ar.ArtikelNr = p.ArtikelNr AND a.AuftragsKennung = p.AuftragsKennung AND a.AuftragsNr = p.AuftragsNr 
-AND a.szUserdefined1 LIKE 'gemeldet%' AND Datum_erfassung >= '" & Me.dateFrom.Value.ToString("yyyy-MM-dd") & "' AND Datum_erfassung <= '" & Me.dateTo.Value.ToString("yyyy-MM-dd") & "'
+AND a.szUserdefined" & selectedProfile.SpecialCodeInfoString & " LIKE 'gemeldet%' AND Datum_erfassung >= '" & Me.dateFrom.Value.ToString("yyyy-MM-dd") & "' AND Datum_erfassung < '" & Me.dateTo.Value.Date.AddDays(1).ToString("yyyy-MM-dd") & "'
 "
         Dim dt As DataTable = lc.GetTable(sqlStr)
         If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
