@@ -124,9 +124,13 @@ Partial Public Class frmTransferImport
             If appNo = "-1" Then
                 If (selectedProfile.OrderNumberChk Or selectedProfile.OrderProjektNrChk) And selectedProfile.OrderPosAnhängen And Not String.IsNullOrEmpty(order.OrderNumber) Then
                     appNo = order.OrderNumber
-                    ' This fallback counts the existing positions instead of taking the highest
-                    ' number. With positions 1, 2 and 5, the next one is numbered 4.
-                    poscounter = lc.GetValue("SELECT COUNT(*) FROM FK_AuftragPos WHERE AuftragsKennung = '" & AuftragsNummerkreis & "' AND AuftragsNr ='" & Replace(appNo, "'", "''") & "'") + 1
+                    ' This fallback takes the highest numeric position number. With positions 1, 2
+                    ' and 5, the next one is numbered 6.
+                    Try
+                        poscounter = lc.GetValue("SELECT FIRST(szPosNr) FROM FK_AuftragPos WHERE isnumeric(szPosNr)=1 AND AuftragsNr = '" & Replace(appNo, "'", "''") & "' AND AuftragsKennung = '" & AuftragsNummerkreis & "' ORDER BY szPosNr+1 DESC") + 1
+                    Catch ex As Exception
+                        poscounter = 1
+                    End Try
                 Else
                     Exit Sub
                 End If
@@ -148,7 +152,7 @@ Partial Public Class frmTransferImport
                 ' can be split across several orders.
                 If selectedProfile.SpecialCode.Contains("1053") Then
                     Dim ret As DataRow = lc.GetRow("SELECT a.AuftragsNr, COUNT(*) AS count FROM FK_Auftrag a, FK_AuftragPos p WHERE a.bStatus_storniert = 0 AND a.bStatus_weitergefuehrt = 0 AND a.AuftragsKennung=p.AuftragsKennung AND a.AuftragsNr = p.AuftragsNr AND a.AuftragsKennung = '" & AuftragsNummerkreis & "' AND a.KundenNr ='" & Replace(order.CustomerID, "'", "''") & "' AND isnull(a.BestellNr,'',a.BestellNr) LIKE ('" & Replace(selectedProfile.OrderPosAnhängenKennungBestellNr, "'", "''") & "') GROUP BY a.AuftragsNr ORDER BY MAX(a.System_created) DESC")
-                    If ret IsNot Nothing AndAlso CInt(ret("count")) >= CInt(selectedProfile.SpecialCodeInfoString) Then
+                    If ret IsNot Nothing AndAlso Not String.IsNullOrEmpty(selectedProfile.SpecialCodeInfoString) AndAlso CInt(ret("count")) >= CInt(selectedProfile.SpecialCodeInfoString) Then
                         If order.Perks IsNot Nothing Then
                             For Each perk As IPlugin.Perk In order.Perks
                                 lx.AddPerk(appNo, order, order.ShippingAddress, perk, poscounter, AuftragsNummerkreis)
@@ -245,14 +249,14 @@ Partial Public Class frmTransferImport
                                 ' item number or the EAN. ItemNo is then replaced by the master
                                 ' ArtikelNr before the position is added.
                                 If lc.CheckExistance("FK_Artikel", "szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & Replace(item.ItemNo, "'", "''") & "' OR  szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & Replace(item.EAN, "'", "''") & "'") Then
-                                    item.ItemNo = lc.GetValue("FK_Artikel", "szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & Replace(item.ItemNo, "'", "''") & "'", "ArtikelNr")
+                                    item.ItemNo = lc.GetValue("FK_Artikel", "szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & Replace(item.ItemNo, "'", "''") & "' OR  szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & Replace(item.EAN, "'", "''") & "'", "ArtikelNr")
                                     poscounter += lx.AddOrderItem(appNo, order, item, poscounter, AuftragsNummerkreis, order.CustomerID, order.Discount)
                                 Else
                                     AddLog("Artikel " & item.Matchcode & " im Lexware nicht vorhanden, wird übersprungen", item.InternalInfo.line, LogIcons.Exclamation)
                                 End If
                             Case Profile.OrderPosFormat.unbekannte_als_manuelle_Position
                                 If lc.CheckExistance("FK_Artikel", "szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & Replace(item.ItemNo, "'", "''") & "' OR  szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & Replace(item.EAN, "'", "''") & "'") Then
-                                    item.ItemNo = lc.GetValue("FK_Artikel", "szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & Replace(item.ItemNo, "'", "''") & "'", "ArtikelNr")
+                                    item.ItemNo = lc.GetValue("FK_Artikel", "szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & Replace(item.ItemNo, "'", "''") & "' OR  szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & Replace(item.EAN, "'", "''") & "'", "ArtikelNr")
                                     poscounter += lx.AddOrderItem(appNo, order, item, poscounter, AuftragsNummerkreis, order.CustomerID, order.Discount)
                                 Else
                                     poscounter += lx.AddManualOrderItem(appNo, order, item, poscounter, AuftragsNummerkreis, order.ShippingAddress)
@@ -282,9 +286,9 @@ Partial Public Class frmTransferImport
                     End If
                 End If
 
-                ' When no matching key is enabled in the profile, the item is added as a manual
-                ' line.
-                If Not selectedProfile.ItemMatchcodeChk And Not selectedProfile.OrderItemNoChk And Not selectedProfile.OrderItemNoStandardChk And Not selectedProfile.ItemNrFreifeldChk And Not selectedProfile.ItemEANChk And Not selectedProfile.SpecialCode.Contains("1004") Then
+                ' When no matching key is enabled in the profile, an item not handled by its type
+                ' above is added as a manual line.
+                If item.PosTyp <> IPlugin.PosTyp.Textposition And item.PosTyp <> IPlugin.PosTyp.Lohnleistungen And item.PosTyp <> IPlugin.PosTyp.Notizfile And Not selectedProfile.ItemMatchcodeChk And Not selectedProfile.OrderItemNoChk And Not selectedProfile.OrderItemNoStandardChk And Not selectedProfile.ItemNrFreifeldChk And Not selectedProfile.ItemEANChk And Not selectedProfile.SpecialCode.Contains("1004") Then
                     poscounter += lx.AddManualOrderItem(appNo, order, item, poscounter, AuftragsNummerkreis, order.ShippingAddress)
                 End If
                 ' DoEvents lets the form repaint and the progress bar move during long imports.
