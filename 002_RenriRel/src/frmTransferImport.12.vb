@@ -58,7 +58,7 @@ Partial Public Class frmTransferImport
             For Each itt As IPlugin.Item In ItemCollection
                 ' Only incoming lines that carry a batch are merged. Lines without a batch stay
                 ' separate even when they share an article number.
-                If itt.ItemNo = it.ItemNo And Not String.IsNullOrEmpty(it.Charge) Then
+                If itt.ItemNo = it.ItemNo And Not String.IsNullOrEmpty(it.Charge) And Not blnChg Then
                     ' When a line is merged for the first time, its own batch is recorded before
                     ' the new one so the list covers the whole quantity. For example, 5 of batch A
                     ' followed by 3 of batch B gives the list {A:5, B:3} and an OrderQuantity of
