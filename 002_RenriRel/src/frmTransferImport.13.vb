@@ -62,7 +62,7 @@ Partial Public Class frmTransferImport
             AB = FixRow4xsl(FixRow(AB))
         Else
             AddLog($"XML Export {pdfÜberschrift} {AuftragsNr} existiert nicht", "", frmTransferImport.LogIcons.Error)
-            Return False
+            Return ""
         End If
 
         cmd = $"SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 2 AND VorgangNr = (SELECT VorgangNr FROM FK_Auftrag WHERE AuftragsKennung = '{CInt(AuftragsKennung)}' AND AuftragsNr = '{AuftragsNr}')"
@@ -74,16 +74,18 @@ Partial Public Class frmTransferImport
         PosTable = lc.GetTable(cmd)
         If PosTable Is Nothing Then
             AddLog("es existiert keine Positionen im Auftrag " & AuftragsNr, "", frmTransferImport.LogIcons.Error)
-            Return False
+            Return ""
         End If
         cmd = $"SELECT * FROM FK_AuftragPos WHERE PosTyp = 3 AND AuftragsKennung = '{CInt(AuftragsKennung)}' AND AuftragsNr = '{AuftragsNr}' ORDER BY LfdNr"
         FreiePosTable = lc.GetTable(cmd)
+        If FreiePosTable Is Nothing Then FreiePosTable = New DataTable
 
         cmd = $"SELECT * FROM FK_PosSum WHERE AuftragsKennung = '{CInt(AuftragsKennung)}' AND AuftragsNr = '{AuftragsNr}'"
         SumTable = lc.GetTable(cmd)
 
         cmd = $"SELECT * FROM FK_PosSumNeben WHERE AuftragsKennung = '{CInt(AuftragsKennung)}' AND AuftragsNr = '{AuftragsNr}'"
         SumTableNeben = lc.GetTable(cmd)
+        If SumTableNeben Is Nothing Then SumTableNeben = New DataTable
 
 
         '----allg----
@@ -117,7 +119,7 @@ Partial Public Class frmTransferImport
             xmlData.Auftrag.Lieferadresse.LieferPLZ_ORT = LS("Anschrift_Plz") & " " & LS("Anschrift_Ort")
             xmlData.Auftrag.Lieferadresse.LieferStrasse = LS("Anschrift_Strasse") & " " & LS("Anschrift_HausNr")
             xmlData.Auftrag.Lieferadresse.LieferZusatz = LS("Anschrift_Zusatz")
-            xmlData.Auftrag.Lieferadresse.LieferTelefon1 = AB("Anschrift_Tel1")
+            xmlData.Auftrag.Lieferadresse.LieferTelefon1 = LS("Anschrift_Tel1")
             Try
                 xmlData.Auftrag.Infoblock.Belegdatum = CDate(LS.Item("Datum_erfassung")).ToString("dd.MM.yyyy")
             Catch ex As Exception
@@ -197,7 +199,7 @@ Partial Public Class frmTransferImport
             End If
 
             If selectedProfile.SpecialCode.Contains("1044") Then
-                If xmlData.Auftrag.Auftragspos(p).Artikel_Text.Contains(selectedProfile.ItemBeschreibungText) Then
+                If xmlData.Auftrag.Auftragspos(p).Artikel_Text.Contains(selectedProfile.ItemBeschreibungText) AndAlso Adresse("PosText").ToString.Contains(" BZQ: ") Then
                     Dim idx As Integer = xmlData.Auftrag.Auftragspos(p).Artikel_Text.IndexOf(selectedProfile.ItemBeschreibungText) + selectedProfile.ItemBeschreibungText.Length
                     Dim tmp As String = xmlData.Auftrag.Auftragspos(p).Artikel_Text.Substring(idx)
                     xmlData.Auftrag.Auftragspos(p).Pos_MHD = tmp.Substring(0, tmp.IndexOf(" BZQ:"))
@@ -205,8 +207,7 @@ Partial Public Class frmTransferImport
                     xmlData.Auftrag.Auftragspos(p).Pos_Bezugsnummer = tmp.Replace(" BZQ: ", "")
                     xmlData.Auftrag.Auftragspos(p).Artikel_Text = Adresse("Artikel_Bezeichnung")
                     xmlData.Auftrag.Auftragspos(p).Artikel_Text2 = Adresse("PosText").ToString.Substring(0, Adresse("PosText").ToString.IndexOf(" BZQ: "))
-                End If
-                If xmlData.Auftrag.Auftragspos(p).Artikel_Text2.Contains(selectedProfile.ItemBeschreibungText) Then
+                ElseIf xmlData.Auftrag.Auftragspos(p).Artikel_Text2.Contains(selectedProfile.ItemBeschreibungText) AndAlso Adresse("PosText").ToString.Contains(" BZQ: ") Then
                     Dim idx As Integer = xmlData.Auftrag.Auftragspos(p).Artikel_Text2.IndexOf(selectedProfile.ItemBeschreibungText) + selectedProfile.ItemBeschreibungText.Length
                     Dim tmp As String = xmlData.Auftrag.Auftragspos(p).Artikel_Text2.Substring(idx)
                     xmlData.Auftrag.Auftragspos(p).Pos_MHD = tmp.Substring(0, tmp.IndexOf(" BZQ:"))
@@ -259,14 +260,14 @@ Partial Public Class frmTransferImport
         Next
 
         xmlData.Auftrag.GesamtNettoText = "Gesamt Netto"
-        xmlData.Auftrag.GesamtNetto = Val((AB("Summen_netto_haupt") + AB("Summen_netto_neben")) * (1 - (AB("Konditionen_Rabatt_Proz") / 100))).ToString("0.00")
+        xmlData.Auftrag.GesamtNetto = Val(AB("Summen_netto_haupt") * (1 - (AB("Konditionen_Rabatt_Proz") / 100)) + AB("Summen_netto_neben")).ToString("0.00")
 
         '----Steuersätze----
         ReDim xmlData.Auftrag.SteuerAusgabe(SumTableNeben.Rows.Count + SumTable.Rows.Count - 1)
         For p = 0 To SumTable.Rows.Count - 1
             PosRow = FixRow(SumTable.Rows(p))
             If PosRow("UstSumme") = 0 Then
-                If ",BE,BG,CZ,DK,DE,EE,IE,EL,ES,FR,HR,IT,CY,LV,LT,LU,HU,MT,NL,AT,PL,PT,RO,SI,SK,FI,SE,".Contains("," & GetIsoCode(AB("Anschrift_Land"), isocode.ISO_3166_ALPHA_2) & ",") Then
+                If ",BE,BG,CZ,DK,DE,EE,IE,EL,GR,ES,FR,HR,IT,CY,LV,LT,LU,HU,MT,NL,AT,PL,PT,RO,SI,SK,FI,SE,".Contains("," & GetIsoCode(AB("Anschrift_Land"), isocode.ISO_3166_ALPHA_2) & ",") Then
                     If String.IsNullOrEmpty(AB("Kontierung_EG_ID_Nr")) Then
                         xmlData.Auftrag.SteuerAusgabe(p).SteuernAusgabeNBL = "steuerfrei"
                     Else
@@ -320,6 +321,7 @@ Partial Public Class frmTransferImport
             Serializer.SerializeProfile(xmlData, Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\TormeLio\" & Application.ProductName & "\tmp\" & pdfÜberschrift.ToString.Replace("ä", "ae") & "-" & AuftragsNr & ".xml", GetType(Data), "", "", "")
         Catch ex As Exception
             AddLog(ex.Message, "", frmTransferImport.LogIcons.Error)
+            Return ""
         End Try
         Return Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\TormeLio\" & Application.ProductName & "\tmp\" & pdfÜberschrift.ToString.Replace("ä", "ae") & "-" & AuftragsNr & ".xml"
     End Function
