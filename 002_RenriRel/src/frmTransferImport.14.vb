@@ -14,8 +14,8 @@ Partial Public Class frmTransferImport
 
     ''' <summary>
     ''' Fills a Data object for one document, serializes it to a timestamped XML file in the temp
-    ''' folder and returns that path. The path is returned even when serializing fails, because that
-    ''' error is only logged.
+    ''' folder and returns that path. A missing document or a failed serialization is logged and
+    ''' returns "".
     ''' </summary>
     Private Function ExportFOPXML(AuftragsNr As String, AuftragsKennung As IPlugin.Ordertype, Order As IPlugin.Order) As String
         Dim opos As Double
@@ -79,7 +79,7 @@ Partial Public Class frmTransferImport
             Reader = FixRow4xsl(FixRow(Reader))
         Else
             AddLog("XML Export " & AuftragsNr & " existiert nicht", "", LogIcons.Error)
-            Return False
+            Return ""
         End If
 
         ' Only 0 counts as taxable. Any other value prints "NEIN".
@@ -244,9 +244,9 @@ Partial Public Class frmTransferImport
             Dataset.Auftrag.AUFTR_IST_GES_RAB_BETRAG_Text.AUFTR_RAB_GESAUFTR_DEM = "-" & Val(Reader("Konditionen_Rabatt")).ToString("0.00")
         End If
         Dataset.Auftrag.GesamtNettoText = "Gesamt Netto"
-        ' The discount is applied to the main plus secondary net. For example, (200.00 + 50.00) ×
-        ' 0.9 = 225.00.
-        Dataset.Auftrag.GesamtNetto = Val((Reader("Summen_netto_haupt") + Reader("Summen_netto_neben")) * (1 - Reader("Konditionen_Rabatt_Proz") / 100)).ToString("0.00")
+        ' The discount is applied to the main net only, then the secondary net is added. For
+        ' example, 200.00 × 0.9 + 50.00 = 230.00.
+        Dataset.Auftrag.GesamtNetto = Val(Reader("Summen_netto_haupt") * (1 - Reader("Konditionen_Rabatt_Proz") / 100) + Reader("Summen_netto_neben")).ToString("0.00")
         Dataset.Auftrag.Gesamtbetragtext = "Gesamtbetrag"
         ' The grand total is taken as stored, not recomputed from the positions.
         Dataset.Auftrag.Gesamtbetrag = Val(Reader("Summen_gesamt")).ToString("0.00")
@@ -261,6 +261,7 @@ Partial Public Class frmTransferImport
             Serializer.SerializeProfile(Dataset, Dateiname, GetType(Data), "", "", "")
         Catch ex As Exception
             AddLog(ex.Message, "", LogIcons.Error)
+            Return ""
         End Try
 
 
