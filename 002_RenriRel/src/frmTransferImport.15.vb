@@ -20,7 +20,7 @@ Partial Public Class frmTransferImport
             r = FixRow(r)
         Else
             AddLog("XML Export " & pdfÜberschrift & " " & AuftragsNr & " existiert nicht", "", LogIcons.Error)
-            Return False
+            Return ""
         End If
 
         ' PosTyp 3 rows are left out here and are listed as side services (NBL) further down.
@@ -28,7 +28,7 @@ Partial Public Class frmTransferImport
         Dim rAuftragPos As DataTable = Main.lc.GetTable(d)
         If rAuftragPos Is Nothing Then
             AddLog("es existiert keine Positionen im Auftrag " & AuftragsNr, "", LogIcons.Error)
-            Return False
+            Return ""
         End If
 
         d = "SELECT * FROM FK_AuftragPos WHERE PosTyp = 3 AND AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & Replace(r.Item("AuftragsNr").ToString, "'", "''") & "' ORDER BY LfdNr"
@@ -96,13 +96,15 @@ Partial Public Class frmTransferImport
                 'Mhd Splitzung
                 Dim mhdstr As Integer = XmlData.Auftrag.Auftragspos(i).Artikel_Text.IndexOf(Main.selectedProfile.ItemBeschreibungText) + Main.selectedProfile.ItemBeschreibungText.Length
                 Dim k As String = XmlData.Auftrag.Auftragspos(i).Artikel_Text.Substring(mhdstr)
-                XmlData.Auftrag.Auftragspos(i).Pos_MHD = k.Substring(0, k.IndexOf(" BZQ:"))
-                k = k.Substring(k.IndexOf(" BZQ:"))
-                XmlData.Auftrag.Auftragspos(i).Pos_Bezugsnummer = k.Replace(" BZQ: ", "")
-                ' After the split, the main text is only the description, and PosText is cut
-                ' before " BZQ: " into Artikel_Text2.
-                XmlData.Auftrag.Auftragspos(i).Artikel_Text = row.Item("Artikel_Bezeichnung")
-                XmlData.Auftrag.Auftragspos(i).Artikel_Text2 = row.Item("PosText").ToString.Substring(0, row.Item("PosText").ToString.IndexOf(" BZQ: "))
+                If k.Contains(" BZQ:") AndAlso row.Item("PosText").ToString.Contains(" BZQ: ") Then
+                    XmlData.Auftrag.Auftragspos(i).Pos_MHD = k.Substring(0, k.IndexOf(" BZQ:"))
+                    k = k.Substring(k.IndexOf(" BZQ:"))
+                    XmlData.Auftrag.Auftragspos(i).Pos_Bezugsnummer = k.Replace(" BZQ: ", "")
+                    ' After the split, the main text is only the description, and PosText is cut
+                    ' before " BZQ: " into Artikel_Text2.
+                    XmlData.Auftrag.Auftragspos(i).Artikel_Text = row.Item("Artikel_Bezeichnung")
+                    XmlData.Auftrag.Auftragspos(i).Artikel_Text2 = row.Item("PosText").ToString.Substring(0, row.Item("PosText").ToString.IndexOf(" BZQ: "))
+                End If
             End If
 
             XmlData.Auftrag.Auftragspos(i).Einheit = row.Item("Artikel_Einheit")
@@ -153,7 +155,7 @@ Partial Public Class frmTransferImport
         ReDim XmlData.Auftrag.NBL(rAuftragPD.Rows.Count - 1)
         For i As Integer = 0 To rAuftragPD.Rows.Count - 1
             Dim row As DataRow = FixRow(rAuftragPD.Rows(i))
-            XmlData.Auftrag.NBL(i).Nebenleistungen_Text = Val(row.Item("PosText")).ToString("0.00")    ' nebenleistung bzw. summen bezeichnung denke ich
+            XmlData.Auftrag.NBL(i).Nebenleistungen_Text = row.Item("PosText").ToString    ' nebenleistung bzw. summen bezeichnung denke ich
             XmlData.Auftrag.NBL(i).Nebenleistungen_Betrag = Val(row.Item("Summen_netto")).ToString("0.00")
         Next
         XmlData.Auftrag.GesamtNettoText = "Gesamt Netto"
@@ -206,8 +208,8 @@ Partial Public Class frmTransferImport
                                     GetType(Data), "", "Ust_Proz", "Ust-Proz", Encoding.UTF8)
         Catch ex As Exception
             AddLog(ex.Message, "", LogIcons.Error)
+            Return ""
         End Try
-        ' The path is returned even when serialization failed and only a log entry was written.
         Return Main.selectedProfile.AuftragsExPDFDir & "\" & pdfÜberschrift & "-" & AuftragsNr & ".xml"
     End Function
 
@@ -235,11 +237,10 @@ Partial Public Class frmTransferImport
                 AddLog("eine Datendatei zur Druckvorlage konnte nicht erstellt werden, " & AuftragsKennung.ToString & " " & AuftragsNr, "", LogIcons.Error)
                 Return False
             End If
-            ' From here on AuftragsNr holds the BestellNr value, and the log entries, mail address
-            ' lookup and status update below use it. The PDF name was already built with the value
-            ' passed in.
+            ' With this option the PDF name uses the BestellNr value in place of the order number.
+            ' The log entries, mail address lookup and status update below keep the value passed in.
             If Main.selectedProfile.pdfDateinamemitBestellnummer = True AndAlso Not String.IsNullOrEmpty(Main.lc.GetValue("SELECT BestellNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & Replace(AuftragsNr, "'", "''") & "'")) Then
-                AuftragsNr = Main.lc.GetValue("SELECT BestellNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & Replace(AuftragsNr, "'", "''") & "'")
+                ZielDateiPdf = extDatei & "\" & Order.CustomerID & " - " & Main.lc.GetValue("SELECT BestellNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & Replace(AuftragsNr, "'", "''") & "'") & " - " & Now.ToString("yyyyMMdd HHmmss") & ".pdf"
             End If
 
             AddLog("Druck Vorlage erfolgreich erstellt, " & AuftragsNr, "", LogIcons.Success)
@@ -305,6 +306,8 @@ Partial Public Class frmTransferImport
             AddLog(ex.Message, "", LogIcons.Error)
             MessageBox.Show(ex.Message)
             Return False
+        Finally
+            pProcess.Dispose()
         End Try
         Return True
     End Function
