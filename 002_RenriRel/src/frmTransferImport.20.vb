@@ -111,10 +111,12 @@ Partial Public Class frmTransferImport
                     Dim fileNumber As Short = CShort(FreeFile())
                     FileOpen(fileNumber, sFile, OpenMode.Binary, OpenAccess.ReadWrite, OpenShare.LockReadWrite)
                     FileClose(fileNumber)
+                    inUse = False
                     Thread.Sleep(50)
                 Catch ex As Exception
                     AddLog(ex.Message, "", LogIcons.Info)
                     inUse = True
+                    Thread.Sleep(50)
                     Continue For
                 End Try
                 Exit For
