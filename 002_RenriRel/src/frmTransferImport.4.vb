@@ -298,7 +298,7 @@ Partial Public Class frmTransferImport
                         ' Suffix patterns such as "*.xml" are matched by extension,
                         ' case-insensitively. A pattern ending in "*" accepts every file. The list
                         ' is grouped by suffix order and sorted within each group.
-                        If Not lz.ToLower.EndsWith(System.IO.Path.GetExtension(file).ToLower) And Not lz.ToLower.EndsWith("*") Then Continue For
+                        If (System.IO.Path.GetExtension(file) = "" OrElse Not lz.ToLower.EndsWith(System.IO.Path.GetExtension(file).ToLower)) And Not lz.ToLower.EndsWith("*") Then Continue For
                         Try
                             If checkedlist.Contains(IO.Path.GetFileName(file)) Or allchecked Or rw.Read("Automatik", False, "") Then
                                 lstFiles.Items.Add(System.IO.Path.GetFileName(file), True)
