@@ -6,7 +6,7 @@ Partial Public Class frmTransferImport
     Private Sub ImportDirekt()
         If Not String.IsNullOrEmpty(txtInput.Text) Then
             RemoveHandle()
-            Dim fname As String = Now.ToString("yyyy MM dd - hh mm ss") + ".csv"
+            Dim fname As String = Now.ToString("yyyy MM dd - HH mm ss") + ".csv"
             ' Append is False, so an import in the same second overwrites that file.
             Dim sr As New StreamWriter(selectedProfile.Importpath + "\" + fname, False, System.Text.Encoding.UTF8)
             sr.Write(FormatScannereingabe(txtInput.Text))
