@@ -26,16 +26,16 @@ Partial Public Class EDI
         ' When enabled, the interchange recipient ID comes from the order's user-defined field
         ' instead of the invoice GLN.
         If selectedProfile.OrderAbsenderEDIChk And Not String.IsNullOrEmpty(order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF)) Then
-            stream.write("UNB+UNOC:3+" & GLNSender & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++ORDRSP+++EANCOM+1'")
+            stream.write("UNB+UNOC:3+" & GLNSender & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++ORDRSP+++EANCOM+1'")
         Else
             If Not String.IsNullOrEmpty(GLNSender) Then
                 If selectedProfile.SpecialCode.Contains("1003") Then
-                    stream.write("UNB+UNOC:3+" & GLNSender & ":14+" & GLNRechnung & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++ORDRSP+++EANCOM+1'")
+                    stream.write("UNB+UNOC:3+" & GLNSender & ":14+" & GLNRechnung & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++ORDRSP+++EANCOM+1'")
                     ' Special code 1003 uses the final recipient's GLN as the buyer GLN.
                     glnkäufer = GLNEnd
                     GLNRechnung = GLNEnd
                 Else
-                    stream.write("UNB+UNOC:3+" & GLNSender & ":14+" & GLNRechnung & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "++ORDRSP+++EANCOM+1'")
+                    stream.write("UNB+UNOC:3+" & GLNSender & ":14+" & GLNRechnung & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++ORDRSP+++EANCOM+1'")
                 End If
 
             Else
