@@ -33,7 +33,7 @@ Partial Public Class EDI
             ' The interchange reference is SheetNr + 1 and must match the one in UNZ. For example,
             ' SheetNr 41 gives 42 here and 41 as the message reference in UNH and UNT. The UNB is
             ' written only when the own GLN has exactly 13 characters.
-            stream.write("UNB+UNOC:3+" & szGLNEigene & ":14+" & "4304449000000" & ":14+" & Now.ToString("yyMMdd:hhmm") & "+" & order("SheetNr") + 1 & "+++++EANCOM'")
+            stream.write("UNB+UNOC:3+" & szGLNEigene & ":14+" & "4304449000000" & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "+++++EANCOM'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
