@@ -339,7 +339,7 @@ Partial Public Class frmTransfercsvExport
                 success = csvex.WriteOrders(orders, cmborderType.SelectedItem("Kennung"))
             Else
                 If selectedProfile.SpecialCode.Contains("1056") Then
-                    filename = "LEXWARE2ALS" & Now.ToString("yyyyMMddhhmmss") & ".csv"
+                    filename = "LEXWARE2ALS" & Now.ToString("yyyyMMddHHmmss") & ".csv"
                 Else
                     filename = "orders.csv"
                 End If
