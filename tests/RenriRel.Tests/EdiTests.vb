@@ -522,4 +522,88 @@ Public Class EdiTests
             MyProject.Forms.frmMain.Close()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The messages of a written interchange, each from UNH to UNT; every UNT must count its message's
+    ''' segments and repeat its UNH reference, and UNZ must count the messages.
+    ''' </summary>
+    Private Function Messages(file As String) As List(Of String())
+        Dim s = IO.File.ReadAllText(file).Split("'"c), list As New List(Of String())
+        For unh = 0 To s.Length - 1
+            If Not s(unh).StartsWith("UNH+") Then Continue For
+            Dim unt = Array.FindIndex(s, unh, Function(x) x.StartsWith("UNT+"))
+            Assert.Equal($"UNT+{unt - unh + 1}+{s(unh).Split("+"c)(1)}", s(unt))
+            list.Add(s.Skip(unh).Take(unt - unh + 1).ToArray)
+        Next
+        Assert.StartsWith($"UNZ+{list.Count}+", s.Single(Function(x) x.StartsWith("UNZ+")))
+        Return list
+    End Function
+
+    ''' <summary>
+    ''' An order response for CYNEVIA (special code 1026) whose positions carry the customer's order
+    ''' numbers ("order:line") answers each order number in a message of its own, all lines of it there.
+    ''' </summary>
+    <Fact>
+    Public Sub ResponseToPositionsOfTwoOrderNumbersWritesOneMessagePerOrderNumber()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 1, p:=New Profile With {.SpecialCode = "1006,1026", .GLNFirma = Own, .OrderAbsenderEDIChk = True, .OrderAbsenderEDIFF = 4, .OrderRFFAFFChk = True, .OrderRFFAFFFreifeld = 3})
+        lc.ExecuteNonQuery("UPDATE FK_Auftrag SET szUserdefined4 = '" & Buyer & "'")
+        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET szPosNr = '4711:1'")
+        For Each line In {"4712:1", "4712:2"}
+            TestProgram.Insert("FK_AuftragPos", "AuftragsKennung", 1, "AuftragsNr", "1000", "ArtikelNr", "A1", "Artikel_Bezeichnung", "Artikel eins", "Artikel_Menge", 1, "PosTyp", 0, "szPosNr", line, "LNr", 2, "PosText", "")
+        Next
+        Try
+            page.btnExport.PerformClick()
+            Dim m = Messages(Path.Combine(folder, "AB-1000.edi"))
+            Assert.Equal({1, 2}, m.Select(Function(x) x.Count(Function(y) y.StartsWith("LIN+"))))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>An order (special code 1050 answers with it) ends its message with a UNT that repeats the UNH reference.</summary>
+    <Fact>
+    Public Sub OrderMessageEndsWithTheReferenceItBeganWith()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 1, p:=New Profile With {.SpecialCode = "1006,1050", .GLNFirma = Own})
+        Try
+            page.btnExport.PerformClick()
+            Assert.Equal("UNH+7+ORDERS:D:96A:UN:EAN008", Messages(Path.Combine(folder, "AB-1000.edi")).Single()(0))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>A line with 10 % discount on 2 × 10.00 declares 2.00 as its discount amount (DEUBAD and 4cats invoices).</summary>
+    <Theory>
+    <InlineData("1006,1026")>
+    <InlineData("1006,1045")>
+    Public Sub InvoiceLineDiscountDeclaresTheDiscountAmount(code As String)
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 3, p:=New Profile With {.SpecialCode = code, .GLNFirma = Own})
+        TestProgram.Insert("FK_Auftrag", "AuftragsKennung", 2, "AuftragsNr", "900", "SheetNr", 9, "KundenNr", "K1", "Anschrift_Firma", "Muster GmbH", "Anschrift_Ort", "Ort", "Datum_erfassung", Now)
+        lc.ExecuteNonQuery("UPDATE FK_Auftrag SET Verweis_weiter_aus_nr = 9, Konditionen_Skonto_Text_Rechng = '30 Tage netto' WHERE AuftragsNr = '1000'")
+        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET Summen_preis = 10, Summen_rabatt_proz = 10, Summen_netto = 18, Summen_netto_nach_Aufrab = 18")
+        Try
+            page.cmbLSNrAus.SelectedIndex = 0
+            page.btnExport.PerformClick()
+            Assert.Contains("MOA+8:2", Segments(Path.Combine(folder, "RG-1000.edi")))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>A CYNEVIA delivery note sends the tracking number found after "Track-ID" in the footer.</summary>
+    <Fact>
+    Public Sub DeliveryNoteSendsTheTrackingNumberOfItsFooter()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 2, p:=New Profile With {.SpecialCode = "1006,1026", .GLNFirma = Own})
+        lc.ExecuteNonQuery("UPDATE FK_Auftrag SET Texte_Fusstext = 'Track-ID 12345'")
+        Try
+            page.btnExport.PerformClick()
+            Assert.Contains("TDT+13+12345+30", Segments(Path.Combine(folder, "LS-1000.edi")))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
 End Class
