@@ -606,4 +606,74 @@ Public Class EdiTests
             MyProject.Forms.frmMain.Close()
         End Try
     End Sub
+
+    ''' <summary>Adds to document 1000 of the kennung a position of article A1 with the given position number and text.</summary>
+    Private Sub AddPosition(kennung As Integer, posNr As String, lnr As Integer, Optional posText As String = "")
+        TestProgram.Insert("FK_AuftragPos", "AuftragsKennung", kennung, "AuftragsNr", "1000", "ArtikelNr", "A1", "Artikel_Bezeichnung", "Artikel eins", "Artikel_Menge", 2, "PosTyp", 0, "szPosNr", posNr, "LNr", lnr, "PosText", posText,
+               "dftArtikelpreisNetto", 10, "Summen_netto", 20, "Summen_netto_nach_Aufrab", 20, "Summen_ust_proz", 19, "Summen_rabatt", 0, "Summen_rabatt_proz", 0)
+    End Sub
+
+    ''' <summary>
+    ''' A 4cats order response (special code 1045) whose positions carry two order references
+    ''' ("reference:line") writes one message per reference with all its lines, each UNT counting its
+    ''' own message, and UNZ counts both messages.
+    ''' </summary>
+    <Fact>
+    Public Sub OrderResponseWithPositionsOfTwoOrderReferencesWritesOneMessagePerReference()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 1, p:=New Profile With {.SpecialCode = "1006,1045", .GLNFirma = Own, .OrderRFFAFFChk = True})
+        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET szPosNr = '4711:1'")
+        AddPosition(1, "4711:2", 2) : AddPosition(1, "4712:1", 3) : AddPosition(1, "4712:2", 4)
+        Try
+            page.btnExport.PerformClick()
+
+            Dim lines = Messages(Path.Combine(folder, "AB-1000.edi")).Select(Function(m) String.Join("|", m.Where(Function(x) x.StartsWith("RFF+ON:") AndAlso x.Contains("?:"))))
+            Assert.Equal({"RFF+ON:4711?:1|RFF+ON:4711?:2", "RFF+ON:4712?:1|RFF+ON:4712?:2"}, lines)
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A 4cats delivery note (special code 1045) takes the NVE that the position text holds after
+    ''' "NVE:" and the tracking number that follows "Track-ID" on the same line of the footer.
+    ''' </summary>
+    <Fact>
+    Public Sub DeliveryNoteFor4catsWritesTheNveOfThePositionAndTheTrackingNumberOfTheFooter()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 2, p:=New Profile With {.SpecialCode = "1006,1045", .GLNFirma = Own})
+        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = 'NVE: 340000000000000017'") : lc.ExecuteNonQuery("UPDATE FK_Auftrag SET Texte_Fusstext = 'Track-ID 12345'")
+        Try
+            page.btnExport.PerformClick()
+
+            Dim s = Segments(Path.Combine(folder, "LS-1000.edi"))
+            Assert.Contains("TDT+13+12345+30", s)
+            Assert.Contains("GIN+BJ+340000000000000017", s)
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A Globus delivery note (special code 1099) with NVEs gives each package ("&&" and its number in
+    ''' the position text) its own CPS level and its own NVE, and stores that NVE in the position.
+    ''' </summary>
+    <Fact>
+    Public Sub GlobusDeliveryNoteGivesEveryPackageItsOwnLevelAndNve()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 2, p:=New Profile With {.SpecialCode = "1006,1099", .GLNFirma = Own, .EDINVE = True})
+        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = '&&1'")
+        AddPosition(2, "2", 2, "&&2")
+        Try
+            page.btnExport.PerformClick()
+
+            Dim s = Segments(Path.Combine(folder, "LS-1000.edi"))
+            Assert.Equal({"CPS+1", "CPS+2+1", "CPS+3+1"}, s.Where(Function(x) x.StartsWith("CPS+")))
+            Dim nve = s.Where(Function(x) x.StartsWith("GIN+BJ+")).Select(Function(x) x.Substring(7)).ToArray
+            Assert.Equal(2, nve.Distinct.Count)
+            Assert.Equal(nve.Select(Function(n) "NVE " & n), lc.GetTable("SELECT PosText FROM FK_AuftragPos ORDER BY LNr").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0)).Split({vbCrLf}, StringSplitOptions.None).Last))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
 End Class
