@@ -251,4 +251,53 @@ Public Class ImportCsvTests
         Assert.Equal(0, Count("FK_Auftrag"))
         Assert.True(IO.File.Exists(profile.Importpath & "f.csv"))
     End Sub
+
+    <Fact>
+    Public Sub TheOrdersOfACustomerShareOneBillingAndOneDeliveryAddress()
+        Dim profile = CsvProfile()
+        With profile
+            .Anschrift2Vorgang = True : .LieferAnschrift = True : .LieferFirma = True : .LieferFirmaIdx = 1 : .LieferName = True : .LieferNameIdx = 2
+            .LieferOrt = True : .LieferOrtIdx = 3 : .LieferStrasse = True : .LieferStrasseIdx = 9
+        End With
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "a.csv", Head & vbLf & "7;Muster GmbH;Max Muster;Berlin;m@example.org;X1;Schraube;3;1,50;Lagerweg 2" & vbLf &
+                           "8;Muster GmbH;Max Muster;Berlin;m@example.org;X2;Mutter;2;0,50;Lagerweg 2" & vbLf, importType:=1, prepare:=
+            Sub()
+                Dim k As New List(Of Object) From {"SheetNr", 1, "KundenNr", "K1", "Anschrift_EMail", "m@example.org", "bKontierung_Umsaetze_Steuerbar", 1, "Anschrift_Strasse", "Hauptstr.", "Anschrift_HausNr", "5", "Liefer_Strasse", "Lagerweg", "Liefer_HausNr", "2"}
+                For Each p In {"Anschrift_", "Liefer_"}
+                    k.AddRange({p & "Firma", "Muster GmbH", p & "Name", "Muster", p & "Vorname", "Max", p & "Ort", "Berlin"})
+                Next
+                TestProgram.Insert("FK_Kunde", k.ToArray)
+            End Sub)
+
+        Assert.Equal(2, Count("FK_Auftrag WHERE AuftragsKennung = 1 AND KundenNr = 'K1'"))
+        Assert.Equal(1, Count("FK_Anschrift WHERE lAnschriftArt = 1"))
+        Assert.Equal(1, Count("FK_Anschrift WHERE lAnschriftArt = 2"))
+    End Sub
+
+    <Fact>
+    Public Sub AGreekPrivateCustomerIsMarkedForTheOneStopShop()
+        Dim profile = CsvProfile()
+        With profile
+            .SpecialCode &= " 1000" : .AdresseLand = True : .AdresseLandIdx = 9
+            .LieferAnschrift = True : .LieferName = True : .LieferNameIdx = 2 : .LieferOrt = True : .LieferOrtIdx = 3 : .LieferLand = True : .LieferLandIdx = 9
+        End With
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "g.csv", Head & vbLf & "9;;Nikos Papas;Athen;n@example.org;X1;Schraube;1;1,00;Griechenland" & vbLf, importType:=1,
+                           prepare:=Sub() lc.ExecuteNonQuery("UPDATE FK_Firma SET bOneStopShopVerwenden = 1 WHERE lID_Firma = 1"))
+
+        Assert.Equal("GR", lc.GetValue("SELECT szOneStopShopCountryCode FROM FK_Kunde WHERE Anschrift_Name = 'Papas'"))
+        Assert.Equal(1, CInt(lc.GetValue("SELECT bIsPrivateEU FROM FK_Kunde WHERE Anschrift_Name = 'Papas'")))
+    End Sub
+
+    <Fact>
+    Public Sub AnArticleWithAOneCharacterNumberGetsTheGoodsGroupOfThatShortName()
+        Dim profile = TestProgram.ImportProfile()
+        With profile
+            .ImportOrders = False : .ImportItems = True : .SpecialCode &= " 1016" : .csvType = Profile.csvTypelist.semikolongetrennt : .TableFormat = Profile.tblFormat.AuftragProExcelZeile
+            .CreateArtikel = True : .Standardsteuer = 19 : .OrderItemNoChk = True : .OrderItemNoIdx = 0 : .ItemBezeichnungChk = True : .ItemBezeichnungIdx = 1
+        End With
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "a.csv", "7;Hammer" & vbLf, prepare:=
+            Sub() TestProgram.Insert("FK_Warengruppe", "WarengrpNr", 70, "Bezeichnung", "Werkzeug", "Bezeichnung_kurz", "7"))
+
+        Assert.Equal(70, CInt(lc.GetValue("SELECT WarengrpNr FROM FK_Artikel WHERE ArtikelNr = '7'")))
+    End Sub
 End Class
