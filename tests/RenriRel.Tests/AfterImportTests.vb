@@ -313,4 +313,22 @@ Public Class AfterImportTests
             Loop
         End Sub
     End Class
+
+    ''' <summary>With receipt and A4 invoice both on, each is saved under its own prefix.</summary>
+    <Fact>
+    Public Sub AnInvoiceWithReceiptAndA4InvoiceOnSavesBothUnderTheirOwnNames()
+        Dim p = NewProfile()
+        p.createPDFRG = True
+        p.createPDFRGBon = True
+        p.FOPRechnungVorlage = ""
+        Dim page = Import(p, 3)
+        Try
+            Assert.True(File.Exists(Path.Combine(p.AuftragsExPDFDir, "Bon" & Nr(3) & ".pdf")), TestProgram.Log(page))
+            Using doc = PdfReader.Open(Path.Combine(p.AuftragsExPDFDir, "RG" & Nr(3) & ".pdf"), PdfDocumentOpenMode.Import)
+                Assert.Equal("Rechnung RG" & Nr(3), doc.Info.Title)
+            End Using
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
 End Class

@@ -290,4 +290,43 @@ Public Class ImportXmlTests
             MyProject.Forms.frmMain.Close()
         End Try
     End Sub
+
+    ''' <summary>A Lexware XML order of three Bretter at their list price 10,00 net each; extra goes inside the Auftrag.</summary>
+    Private Shared Function LexwareXml(extra As String) As String
+        Return "<Auftraege><Auftrag><Betreff_NR>Auftrag Nr. 4711</Betreff_NR><Infoblock><Bestellnr>B-9</Bestellnr><Kundennr></Kundennr><Belegdatum>01.12.2026</Belegdatum></Infoblock>" &
+               "<Adresse><Firma>Holz KG</Firma><Vorname>Jan</Vorname><Name>Holz</Name><Strasse>Wald</Strasse><Nr>3</Nr><PLZ>80331</PLZ><ORT>München</ORT><Land>Deutschland</Land></Adresse>" &
+               "<PosNr><PositionNr>1</PositionNr><Menge>3</Menge><Einheit>Stück</Einheit><Artikel_NR>LX-1</Artikel_NR><Artikel_Bezeichnung>Brett</Artikel_Bezeichnung><Ust-Proz>19%</Ust-Proz>" &
+               "<Artikel_EZP>10,00</Artikel_EZP><Artikel_GSP>30,00</Artikel_GSP><Pos_Gesamt_UST>5,70</Pos_Gesamt_UST></PosNr>" & extra & "</Auftrag></Auftraege>"
+    End Function
+
+    ''' <summary>Without a Lieferadresse the order ships to its Adresse; without NBL it has no side services.</summary>
+    <Fact>
+    Public Sub ALexwareXmlOrderWithoutDeliveryAddressAndSideServicesBecomesAnOrder()
+        Dim log = Run(Main.FileType.LexwareXML, "lx.xml", LexwareXml(""))
+        Assert.True(Written("BestellNr = 'B-9' AND Anschrift_Name = 'Holz' AND Anschrift_Ort = 'München'"), log)
+        Assert.Equal(3.0, Qty("LX-1"))
+    End Sub
+
+    ''' <summary>3 x 11,90 gross list price against the gross line total 30,00 + 5,70: no discount.</summary>
+    <Fact>
+    Public Sub ALexwareXmlPositionAtItsListPriceCarriesNoDiscount()
+        Run(Main.FileType.LexwareXML, "lx.xml", LexwareXml("<Lieferadresse/><NBL/>"))
+        Assert.Equal(0.0, CDbl(lc.GetValue("SELECT Summen_rabatt FROM FK_AuftragPos WHERE PosText LIKE 'LX-1%'")), 2)
+    End Sub
+
+    ''' <summary>
+    ''' An opencofakt order as the program's own export writes it: the head text only as each
+    ''' position's bemerkung. It becomes the order's closing text.
+    ''' </summary>
+    <Fact>
+    Public Sub AnOpencofaktOrderWithItsRemarkOnlyInThePositionsBecomesAnOrder()
+        Dim position = "<position><kunde>083</kunde><kundenbestellnr>OC-2</kundenbestellnr><posnr>1</posnr><artikelnr>A1</artikelnr><katalognr>K-1</katalognr><artikeltext>Schraube</artikeltext>" &
+                       "<auftragsmenge>4</auftragsmenge><vk>250</vk><preiseinheit>100</preiseinheit><datum>2026-12-01</datum><bemerkung>bitte klingeln</bemerkung></position>"
+        Dim xml = "<stapel><auftrag><kunde>083</kunde><kundenbestellnr>OC-2</kundenbestellnr><datum>2026-12-01</datum><lieferdatum>2026-12-10</lieferdatum>" &
+                  "<rechnungsanschrift><name1>Muster GmbH</name1><name2>Max Muster</name2><strasse>Weg 1</strasse><plz>12345</plz><ort>Berlin</ort><land_kz>DE</land_kz></rechnungsanschrift>" &
+                  "<positionen>" & position & position.Replace("<posnr>1", "<posnr>2") & "</positionen></auftrag></stapel>"
+        Dim log = Run(Main.FileType.opencofakt, "oc.xml", xml)
+        Assert.True(Written("BestellNr = 'OC-2' AND Anschrift_Ort = 'Berlin'"), log)
+        Assert.Contains("bitte klingeln", CStr(lc.GetValue("SELECT Texte_Fusstext FROM FK_Auftrag WHERE BestellNr = 'OC-2'")))
+    End Sub
 End Class
