@@ -280,4 +280,77 @@ Public Class ExportPagesTests
             End Try
         End Using
     End Sub
+
+    ''' <summary>
+    ''' An opencofakt export whose FTP server is down reports that the orders were not exported and
+    ''' keeps the start date, so the next export still finds them.
+    ''' </summary>
+    <Fact>
+    Public Sub OpencofaktExportToAnFtpServerThatIsDownIsNotReportedAsDone()
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start() : Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "TormeLio", System.Windows.Forms.Application.ProductName, "tmp"))
+        Dim frm = Open(Main.FileType.opencofakt)
+        Dim page = MyProject.Forms.frmTransferCSExport
+        Try
+            page.txtExportDir.Text = $"ftp://renri:geheim@127.0.0.1:{port}/"
+            page.dateFrom.Value = Today
+            page.cmbClient.SelectedIndex = 0
+            page.btnExport.PerformClick()
+            Assert.Contains("Aufträge wurden nicht exportiert", Log(page.lstLog))
+            Assert.Equal(Today, page.dateFrom.Value)
+            Assert.Equal(0L, lc.GetValue("SELECT bStatus_exportiert FROM FK_Auftrag WHERE AuftragsKennung = 5"))
+        Finally
+            frm.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The gallatec statistics list the delivery notes reported today in the profile's marker field
+    ''' (here szUserdefined3), up to and including the end day.
+    ''' </summary>
+    <Fact>
+    Public Sub GallatecStatisticsListTodaysReportedDeliveryNotesFromTheProfilesMarkerField()
+        Dim dir = TestProgram.NewFolder(), file = Path.Combine(dir, "ngda_" & Today.ToString("yyyy_MM_dd") & "-" & Today.ToString("yyyy_MM_dd") & ".csv")
+        rw.Save("SaveDir", dir, "")
+        Dim frm = Open(Main.FileType.gallatec, New Profile With {.SpecialCodeInfoString = "3", .Exportpath = TestProgram.NewFolder()})
+        Dim page = MyProject.Forms.frmTransferExportgallatec
+        Try
+            lc.ExecuteNonQuery("UPDATE FK_Artikel SET szUserdefined5 = 'PC7' WHERE ArtikelNr = 'A1'")
+            lc.ExecuteNonQuery("UPDATE FK_Auftrag SET szUserdefined3 = 'gemeldet, " & Today.ToString("yyyy-MM-dd") & "' WHERE AuftragsNr = '3001'")
+            page.dateFrom.Value = Today : page.dateTo.Value = Today
+            Answer(page.SaveFileDialog, file)
+            page.btnStatistikExport.PerformClick()
+            Assert.Contains(IO.File.ReadAllLines(file), Function(line) line.StartsWith("3001;A1;PC7;"))
+        Finally
+            frm.Close()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' An EDI profile that exports by customer group lists, with the order-number filter set, only
+    ''' the group's invoice that carries that order number.
+    ''' </summary>
+    <Fact>
+    Public Sub EdiExportByCustomerGroupListsOnlyTheOrdersOfTheChosenOrderNumber()
+        Dim settings = {"akennung", "2", "cmbExportartEDI", "0", "ExportOrderTimeStart", Today.ToString, "chkGLNonly", "False"}
+        For i = 0 To settings.Length - 1 Step 2
+            rw.Save(settings(i), settings(i + 1), "")
+        Next
+        Dim p As New Profile With {.LexwareDatabase = "Exp" & Guid.NewGuid.ToString("N"), .OrderEDIExportBearbeiter = True, .chkExport_nach_Kundengruppen = True, .Export_nach_Kundengruppen = {4}, .OrderExportmarkierungsfreifeld = 5}
+        Dim frm = TestProgram.Start(Main.FileType.EDI, p)
+        TestProgram.Insert("FK_Kunde", "KundenNr", "K1", "lKundengruppenID", 4)
+        For Each n In {"1000", "1001"}
+            TestProgram.Insert("FK_Auftrag", "AuftragsKennung", 3, "AuftragsNr", n, "KundenNr", "K1", "BestellNr", "B-" & n, "Anschrift_Ort", "Ort", "Datum_erfassung", Now)
+        Next
+        frm.ExportToolStripMenuItem.PerformClick()
+        Dim page = MyProject.Forms.frmTransferEDIExport
+        Try
+            page.chkEDIVorauswahlBestellnummer.Checked = True
+            page.txtEDIVorauswahlBestellnummer.Text = "B-1001"
+            Assert.Equal({"1001"}, page.cmbEDIAuftragsnummer.Items.Cast(Of DataRowView).Select(Function(r) CStr(r("AuftragsNr"))))
+        Finally
+            frm.Close()
+        End Try
+    End Sub
 End Class
