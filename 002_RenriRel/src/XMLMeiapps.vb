@@ -292,15 +292,14 @@ Public Class XMLMeiapps
 
         If orderNode Is Nothing Then Return defaultreturn
 
-        ' The count includes nested descendants, but the value is read from the first direct
-        ' child. A single match must therefore be a direct child to be read.
+        ' The count includes nested descendants, so a single match is read wherever it sits.
         Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return defaultreturn
             Case 1
                 ' InnerXml keeps entity escapes, which HtmlDecode turns back into characters.
                 ' Child markup would stay in the result as literal tags.
-                Dim txt As String = System.Web.HttpUtility.HtmlDecode(orderNode(name).InnerXml)
+                Dim txt As String = System.Web.HttpUtility.HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
                 If Trim(txt) = "" Then
                     Return defaultreturn
                 ElseIf maxlength = -1 Then
@@ -989,7 +988,7 @@ Public Class XMLMeiapps
     ''' </summary>
     Private Function taxByWarengrpNr(WarengrpNr As String) As Integer
         If Not colTaxByWrGrp.Contains(WarengrpNr) Then
-            Dim valtax As Double = lc.GetValue("SELECT dftProzent FROM BH_STEUERSCHLUESSEL s WHERE lNr = (SELECT lSteuer FROM BH_STEUERAUTOMATIK WHERE lKonto = (SELECT Kontierung_inland FROM FK_Warengruppe w WHERE WarengrpNr = '" & If(WarengrpNr, "").Replace("'", "''") & "') AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC)")
+            Dim valtax As Double = lc.GetValue("SELECT dftProzent FROM BH_STEUERSCHLUESSEL s WHERE lNr = (SELECT FIRST(lSteuer) FROM BH_STEUERAUTOMATIK WHERE lKonto = (SELECT Kontierung_inland FROM FK_Warengruppe w WHERE WarengrpNr = '" & If(WarengrpNr, "").Replace("'", "''") & "') AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC)")
             colTaxByWrGrp.Add(valtax, WarengrpNr)
         End If
 
