@@ -642,10 +642,10 @@ Public Class XMLShopfactory
             Case 0
                 Return defaultreturn
             Case 1
-                ' The count covers descendants at any depth, but the value comes from the first
-                ' direct child element of that name. When there are several matches, only the
-                ' first is used. HtmlDecode turns entities in InnerXml back into characters.
-                Return System.Web.HttpUtility.HtmlDecode(orderNode(name).InnerXml)
+                ' The count covers descendants at any depth, so the single match is read wherever
+                ' it sits. When there are several matches, only the first direct child is used.
+                ' HtmlDecode turns entities in InnerXml back into characters.
+                Return System.Web.HttpUtility.HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
             Case Else
                 tmpstring = System.Web.HttpUtility.HtmlDecode(orderNode(name).InnerXml)
                 Return tmpstring
