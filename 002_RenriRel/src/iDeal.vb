@@ -192,7 +192,7 @@ Public Class iDeal
                 Return defaultreturn
             Case 1
                 ' Entities are decoded, so "&amp;" becomes "&".
-                Dim str As String = HttpUtility.HtmlDecode(orderNode(name).InnerXml)
+                Dim str As String = HttpUtility.HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
                 If Trim(str) = "" Then
                     Return defaultreturn
 
