@@ -199,8 +199,7 @@ Public Class XMLAfterbuy
     Private Function GetNodeValue(ByVal orderNode As XmlElement, ByVal name As String, Optional ByVal defaultreturn As Object = "", Optional ByVal maxlength As Integer = -1) As Object
         Dim myCount As Integer
 
-        ' The count covers descendants at any depth, while orderNode(name) below takes only the
-        ' first direct child of that name.
+        ' The count covers descendants at any depth, so a single match is read wherever it sits.
         myCount = orderNode.GetElementsByTagName(name).Count
         Select Case myCount
             Case 0
@@ -208,9 +207,9 @@ Public Class XMLAfterbuy
             Case 1
                 ' InnerXml is HTML-decoded. A CDATA section would still show its markers, so
                 ' InnerText is used instead.
-                Dim myTag As String = HttpUtility.HtmlDecode(orderNode(name).InnerXml)
+                Dim myTag As String = HttpUtility.HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
                 If myTag.Contains("![CDATA[") Then
-                    myTag = orderNode(name).InnerText
+                    myTag = orderNode.GetElementsByTagName(name)(0).InnerText
                 End If
                 If maxlength = -1 Then
                     Return Trim(myTag)
