@@ -350,16 +350,15 @@ Public Class XMLStratoBusiness
 
     End Function
     ''' <summary>
-    ''' The count includes matches at any depth, but the indexer returns only the first direct child
-    ''' of that name. Callers must ask only for names that are direct children or absent, because a
-    ''' name found only deeper yields Nothing and the InnerText call then throws.
+    ''' The count includes matches at any depth; a single match is read wherever it sits, while
+    ''' several matches give the first direct child of that name.
     ''' </summary>
     Private Function GetNodeValue(orderNode As XmlElement, name As String) As Object
         Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return ""
             Case 1
-                Return orderNode(name).InnerText
+                Return orderNode.GetElementsByTagName(name)(0).InnerText
             Case Else
 
                 ' With duplicate children, the first direct child wins.
