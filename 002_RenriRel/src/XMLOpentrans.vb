@@ -1084,8 +1084,9 @@ Public Class XMLOpentrans
         End Select
     End Function
     ''' <summary>
-    ''' Counts descendants but reads the first direct child of that name. It uses the inner XML with
-    ''' entities decoded, so any child markup stays in the result.
+    ''' Counts descendants and reads the first direct child of that name, or the first match at any
+    ''' depth when there is no such child. It uses the inner XML with entities decoded, so any child
+    ''' markup stays in the result.
     ''' </summary>
     Private Function GetNodeAllValue(ByVal orderNode As Xml.XmlElement, name As String, Optional defaultreturn As Object = "", Optional maxlength As Integer = -1) As Object
         Dim Count As Integer
@@ -1095,7 +1096,7 @@ Public Class XMLOpentrans
             Case 0
                 Return defaultreturn
             Case Else
-                Retvar = Web.HttpUtility.HtmlDecode(orderNode(name).InnerXml)
+                Retvar = Web.HttpUtility.HtmlDecode(If(orderNode(name), orderNode.GetElementsByTagName(name)(0)).InnerXml)
                 If maxlength = -1 Then
                     Return Trim(Retvar)
                 Else
