@@ -107,7 +107,9 @@ Partial Public Class frmTransferEDIExport
                                 If neues.Length < 14 Then
                                     neues = ""
                                 Else
-                                    neues = neues.Remove(neues.IndexOf(cmbAuftrasKennung.SelectedItem("präfix")), 14)
+                                    Dim praefix As String = CStr(cmbAuftrasKennung.SelectedItem("präfix"))
+                                    Dim pos As Integer = neues.LastIndexOf(praefix)
+                                    If pos >= 0 Then neues = neues.Remove(pos, Math.Min(praefix.Length + 11, neues.Length - pos))
 
                                 End If
                             Else
