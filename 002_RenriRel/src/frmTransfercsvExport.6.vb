@@ -21,7 +21,8 @@ Partial Public Class frmTransfercsvExport
 
         Next
 
-        ' For example '100','104', or empty when nothing matches.
+        ' For example '100','104', or '' when nothing matches, so IN ('') stays valid SQL.
+        If String.IsNullOrEmpty(ret) Then ret = "''"
         Return ret
 
     End Function
