@@ -329,7 +329,9 @@ Partial Public Class frmTransferImport
 
         Catch ex As Exception
             AddLog(ex.Message, "", LogIcons.Error)
-
+        Finally
+            msg.Dispose()
+            client.Dispose()
         End Try
     End Sub
 
@@ -366,7 +368,9 @@ Partial Public Class frmTransferImport
             Catch ex As Exception
                 AddLog("Sendmail " & ex.Message, "", LogIcons.Error)
                 Return False
-
+            Finally
+                msg.Dispose()
+                client.Dispose()
             End Try
         End If
         Return True
