@@ -156,7 +156,7 @@ Partial Public Class frmTransferImport
 
                                         actItem.OrderQuantity -= (selectedProfile.OrderchkLLTicketZeit - timeSoFar)
                                         calledSoFar += actItem.OrderQuantity
-                                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = PosText + '" & actItem.Zeit1 & " bis " & DateAdd(DateInterval.Minute, selectedProfile.OrderchkLLTicketZeit - timeSoFar, actItem.Zeit1) & ", " & DateDiff(DateInterval.Minute, actItem.Zeit1, DateAdd(DateInterval.Minute, selectedProfile.OrderchkLLTicketZeit - timeSoFar, actItem.Zeit1)) & vbCrLf & "' WHERE ArtikelNr = '" & Replace(selectedProfile.OrderchkLLTicketNr, "'", "''") & "' AND PosTyp = 9 AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "'")
+                                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" & actItem.Zeit1 & " bis " & DateAdd(DateInterval.Minute, selectedProfile.OrderchkLLTicketZeit - timeSoFar, actItem.Zeit1) & ", " & DateDiff(DateInterval.Minute, actItem.Zeit1, DateAdd(DateInterval.Minute, selectedProfile.OrderchkLLTicketZeit - timeSoFar, actItem.Zeit1)) & vbCrLf & "' WHERE ArtikelNr = '" & Replace(selectedProfile.OrderchkLLTicketNr, "'", "''") & "' AND PosTyp = 9 AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "'")
 
                                         actItem.Zeit1 = DateAdd(DateInterval.Minute, selectedProfile.OrderchkLLTicketZeit - timeSoFar, actItem.Zeit1)
                                         actItem.Desc = (selectedProfile.OrderchkLLTicketZeit - timeSoFar) & " Minuten davon sind im Ticket abgerechnet" & vbCrLf & actItem.Desc
@@ -176,7 +176,7 @@ Partial Public Class frmTransferImport
                                                                    "Summen_netto = round(Summen_preis * '" & actItem.OrderQuantity.ToString().Replace(",", ".") & "',2), " &
                                                                    "Artikel_Menge = '" & actItem.OrderQuantity.ToString().Replace(",", ".") & "', " &
                                                                    "Artikel_Preisfaktor = '" & actItem.OrderQuantity.ToString().Replace(",", ".") & "', " &
-                                                                   " PosText = PosText + '" & vbCrLf & actItem.Zeit1 & " bis " & actItem.Zeit2 & "' WHERE ArtikelNr = '" & Replace(actItem.ItemNo, "'", "''") & "' AND PosTyp = 9 AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "'")
+                                                                   " PosText = ISNULL(PosText,'') + '" & vbCrLf & actItem.Zeit1 & " bis " & actItem.Zeit2 & "' WHERE ArtikelNr = '" & Replace(actItem.ItemNo, "'", "''") & "' AND PosTyp = 9 AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "'")
 
                                                 lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET Summen_ust_gesamt = round(Summen_brutto - Summen_netto,2), " &
                                                                    "Summen_ust_nach_Aufrab = round(Summen_brutto - Summen_netto,2), " &
@@ -201,7 +201,7 @@ Partial Public Class frmTransferImport
 
                                     timeSoFar += actItem.OrderQuantity
                                     If selectedProfile.ItemsZusammenfassen Then
-                                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = PosText + '" & actItem.Zeit1 & " bis " & actItem.Zeit2 & vbCrLf & "' WHERE ArtikelNr = '" & Replace(selectedProfile.OrderchkLLTicketNr, "'", "''") & "' AND PosTyp = 9 AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "'")
+                                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" & actItem.Zeit1 & " bis " & actItem.Zeit2 & vbCrLf & "' WHERE ArtikelNr = '" & Replace(selectedProfile.OrderchkLLTicketNr, "'", "''") & "' AND PosTyp = 9 AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "'")
                                     Else
                                         colllItems.Add(actItem)
                                     End If
