@@ -300,4 +300,44 @@ Public Class ImportCsvTests
 
         Assert.Equal(70, CInt(lc.GetValue("SELECT WarengrpNr FROM FK_Artikel WHERE ArtikelNr = '7'")))
     End Sub
+
+    <Fact>
+    Public Sub AnIDealTransactionLogUpdateAndNewStreetUpdateTheKnownCustomer()
+        Dim profile = TestProgram.ImportProfile()
+        With profile
+            .csvType = Profile.csvTypelist.semikolongetrennt : .TableFormat = Profile.tblFormat.AuftragProExcelZeile : .ImportStartZeile = 1
+            .UpdateClient = True : .CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position : .Standardsteuer = 19
+            .OrderNumberChk = True : .OrderNumberIdx = 0 : .OrderClientIdChk = True : .OrderClientIdIdx = 1 : .AdresseFirma = True : .AdresseStrasse = True
+            .OrderItemNoChk = True : .OrderItemNoIdx = 2 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 3 : .ItemEinzelpreisChk = True : .ItemEinzelpreisIdx = 4
+        End With
+        TestProgram.Import(Main.FileType.iDeal, profile, Nothing, Nothing, 1,
+            Sub()
+                globalProfile.Bearbeiterliste.Add("K1;Kasse 1")
+                lc.ExecuteNonQuery("INSERT INTO FK_Kunde (KundenNr, Anschrift_Firma, Anschrift_Strasse, Anschrift_HausNr, bKontierung_Umsaetze_Steuerbar) VALUES ('C41', 'Kiosk', 'Alter Weg', '3', 1)")
+                ' The update names only the new company name; the address moves to a new street.
+                IO.File.WriteAllText(profile.Importpath & "TransactionLog_K1.csv",
+                    """<record Table=""""company"""" rowid=""""41"""" action=""""INSERT""""><companyNo>C41</companyNo><companyName>Kiosk Nord</companyName></record>""0" & vbLf &
+                    """<record Table=""""company"""" rowid=""""41"""" action=""""UPDATE""""><companyName>Kiosk Süd</companyName></record>""0" & vbLf &
+                    """<record Table=""""address"""" rowid=""""41"""" action=""""INSERT""""><companyRefNo>C41</companyRefNo><street>Neuer Weg 7</street></record>""0" & vbLf)
+                IO.File.WriteAllText(profile.Importpath & "Bon_K1.csv", "B41;C41;I1;2;3,00" & vbLf)
+            End Sub)
+
+        Assert.Equal("Kiosk Süd|Neuer Weg|7", lc.GetValue("SELECT Anschrift_Firma || '|' || Anschrift_Strasse || '|' || Anschrift_HausNr FROM FK_Kunde WHERE KundenNr = 'C41'"))
+    End Sub
+
+    <Fact>
+    Public Sub ASepaMandateNeverRevokedIsImportedWithItsOrder()
+        Dim profile = CsvProfile()
+        With profile
+            .Bank = True : .BankIBAN = True : .BankIBANIdx = 10 : .SEPAMandatUpdate = True : .MandateNr = True : .MandateNrIdx = 11
+            .MandatdatCreated = True : .MandatdatCreatedIdx = 12 : .MandatlRecurrent = True : .MandatlRecurrentIdx = 13 : .MandatlStatus = True : .MandatlStatusIdx = 14
+            .MandatlType = True : .MandatlTypeIdx = 15 : .MandatdatRevokedAt = True : .MandatdatRevokedAtIdx = 16
+        End With
+        ' The revocation date is empty, and the other mandate dates have no column.
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "s.csv", Head & ";IBAN;Mandat;Angelegt;Wiederkehrend;Status;Art;Widerrufen" & vbLf &
+                           "7;Muster GmbH;Max Muster;Berlin;m@example.org;X1;Schraube;3;1,50;;DE02120300000000202051;M7;01.12.2026;1;1;0;" & vbLf)
+
+        Assert.Equal(1, Count("FK_Auftrag"))
+        Assert.Equal(1, Count("FK_SEPAMandat WHERE szMandateNr = 'M7'"))
+    End Sub
 End Class
