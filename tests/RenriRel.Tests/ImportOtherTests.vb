@@ -165,4 +165,56 @@ Public Class ImportOtherTests
         Assert.Equal("4711 LS-7", CStr(lc.GetValue("SELECT AuftragsNr || ' ' || BestellNr FROM FK_Auftrag")))
         Assert.Contains("SN-0815", CStr(lc.GetValue("SELECT Texte_Fusstext FROM FK_Auftrag")))
     End Sub
+
+    ''' <summary>
+    ''' A file whose segments end in bare line feeds, with a UNB without qualifiers and a document number holding an
+    ''' escaped plus ("?+"), is read as EDIFACT: the order is imported with its number whole.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEdifactOrderWithLineFeedsAPlainUnbAndAnEscapedPlusIsReadWhole()
+        Dim p = NewProfile()
+        p.OrderClientIdChk = True : p.OrderClientIdIdx = 1
+        Dim edi = "UNB+UNOC:3+" & Gln & "+4000000000017+261201:1200+1'" & vbLf & "UNH+1+ORDERS:D:96A:UN:EAN008'" & vbLf & "BGM+220+PO?+4711+9'" & vbLf & "DTM+137:20261201:102'" & vbLf &
+                  "NAD+BY+" & Gln & "::9'" & vbLf & "LIN+1++" & Ean & ":EN'" & vbLf & "QTY+21:3'" & vbLf & "UNS+S'" & vbLf & "UNT+8+1'" & vbLf & "UNZ+1+1'" & vbLf
+
+        Dim page = TestProgram.Import(Main.FileType.EDI, p, "order.edi", edi, 1, AddressOf Known)
+
+        AssertWritten(page, p, "order.edi", 1, 3)
+        Assert.Equal("PO+4711", CStr(lc.GetValue("SELECT BestellNr FROM FK_Auftrag")))
+    End Sub
+
+    ''' <summary>A D96B order whose delivery party is unknown is refused, though a valid currency follows the party.</summary>
+    <Fact>
+    Public Sub AnEdifactD96bOrderWithAnUnknownDeliveryPartyIsNotImported()
+        Dim p = NewProfile()
+        p.OrderClientIdChk = True : p.OrderClientIdIdx = 1 : p.OrderGLNWarenempfängerfreifeldChk = True
+        Dim edi = "UNB+UNOC:3+" & Gln & ":14+4000000000017:14+261201:1200+1'UNH+1+ORDERS:D:96B:UN'BGM+220+PO-4712+9'DTM+137:20261201:102'" &
+                  "NAD+BY+" & Gln & "::9'NAD+DP+4000000000048::9++Lager Muster+Hof 2+Hamburg++20095+DE'CUX+2:EUR:9'" &
+                  "LIN+1++" & Ean & ":EN'QTY+21:3'UNS+S'UNT+10+1'UNZ+1+1'"
+
+        Dim page = TestProgram.Import(Main.FileType.EDI, p, "order.edi", edi, 1, AddressOf Known)
+
+        Dim log = TestProgram.Log(page)
+        Assert.Contains("Warenempfänger zu GLN 4000000000048", log)
+        Assert.False(lc.CheckExistance("SELECT * FROM FK_Auftrag"), log)
+    End Sub
+
+    ''' <summary>
+    ''' A VDA file with two call-off groups, each closed by its 519, becomes two orders; a call-off dated 000000
+    ''' (backlog) is due at once.
+    ''' </summary>
+    <Fact>
+    Public Sub AVdaFileWithTwoCallOffGroupsBecomesTwoOrders()
+        Dim p = NewProfile()
+        p.OrderClientIdChk = True : p.OrderClientIdIdx = EDIVDA.CombotToRecordtypes.Type_511 : p.OrderClientIdZIdx = EDIVDA.itemtypes.CustomerNumber
+        p.OrderIDChk = True : p.OrderIDIdx = EDIVDA.CombotToRecordtypes.Type_512 : p.OrderIDLIdx = EDIVDA.itemtypes.DeliveryCallOffnumberNEW
+        p.OrderItemNoChk = True : p.OrderItemNoIdx = EDIVDA.CombotToRecordtypes.Type_512 : p.OrderItemNoLIdx = EDIVDA.itemtypes.ArticlenumberSupplier
+        Dim vdaFile = Vda("511", 5, "K1", 14, "L7") & Vda("512", 8, "LAB-1", 60, "A1") & Vda("513", 47, "261215000000005") & Vda("519") &
+                      Vda("512", 8, "LAB-2", 60, "A1") & Vda("513", 47, "000000000000007") & Vda("519")
+
+        Dim page = TestProgram.Import(Main.FileType.EDIVDA, p, "abruf.vda", vdaFile, 1, AddressOf Known)
+
+        AssertWritten(page, p, "abruf.vda", 1, 12)
+        Assert.Equal({"LAB-1", "LAB-2"}, lc.GetTable("SELECT BestellNr FROM FK_Auftrag ORDER BY BestellNr").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Sub
 End Class
