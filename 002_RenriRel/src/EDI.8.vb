@@ -76,7 +76,7 @@ Partial Public Class EDI
                     RaiseEvent Message("Artikel " & dr("ArtikelNr") & " enthält keine EAN Nummer", "", frmTransferImport.LogIcons.Error)
                 End If
 
-                stream.write("PIA+1+" & dr("ArtikelNr").ToString.Replace("?", "??").Replace("'", "?'").Replace("+", "?+").Replace(":", "?:") & ":SA'")
+                stream.write("PIA+1+" & EdiEscape(dr("ArtikelNr")) & ":SA'")
                 PositionCount += 1
 
                 stream.write(MultiLineTrimTextExpert("IMD+F++:::", dr("Bezeichnung"), 5, "'", PositionCount, 2))
