@@ -171,9 +171,9 @@ Module Main
 
     Public Function ToCsvEscapeString(src As String, separator As Char) As String
         If String.IsNullOrEmpty(src) Then Return String.Empty
-        ' Only values containing the separator are wrapped in quotes. Null or empty input gives an
-        ' empty string.
-        If src.Contains(separator) Then
+        ' Only values containing the separator or a line break are wrapped in quotes. Null or empty
+        ' input gives an empty string.
+        If src.Contains(separator) OrElse src.Contains(vbCr) OrElse src.Contains(vbLf) Then
             Return """" + src.Replace("""", """""") + """"
         End If
 
@@ -216,12 +216,7 @@ Module Main
         For Each dr As DataRow In dt.Rows
             For i As Integer = 0 To dt.Columns.Count - 1
                 ' DBNull values come out as empty cells.
-                Dim cell As String = dr(i).ToString()
-                If cell.Contains(vbCr) OrElse cell.Contains(vbLf) Then
-                    CSV.Append("""" + cell.Replace("""", """""") + """")
-                Else
-                    CSV.Append(ToCsvEscapeString(cell, seperator))
-                End If
+                CSV.Append(ToCsvEscapeString(dr(i).ToString(), seperator))
 
                 If i < dt.Columns.Count - 1 Then CSV.Append(seperator)
             Next
