@@ -107,9 +107,7 @@ Partial Public Class frmTransferEDIExport
                                 If neues.Length < 14 Then
                                     neues = ""
                                 Else
-                                    Dim praefix As String = CStr(cmbAuftrasKennung.SelectedItem("präfix"))
-                                    Dim pos As Integer = neues.LastIndexOf(praefix)
-                                    If pos >= 0 Then neues = neues.Remove(pos, Math.Min(praefix.Length + 11, neues.Length - pos))
+                                    neues = MarkierungEntfernen(neues)
 
                                 End If
                             Else

@@ -98,12 +98,7 @@ Partial Public Class frmTransferEDIExport
                             If OrderExportmarkierungsfreifeldContent.Length < 14 Then
                                 OrderExportmarkierungsfreifeldContent = ""
                             Else
-                                ' Removes the old marker, assumed to be the prefix, the
-                                ' ten-character date and a trailing space. LastIndexOf takes the
-                                ' last occurrence of the prefix, where the marker is appended.
-                                Dim praefix As String = CStr(cmbAuftrasKennung.SelectedItem("präfix"))
-                                Dim pos As Integer = OrderExportmarkierungsfreifeldContent.LastIndexOf(praefix)
-                                If pos >= 0 Then OrderExportmarkierungsfreifeldContent = OrderExportmarkierungsfreifeldContent.Remove(pos, Math.Min(praefix.Length + 11, OrderExportmarkierungsfreifeldContent.Length - pos))
+                                OrderExportmarkierungsfreifeldContent = MarkierungEntfernen(OrderExportmarkierungsfreifeldContent)
                             End If
 
                             ' The new marker is appended after any remaining content: prefix, date
@@ -135,6 +130,17 @@ Partial Public Class frmTransferEDIExport
             AddLog(file & " konnte nicht zum Scheiben geöffnet werden", "", LogIcons.Error)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Removes the old marker, assumed to be the prefix, the ten-character date and a trailing
+    ''' space. LastIndexOf takes the last occurrence of the prefix, where the marker is appended.
+    ''' </summary>
+    Private Function MarkierungEntfernen(text As String) As String
+        Dim praefix As String = CStr(cmbAuftrasKennung.SelectedItem("präfix"))
+        Dim pos As Integer = text.LastIndexOf(praefix)
+        If pos >= 0 Then text = text.Remove(pos, Math.Min(praefix.Length + 11, text.Length - pos))
+        Return text
+    End Function
 
     Private Sub ExportItemsOTTO(ByVal file As String)
         AddLog("erstelle Katalogdatei " & file, "", LogIcons.Success)
