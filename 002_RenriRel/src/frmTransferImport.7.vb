@@ -226,7 +226,11 @@ Partial Public Class frmTransferImport
                                     Continue For
                                 End If
                                 ' Mussbestellung
-                                If Not lc.CheckExistance("SELECT s.szSerienNr FROM FK_Artikel a, FK_SerienNr s WHERE s.lArtikelID = a.SheetNr AND s.szSerienNr = '" & SqlLiteral(_itml.Charge) & "' AND a.szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & SqlLiteral(_itml.ItemNo) & "'") Then
+                                If (oType <> frmTransferImport.Type.Wareneingang And
+                                    oType <> frmTransferImport.Type.Bestellung And
+                                    oType <> frmTransferImport.Type.Lieferantengutschrift And
+                                    oType <> frmTransferImport.Type.Eingangsrechnung And
+                                    oType <> frmTransferImport.Type.Bestellanfrage) AndAlso Not lc.CheckExistance("SELECT s.szSerienNr FROM FK_Artikel a, FK_SerienNr s WHERE s.lArtikelID = a.SheetNr AND s.szSerienNr = '" & SqlLiteral(_itml.Charge) & "' AND a.szUserdefined" & selectedProfile.ItemNrFreifeldIdx & " = '" & SqlLiteral(_itml.ItemNo) & "'") Then
                                     AddLog("Lexware: Charge '" & _itml.Charge & "' für Artikel (Freifeld " & selectedProfile.ItemNrFreifeldIdx & ") '" & _itml.ItemNo & "' existiert nicht", _itml.InternalInfo.line, LogIcons.Error)
                                     er = True
                                     Continue For
@@ -328,7 +332,11 @@ Partial Public Class frmTransferImport
                                         Continue For
                                     End If
                                     ' Mussbestellung
-                                    If Not lc.CheckExistance("SELECT s.szSerienNr FROM FK_Artikel a, FK_SerienNr s WHERE s.lArtikelID = a.SheetNr AND s.szSerienNr = '" & SqlLiteral(_itml.Charge) & "' AND a.szHauptbarcode = '" & SqlLiteral(_itml.EAN) & "'") Then
+                                    If (oType <> frmTransferImport.Type.Wareneingang And
+                                        oType <> frmTransferImport.Type.Bestellung And
+                                        oType <> frmTransferImport.Type.Lieferantengutschrift And
+                                        oType <> frmTransferImport.Type.Eingangsrechnung And
+                                        oType <> frmTransferImport.Type.Bestellanfrage) AndAlso Not lc.CheckExistance("SELECT s.szSerienNr FROM FK_Artikel a, FK_SerienNr s WHERE s.lArtikelID = a.SheetNr AND s.szSerienNr = '" & SqlLiteral(_itml.Charge) & "' AND a.szHauptbarcode = '" & SqlLiteral(_itml.EAN) & "'") Then
                                         AddLog("Lexware: Charge '" & _itml.Charge & "' für Artikel mit EAN '" & _itml.EAN & "' existiert nicht", _itml.InternalInfo.line, LogIcons.Error)
                                         er = True
                                         Continue For
