@@ -148,9 +148,8 @@ Partial Public Class frmTransferImport
                     order.CustomerID = Main.lc.GetValue("SELECT LieferantenNr FROM FK_Lieferant WHERE LieferantenNr = '" & Replace(order.CustomerID, "'", "''") & "'")
                     order.Ordertype = IPlugin.Ordertype.Bestellung
                 End If
-            Else
-                tmpCol.Add(order)
             End If
+            tmpCol.Add(order)
         Next
 
         Return tmpCol
