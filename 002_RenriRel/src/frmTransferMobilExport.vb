@@ -279,8 +279,8 @@ Public Class frmTransferMobilExport
         frmMain.barFiles.Maximum = 3
         frmMain.barFiles.Value = 0
         If SaveFileDialog.ShowDialog = DialogResult.OK Then
-            ' The full file name is stored and used as InitialDirectory next time.
-            rw.Save("SaveDir", SaveFileDialog.FileName)
+            ' The folder of the chosen file is stored and used as InitialDirectory next time.
+            rw.Save("SaveDir", Path.GetDirectoryName(SaveFileDialog.FileName))
             If Not sqlite.CreateDBInvoice2go(SaveFileDialog.FileName) Then
                 AddLog("Erstellen der Datenbank für Invoice2go fehlgeschlagen", "", LogIcons.Error)
                 ' Every exit after the database is created closes it first; data already inserted
@@ -362,6 +362,7 @@ Public Class frmTransferMobilExport
             If chkRG.Checked Then
                 _tmp &= "'3'"
             End If
+            If _tmp = "" Then _tmp = "NULL"
             ' With both boxes ticked, _tmp is "'0''3'" and the Replace turns it into "'0','3'".
             ' With one box it is a single quoted value. The date filter is strictly after midnight
             ' of the picked day, and the picker's time of day is ignored.
@@ -402,6 +403,7 @@ Public Class frmTransferMobilExport
             If chkRG.Checked Then
                 _tmp &= "'3'"
             End If
+            If _tmp = "" Then _tmp = "NULL"
             ' Same filter as GetOrdersCount and GetOrderitems; keep all three in step or the
             ' logged count and the exported orders will differ.
             Return lc.GetTable("SELECT * FROM FK_Auftrag WHERE AuftragsKennung IN (" &
@@ -422,6 +424,7 @@ Public Class frmTransferMobilExport
             If chkRG.Checked Then
                 _tmp &= "'3'"
             End If
+            If _tmp = "" Then _tmp = "NULL"
             ' Positions are joined on both AuftragsKennung and AuftragsNr and sorted by P.LNr,
             ' using the same order filter as GetOrders.
             Return lc.GetTable("SELECT * FROM FK_Auftrag A, FK_AuftragPos P WHERE " &
