@@ -437,10 +437,10 @@ Public Class frmTransferSQLiteExport
     ''' </summary>
     Private Function GetMaxBeNrAG() As String
         If Me.cmbVertreter.SelectedItem("lID") = -1 Then
-            Return lc.GetValue("SELECT ISNULL(MAX(BestellNR),'0') FROM FK_Auftrag WHERE AuftragsKennung = 0 AND ISNUMERIC(BestellNR) = 1")
+            Return lc.GetValue("SELECT ISNULL((SELECT FIRST BestellNR FROM FK_Auftrag WHERE AuftragsKennung = 0 AND ISNUMERIC(BestellNR) = 1 ORDER BY LENGTH(BestellNR) DESC, BestellNR DESC),'0')")
         Else
-            Return lc.GetValue("SELECT ISNULL(MAX(BestellNR),'0') FROM FK_Auftrag WHERE AuftragsKennung = 0 AND ISNUMERIC(BestellNR) = 1" _
-                                & " AND lVertreterID = '" & Me.cmbVertreter.SelectedItem("lID") & "'")
+            Return lc.GetValue("SELECT ISNULL((SELECT FIRST BestellNR FROM FK_Auftrag WHERE AuftragsKennung = 0 AND ISNUMERIC(BestellNR) = 1" _
+                                & " AND lVertreterID = '" & Me.cmbVertreter.SelectedItem("lID") & "' ORDER BY LENGTH(BestellNR) DESC, BestellNR DESC),'0')")
         End If
     End Function
 
@@ -449,10 +449,10 @@ Public Class frmTransferSQLiteExport
     ''' </summary>
     Private Function GetMaxBeNrAB() As String
         If Me.cmbVertreter.SelectedItem("lID") = -1 Then
-            Return lc.GetValue("SELECT ISNULL(MAX(BestellNR),'0') FROM FK_Auftrag WHERE AuftragsKennung = 1 AND ISNUMERIC(BestellNR) = 1")
+            Return lc.GetValue("SELECT ISNULL((SELECT FIRST BestellNR FROM FK_Auftrag WHERE AuftragsKennung = 1 AND ISNUMERIC(BestellNR) = 1 ORDER BY LENGTH(BestellNR) DESC, BestellNR DESC),'0')")
         Else
-            Return lc.GetValue("SELECT ISNULL(MAX(BestellNR),'0') FROM FK_Auftrag WHERE AuftragsKennung = 1 AND ISNUMERIC(BestellNR) = 1" _
-                                & " AND lVertreterID = '" & Me.cmbVertreter.SelectedItem("lID") & "'")
+            Return lc.GetValue("SELECT ISNULL((SELECT FIRST BestellNR FROM FK_Auftrag WHERE AuftragsKennung = 1 AND ISNUMERIC(BestellNR) = 1" _
+                                & " AND lVertreterID = '" & Me.cmbVertreter.SelectedItem("lID") & "' ORDER BY LENGTH(BestellNR) DESC, BestellNR DESC),'0')")
         End If
     End Function
 
@@ -461,10 +461,10 @@ Public Class frmTransferSQLiteExport
     ''' </summary>
     Private Function GetMaxBeNrRG() As String
         If Me.cmbVertreter.SelectedItem("lID") = -1 Then
-            Return lc.GetValue("SELECT ISNULL(MAX(BestellNR),'0') FROM FK_Auftrag WHERE AuftragsKennung = 3 AND ISNUMERIC(BestellNR) = 1")
+            Return lc.GetValue("SELECT ISNULL((SELECT FIRST BestellNR FROM FK_Auftrag WHERE AuftragsKennung = 3 AND ISNUMERIC(BestellNR) = 1 ORDER BY LENGTH(BestellNR) DESC, BestellNR DESC),'0')")
         Else
-            Return lc.GetValue("SELECT ISNULL(MAX(BestellNR),'0') FROM FK_Auftrag WHERE AuftragsKennung = 3 AND ISNUMERIC(BestellNR) = 1" _
-                                & " AND lVertreterID = '" & Me.cmbVertreter.SelectedItem("lID") & "'")
+            Return lc.GetValue("SELECT ISNULL((SELECT FIRST BestellNR FROM FK_Auftrag WHERE AuftragsKennung = 3 AND ISNUMERIC(BestellNR) = 1" _
+                                & " AND lVertreterID = '" & Me.cmbVertreter.SelectedItem("lID") & "' ORDER BY LENGTH(BestellNR) DESC, BestellNR DESC),'0')")
         End If
     End Function
 
@@ -473,10 +473,10 @@ Public Class frmTransferSQLiteExport
     ''' </summary>
     Private Function GetMaxBeNrGS() As String
         If Me.cmbVertreter.SelectedItem("lID") = -1 Then
-            Return lc.GetValue("SELECT ISNULL(MAX(BestellNR),'0') FROM FK_Auftrag WHERE AuftragsKennung = 4 AND ISNUMERIC(BestellNR) = 1")
+            Return lc.GetValue("SELECT ISNULL((SELECT FIRST BestellNR FROM FK_Auftrag WHERE AuftragsKennung = 4 AND ISNUMERIC(BestellNR) = 1 ORDER BY LENGTH(BestellNR) DESC, BestellNR DESC),'0')")
         Else
-            Return lc.GetValue("SELECT ISNULL(MAX(BestellNR),'0') FROM FK_Auftrag WHERE AuftragsKennung = 4 AND ISNUMERIC(BestellNR) = 1" _
-                                & " AND lVertreterID = '" & Me.cmbVertreter.SelectedItem("lID") & "'")
+            Return lc.GetValue("SELECT ISNULL((SELECT FIRST BestellNR FROM FK_Auftrag WHERE AuftragsKennung = 4 AND ISNUMERIC(BestellNR) = 1" _
+                                & " AND lVertreterID = '" & Me.cmbVertreter.SelectedItem("lID") & "' ORDER BY LENGTH(BestellNR) DESC, BestellNR DESC),'0')")
         End If
     End Function
 
@@ -544,6 +544,7 @@ Public Class frmTransferSQLiteExport
             If Me.chkRG.Checked Then types &= "'3'"
             If Me.chkAB.Checked Then types &= "'1'"
             If Me.chkGS.Checked Then types &= "'4'"
+            If types = "" Then types = "NULL"
 
             If Me.cmbKundengruppe.SelectedItem("lID") = -1 Then
                 ' Binding cmbKundengruppe in Load raises SelectedIndexChanged and reaches this
@@ -690,6 +691,7 @@ Public Class frmTransferSQLiteExport
             If Me.chkRG.Checked Then types &= "'3'"
             If Me.chkAB.Checked Then types &= "'1'"
             If Me.chkGS.Checked Then types &= "'4'"
+            If types = "" Then types = "NULL"
 
             If Me.cmbKundengruppe.SelectedItem("lID") = -1 Then
                 If Me.cmbVertreter.Items.Count > 0 Then
@@ -726,6 +728,7 @@ Public Class frmTransferSQLiteExport
             If Me.chkRG.Checked Then types &= "'3'"
             If Me.chkAB.Checked Then types &= "'1'"
             If Me.chkGS.Checked Then types &= "'4'"
+            If types = "" Then types = "NULL"
 
             ' Positions are joined on both AuftragsKennung and AuftragsNr, and ORDER BY P.LNr
             ' keeps them in line number order.
@@ -805,7 +808,7 @@ Public Class frmTransferSQLiteExport
         Me.chkAB.Enabled = Me.chkOrderExport.Checked
         Me.chkInklPosBeschreibung.Enabled = Me.chkOrderExport.Checked
 
-        If Me.chkAG.Checked Or Me.chkRG.Checked Or Me.chkAB.Checked Then
+        If Me.chkAG.Checked Or Me.chkRG.Checked Or Me.chkAB.Checked Or Me.chkGS.Checked Then
             AddLog(GetOrdersCount & " Aufträge bereit zum exportieren", , LogIcons.Info)
         Else
             AddLog("keine Aufträge bereit zum exportieren", , LogIcons.Info)
