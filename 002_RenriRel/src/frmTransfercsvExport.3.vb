@@ -44,6 +44,7 @@ Partial Public Class frmTransfercsvExport
         frmMain.barLines.Visible = True
         frmMain.barFiles.Value = 0
         frmMain.barLines.Value = 0
+        Try
         ' License type 14 is compared as the string "14" and selects the point-of-sale export.
         ' All other types take the second branch.
         If lic.License.LicenseType = CStr(14) Then
@@ -440,6 +441,7 @@ Partial Public Class frmTransfercsvExport
                     Next
             End Select
         End If
+        Finally
         frmMain.barFiles.Visible = False
         frmMain.barLines.Visible = False
         grpStart.Enabled = True
@@ -447,6 +449,7 @@ Partial Public Class frmTransfercsvExport
         grpOrders.Enabled = True
         grpArtikel.Enabled = True
         grpClients.Enabled = True
+        End Try
 
     End Sub
 
