@@ -83,7 +83,7 @@ Partial Public Class frmTransfercsvExport
                     "a.AuftragsNr = p.AuftragsNr AND " &
                     "p.PosTyp = 0 AND " &
                     "a.AuftragsKennung IN " & cmborderType.SelectedItem("Kennung") &
-                    " AND a.System_created >= '" & dateFrom.Value.ToString("yyyy-MM-dd HH:mm:ss") & "' AND a.System_created <= '" & dateTo.Value.ToString("yyyy-MM-dd HH:mm:ss") & "' AND a.KundenNr LIKE '" & cmbClient.SelectedItem("KundenNr") & "'"
+                    " AND a.Datum_erfassung >= '" & dateFrom.Value.ToString("yyyy-MM-dd 00:00:00") & "' AND a.Datum_erfassung <= '" & dateTo.Value.ToString("yyyy-MM-dd 23:59:59") & "' AND a.KundenNr LIKE '" & cmbClient.SelectedItem("KundenNr") & "'"
                 End If
 #End Region
 
@@ -96,7 +96,7 @@ Partial Public Class frmTransfercsvExport
                     "a.AuftragsNr = p.AuftragsNr AND " &
                     "p.PosTyp = 0 AND " &
                     "a.AuftragsKennung IN " & cmborderType.SelectedItem("Kennung") &
-                    " AND a.System_updated >= '" & dateFrom.Value.ToString("yyyy-MM-dd HH:mm:ss") & "' AND a.System_updated <= '" & dateTo.Value.ToString("yyyy-MM-dd HH:mm:ss") & "' AND a.KundenNr LIKE '" & cmbClient.SelectedItem("KundenNr") & "'"
+                    " AND a.System_updated >= '" & dateFrom.Value.ToString("yyyy-MM-dd 00:00:00") & "' AND a.System_updated <= '" & dateTo.Value.ToString("yyyy-MM-dd 23:59:59") & "' AND a.KundenNr LIKE '" & cmbClient.SelectedItem("KundenNr") & "'"
                 End If
 #End Region
 
