@@ -107,7 +107,7 @@ Partial Public Class frmTransfercsvExport
 
                         ord = "SELECT * FROM FK_Auftrag a, FK_AuftragPos ap WHERE a.AuftragsKennung = ap.AuftragsKennung AND a.AuftragsNr = ap.AuftragsNr AND a.AuftragsKennung IN " & cmborderType.SelectedItem("Kennung") & _
                             " AND a.System_created >= '" & dateFrom.Value.ToString("yyyy-MM-dd HH:mm:ss") & "' AND a.System_created <= '" & dateTo.Value.ToString("yyyy-MM-dd HH:mm:ss") & "' AND a.LieferantenNr LIKE '" & cmbClient.SelectedItem("LieferantenNr") & "'"
-                        If cmbAuftragsNr.Text <> "alle Aufträge" Then ord += " AND a.AuftragsNr = '" & cmbAuftragsNr.Text.Replace("'", "''") & "'"
+                        If cmbAuftragsNr.Text <> "alle Aufträge" Then ord += " AND a.AuftragsNr " & GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)
                         If selectedProfile.SpecialCode.Contains("1029") Then ord &= " AND isnull(szUserdefined1,'',szUserdefined1) NOT LIKE '%exp.%'"
                         If selectedProfile.SpecialCode.Contains("1030") Then
                             ord &= " AND isnull(szUserdefined1,'',szUserdefined1) = '" & Replace(selectedProfile.TimerExportKennungFF, "'", "''") & "'"
