@@ -111,7 +111,8 @@ Public Class iDeal
         Dim MaxItemNum As Integer
         For Each items In it
             orderItem = GetOrderItem(items, ord.BillingAddress.SteuerbareUmsaetze)
-            ' The key is the trimmed id. A repeated id makes Add throw, which leaves GetOrder.
+            ' The key is the trimmed id. A repeated id rejects the whole order.
+            If oCol2.Contains(GetAttributeValue(items, "id", "").ToString.Trim) Then Return Nothing
             oCol2.Add(orderItem, GetAttributeValue(items, "id", "").ToString.Trim)
             ' Val yields 0 for a non-numeric id.
             MaxItemNum = Math.Max(Val(GetAttributeValue(items, "id", "")), MaxItemNum)
@@ -140,12 +141,12 @@ Public Class iDeal
 
         Dim adr As New IPlugin.Address
 
-        adr.City = GetAttributeValue(el, "city", "").ToString.Trim
-        adr.Country = GetAttributeValue(el, "country", "").ToString.Trim
+        adr.City = Convert.ToString(GetAttributeValue(el, "city", "")).Trim
+        adr.Country = Convert.ToString(GetAttributeValue(el, "country", "")).Trim
         adr.Geozone = IPlugin.GeoZoneType.Inland
-        adr.PostCode = GetAttributeValue(el, "postalcode", "").ToString.Trim
+        adr.PostCode = Convert.ToString(GetAttributeValue(el, "postalcode", "")).Trim
         adr.SteuerbareUmsaetze = True
-        adr.Street = GetAttributeValue(el, "street", "").ToString.Trim
+        adr.Street = Convert.ToString(GetAttributeValue(el, "street", "")).Trim
         Return adr
 
     End Function
