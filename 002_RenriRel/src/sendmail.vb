@@ -8,15 +8,17 @@ Public Class sendmail
     ''' </summary>
     Public Shared Function Sendmail(ByVal mailfrom As String, ByVal mailto As String, ByVal file As String, ByVal head As String, ByVal body As String) As Boolean
 
+        Dim mymail As MailMessage = Nothing
+        Dim smtpclient As SmtpClient = Nothing
         Try
 
-            Dim mymail As New MailMessage()
+            mymail = New MailMessage()
             Dim cred As New NetworkCredential()
             cred.UserName = selectedProfile.smtpuser
             cred.Password = selectedProfile.smtppass
             mymail.IsBodyHtml = False
 
-            Dim smtpclient As New SmtpClient()
+            smtpclient = New SmtpClient()
             smtpclient.EnableSsl = selectedProfile.chkSSL
             smtpclient.Host = selectedProfile.smtpserver
             ' A non-numeric port makes CInt throw, which the catch below turns into an error box
@@ -42,6 +44,9 @@ Public Class sendmail
         Catch ex As Exception
             MessageBox.Show("es ist ein Fehler beim Versenden der Email aufgetreten:" & vbCrLf & ex.Message, "Fehler Emailversand", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return False
+        Finally
+            If mymail IsNot Nothing Then mymail.Dispose()
+            If smtpclient IsNot Nothing Then smtpclient.Dispose()
         End Try
         Return True
 
