@@ -188,6 +188,8 @@ Public Class sqlite
         If a.Length = 2 Then
             adr.FirstName = a(0)
             adr.LastName = a(1)
+        Else
+            adr.LastName = a(0)
         End If
 
         Return adr
@@ -437,7 +439,7 @@ Public Class sqlite
                             sqlBuilder.AddParameter("description", RowItem("Artikel_Bezeichnung"))
                         End If
                     End If
-                    sqlBuilder.AddParameter("rate", (RowItem("Summen_netto_nach_Aufrab") / RowItem("Artikel_Menge")).ToString.Replace(",", "."))
+                    sqlBuilder.AddParameter("rate", If(CDbl(RowItem("Artikel_Menge")) = 0, RowItem("Summen_netto_nach_Aufrab"), RowItem("Summen_netto_nach_Aufrab") / RowItem("Artikel_Menge")).ToString.Replace(",", "."))
                     sqlBuilder.AddParameter("quantity", RowItem("Artikel_Menge").ToString.Replace(",", "."))
                     sqlBuilder.AddParameter("taxratemulti", 0)
                     If selectedProfile.MobilAndroid Then
@@ -601,6 +603,9 @@ Public Class sqlite
         Try
             adp.Fill(dst)
         Catch ex As Exception
+        Finally
+            adp.Dispose()
+            cmd.Dispose()
         End Try
 
         Try
