@@ -108,6 +108,13 @@ Partial Public Class frmTransfercsvExport
                         Catch ex As Exception
                             AddLog(ex.Message, "", LogIcons.Error)
                             AddLog("Datei " & foldername & "\" & filename & " konnte nicht auf den ftp geladen werden", "", LogIcons.Error)
+                        Finally
+                            If Not uploadcomplete AndAlso ftpserver IsNot Nothing Then
+                                Try
+                                    ftpserver.CloseConnection()
+                                Catch
+                                End Try
+                            End If
                         End Try
                     Loop Until uploadcomplete
                 End If
@@ -131,6 +138,7 @@ Partial Public Class frmTransfercsvExport
         End If
         If csvex.Openfile(foldername, filename) Then
             csvex.WriteCsvItemsTable(dtItems, dtLieferant, dtWarengrp, dtBarcode, dtEK, dtVK, chkcsvExportBrutto.Checked)
+            csvex.Close()
             If Not String.IsNullOrEmpty(orgFolder) Then
                 ' Unlike the single-table overload, a failed upload is logged once and not
                 ' retried, and the local file is kept.
@@ -213,6 +221,7 @@ Partial Public Class frmTransfercsvExport
         End If
         If csvex.Openfile(foldername, filename) Then
             csvex.WriteCsvClients(clients)
+            csvex.Close()
             If Not String.IsNullOrEmpty(orgFolder) Then
                 Try
                     ftpserver = New FTP
