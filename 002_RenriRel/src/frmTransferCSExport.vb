@@ -101,7 +101,7 @@ Public Class frmTransferCSExport
                 Else
                     item.SubItems.Add(row)
                 End If
-                If Not w.Replace("-", "") = "" Then item.Tag = Now
+                If Not txt.Replace("-", "").Trim() = "" Then item.Tag = Now
                 lstLog.TopItem = item
                 txt = w & " "
             Else
