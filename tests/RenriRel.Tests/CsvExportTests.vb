@@ -208,4 +208,21 @@ Public Class CsvExportTests
             Environment.CurrentDirectory = cwd
         End Try
     End Sub
+
+    ''' <summary>An FTP export folder gets the whole article and customer files.</summary>
+    <Fact>
+    Public Sub ArticleAndCustomerExportToAnFtpFolderUploadTheWholeFiles()
+        Dim server = EdiTests.StartFtpServer()
+        Try
+            Open(Main.FileType.csvOhneExcelImport)
+            page.txtExportDir.Text = $"ftp://renri:geheim@127.0.0.1:{CType(server.LocalEndpoint, Net.IPEndPoint).Port}{dir}"
+            Export(0)
+            Export(1)
+            Assert.Equal(3, Csv("artikel.csv").Length)
+            Assert.Equal(2, Csv("kunden.csv").Length)
+        Finally
+            server.Stop()
+        End Try
+    End Sub
+
 End Class

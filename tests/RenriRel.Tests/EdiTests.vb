@@ -223,7 +223,7 @@ Public Class EdiTests
     ''' NOOP, QUIT); it takes the password "geheim", or any for user anonymous; CWD takes a local
     ''' absolute folder, STOR stores the file there (550 if the folder is missing).
     ''' </summary>
-    Private Function StartFtpServer() As TcpListener
+    Friend Shared Function StartFtpServer() As TcpListener
         Dim server As New TcpListener(IPAddress.Loopback, 0)
         server.Start()
         Dim t As New Threading.Thread(

@@ -205,6 +205,9 @@ Public Class ExportPagesTests
             page.chkExportItems.Checked = True : page.chkOrderExport.Checked = True : page.chkClientExport.Checked = True
             page.chkRG.Checked = True : page.chkAG.Checked = False : page.chkAB.Checked = False : page.chkGS.Checked = False
             page.cmbItemPriceGroup.SelectedIndex = 0 : page.DateTimePicker.Value = Today.AddDays(-1)
+            TestProgram.Insert("FK_Auftrag", "AuftragsKennung", 3, "AuftragsNr", "9", "SheetNr", 15, "BestellNr", "9", "KundenNr", "K1", "System_created", Now, "Verweis_weiter_in_nr", 0)
+            TestProgram.Insert("FK_AuftragPos", "AuftragsKennung", 3, "AuftragsNr", "9", "LNr", 2, "PosTyp", 3, "PosText", "Hinweis", "Artikel_Menge", 0, "Summen_netto_nach_Aufrab", 0)
+            lc.ExecuteNonQuery("UPDATE FK_Auftrag SET BestellNr = '10' WHERE AuftragsNr = '1001'")
             Answer(page.SaveFileDialog, file)
             page.btnImport.PerformClick()
             Assert.Contains("Datenbankexport für Invoice2go erfolgreich abgeschlossen", Log(page.lstLog))
@@ -212,6 +215,10 @@ Public Class ExportPagesTests
             Assert.Equal("inv", Table(file, "SELECT type FROM document WHERE documentNumber = 1001").Rows(0)(0))
             Assert.Equal(2.0, Table(file, "SELECT quantity FROM item WHERE code = 'A1'").Rows(0)(0))
             Assert.Equal(2, Table(file, "SELECT * FROM contact").Rows.Count)
+            ' Invoices 9 and 1001 carry the order numbers 9 and 10: the device counts on from 10, not
+            ' from 9; the text position without a quantity gets rate 0.
+            Assert.Equal("11", Table(file, "SELECT value FROM keyValue WHERE keyID = 'invCounter'").Rows(0)(0))
+            Assert.Equal(1L, Table(file, "SELECT rate = 0 FROM item WHERE code = 'NL'").Rows(0)(0))
         Finally
             frm.Close()
         End Try

@@ -340,4 +340,20 @@ Public Class ImportCsvTests
         Assert.Equal(1, Count("FK_Auftrag"))
         Assert.Equal(1, Count("FK_SEPAMandat WHERE szMandateNr = 'M7'"))
     End Sub
+
+    ''' <summary>A goods receipt brings a new batch of an article found by its user-defined field.</summary>
+    <Fact>
+    Public Sub AGoodsReceiptOfANewBatchOfAnArticleFoundByItsFreeFieldIsImported()
+        Dim profile = CsvProfile()
+        profile.ItemChargeChk = True : profile.ItemChargeIdx = 9 : profile.ItemNrFreifeldChk = True : profile.ItemNrFreifeldIdx = 1
+        profile.OrderClientIdDefaultChk = True : profile.OrderClientIdDefault = "L1"
+        Dim page = TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "we.csv", Head & vbLf & "7;;;;;X1;Schraube;3;1,50;NEU-1" & vbLf, importType:=9, prepare:=
+            Sub()
+                TestProgram.Insert("FK_Lieferant", "LieferantenNr", "L1", "Matchcode", "Lieferant")
+                TestProgram.Insert("FK_Artikel", "SheetNr", 1, "ArtikelNr", "A1", "Bezeichnung", "Schraube", "szUserdefined1", "X1", "fSerienChargenNr", 1)
+            End Sub)
+
+        Assert.Equal(3.0, CDbl(lc.GetValue("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos WHERE ArtikelNr = 'A1'")))
+    End Sub
+
 End Class
