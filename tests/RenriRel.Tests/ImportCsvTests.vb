@@ -19,6 +19,21 @@ Public Class ImportCsvTests
         Return p
     End Function
 
+    ''' <summary>
+    ''' A profile for i-Deal cashier files (Bon_…csv): order number, customer number, article, quantity
+    ''' and unit price in the columns 0 to 4, no header.
+    ''' </summary>
+    Private Shared Function IDealProfile() As Profile
+        Dim p = TestProgram.ImportProfile()
+        With p
+            .csvType = Profile.csvTypelist.semikolongetrennt : .TableFormat = Profile.tblFormat.AuftragProExcelZeile : .ImportStartZeile = 1
+            .CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position : .Standardsteuer = 19
+            .OrderNumberChk = True : .OrderNumberIdx = 0 : .OrderClientIdChk = True : .OrderClientIdIdx = 1 : .AdresseFirma = True
+            .OrderItemNoChk = True : .OrderItemNoIdx = 2 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 3 : .ItemEinzelpreisChk = True : .ItemEinzelpreisIdx = 4
+        End With
+        Return p
+    End Function
+
     Private Shared Function Count(sql As String) As Integer
         Return CInt(lc.GetValue("SELECT COUNT(*) FROM " & sql))
     End Function
@@ -179,13 +194,8 @@ Public Class ImportCsvTests
 
     <Fact>
     Public Sub IDealTransactionLogsFeedTheCustomersOfTheCashierOrderFiles()
-        Dim profile = TestProgram.ImportProfile()
-        With profile
-            .csvType = Profile.csvTypelist.semikolongetrennt : .TableFormat = Profile.tblFormat.AuftragProExcelZeile : .ImportStartZeile = 1
-            .CreateClient = True : .CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position : .Standardsteuer = 19
-            .OrderNumberChk = True : .OrderNumberIdx = 0 : .OrderClientIdChk = True : .OrderClientIdIdx = 1 : .AdresseFirma = True
-            .OrderItemNoChk = True : .OrderItemNoIdx = 2 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 3 : .ItemEinzelpreisChk = True : .ItemEinzelpreisIdx = 4
-        End With
+        Dim profile = IDealProfile()
+        profile.CreateClient = True
         TestProgram.Import(Main.FileType.iDeal, profile, Nothing, Nothing, 1,
             Sub()
                 globalProfile.Bearbeiterliste.Add("K1;Kasse 1")
@@ -303,13 +313,8 @@ Public Class ImportCsvTests
 
     <Fact>
     Public Sub AnIDealTransactionLogUpdateAndNewStreetUpdateTheKnownCustomer()
-        Dim profile = TestProgram.ImportProfile()
-        With profile
-            .csvType = Profile.csvTypelist.semikolongetrennt : .TableFormat = Profile.tblFormat.AuftragProExcelZeile : .ImportStartZeile = 1
-            .UpdateClient = True : .CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position : .Standardsteuer = 19
-            .OrderNumberChk = True : .OrderNumberIdx = 0 : .OrderClientIdChk = True : .OrderClientIdIdx = 1 : .AdresseFirma = True : .AdresseStrasse = True
-            .OrderItemNoChk = True : .OrderItemNoIdx = 2 : .OrderItemQtyChk = True : .OrderItemQtyIdx = 3 : .ItemEinzelpreisChk = True : .ItemEinzelpreisIdx = 4
-        End With
+        Dim profile = IDealProfile()
+        profile.UpdateClient = True : profile.AdresseStrasse = True
         TestProgram.Import(Main.FileType.iDeal, profile, Nothing, Nothing, 1,
             Sub()
                 globalProfile.Bearbeiterliste.Add("K1;Kasse 1")

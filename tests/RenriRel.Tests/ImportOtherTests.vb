@@ -86,12 +86,18 @@ Public Class ImportOtherTests
         Return New String(s) & vbCrLf
     End Function
 
-    <Fact>
-    Public Sub AVdaDeliveryScheduleBecomesOnePositionPerCallOff()
+    ''' <summary>A VDA profile: customer number from 511, call-off number and supplier article number from 512.</summary>
+    Private Function VdaProfile() As Profile
         Dim p = NewProfile()
         p.OrderClientIdChk = True : p.OrderClientIdIdx = EDIVDA.CombotToRecordtypes.Type_511 : p.OrderClientIdZIdx = EDIVDA.itemtypes.CustomerNumber
         p.OrderIDChk = True : p.OrderIDIdx = EDIVDA.CombotToRecordtypes.Type_512 : p.OrderIDLIdx = EDIVDA.itemtypes.DeliveryCallOffnumberNEW
         p.OrderItemNoChk = True : p.OrderItemNoIdx = EDIVDA.CombotToRecordtypes.Type_512 : p.OrderItemNoLIdx = EDIVDA.itemtypes.ArticlenumberSupplier
+        Return p
+    End Function
+
+    <Fact>
+    Public Sub AVdaDeliveryScheduleBecomesOnePositionPerCallOff()
+        Dim p = VdaProfile()
         Dim vdaFile = Vda("511", 5, "K1", 14, "L7") & Vda("512", 8, "LAB-1", 60, "A1") & Vda("513", 47, "261215000000005261222000000007") & Vda("519")
 
         Dim page = TestProgram.Import(Main.FileType.EDIVDA, p, "abruf.vda", vdaFile, 1, AddressOf Known)
@@ -205,10 +211,7 @@ Public Class ImportOtherTests
     ''' </summary>
     <Fact>
     Public Sub AVdaFileWithTwoCallOffGroupsBecomesTwoOrders()
-        Dim p = NewProfile()
-        p.OrderClientIdChk = True : p.OrderClientIdIdx = EDIVDA.CombotToRecordtypes.Type_511 : p.OrderClientIdZIdx = EDIVDA.itemtypes.CustomerNumber
-        p.OrderIDChk = True : p.OrderIDIdx = EDIVDA.CombotToRecordtypes.Type_512 : p.OrderIDLIdx = EDIVDA.itemtypes.DeliveryCallOffnumberNEW
-        p.OrderItemNoChk = True : p.OrderItemNoIdx = EDIVDA.CombotToRecordtypes.Type_512 : p.OrderItemNoLIdx = EDIVDA.itemtypes.ArticlenumberSupplier
+        Dim p = VdaProfile()
         Dim vdaFile = Vda("511", 5, "K1", 14, "L7") & Vda("512", 8, "LAB-1", 60, "A1") & Vda("513", 47, "261215000000005") & Vda("519") &
                       Vda("512", 8, "LAB-2", 60, "A1") & Vda("513", 47, "000000000000007") & Vda("519")
 
