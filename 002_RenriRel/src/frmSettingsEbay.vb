@@ -46,7 +46,7 @@ Partial Public Class frmSettingsEbay
 
     ''' <summary>
     ''' Shows Main.selectedProfile in the controls. Each assignment raises the control's handler,
-    ''' which writes the same value back (see frmSettingsEbay.2.vb). ImportStartZeile,
+    ''' which writes the same value back (see frmSettingsEbay.Handlers.vb). ImportStartZeile,
     ''' ItemNrFreifeldIdx and AdresseText1toFreifeld are stored one above the combo position. A radio
     ''' group's handler writes the whole group, so the groups are set from the values read before.
     ''' </summary>

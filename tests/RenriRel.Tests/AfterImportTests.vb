@@ -64,7 +64,7 @@ Public Class AfterImportTests
 
     ''' <summary>
     ''' Starts the program on an openTRANS licence. The company gets the goods group of manual
-    ''' positions at once, since creating it shows a message box (Lexware.7.vb) that stops a test.
+    ''' positions at once, since creating it shows a message box (Lexware.ClassOfGoodsAndChargen.vb) that stops a test.
     ''' </summary>
     Private Shared Function Start(p As Profile) As frmTransferImport
         TestProgram.Start(Main.FileType.OpentransXMLImport, p)

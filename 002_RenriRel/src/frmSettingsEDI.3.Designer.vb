@@ -1,4 +1,0 @@
-Partial Class frmSettingsEDI
-  Inherits System.Windows.Forms.Form
-
-End Class

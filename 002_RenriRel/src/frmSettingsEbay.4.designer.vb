@@ -1,4 +1,0 @@
-Partial Class frmSettingsEbay
-    Inherits System.Windows.Forms.Form
-
-End Class
