@@ -7,7 +7,7 @@ Imports RestSharp
 
 Partial Public Class EDI
     Private Function WriteDelivery4cats(ByVal order As DataRow, ByVal orderitems As DataTable, ByVal RG As DataRow) As Boolean
-        Dim UmsatzsteuerID As String = Main.lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = Main.lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim eigeneEU As String = Main.lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
         Dim Empfaenger As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
         Dim EigeneNummer As String = GetGLN(order, RG, GLNTyp.Eigene, "")
@@ -15,7 +15,7 @@ Partial Public Class EDI
         Dim Warenempfaenger As String = GetGLN(order, RG, GLNTyp.Warenendempf, Empfaenger)
         Dim Rechnungsempf As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
         Dim x As Integer = 0
-        Dim Order_GlobalPosArtikelNo As String
+        Dim ean As String
         Dim PO As String = ""
         Dim EtikettinKopftexttest As String = ""
         If Main.selectedProfile.OrderRFFAFFChk Then
@@ -217,24 +217,24 @@ Partial Public Class EDI
             ' Setting 0 uses the main barcode, and 1 to 6 use the user-defined field named by the
             ' second value. Anything else uses the article number without hyphens, so "12-345"
             ' becomes "12345".
-            Dim FreifeldArtikelNummer As String = Main.rw.Read("EAN", 0, "")
-            If FreifeldArtikelNummer = CStr(0) Then
-                Order_GlobalPosArtikelNo = Main.lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & orderitem("ArtikelNr").ToString.Replace("'", "''") & "'")
-            ElseIf FreifeldArtikelNummer = CStr(1) OrElse FreifeldArtikelNummer = CStr(2) OrElse FreifeldArtikelNummer = CStr(3) _
-                OrElse FreifeldArtikelNummer = CStr(4) OrElse FreifeldArtikelNummer = CStr(5) OrElse FreifeldArtikelNummer = CStr(6) Then
-                Order_GlobalPosArtikelNo = Main.lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & orderitem("ArtikelNr").ToString.Replace("'", "''") & "'")
+            Dim eanSource As String = Main.rw.Read("EAN", 0, "")
+            If eanSource = CStr(0) Then
+                ean = Main.lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & orderitem("ArtikelNr").ToString.Replace("'", "''") & "'")
+            ElseIf eanSource = CStr(1) OrElse eanSource = CStr(2) OrElse eanSource = CStr(3) _
+                OrElse eanSource = CStr(4) OrElse eanSource = CStr(5) OrElse eanSource = CStr(6) Then
+                ean = Main.lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & orderitem("ArtikelNr").ToString.Replace("'", "''") & "'")
             Else
-                Order_GlobalPosArtikelNo = Replace(orderitem("ArtikelNr").ToString.Trim, "-", "")
+                ean = Replace(orderitem("ArtikelNr").ToString.Trim, "-", "")
             End If
             If Main.selectedProfile.ItemPosNrAusDatei Then
-                stream.write("LIN+" & ItemPosNr & "++" & Order_GlobalPosArtikelNo & ":EN'")
+                stream.write("LIN+" & ItemPosNr & "++" & ean & ":EN'")
             Else
-                stream.write("LIN+" & PosNummer & "++" & Order_GlobalPosArtikelNo & ":EN'")
+                stream.write("LIN+" & PosNummer & "++" & ean & ":EN'")
             End If
             x += 1
             ' LIN is already written when this check fails. The method returns False with that
             ' partial output.
-            If String.IsNullOrEmpty(Order_GlobalPosArtikelNo) Then
+            If String.IsNullOrEmpty(ean) Then
                 RaiseEvent Message("Artikel Code wurde nicht angegeben", "", LogIcons.Error)
                 Return False
             End If

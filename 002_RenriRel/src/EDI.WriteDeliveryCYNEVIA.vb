@@ -10,7 +10,7 @@ Imports RestSharp
 
 Partial Public Class EDI
     Private Function WriteDeliveryCYNEVIA(ByVal order As DataRow, ByVal orderitems As DataTable, ByVal RG As DataRow) As Boolean
-        Dim vatid As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim eu As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
         Dim GLN_Kunde As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
         Dim GLN As String = GetGLN(order, RG, GLNTyp.Eigene, "")
@@ -18,7 +18,7 @@ Partial Public Class EDI
         Dim GLN_Warenendempf As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_Kunde)
         Dim GLN_Anliefer As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
         Dim pos As Integer = 0
-        Dim itemean As String
+        Dim itemPosNr As String
         Dim referenceorder As String = ""
         Dim deliverydate As Date
 
@@ -287,7 +287,7 @@ Partial Public Class EDI
                         End If
                     End If
 
-                    If Not CBool(item("PosText").ToString.Contains(GenerateNVE("4251139500008", order("AuftragsNr"), Paket))) Then
+                    If Not item("PosText").ToString.Contains(GenerateNVE("4251139500008", order("AuftragsNr"), Paket)) Then
 
                         ' A "@<package>" marker in the position text is replaced by "NVE
                         ' <number>". Without a marker the NVE is appended on a new line. Quotes in
@@ -312,7 +312,7 @@ Partial Public Class EDI
                 If CBool(item("szPosNr").contains(":")) Then
                     ' szPosNr has the form "order:article". The limit of 2 keeps further colons in
                     ' the article part, so "A:B:C" gives "B:C".
-                    itemean = Split(item("szPosNr"), ":", 2)(1)
+                    itemPosNr = Split(item("szPosNr"), ":", 2)(1)
                     ' Only positions whose order prefix equals the current reference are written.
                     ' After a match, a differing prefix switches the reference and that position
                     ' is written under it. With reference A and positions A, A, B, B, both A are
@@ -325,7 +325,7 @@ Partial Public Class EDI
                         Continue For
                     End If
                 Else
-                    itemean = item("szPosNr")
+                    itemPosNr = item("szPosNr")
                 End If
 
                 Dim paramEAN As String = rw.Read("EAN", 0, "")
@@ -338,11 +338,11 @@ Partial Public Class EDI
                 ElseIf paramEAN = "1" OrElse paramEAN = "2" OrElse paramEAN = "3" OrElse paramEAN = "4" OrElse paramEAN = "5" OrElse paramEAN = "6" Then
                     EANbarcode = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & item("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Else
-                    EANbarcode = Replace(CStr(item("ArtikelNr").ToString.Trim), "-", "")
+                    EANbarcode = Replace(item("ArtikelNr").ToString.Trim, "-", "")
                 End If
                 'not saved in pos/393 ArtNr/25 warennr
                 If selectedProfile.ItemPosNrAusDatei Then
-                    stream.write("LIN+" & itemean & "++" & EANbarcode & ":MF'")
+                    stream.write("LIN+" & itemPosNr & "++" & EANbarcode & ":MF'")
                 Else
                     stream.write("LIN+" & POSNRGS & "++" & EANbarcode & ":MF'")
                 End If
@@ -386,7 +386,7 @@ Partial Public Class EDI
                 stream.write("RFF+VN:" & referenceorder & "'")
                 pos += 1
                 If selectedProfile.ItemPosNrAusDatei Then
-                    stream.write("RFF+LI:" & itemean & "'")
+                    stream.write("RFF+LI:" & itemPosNr & "'")
                 Else
                     stream.write("RFF+LI:" & POSNRGS & "'")
                 End If

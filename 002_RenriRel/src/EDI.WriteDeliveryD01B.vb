@@ -13,7 +13,7 @@ Partial Public Class EDI
     Private Function WriteDeliveryD01B(ByVal order As DataRow, ByVal orderitems As DataTable, ByVal RG As DataRow) As Boolean
 
         Dim MwstNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
-        Dim GLNHerst As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
+        Dim euId As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
         Dim GLNEmpfänger As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
         Dim GLNEigene As String = GetGLN(order, RG, GLNTyp.Eigene, "")
         Dim GLNRechnungsempfänger As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
@@ -132,11 +132,11 @@ Partial Public Class EDI
         For Each orderitem As DataRow In orderitems.Rows
             ' Setting 0 takes the main barcode. Settings 1 to 6 read a user-defined column whose
             ' number is setting index 1. Anything else uses the article number without hyphens.
-            Dim EANnr As String = rw.Read("EAN", 0, "")
+            Dim eanSource As String = rw.Read("EAN", 0, "")
 
-            If EANnr = "0" Then
+            If eanSource = "0" Then
                 EAN = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & orderitem("ArtikelNr").ToString.Replace("'", "''") & "'")
-            ElseIf EANnr = "1" OrElse EANnr = "2" OrElse EANnr = "3" OrElse EANnr = "4" OrElse EANnr = "5" OrElse EANnr = "6" Then
+            ElseIf eanSource = "1" OrElse eanSource = "2" OrElse eanSource = "3" OrElse eanSource = "4" OrElse eanSource = "5" OrElse eanSource = "6" Then
                 EAN = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & orderitem("ArtikelNr").ToString.Replace("'", "''") & "'")
 
             Else

@@ -12,7 +12,7 @@ Partial Public Class EDI
 
     Private Function WriteDeliveryD96A(order As DataRow, orderitems As DataTable, RG As DataRow) As Boolean
         Dim ZeileCount As Integer = 0
-        Dim packIEM As Integer = 1
+        Dim packQuantity As Integer = 1
         Dim position As Integer = 1
         Dim positionPackage As Integer = 1
         Dim currentpackage As Integer = -1
@@ -294,10 +294,10 @@ Partial Public Class EDI
                         ' maximum 10, 3 packages gives 10, 10, 5. With 4 packages the fourth would
                         ' be 25 - 30 = -5, which aborts.
                         If Val(OItem("Artikel_Menge") - (i * maxPerPack)) >= 0 Then
-                            packIEM = maxPerPack
+                            packQuantity = maxPerPack
                         Else
-                            packIEM = Val(OItem("Artikel_Menge")) - ((i - 1) * maxPerPack)
-                            If packIEM >= 0 Then
+                            packQuantity = Val(OItem("Artikel_Menge")) - ((i - 1) * maxPerPack)
+                            If packQuantity >= 0 Then
 
                             Else
                                 RaiseEvent Message("Artikel " & OItem("ArtikelNr") & ": Restmenge wird negativ, Anzahl Kolli prüfen", "", frmTransferImport.LogIcons.Error)
@@ -318,23 +318,23 @@ Partial Public Class EDI
                     If i = 1 Then
                         ' Otherwise the quantity is split evenly and the remainder goes into the
                         ' first package. Example: 10 units over 3 packages gives 4, 3, 3.
-                        packIEM = (CInt(Val(OItem("Artikel_Menge"))) \ GetItemPackcount(OItem, "@@", "@")) + (CInt(Val(OItem("Artikel_Menge"))) Mod GetItemPackcount(OItem, "@@", "@"))
+                        packQuantity = (CInt(Val(OItem("Artikel_Menge"))) \ GetItemPackcount(OItem, "@@", "@")) + (CInt(Val(OItem("Artikel_Menge"))) Mod GetItemPackcount(OItem, "@@", "@"))
 
                     Else
 
-                        packIEM = (CInt(Val(OItem("Artikel_Menge"))) \ GetItemPackcount(OItem, "@@", "@"))
+                        packQuantity = (CInt(Val(OItem("Artikel_Menge"))) \ GetItemPackcount(OItem, "@@", "@"))
                     End If
 
                 End If
 
 
-                stream.write("QTY+" & "12:" & packIEM.ToString.Replace(",", ".") & ":PCE'")
+                stream.write("QTY+" & "12:" & packQuantity.ToString.Replace(",", ".") & ":PCE'")
 
                 ZeileCount += 1
 
                 ' "&&" in the position text adds a QTY 192 segment with the same quantity.
                 If OItem("PosText").ToString.Contains("&&") Then
-                    stream.write("QTY+" & "192:" & packIEM.ToString.Replace(",", ".") & ":PCE'")
+                    stream.write("QTY+" & "192:" & packQuantity.ToString.Replace(",", ".") & ":PCE'")
 
                     ZeileCount += 1
 

@@ -216,11 +216,11 @@ Partial Public Class EDI
 
                 ' 0 takes the main barcode, 1 to 6 take the user-defined field named by the second
                 ' setting, and any other value takes the article number without hyphens.
-                Dim EANTyp = rw.Read("EAN", 0, "")
-                Select Case EANTyp
-                    Case 0
+                Dim eanSource = rw.Read("EAN", 0, "")
+                Select Case eanSource
+                    Case EANTyp.Artikel
                         ArtId = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & OrderItem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case 1, 2, 3, 4, 5, 6
+                    Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                         ArtId = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & OrderItem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
                     Case Else
                         ArtId = Replace(OrderItem.Item("ArtikelNr").ToString.Trim, "-", "")

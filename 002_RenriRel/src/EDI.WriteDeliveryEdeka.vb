@@ -18,120 +18,120 @@ Partial Public Class EDI
 
         Dim SteuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim UStID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
-        Dim signWarenempf As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
-        Dim signEigene As String = GetGLN(order, RG, GLNTyp.Eigene, "")
-        Dim signRechnungsempf As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
+        Dim GLN_Warenempf As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
+        Dim GLN_Eigene As String = GetGLN(order, RG, GLNTyp.Eigene, "")
+        Dim GLN_Rechnungsempf As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
         ' The final recipient falls back to the delivery party's GLN when none is set.
-        Dim signWarenendempf As String = GetGLN(order, RG, GLNTyp.Warenendempf, signWarenempf)
-        Dim signKaeufer As String = GetGLN(order, RG, GLNTyp.Käufer, "")
+        Dim GLN_Warenendempf As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_Warenempf)
+        Dim GLN_Kaeufer As String = GetGLN(order, RG, GLNTyp.Käufer, "")
         Dim Ean As String
         ' Counts every segment from UNH onwards, because UNT has to report that count. Any segment
         ' written between UNH and UNT must raise it by one.
-        Dim ArtNrLiefant As Integer = 0
+        Dim segmentCount As Integer = 0
         '*************SCHREIBEN***********
         Dim strecke_lager_text As String
-        If Not String.IsNullOrEmpty(signEigene) And signEigene.Length = 13 Then
+        If Not String.IsNullOrEmpty(GLN_Eigene) And GLN_Eigene.Length = 13 Then
             If selectedProfile.SpecialCode.Contains("1003") Then
-                stream.write("UNB+UNOC:3+" & signEigene & ":14+" & signRechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
                 ' Under special code 1003 the buyer and invoicee are switched to the final
                 ' recipient. This happens only after UNB has gone out with the original invoicee.
-                signKaeufer = signWarenendempf
-                signRechnungsempf = signWarenendempf
+                GLN_Kaeufer = GLN_Warenendempf
+                GLN_Rechnungsempf = GLN_Warenendempf
             Else
-                stream.write("UNB+UNOC:3+" & signEigene & ":14+" & signRechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
+                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM+1'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         ' The message reference is SheetNr and must equal the one written in UNT.
         stream.write("UNH+" & order("SheetNr") & "+DESADV:D:96A:UN:EAN008'")
-        ArtNrLiefant += 1
+        segmentCount += 1
         stream.write("BGM+351+" & order("AuftragsNr") & "+9'")
-        ArtNrLiefant += 1
-        stream.write("DTM+137:" & Now.ToString("yyyyMMdd") & ":102'") ' Now.ToString("yyyyMMdd hh:mm") sollte so richtig sein, aber so wirds funktionieren siehe email edeka zweiter rücklauf DESADV-Probleme aber EDI00007
-        ArtNrLiefant += 1
+        segmentCount += 1
+        stream.write("DTM+137:" & Now.ToString("yyyyMMdd") & ":102'") ' Now.ToString("yyyyMMdd hh:mm") sollte so richtig sein, aber so wirds funktionieren
+        segmentCount += 1
         If selectedProfile.DeliveryDateChk Then
             If IsDate(order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)) Then
                 Dim Termin As Date = order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)
                 stream.write("DTM+11:" & Termin.ToString("yyyyMMdd") & ":102'") 'ggf. wie oben erläutert mit UTC-Offset angeben
-                ArtNrLiefant += 1
+                segmentCount += 1
             Else
                 RaiseEvent Message("Lieferdatum im Freifeld fehlerhaft", "", frmTransferImport.LogIcons.Error)
             End If
         End If
         Dim LfTermin As Date = order("tsLieferTermin")
         stream.write("DTM+17:" & LfTermin.ToString("yyyyMMdd") & ":102'") 'ggf. wie oben erläutert mit UTC-Offset angeben
-        ArtNrLiefant += 1
+        segmentCount += 1
         If Not String.IsNullOrEmpty(order("BestellNr")) Then
             stream.write("RFF+ON:" & order("BestellNr") & "'") 'ON (Bestellnummer beim Kunden); dem o. Beispiel folgend sollten hier noch kunden-/lieferantenspezifische Angaben folgen
-            ArtNrLiefant += 1
+            segmentCount += 1
             stream.write("RFF+VN:" & order("BestellNr") & "'") 'VN (Bestellnummer beim Verkäufer(beim Lieferanten) myEvs)
-            ArtNrLiefant += 1
+            segmentCount += 1
         End If
         stream.write("RFF+DQ:" & order("AuftragsNr") & "'") 'ggf. Lieferavis- oder Lieferscheinnummer
-        ArtNrLiefant += 1
-        If Not String.IsNullOrEmpty(signKaeufer) Then
-            If signKaeufer.Length = 13 Then
-                stream.write("NAD+BY+" & signKaeufer & "::9" & GetAdress(signKaeufer, "FK_Kunde", False) & "'") '(9 = jetzt EAN Lokationsnummer (ehemals "flexible EAN"));  (merkpunkt von kunde) CO =vom System vergeben (Betriebsstätten Gemeindeschlüssel)
-                ArtNrLiefant += 1
+        segmentCount += 1
+        If Not String.IsNullOrEmpty(GLN_Kaeufer) Then
+            If GLN_Kaeufer.Length = 13 Then
+                stream.write("NAD+BY+" & GLN_Kaeufer & "::9" & GetAdress(GLN_Kaeufer, "FK_Kunde", False) & "'") '(9 = jetzt EAN Lokationsnummer (ehemals "flexible EAN"));  (merkpunkt von kunde) CO =vom System vergeben (Betriebsstätten Gemeindeschlüssel)
+                segmentCount += 1
             Else
                 RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         End If
-        If Not String.IsNullOrEmpty(signRechnungsempf) Then
-            stream.write("NAD+IV+" & signRechnungsempf & "::9" & GetAdress(signRechnungsempf, "FK_Kunde", False) & "'")
-            ArtNrLiefant += 1
+        If Not String.IsNullOrEmpty(GLN_Rechnungsempf) Then
+            stream.write("NAD+IV+" & GLN_Rechnungsempf & "::9" & GetAdress(GLN_Rechnungsempf, "FK_Kunde", False) & "'")
+            segmentCount += 1
         Else
             RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
-        If Not String.IsNullOrEmpty(signWarenempf) Then
-            stream.write("NAD+DP+" & signWarenempf & "::9" & GetAdress(signWarenempf, "FK_Kunde", False) & "'")
-            ArtNrLiefant += 1
+        If Not String.IsNullOrEmpty(GLN_Warenempf) Then
+            stream.write("NAD+DP+" & GLN_Warenempf & "::9" & GetAdress(GLN_Warenempf, "FK_Kunde", False) & "'")
+            segmentCount += 1
         Else
             RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld/Zusatz angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
-        If Not String.IsNullOrEmpty(signWarenendempf) Then
-            If signWarenendempf.Length = 13 Then
-                stream.write("NAD+UC+" & signWarenendempf & "::9" & GetAdress(signWarenendempf, "FK_Kunde", False) & "'")
-                ArtNrLiefant += 1
+        If Not String.IsNullOrEmpty(GLN_Warenendempf) Then
+            If GLN_Warenendempf.Length = 13 Then
+                stream.write("NAD+UC+" & GLN_Warenendempf & "::9" & GetAdress(GLN_Warenendempf, "FK_Kunde", False) & "'")
+                segmentCount += 1
             Else
                 RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht/falsch im Freifeld/Zusatz angegeben", "", frmTransferImport.LogIcons.Error)
             End If
         End If
-        If Not String.IsNullOrEmpty(signEigene) And signEigene.Length = 13 Then
-            stream.write("NAD+SU+" & signEigene & "::9" & GetAdress(signEigene, "FK_Kunde", False) & "'")
-            ArtNrLiefant += 1
+        If Not String.IsNullOrEmpty(GLN_Eigene) And GLN_Eigene.Length = 13 Then
+            stream.write("NAD+SU+" & GLN_Eigene & "::9" & GetAdress(GLN_Eigene, "FK_Kunde", False) & "'")
+            segmentCount += 1
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
         If Not String.IsNullOrEmpty(UStID) Then
             stream.write("RFF+VA:" & UStID.Replace(" ", "") & "'")
-            ArtNrLiefant += 1
+            segmentCount += 1
         Else
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
-        strecke_lager_text = GetStreckeLager(signWarenempf)
+        strecke_lager_text = GetStreckeLager(GLN_Warenempf)
         If Not String.IsNullOrEmpty(strecke_lager_text) AndAlso strecke_lager_text = "10" Or strecke_lager_text = "20" Then
             stream.write("RFF+AP:" & strecke_lager_text & "'")
-            ArtNrLiefant += 1
+            segmentCount += 1
         Else
-            RaiseEvent Message("GLN " & signWarenempf & " Warenempfänger fehlt die Kennung Lager (10) oder Strecke (20)", "", frmTransferImport.LogIcons.Error)
+            RaiseEvent Message("GLN " & GLN_Warenempf & " Warenempfänger fehlt die Kennung Lager (10) oder Strecke (20)", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
         If Not String.IsNullOrEmpty(SteuerNr) Then
             stream.write("RFF+FC:" & SteuerNr & "'")
-            ArtNrLiefant += 1
+            segmentCount += 1
         Else
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         stream.write("CPS+1'")
-        ArtNrLiefant += 1
+        segmentCount += 1
         stream.write("PAC+" & Getpackcount(orderitems, "@@", "@") & "++CT::9'")
-        ArtNrLiefant += 1
+        segmentCount += 1
         Dim PosNr As Integer = 1
         Dim AnzahlKollo As Integer = 1
         Dim LastPacknr As Integer = -1
@@ -146,17 +146,17 @@ Partial Public Class EDI
                     ' Packnr starts at 1, so the first package is CPS+2. CPS+1 is the consignment
                     ' level written before the loop.
                     stream.write("CPS+" & Packnr + 1 & "+1'")
-                    ArtNrLiefant += 1
+                    segmentCount += 1
                     stream.write("PAC+1++CT::9'")
-                    ArtNrLiefant += 1
+                    segmentCount += 1
                     stream.write("PCI+33E'")
-                    ArtNrLiefant += 1
-                    stream.write("GIN+BJ+" & GenerateNVE(signEigene, order("AuftragsNr"), Packnr) & "'") 'mit package.n (Kolli-Nummer) 
-                    ArtNrLiefant += 1
+                    segmentCount += 1
+                    stream.write("GIN+BJ+" & GenerateNVE(GLN_Eigene, order("AuftragsNr"), Packnr) & "'") 'mit package.n (Kolli-Nummer) 
+                    segmentCount += 1
                     ' The shipping unit number is appended only if the row's text does not already
                     ' contain it, so a repeated export adds no duplicate.
-                    If Not item("PosText").ToString.Contains(GenerateNVE(signEigene, order("AuftragsNr"), Packnr)) Then
-                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" & vbCrLf & "NVE " & GenerateNVE(signEigene, order("AuftragsNr"), Packnr) & "'  WHERE LNr = '" & item("LNr").ToString.Replace("'", "''") & "'")
+                    If Not item("PosText").ToString.Contains(GenerateNVE(GLN_Eigene, order("AuftragsNr"), Packnr)) Then
+                        lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" & vbCrLf & "NVE " & GenerateNVE(GLN_Eigene, order("AuftragsNr"), Packnr) & "'  WHERE LNr = '" & item("LNr").ToString.Replace("'", "''") & "'")
                     End If
                     Packnr += 1 'Anzahl kollo erhöhen
                 End If
@@ -183,16 +183,16 @@ Partial Public Class EDI
                 Else
                     stream.write("LIN+" & PosNr & "++" & Ean & ":EN'") '1              ' Nummer des Artikels in der Auftragsbestätigung (kann direkt übernommen werden) (zeilennummer)
                 End If
-                ArtNrLiefant += 1
+                segmentCount += 1
                 '**************************
                 If String.IsNullOrEmpty(Ean) Then
                     RaiseEvent Message("EAN Code wurde nicht angegeben, " & item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                     Return False
                 End If
                 stream.write("PIA+1+" & item("ArtikelNr") & ":SA'") '2
-                ArtNrLiefant += 1
+                segmentCount += 1
                 '**************************
-                stream.write(MultiLineTrimText("IMD+A++:::", CStr(item("Artikel_Bezeichnung")), "'", ArtNrLiefant)) '4              
+                stream.write(MultiLineTrimText("IMD+A++:::", CStr(item("Artikel_Bezeichnung")), "'", segmentCount)) '4              
                 '**************************
                 If selectedProfile.SpecialCode.Contains("1003") Then 'Extra für LIDL
                     ' A value of 0, empty or non-numeric in szUserdefined5 counts as no pack size
@@ -227,19 +227,19 @@ Partial Public Class EDI
                 End If
                 '**************************
                 stream.write("QTY+12:" & AnzahlKollo.ToString.Replace(",", ".") & ":PCE'")
-                ArtNrLiefant += 1
+                segmentCount += 1
                 ' A position text containing "&&" adds a second quantity segment with the same
                 ' amount.
                 If item("PosText").ToString.Contains("&&") Then
                     stream.write("QTY+192:" & AnzahlKollo.ToString.Replace(",", ".") & ":PCE'")
-                    ArtNrLiefant += 1
+                    segmentCount += 1
                 End If
                 PosNr = PosNr + 1
             Next
         Next
-        ' The +1 adds UNT itself to the count, and ArtNrLiefant already includes UNH. Example:
+        ' The +1 adds UNT itself to the count, and segmentCount already includes UNH. Example:
         ' UNH, BGM and one DTM give 3, so UNT is written with 4.
-        stream.write("UNT+" & ArtNrLiefant + 1 & "+" & order("SheetNr") & "'")
+        stream.write("UNT+" & segmentCount + 1 & "+" & order("SheetNr") & "'")
         ' Must repeat the interchange reference from UNB, which is SheetNr + 1.
         stream.write("UNZ+1+" & order("SheetNr") + 1 & "'")
         Return True

@@ -11,14 +11,14 @@ Partial Public Class EDI
 
 #Region "Garvavex"
     Private Function WriteDeliveryGarvavex(order As DataRow, orderitems As DataTable, RG As DataRow) As Boolean
-        Dim UstID As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim UstIDFirma As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
-        Dim GLN_SUAnsprechpartner As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
+        Dim GLN_Warenempf As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
         Dim GLNeigene As String = GetGLN(order, RG, GLNTyp.Eigene, "")
-        Dim GLN_BYAnsprechpartner As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
+        Dim GLN_Rechnungsempf As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
         ' The final recipient falls back to the goods recipient GLN.
-        Dim GLN_DPAnsprechpartner As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_SUAnsprechpartner)
-        Dim GLN_byAbsender As String = GetGLN(order, RG, GLNTyp.Käufer, "")
+        Dim GLN_Warenendempf As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_Warenempf)
+        Dim GLN_Kaeufer As String = GetGLN(order, RG, GLNTyp.Käufer, "")
 
         Dim segmentsum As Integer = 0
 
@@ -81,16 +81,16 @@ Partial Public Class EDI
 
         ' A buyer GLN that is present but not 13 characters long writes no GLN-based buyer segment
         ' and does not fall back to the goods recipient.
-        If Not String.IsNullOrEmpty(GLN_BYAnsprechpartner) Then
-            If GLN_BYAnsprechpartner.Length = 13 Then
-                stream.write("NAD+BY+" & GLN_BYAnsprechpartner & "::9'")
+        If Not String.IsNullOrEmpty(GLN_Rechnungsempf) Then
+            If GLN_Rechnungsempf.Length = 13 Then
+                stream.write("NAD+BY+" & GLN_Rechnungsempf & "::9'")
                 segmentsum += 1
             End If
         Else
-            If Not String.IsNullOrEmpty(GLN_SUAnsprechpartner) Then
-                stream.write("NAD+BY+" & GLN_SUAnsprechpartner & "::9'")
+            If Not String.IsNullOrEmpty(GLN_Warenempf) Then
+                stream.write("NAD+BY+" & GLN_Warenempf & "::9'")
                 segmentsum += 1
-                stream.write("NAD+IV+" & GLN_SUAnsprechpartner & "::9'")
+                stream.write("NAD+IV+" & GLN_Warenempf & "::9'")
                 segmentsum += 1
             End If
         End If
@@ -100,8 +100,8 @@ Partial Public Class EDI
         stream.write("NAD+BY+" & order.Item("KundenNr") & "::91'")
         segmentsum += 1
 
-        If Not String.IsNullOrEmpty(GLN_SUAnsprechpartner) Then
-            stream.write("NAD+DP+" & GLN_SUAnsprechpartner & "::9'")
+        If Not String.IsNullOrEmpty(GLN_Warenempf) Then
+            stream.write("NAD+DP+" & GLN_Warenempf & "::9'")
             segmentsum += 1
         End If
 

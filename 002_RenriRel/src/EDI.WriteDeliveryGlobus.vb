@@ -86,13 +86,13 @@ Partial Public Class EDI
         If Not order.Item("Texte_Kopftext").ToString.Contains(WEGLN) And order.Item("Texte_Kopftext").ToString.Contains("Lieferanschrift?:") Then
             Try
                 Dim ship2 As String() = Split(Split(order("Texte_Kopftext"), "Lieferanschrift?:")(1).Trim, vbCrLf)
-                Dim szTakeover As String = String.Empty
+                Dim shipToText As String = String.Empty
                 For i As Integer = 0 To Math.Min(ship2.Count - 1, 4)
                     If String.IsNullOrEmpty(ship2(i)) Then Exit For
-                    If Not String.IsNullOrEmpty(szTakeover) Then szTakeover += ":"
-                    szTakeover += ship2(i)
+                    If Not String.IsNullOrEmpty(shipToText) Then shipToText += ":"
+                    shipToText += ship2(i)
                 Next
-                stream.write("NAD+UC+++" & szTakeover & "'") : nr += 1
+                stream.write("NAD+UC+++" & shipToText & "'") : nr += 1
             Catch ex As Exception
 
             End Try
@@ -165,10 +165,10 @@ Partial Public Class EDI
                 ' EAN setting "0" reads the main barcode, and "1" to "6" read the user-defined
                 ' field named by the setting's second entry. Any other value uses the article
                 ' number with hyphens removed.
-                Dim sBarcodeQuery As String = rw.Read("EAN", 0, "")
-                If sBarcodeQuery = "0" Then
+                Dim eanSource As String = rw.Read("EAN", 0, "")
+                If eanSource = "0" Then
                     artnr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & Replace(row("ArtikelNr").ToString, "'", "''") & "'")
-                ElseIf sBarcodeQuery = "1" OrElse sBarcodeQuery = "2" OrElse sBarcodeQuery = "3" OrElse sBarcodeQuery = "4" OrElse sBarcodeQuery = "5" OrElse sBarcodeQuery = "6" Then
+                ElseIf eanSource = "1" OrElse eanSource = "2" OrElse eanSource = "3" OrElse eanSource = "4" OrElse eanSource = "5" OrElse eanSource = "6" Then
                     artnr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & Replace(row("ArtikelNr").ToString, "'", "''") & "'")
                 Else
                     artnr = Replace(row("ArtikelNr").ToString.Trim, "-", "")

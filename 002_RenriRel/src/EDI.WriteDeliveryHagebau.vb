@@ -12,9 +12,9 @@ Partial Public Class EDI
         Dim GLN_Eigene As String = GetGLN(order, RG, GLNTyp.Eigene, "")
         Dim GLN_RechnungsEmpf As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
         Dim GLN_WarenEmpfEnd As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_Warenempf)
-        Dim GLN_Sender As String = GetGLN(order, RG, GLNTyp.Käufer, "")
+        Dim GLN_Kaeufer As String = GetGLN(order, RG, GLNTyp.Käufer, "")
 
-        Dim orderL1LF As Integer
+        Dim linNr As Integer
         Dim i As Integer
         Dim EAN As String
         Dim SegmentCount As Integer = 0
@@ -132,10 +132,10 @@ Partial Public Class EDI
 
         ' Running line number, raised once per written LIN. It is used only when the profile does
         ' not take szPosNr from the file.
-        orderL1LF = 1
+        linNr = 1
         m = 1
 
-        For Each orderL0LF As DataRow In orderitems.Rows
+        For Each orderitem As DataRow In orderitems.Rows
 
             ' PackageCount is fixed at 1, so this loop runs once per item and the i = 1 remainder
             ' branch is the one taken.
@@ -145,41 +145,41 @@ Partial Public Class EDI
                 ' other value uses the article number with hyphens removed, so 12-345 becomes
                 ' 12345.
                 Select Case Main.rw.Read("EAN", 0, "")
-                    Case 0
-                        EAN = Main.lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & orderL0LF("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case 1, 2, 3, 4, 5, 6
-                        EAN = Main.lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & orderL0LF("ArtikelNr").ToString.Replace("'", "''") & "'")
+                    Case EANTyp.Artikel
+                        EAN = Main.lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & orderitem("ArtikelNr").ToString.Replace("'", "''") & "'")
+                    Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
+                        EAN = Main.lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & orderitem("ArtikelNr").ToString.Replace("'", "''") & "'")
                     Case Else
-                        EAN = Replace(orderL0LF("ArtikelNr").ToString.Trim, "-", "")
+                        EAN = Replace(orderitem("ArtikelNr").ToString.Trim, "-", "")
                 End Select
 
                 If Main.selectedProfile.ItemPosNrAusDatei Then
-                    stream.write("LIN+" & orderL0LF("szPosNr") & "++" & EAN & ":SRV'")
+                    stream.write("LIN+" & orderitem("szPosNr") & "++" & EAN & ":SRV'")
                 Else
-                    stream.write("LIN+" & orderL1LF & "++" & EAN & ":SRV'")
+                    stream.write("LIN+" & linNr & "++" & EAN & ":SRV'")
                 End If
                 SegmentCount += 1
 
                 If String.IsNullOrEmpty(EAN) Then
-                    RaiseEvent Message("EAN Code wurde nicht angegeben, " & orderL0LF("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("EAN Code wurde nicht angegeben, " & orderitem("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                     Return False
                 End If
 
-                stream.write("PIA+1+" & orderL0LF("ArtikelNr") & ":SA'")
+                stream.write("PIA+1+" & orderitem("ArtikelNr") & ":SA'")
                 SegmentCount += 1
-                stream.write(Me.MultiLineTrimText("IMD+A++:::", orderL0LF("Artikel_Bezeichnung"), "'", SegmentCount))
+                stream.write(Me.MultiLineTrimText("IMD+A++:::", orderitem("Artikel_Bezeichnung"), "'", SegmentCount))
                 If i = 1 Then   'GIVES OUT REMEINDER (ARTICELS NOT IN THE PACK SIZE)
                     ' Worked example: Artikel_Menge 25 with a pack count of 10 gives Fix(2.5) = 2
                     ' (Fix truncates the fraction) plus 25 Mod 10 = 5, so 7 is
                     ' written.
-                    m = CInt(Fix(Val(orderL0LF("Artikel_Menge")) / GetItemPackcount(orderL0LF, "@@", "@"))) + CInt(Val(orderL0LF("Artikel_Menge"))) Mod GetItemPackcount(orderL0LF, "@@", "@")
+                    m = CInt(Fix(Val(orderitem("Artikel_Menge")) / GetItemPackcount(orderitem, "@@", "@"))) + CInt(Val(orderitem("Artikel_Menge"))) Mod GetItemPackcount(orderitem, "@@", "@")
                 Else
-                    m = CInt(Val(orderL0LF("Artikel_Menge")) / GetItemPackcount(orderL0LF, "@@", "@"))
+                    m = CInt(Val(orderitem("Artikel_Menge")) / GetItemPackcount(orderitem, "@@", "@"))
                 End If
                 stream.write("QTY+12:" & m.ToString.Replace(",", ".") & ":PCE'")
                 SegmentCount += 1
 
-                If orderL0LF("PosText").ToString.Contains("&&") Then
+                If orderitem("PosText").ToString.Contains("&&") Then
                     ' 192 is the free-goods quantity. It is sent with the same amount when PosText
                     ' contains "&&".
                     stream.write("QTY+192:" & m.ToString.Replace(",", ".") & ":PCE'")
@@ -195,7 +195,7 @@ Partial Public Class EDI
 
                 SegmentCount += 1
 
-                orderL1LF = orderL1LF + 1
+                linNr = linNr + 1
             Next
 
         Next

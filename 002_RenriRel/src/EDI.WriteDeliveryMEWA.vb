@@ -2,7 +2,7 @@ Partial Public Class EDI
 
     Private Function WriteDeliveryMEWA(ByVal order As DataRow, ByVal orderitems As DataTable, ByVal RG As DataRow) As Boolean
 
-        Dim UST_IDNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim EU_UST_IDNr As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
 
         Dim GLN_Warenempfänger As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
@@ -46,8 +46,8 @@ Partial Public Class EDI
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
-        If String.IsNullOrEmpty(UST_IDNr) = False Then
-            stream.write("RFF+FC:" & UST_IDNr & "'")
+        If String.IsNullOrEmpty(steuerNr) = False Then
+            stream.write("RFF+FC:" & steuerNr & "'")
             counter += 1
         Else
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -97,11 +97,11 @@ Partial Public Class EDI
             ' The EAN setting picks the barcode source: 0 is the main barcode, 1 to 6 a numbered
             ' user-defined field, and anything else the article number without hyphens.
             Select Case rw.Read("EAN", 0, "")
-                Case 0
+                Case EANTyp.Artikel
                     ' Quotes are doubled so the article number stays inside the SQL string
                     ' literal.
                     ArtNr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & Item("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     ArtNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & Item("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case Else
                     ArtNr = Replace(Item("ArtikelNr").ToString.Trim, "-", "")

@@ -12,28 +12,28 @@ Partial Public Class EDI
         Dim EUSteuernr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim EUID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
 
-        Dim isEbosnr = GetGLN(order, RG, GLNTyp.Warenempf, "")
-        Dim sellerebosnr = GetGLN(order, RG, GLNTyp.Eigene, "")
-        Dim billebosnr = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
-        Dim shipebosnr = GetGLN(order, RG, GLNTyp.Warenendempf, isEbosnr)
-        Dim buyerebosnr = GetGLN(order, RG, GLNTyp.Käufer, "")
+        Dim GLN_Warenempf = GetGLN(order, RG, GLNTyp.Warenempf, "")
+        Dim GLN_Eigene = GetGLN(order, RG, GLNTyp.Eigene, "")
+        Dim GLN_Rechnungsempf = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
+        Dim GLN_Warenendempf = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_Warenempf)
+        Dim GLN_Kaeufer = GetGLN(order, RG, GLNTyp.Käufer, "")
         ' Counts segments from UNH onward. UNB and UNZ are not part of the message count.
         Dim segcount As Integer = 0
         ' Orders billed to this number go to WriteDeliveryWelledorD01BWS before anything is
         ' written here.
-        If billebosnr = "4335347799154" Then
+        If GLN_Rechnungsempf = "4335347799154" Then
             Return WriteDeliveryWelledorD01BWS(order, orderitems, RG)
         End If
-        If Not String.IsNullOrEmpty(sellerebosnr) And sellerebosnr.Length = 13 Then
+        If Not String.IsNullOrEmpty(GLN_Eigene) And GLN_Eigene.Length = 13 Then
             If selectedProfile.SpecialCode.Contains("1003") Then
                 ' The interchange reference is SheetNr + 1 and must match UNZ. The message
                 ' reference in UNH and UNT is SheetNr itself.
-                stream.write("UNB+UNOC:3+" & sellerebosnr & ":14+4335347000007:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM'")
+                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+4335347000007:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM'")
                 ' With special code 1003 the buyer party becomes the final recipient, which falls
                 ' back to the delivery-point number when that recipient is empty.
-                buyerebosnr = shipebosnr
+                GLN_Kaeufer = GLN_Warenendempf
             Else
-                stream.write("UNB+UNOC:3+" & sellerebosnr & ":14+4335347000007:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM'")
+                stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+4335347000007:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++DESADV+++EANCOM'")
             End If
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -50,7 +50,7 @@ Partial Public Class EDI
             ' derived from the chosen date via GetDeliveryDate.
             If IsDate(order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)) Then
                 Dim ddate As Date = order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)
-                stream.write("DTM+11:" & CDate(ddate).ToString("yyyyMMdd") & ":102'")
+                stream.write("DTM+11:" & ddate.ToString("yyyyMMdd") & ":102'")
                 segcount = segcount + 1
                 stream.write("DTM+17:" & CDate(GetDeliveryDate(ddate, 2, True)).ToString("yyyyMMdd") & ":102'")
                 segcount = segcount + 1
@@ -59,14 +59,14 @@ Partial Public Class EDI
                 ' A delivery date in 2010 or earlier is treated as unset and replaced by today.
                 If lieftem.Year > 2010 Then
 
-                    stream.write("DTM+11:" & CDate(lieftem).ToString("yyyyMMdd") & ":102'")
+                    stream.write("DTM+11:" & lieftem.ToString("yyyyMMdd") & ":102'")
                     segcount = segcount + 1
                     stream.write("DTM+17:" & CDate(GetDeliveryDate(lieftem, 2, True)).ToString("yyyyMMdd") & ":102'")
                     segcount = segcount + 1
 
                 Else
                     lieftem = Now
-                    stream.write("DTM+11:" & CDate(lieftem).ToString("yyyyMMdd") & ":102'")
+                    stream.write("DTM+11:" & lieftem.ToString("yyyyMMdd") & ":102'")
                     segcount = segcount + 1
                     stream.write("DTM+17:" & CDate(GetDeliveryDate(lieftem, 2, True)).ToString("yyyyMMdd") & ":102'")
                     segcount = segcount + 1
@@ -85,28 +85,28 @@ Partial Public Class EDI
         End If
         ' An empty buyer number falls back to the delivery point. A non-empty one that is not 13
         ' characters aborts the message.
-        If Not String.IsNullOrEmpty(buyerebosnr) Then
-            If buyerebosnr.Length = 13 Then
-                stream.write("NAD+BY+" & buyerebosnr & "::9'")
+        If Not String.IsNullOrEmpty(GLN_Kaeufer) Then
+            If GLN_Kaeufer.Length = 13 Then
+                stream.write("NAD+BY+" & GLN_Kaeufer & "::9'")
                 segcount = segcount + 1
             Else
                 RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         Else
-            stream.write("NAD+BY+" & isEbosnr & "::9'")
+            stream.write("NAD+BY+" & GLN_Warenempf & "::9'")
             segcount = segcount + 1
         End If
 
-        If Not String.IsNullOrEmpty(sellerebosnr) And sellerebosnr.Length = 13 Then
-            stream.write("NAD+SU+" & sellerebosnr & "::9'")
+        If Not String.IsNullOrEmpty(GLN_Eigene) And GLN_Eigene.Length = 13 Then
+            stream.write("NAD+SU+" & GLN_Eigene & "::9'")
             segcount = segcount + 1
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
-        If isEbosnr.Length = 13 Then
-            stream.write("NAD+DP+" & isEbosnr & "::9'")
+        If GLN_Warenempf.Length = 13 Then
+            stream.write("NAD+DP+" & GLN_Warenempf & "::9'")
             segcount = segcount + 1
         Else
             RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
@@ -128,11 +128,11 @@ Partial Public Class EDI
 
             ' EAN setting 0 reads the main barcode, 1 to 6 read the user-defined field named by
             ' the second setting, and anything else uses the article number without hyphens.
-            Dim gtin = rw.Read("EAN", 0, "")
-            Select Case gtin
-                Case 0
+            Dim eanSource = rw.Read("EAN", 0, "")
+            Select Case eanSource
+                Case EANTyp.Artikel
                     art = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & EscapeSqlStringLiteral(orderitem("ArtikelNr")) & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     art = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & EscapeSqlStringLiteral(orderitem("ArtikelNr")) & "'")
                 Case Else
                     art = Replace(orderitem("ArtikelNr").ToString.Trim, "-", "")

@@ -5,12 +5,12 @@ Partial Public Class EDI
 #Region "Welledor"
 
     Private Function WriteDeliveryWelledorD01BWS(order As DataRow, orderitems As DataTable, RG As DataRow) As Boolean
-        Dim UST_ID As String, EUUSt_ID As String, GLN_Warenempf As String, GLN_Eigene As String, GLN_Rechnungsempf As String, GLN_Warenendempf As String, GLN_Käufer As String, EANCode As String
+        Dim steuerNr As String, EUUSt_ID As String, GLN_Warenempf As String, GLN_Eigene As String, GLN_Rechnungsempf As String, GLN_Warenendempf As String, GLN_Käufer As String, EANCode As String
 
-        Dim Text As String
-        Dim segdez As Integer = 0, itempos As Integer, Menge As Integer
+        Dim ean As String
+        Dim segmentCount As Integer = 0, itempos As Integer, Menge As Integer
 
-        UST_ID = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        steuerNr = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         EUUSt_ID = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
         GLN_Warenempf = GetGLN(order, RG, GLNTyp.Warenempf)
         GLN_Eigene = GetGLN(order, RG, GLNTyp.Eigene)
@@ -33,23 +33,23 @@ Partial Public Class EDI
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
-        stream.write("UNH+" & order("SheetNr") & "+DESADV:D:01B:UN:EAN007'") : segdez += 1
-        stream.write("BGM+351+" & order("AuftragsNr") & "+9'") : segdez += 1
-        stream.write("DTM+137:" & Now.ToString("yyyyMMdd") & ":102'") : segdez += 1
+        stream.write("UNH+" & order("SheetNr") & "+DESADV:D:01B:UN:EAN007'") : segmentCount += 1
+        stream.write("BGM+351+" & order("AuftragsNr") & "+9'") : segmentCount += 1
+        stream.write("DTM+137:" & Now.ToString("yyyyMMdd") & ":102'") : segmentCount += 1
 
         If selectedProfile.DeliveryDateChk Then  'Lieferdatum
             ' The user-defined field takes precedence. tsLieferTermin is used only for years after
             ' 2010, otherwise today's date. DTM+11 and DTM+17 are always written as a pair.
             If IsDate(order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)) Then
-                stream.write("DTM+11:" & CDate(order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)).ToString("yyyyMMdd") & ":102'") : segdez += 1
-                stream.write("DTM+17:" & CDate(GetDeliveryDate(CDate(order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)), 2, True)).ToString("yyyyMMdd") & ":102'") : segdez += 1
+                stream.write("DTM+11:" & CDate(order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)).ToString("yyyyMMdd") & ":102'") : segmentCount += 1
+                stream.write("DTM+17:" & CDate(GetDeliveryDate(CDate(order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)), 2, True)).ToString("yyyyMMdd") & ":102'") : segmentCount += 1
             ElseIf IsDate(order("tsLieferTermin")) Then
                 If CDate(order("tsLieferTermin")).Year > 2010 Then
-                    stream.write("DTM+11:" & CDate(order("tsLieferTermin")).ToString("yyyyMMdd") & ":102'") : segdez += 1
-                    stream.write("DTM+17:" & CDate(GetDeliveryDate(CDate(order("tsLieferTermin")), 2, True)).ToString("yyyyMMdd") & ":102'") : segdez += 1
+                    stream.write("DTM+11:" & CDate(order("tsLieferTermin")).ToString("yyyyMMdd") & ":102'") : segmentCount += 1
+                    stream.write("DTM+17:" & CDate(GetDeliveryDate(CDate(order("tsLieferTermin")), 2, True)).ToString("yyyyMMdd") & ":102'") : segmentCount += 1
                 Else
-                    stream.write("DTM+11:" & Now.ToString("yyyyMMdd") & ":102'") : segdez += 1
-                    stream.write("DTM+17:" & CDate(GetDeliveryDate(Now, 2, True)).ToString("yyyyMMdd") & ":102'") : segdez += 1
+                    stream.write("DTM+11:" & Now.ToString("yyyyMMdd") & ":102'") : segmentCount += 1
+                    stream.write("DTM+17:" & CDate(GetDeliveryDate(Now, 2, True)).ToString("yyyyMMdd") & ":102'") : segmentCount += 1
                     RaiseEvent Message("Lieferdatum im Freifeld fehlerhaft, aktuelles Datum wird verwendet", "", frmTransferImport.LogIcons.Info)
                 End If
             Else
@@ -57,99 +57,99 @@ Partial Public Class EDI
             End If
         End If
 
-        stream.write("RFF+ZZZ:DE'") : segdez += 1
+        stream.write("RFF+ZZZ:DE'") : segmentCount += 1
 
 
         ' A buyer GLN that is given must be exactly 13 characters, or the export stops. An empty
         ' buyer GLN falls back to the invoicee's GLN, which gets no length check.
         If Not String.IsNullOrEmpty(GLN_Käufer) Then
             If GLN_Käufer.Length = 13 Then
-                stream.write("NAD+BY+" & GLN_Käufer & "::9'") : segdez += 1
+                stream.write("NAD+BY+" & GLN_Käufer & "::9'") : segmentCount += 1
             Else
                 RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
         Else
-            stream.write("NAD+BY+" & GLN_Rechnungsempf & "::9'") : segdez += 1
+            stream.write("NAD+BY+" & GLN_Rechnungsempf & "::9'") : segmentCount += 1
         End If
 
 
         If Not String.IsNullOrEmpty(GLN_Eigene) And GLN_Eigene.Length = 13 Then
-            stream.write("NAD+SU+" & GLN_Eigene & "::9'") : segdez += 1
+            stream.write("NAD+SU+" & GLN_Eigene & "::9'") : segmentCount += 1
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
         If GLN_Warenempf.Length = 13 Then
-            stream.write("NAD+DP+" & GLN_Warenempf & "::9'") : segdez += 1
+            stream.write("NAD+DP+" & GLN_Warenempf & "::9'") : segmentCount += 1
         Else
             RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
-        stream.write("CTA++:Erika Beispiel'") : segdez += 1
-        stream.write("COM+03012345678:TE'") : segdez += 1
-        stream.write("COM+erika.beispiel@partner.example:EM'") : segdez += 1
-        stream.write("CPS+1'") : segdez += 1
+        stream.write("CTA++:Erika Beispiel'") : segmentCount += 1
+        stream.write("COM+03012345678:TE'") : segmentCount += 1
+        stream.write("COM+erika.beispiel@partner.example:EM'") : segmentCount += 1
+        stream.write("CPS+1'") : segmentCount += 1
 
-        Dim segnr As Integer = 1
+        Dim posNr As Integer = 1
         Menge = 1
         For Each row As DataRow In orderitems.Rows
-            Text = ""
+            ean = ""
             ' Setting 0 takes the main barcode, 1 to 6 take that user-defined field, and any other
             ' value uses the article number. For example, "AB-12-3" becomes "AB123".
             Select Case rw.Read("EAN", 0, "")
-                Case 0
-                    Text = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
-                    Text = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
+                Case EANTyp.Artikel
+                    ean = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
+                    ean = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case Else
-                    Text = Replace(row("ArtikelNr").ToString.Trim, "-", "") 'Artikelnummer wird ohne Bindestriche weitergegeben
+                    ean = Replace(row("ArtikelNr").ToString.Trim, "-", "") 'Artikelnummer wird ohne Bindestriche weitergegeben
             End Select
             If selectedProfile.ItemPosNrAusDatei Then
                 ' When the file position equals the running counter it is scaled by ten. For
-                ' example, szPosNr 3 at segnr 3 gives LIN+30. Otherwise szPosNr is used unchanged.
-                If row("szPosNr") = segnr Then
-                    stream.write("LIN+" & segnr * 10 & "++" & Text & ":SRV'")
+                ' example, szPosNr 3 at posNr 3 gives LIN+30. Otherwise szPosNr is used unchanged.
+                If row("szPosNr") = posNr Then
+                    stream.write("LIN+" & posNr * 10 & "++" & ean & ":SRV'")
                 Else
-                    stream.write("LIN+" & row("szPosNr") & "++" & Text & ":SRV'")
+                    stream.write("LIN+" & row("szPosNr") & "++" & ean & ":SRV'")
                 End If
             Else
-                stream.write("LIN+" & segnr & "++" & Text & ":SRV'")
+                stream.write("LIN+" & posNr & "++" & ean & ":SRV'")
             End If
 
-            segdez += 1
+            segmentCount += 1
 
-            If String.IsNullOrEmpty(Text) Then
+            If String.IsNullOrEmpty(ean) Then
                 RaiseEvent Message("EAN Code wurde nicht angegeben, " & row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             Else
-                stream.write("PIA+1+" & row("ArtikelNr") & ":SA'") : segdez += 1
+                stream.write("PIA+1+" & row("ArtikelNr") & ":SA'") : segmentCount += 1
             End If
 
             ' Val reads up to the first non-numeric character, and the Integer assignment drops
             ' the fraction by rounding. For example, "2.5" gives 2.
             Menge = Val(row("Artikel_Menge"))
-            stream.write("QTY+12:" & Menge.ToString.Replace(",", ".") & ":PCE'") : segdez += 1
+            stream.write("QTY+12:" & Menge.ToString.Replace(",", ".") & ":PCE'") : segmentCount += 1
 
-            segnr += 1
+            posNr += 1
             If Not String.IsNullOrEmpty(order("BestellNr")) Then
-                stream.write("RFF+ON:" & order("BestellNr") & "'") : segdez += 1
+                stream.write("RFF+ON:" & order("BestellNr") & "'") : segmentCount += 1
             End If
             If selectedProfile.ItemPosNrAusDatei Then
-                stream.write("RFF+LI:" & row("szPosNr") & "'") : segdez += 1
+                stream.write("RFF+LI:" & row("szPosNr") & "'") : segmentCount += 1
             End If
 
             ' Package numbers follow "NVE?:" separated by commas. For example, "NVE?:123, 456"
             ' gives GIN+BJ+123 and GIN+BJ+456. Blank entries are skipped, but PCI is still
             ' written.
-            If CType(row("PosText").ToString, String).Contains("NVE?:") Then
-                Dim splittedText As String() = Split(CType(row("PosText").ToString, String).Substring(CType(row("PosText").ToString, String).IndexOf("NVE?:") + 5), ",")
-                stream.write("PCI+33E'") : segdez += 1
+            If row("PosText").ToString.Contains("NVE?:") Then
+                Dim splittedText As String() = Split(row("PosText").ToString.Substring(row("PosText").ToString.IndexOf("NVE?:") + 5), ",")
+                stream.write("PCI+33E'") : segmentCount += 1
                 For Each prtText As String In splittedText
                     If Not String.IsNullOrWhiteSpace(prtText) Then
-                        stream.write("GIN+BJ+" & prtText.Trim & "'") : segdez += 1
+                        stream.write("GIN+BJ+" & prtText.Trim & "'") : segmentCount += 1
                     End If
                 Next
             End If
@@ -158,8 +158,8 @@ Partial Public Class EDI
 
         ' The count covers every segment from UNH up to and including this UNT, which is why one
         ' is added. UNB and UNZ are not counted, so any new segment written between UNH and UNT
-        ' must also increment segdez.
-        stream.write("UNT+" & segdez + 1 & "+" & order("SheetNr") & "'")
+        ' must also increment segmentCount.
+        stream.write("UNT+" & segmentCount + 1 & "+" & order("SheetNr") & "'")
         ' The interchange reference is SheetNr + 1, the same value written in UNB. The message
         ' reference inside UNH and UNT is SheetNr itself.
         stream.write("UNZ+1+" & order("SheetNr") + 1 & "'")

@@ -10,10 +10,10 @@ Partial Public Class EDI
         Dim GLNEndempf As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLNLieferempf)
         Dim GLNKäufer As String = GetGLN(order, RG, GLNTyp.Käufer, "")
 
-        Dim OrderCounter, ItemCounter As Integer
-        Dim VAP As String
+        Dim segmentCount, ItemCounter As Integer
+        Dim ean As String
         Dim Datum As Date
-        OrderCounter = 0
+        segmentCount = 0
 
         ' If the own GLN is missing or not 13 characters, no UNB header is written, but building
         ' continues until the supplier check further down returns False.
@@ -25,29 +25,29 @@ Partial Public Class EDI
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
-        ' OrderCounter counts every segment from UNH up to UNT. UNB and UNZ are not counted.
+        ' segmentCount counts every segment from UNH up to UNT. UNB and UNZ are not counted.
         stream.write("UNH+" & order("SheetNr") & "+INVOIC:D:01B:UN:EAN008'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
 
         stream.write("BGM+381+" & order("AuftragsNr") & "+9'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
         stream.write("DTM+137:" & Now.ToString("yyyyMMdd") & ":102'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
         ' This is a typed Date assignment, so a database null in tsLieferTermin throws here.
         Datum = order("tsLieferTermin")
         stream.write("DTM+35:" & Datum.ToString("yyyyMMdd") & ":102'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
         ' The order number is written twice, once as VN and once as ON, each followed by the same
         ' entry date.
         If Not String.IsNullOrEmpty(order("BestellNr")) Then
             stream.write("RFF+VN:" & order("BestellNr") & "'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
             stream.write("DTM+171:" & CDate(order("Datum_erfassung")).ToString("yyyyMMdd") & ":102'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
             stream.write("RFF+ON:" & order("BestellNr") & "'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
             stream.write("DTM+171:" & CDate(order("Datum_erfassung")).ToString("yyyyMMdd") & ":102'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
         End If
 
         ' Index 0 means a correction invoice: the referenced invoice (AuftragsKennung 3) must
@@ -55,9 +55,9 @@ Partial Public Class EDI
         If frmTransferEDIExport.cmbLSNrAus.SelectedIndex = 0 Then
             If lc.CheckExistance("SELECT AuftragsNr FROM FK_Auftrag WHERE AuftragsKennung = 3 AND SheetNr = '" & order("Verweis_weiter_aus_nr").ToString.Replace("'", "''") & "'") Then
                 stream.write("RFF+DQ:" & lc.GetValue("SELECT AuftragsNr FROM FK_Auftrag WHERE SheetNr = '" & order("Verweis_weiter_aus_nr").ToString.Replace("'", "''") & "'") & "'")
-                OrderCounter = OrderCounter + 1
+                segmentCount = segmentCount + 1
                 stream.write("DTM+171:" & CDate(lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE SheetNr = '" & order("Verweis_weiter_aus_nr").ToString.Replace("'", "''") & "'")).ToString("yyyyMMdd") & ":102'")
-                OrderCounter = OrderCounter + 1
+                segmentCount = segmentCount + 1
             Else
                 RaiseEvent Message("keine Rechnung zur Rechnungskorrektur vorhanden", "", frmTransferImport.LogIcons.Error)
                 ' Returning False leaves the segments written so far in the stream.
@@ -65,15 +65,15 @@ Partial Public Class EDI
             End If
         ElseIf frmTransferEDIExport.cmbLSNrAus.SelectedIndex = 7 Then
             stream.write("DTM+171:" & CDate(order("Datum_erfassung")).ToString("yyyyMMdd") & ":102'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
         Else
             ' Any other index picks the column by number. For example, index 2 reads
             ' szuserdefined2 as the delivery note number.
             If Not String.IsNullOrEmpty(order("szuserdefined" & frmTransferEDIExport.cmbLSNrAus.SelectedIndex)) Then
                 stream.write("RFF+DQ:" & order("szuserdefined" & frmTransferEDIExport.cmbLSNrAus.SelectedIndex) & "'")
-                OrderCounter = OrderCounter + 1
+                segmentCount = segmentCount + 1
                 stream.write("DTM+171:" & CDate(order("Datum_erfassung")).ToString("yyyyMMdd") & ":102'")
-                OrderCounter = OrderCounter + 1
+                segmentCount = segmentCount + 1
             Else
                 RaiseEvent Message("keine Lieferscheinnummer im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
@@ -83,7 +83,7 @@ Partial Public Class EDI
         'Käufer
         If GLNRechng.Length = 13 Then
             stream.write("NAD+IV+" & GLNRechng & "::9" & GetAdress(GLNRechng, "FK_Kunde", False) & "'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
         Else
             RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
@@ -91,12 +91,12 @@ Partial Public Class EDI
         'Lieferanschrift
         If GLNLieferempf.Length = 13 Then
             stream.write("NAD+DP+" & GLNLieferempf & "::9" & GetAdress(GLNLieferempf, "FK_Kunde", False) & "'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
         End If
         'Rechnungsanschrift
         If GLNRechng.Length = 13 Then
             stream.write("NAD+BY+" & GLNRechng & "::9'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
         Else
             RaiseEvent Message("Rechnungsempfänger(Käufer) GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
@@ -104,20 +104,20 @@ Partial Public Class EDI
         'Lieferant
         If Not String.IsNullOrEmpty(GLNEigen) And GLNEigen.Length = 13 Then
             stream.write("NAD+SU+" & GLNEigen & "::9" & GetAdress(GLNEigen, "FK_Kunde", False) & "'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
         If Not String.IsNullOrEmpty(EuId) Then
             stream.write("RFF+VA:" & EuId.Replace(" ", "") & "'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
         Else
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         If Not String.IsNullOrEmpty(TaxNr) Then
             stream.write("RFF+FC:" & TaxNr & "'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
         Else
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
@@ -125,22 +125,22 @@ Partial Public Class EDI
         ' The header tax rate comes from the first item only, so an empty item table throws here.
         ' The rate is expected as a whole number, for example 7 becomes "7.00".
         stream.write("TAX+7+VAT+++:::" & orderitems.Rows(0).Item("Summen_ust_proz") & ".00'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
         stream.write("CUX+2:EUR:4'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
 
         stream.write("ALC+A+++1+TD'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
 
         If selectedProfile.SpecialCode.Contains("1089") Then
             stream.write("PCD+3:1.926'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
         End If
 
         ' Amounts are formatted by the current culture, so a decimal comma is swapped for a dot,
         ' for example 12,50 becomes 12.50.
         stream.write("MOA+8:" & order("Konditionen_Rabatt").ToString.Replace(",", ".") & "'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
 
         ItemCounter = 1
         For Each orderitem As DataRow In orderitems.Rows
@@ -148,7 +148,7 @@ Partial Public Class EDI
             ' quantity is multiplied by szUserdefined2 and rounded to 2 places, for example 3 ×
             ' 0.5 = 1.5. The product is written back into the item row.
             If selectedProfile.SpecialCode.Contains("1095") AndAlso IsNumeric(lc.GetValue("SELECT szUserdefined1 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")) Then
-                VAP = lc.GetValue("SELECT szUserdefined1 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
+                ean = lc.GetValue("SELECT szUserdefined1 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Dim Faktor As String = lc.GetValue("SELECT szUserdefined2 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
                 ' An empty or zero szUserdefined2 leaves the quantity as it is.
                 If String.IsNullOrEmpty(Faktor) OrElse CDbl(Faktor) = 0 Then Faktor = "1"
@@ -158,61 +158,61 @@ Partial Public Class EDI
                 ' by the second EAN setting. Anything else uses the article number without
                 ' hyphens, for example "12-345" becomes "12345".
                 Select Case rw.Read("EAN", 0, "") 'Mood(1 MH, 2 UF, 3 LN, 4 NB, 5 NF, 6 Zusatz)
-                    Case 0 : VAP = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case 1, 2, 3, 4, 5, 6 : VAP = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case Else : VAP = Replace(orderitem.Item("ArtikelNr").ToString.Trim, "-", "")
+                    Case EANTyp.Artikel : ean = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
+                    Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6 : ean = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
+                    Case Else : ean = Replace(orderitem.Item("ArtikelNr").ToString.Trim, "-", "")
                 End Select
             End If
 
             ' The LIN segment is written before the empty-code check, so a failing item still
             ' leaves its LIN in the stream.
             If selectedProfile.ItemPosNrAusDatei Then
-                stream.write("LIN+" & orderitem.Item("szPosNr") & "++" & VAP & ":SRV'")
+                stream.write("LIN+" & orderitem.Item("szPosNr") & "++" & ean & ":SRV'")
             Else
-                stream.write("LIN+" & ItemCounter & "++" & VAP & ":SRV'")
+                stream.write("LIN+" & ItemCounter & "++" & ean & ":SRV'")
             End If
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
 
-            If String.IsNullOrEmpty(VAP) Then
+            If String.IsNullOrEmpty(ean) Then
                 RaiseEvent Message("EAN Code wurde nicht angegeben, Artikelnummer " & orderitem.Item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             Else
                 If selectedProfile.SpecialCode.Contains("1095") AndAlso lc.CheckExistance("SELECT * FROM FK_Artikel a, FK_Warengruppe w WHERE a.ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "' AND a.WarengrpNr = w.WarengrpNr AND w.Bezeichnung = '" & Replace(selectedProfile.ItemWarengruppe, "'", "''") & "'") Then
                     stream.write("RFF+XC1:DE-ÖKO-003'")
-                    OrderCounter = OrderCounter + 1
+                    segmentCount = segmentCount + 1
                 End If
                 stream.write("PIA+1+" & orderitem.Item("ArtikelNr") & ":SA'")
-                OrderCounter = OrderCounter + 1
+                segmentCount = segmentCount + 1
             End If
 
             stream.write("IMD+C++IN::9'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
             If selectedProfile.SpecialCode.Contains("1095") Then
                 If String.IsNullOrEmpty(lc.GetValue("SELECT szUserdefined1 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")) Then
                     stream.write("IMD+C++CU::9'")
-                    OrderCounter = OrderCounter + 1
+                    segmentCount = segmentCount + 1
                 End If
             Else
                 stream.write("IMD+C++CU::9'")
-                OrderCounter = OrderCounter + 1
+                segmentCount = segmentCount + 1
             End If
             ' Articles 318 and 3180, and any article number containing "Pfand", get the extra RC
             ' item type.
             If orderitem.Item("ArtikelNr") = "318" Or orderitem.Item("ArtikelNr") = "3180" Or orderitem.Item("ArtikelNr").ToString.Contains("Pfand") Then
                 stream.write("IMD+C++RC::9'")
-                OrderCounter = OrderCounter + 1
+                segmentCount = segmentCount + 1
             End If
 
-            ' OrderCounter is passed along with the description text.
-            stream.write(MultiLineTrimText("IMD+A++:::", orderitem.Item("Artikel_Bezeichnung"), "'", OrderCounter))
+            ' segmentCount is passed along with the description text.
+            stream.write(MultiLineTrimText("IMD+A++:::", orderitem.Item("Artikel_Bezeichnung"), "'", segmentCount))
             stream.write("QTY+47:" & orderitem.Item("Artikel_Menge").ToString.Replace(",", ".") & ":PCE'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
             stream.write("MOA+203:" & orderitem.Item("Summen_netto_nach_Aufrab").ToString.Replace(",", ".") & "'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
             stream.write("PRI+AAB:" & orderitem.Item("Summen_preis").ToString.Replace(",", ".") & ":::1:PCE'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
             stream.write("TAX+7+VAT+++:::" & orderitem.Item("Summen_ust_proz") & ".00'")
-            OrderCounter = OrderCounter + 1
+            segmentCount = segmentCount + 1
 
             ' The counter advances here and again for each extra sub-line, so generated line
             ' numbers skip the sub-lines. Sub-lines always use ItemCounter, even when positions
@@ -225,15 +225,15 @@ Partial Public Class EDI
             If selectedProfile.SpecialCode.Contains("1095") Then
                 If Not String.IsNullOrEmpty(lc.GetValue("SELECT szUserdefined1 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")) Then
                     stream.write("LIN+" & ItemCounter & "++" & lc.GetValue("SELECT szUserdefined1 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'") & ":SRV+1:1'")
-                    OrderCounter = OrderCounter + 1
+                    segmentCount = segmentCount + 1
                     stream.write("IMD+C++CU::9'")
-                    OrderCounter = OrderCounter + 1
+                    segmentCount = segmentCount + 1
                     If Not String.IsNullOrEmpty(lc.GetValue("SELECT szUserdefined2 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'")) Then
                         stream.write("QTY+59:" & lc.GetValue("SELECT szUserdefined2 FROM FK_Artikel WHERE ArtikelNr = '" & orderitem.Item("ArtikelNr").ToString.Replace("'", "''") & "'") & ":PCE'")
-                        OrderCounter = OrderCounter + 1
+                        segmentCount = segmentCount + 1
                     Else
                         stream.write("QTY+59:1:PCE'")
-                        OrderCounter = OrderCounter + 1
+                        segmentCount = segmentCount + 1
                         RaiseEvent Message("Mengenangabe im Freifeldd 2 fehlt, Artikel " & orderitem.Item("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                     End If
                     ItemCounter = ItemCounter + 1
@@ -242,18 +242,18 @@ Partial Public Class EDI
         Next
 
         stream.write("UNS+S'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
         ' MOA 125 and MOA 79 both carry net minus discount, for example 100.00 − 5.00 = 95.00.
         stream.write("MOA+125:" & (order("Summen_netto_haupt") - order("Konditionen_Rabatt")).ToString.Replace(",", ".") & "'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
         stream.write("MOA+79:" & (order("Summen_netto_haupt") - order("Konditionen_Rabatt")).ToString.Replace(",", ".") & "'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
         stream.write("MOA+77:" & order("Summen_gesamt").ToString.Replace(",", ".") & "'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
         stream.write("MOA+124:" & order("Summen_ust_gesamt").ToString.Replace(",", ".") & "'")
-        OrderCounter = OrderCounter + 1
+        segmentCount = segmentCount + 1
         ' The +1 counts the UNT segment itself, and its reference must equal the one in UNH.
-        stream.write("UNT+" & OrderCounter + 1 & "+" & order("SheetNr") & "'")
+        stream.write("UNT+" & segmentCount + 1 & "+" & order("SheetNr") & "'")
 
         stream.write("UNZ+1+" & order("SheetNr") + 1 & "'")
 

@@ -25,7 +25,7 @@ Partial Public Class EDI
         Dim GLN_LE As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
         Dim GLN_EIGEN As String = GetGLN(order, RG, GLNTyp.Eigene, "")
         Dim GLN_RE As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
-        Dim GLN_WARENEMPF As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_LE)
+        Dim GLN_WARENENDEMPF As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_LE)
         Dim GLN_KÄUFER As String = GetGLN(order, RG, GLNTyp.Käufer, "")
         Dim segmenttcount = 0
 
@@ -176,10 +176,10 @@ Partial Public Class EDI
             ' EAN setting 0 uses the main barcode. Settings 1 to 6 read the szUserdefined column
             ' named by the second EAN setting. Any other value uses the article number without
             ' dashes, so 12-345 becomes 12345.
-            Dim algorithm As String = rw.Read("EAN", 0, "")
-            If algorithm = "0" Then
+            Dim eanSource As String = rw.Read("EAN", 0, "")
+            If eanSource = "0" Then
                 EANCode = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & SqlText(Row("ArtikelNr")) & "'")
-            ElseIf algorithm = "1" OrElse algorithm = "2" OrElse algorithm = "3" OrElse algorithm = "4" OrElse algorithm = "5" OrElse algorithm = "6" Then
+            ElseIf eanSource = "1" OrElse eanSource = "2" OrElse eanSource = "3" OrElse eanSource = "4" OrElse eanSource = "5" OrElse eanSource = "6" Then
                 EANCode = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & SqlText(Row("ArtikelNr")) & "'")
             Else
                 EANCode = Replace(Row("ArtikelNr").ToString.Trim(), "-", "")

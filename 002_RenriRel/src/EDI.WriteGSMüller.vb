@@ -10,10 +10,10 @@ Partial Public Class EDI
 
     Private Function WriteGSMüller(ByVal order As DataRow, ByVal orderitems As DataTable,
                         ByVal RG As DataRow, ByVal possum As DataTable) As Boolean
-        Dim EDIUstID As String
+        Dim steuerNr As String
         Dim EDIUmstID As String
         Dim Umsst As String
-        EDIUstID = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        steuerNr = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         EDIUmstID = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
         Dim Lieferant As String
         Dim itm As DataRow
@@ -106,8 +106,8 @@ Partial Public Class EDI
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
 
         End If
-        If Not String.IsNullOrEmpty(EDIUstID) Then
-            stream.write("RFF+FC:" & EDIUstID & "'")
+        If Not String.IsNullOrEmpty(steuerNr) Then
+            stream.write("RFF+FC:" & steuerNr & "'")
             segmente = segmente + 1
         Else
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -131,10 +131,10 @@ Partial Public Class EDI
         For Each itm In orderitems.Rows
             ' EAN setting 0 uses the main barcode, 1 to 6 use a user-defined article field, and
             ' anything else uses the article number without hyphens.
-            Dim barcode As String = rw.Read("EAN", 0)
-            If barcode = "0" Then
+            Dim eanSource As String = rw.Read("EAN", 0)
+            If eanSource = "0" Then
                 Artikel = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & itm("ArtikelNr").ToString.Replace("'", "''") & "'")
-            ElseIf barcode = "1" OrElse barcode = "2" OrElse barcode = "3" OrElse barcode = "4" OrElse barcode = "5" OrElse barcode = "6" Then
+            ElseIf eanSource = "1" OrElse eanSource = "2" OrElse eanSource = "3" OrElse eanSource = "4" OrElse eanSource = "5" OrElse eanSource = "6" Then
                 Artikel = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1) & " FROM FK_Artikel WHERE ArtikelNr = '" & itm("ArtikelNr").ToString.Replace("'", "''") & "'")
             Else
                 Artikel = Replace(itm("ArtikelNr").ToString.Trim, "-", "")
@@ -205,17 +205,17 @@ Partial Public Class EDI
         segmente = segmente + 1
 
         If Not possum Is Nothing Then
-            For Each rw As DataRow In possum.Rows
-                stream.write("TAX+7+VAT+++:::" & rw("UstSatz").ToString.Replace(",", ".") & "'")
+            For Each taxRow As DataRow In possum.Rows
+                stream.write("TAX+7+VAT+++:::" & taxRow("UstSatz").ToString.Replace(",", ".") & "'")
                 segmente = segmente + 1
                 ' Every tax row reports the row's own net.
-                stream.write("MOA+79:" & rw("Summe_netto").ToString.Replace(",", ".") & "'")
+                stream.write("MOA+79:" & taxRow("Summe_netto").ToString.Replace(",", ".") & "'")
                 segmente = segmente + 1
-                stream.write("MOA+124:" & rw("UstSumme").ToString.Replace(",", ".") & "'")
+                stream.write("MOA+124:" & taxRow("UstSumme").ToString.Replace(",", ".") & "'")
                 segmente = segmente + 1
-                stream.write("TAX+7+VAT+++:::" & rw("UstSatz").ToString.Replace(",", ".") & "'")
+                stream.write("TAX+7+VAT+++:::" & taxRow("UstSatz").ToString.Replace(",", ".") & "'")
                 segmente = segmente + 1
-                stream.write("MOA+125:" & rw("Summe_netto").ToString.Replace(",", ".") & "'")
+                stream.write("MOA+125:" & taxRow("Summe_netto").ToString.Replace(",", ".") & "'")
                 segmente = segmente + 1
                 stream.write("MOA+131:0'")
                 segmente = segmente + 1

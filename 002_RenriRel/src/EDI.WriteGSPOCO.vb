@@ -33,8 +33,8 @@ Partial Public Class EDI
         SegmnetCount += 1
         stream.write("DTM+137:" + Now.ToString("yyyyMMdd") + ":102'")
         SegmnetCount += 1
-        Dim OrderDate As Date = CDate(order("tsLieferTermin"))
-        stream.write("DTM+35:" + OrderDate.ToString("yyyyMMdd") + ":102'")
+        Dim deliveryDate As Date = CDate(order("tsLieferTermin"))
+        stream.write("DTM+35:" + deliveryDate.ToString("yyyyMMdd") + ":102'")
         SegmnetCount += 1
 
         If Not String.IsNullOrEmpty(order("BestellNr")) Then
@@ -128,9 +128,9 @@ Partial Public Class EDI
             ' is stored under EAN index 1. Anything else uses the article number without hyphens,
             ' so 12-345 becomes 12345.
             Select Case rw.Read("EAN", 0, "")
-                Case 0
+                Case EANTyp.Artikel
                     ItemBarcode = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & item("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     ItemBarcode = lc.GetValue("SELECT szUserdefined" + rw.Read("EAN", 1, "") + " FROM FK_Artikel WHERE ArtikelNr = '" & item("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case Else
                     ItemBarcode = Replace(item("ArtikelNr").ToString.Trim, "-", "")

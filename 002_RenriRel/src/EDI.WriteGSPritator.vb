@@ -16,27 +16,27 @@ Partial Public Class EDI
         Dim taxID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
         'get GLN
         Dim warenempfGLN As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
-        Dim seiteneGLN As String = GetGLN(order, RG, GLNTyp.Eigene, "")
+        Dim eigeneGLN As String = GetGLN(order, RG, GLNTyp.Eigene, "")
         Dim rgEmpfGLN As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
         Dim warenEndempfGLN As String = GetGLN(order, RG, GLNTyp.Warenendempf, warenempfGLN)
         ' Taken before the 1003 override below, so the summary message keeps the original invoice
         ' recipient.
-        Dim lieferAdr As String = rgEmpfGLN
+        Dim rgEmpfGLNOriginal As String = rgEmpfGLN
         Dim käufGLN As String = GetGLN(order, RG, GLNTyp.Käufer, "")
-        Dim icn As String
+        Dim ean As String
         Dim segmentcount As Integer = 0
 
         'UNB Interchange Header
 
-        If Not String.IsNullOrEmpty(seiteneGLN) And seiteneGLN.Length = 13 Then
+        If Not String.IsNullOrEmpty(eigeneGLN) And eigeneGLN.Length = 13 Then
             ' Both branches write the same UNB. Under 1003, buyer and invoice recipient switch to
             ' the final recipient only after the original invoice recipient has gone into UNB.
             If selectedProfile.SpecialCode.Contains("1003") Then
-                Me.stream.write("UNB+UNOC:3+" & seiteneGLN & ":14+" & rgEmpfGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & (order("SheetNr") + 1) & "++INVOIC+++EANCOM+1'")
+                Me.stream.write("UNB+UNOC:3+" & eigeneGLN & ":14+" & rgEmpfGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & (order("SheetNr") + 1) & "++INVOIC+++EANCOM+1'")
                 käufGLN = warenEndempfGLN
                 rgEmpfGLN = warenEndempfGLN
             Else
-                Me.stream.write("UNB+UNOC:3+" & seiteneGLN & ":14+" & rgEmpfGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & (order("SheetNr") + 1) & "++INVOIC+++EANCOM+1'")
+                Me.stream.write("UNB+UNOC:3+" & eigeneGLN & ":14+" & rgEmpfGLN & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & (order("SheetNr") + 1) & "++INVOIC+++EANCOM+1'")
             End If
         Else
             ' This only logs; the export stops at the NAD+SU check further down.
@@ -151,8 +151,8 @@ Partial Public Class EDI
             End If
         End If
 
-        If Not String.IsNullOrEmpty(seiteneGLN) And seiteneGLN.Length = 13 Then
-            stream.write("NAD+SU+" & seiteneGLN & "::9" & GetAdress(seiteneGLN, "FK_Kunde", False) & "'")
+        If Not String.IsNullOrEmpty(eigeneGLN) And eigeneGLN.Length = 13 Then
+            stream.write("NAD+SU+" & eigeneGLN & "::9" & GetAdress(eigeneGLN, "FK_Kunde", False) & "'")
             segmentcount += 1
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -189,34 +189,34 @@ Partial Public Class EDI
             segmentcount += 1
         End If
 
-        Dim liefernr As Integer = 1
+        Dim posNr As Integer = 1
 
         For Each i As DataRow In orderitems.Rows
-            Dim ean As String = rw.Read("EAN", 0, "")
+            Dim eanSource As String = rw.Read("EAN", 0, "")
             ' "0" uses the main barcode, and "1" to "6" use the szUserdefined column named by the
             ' second EAN setting. Anything else uses the article number with hyphens removed, e.g.
             ' "12-345-6" gives "123456".
-            If ean = "0" Then
-                icn = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & i("ArtikelNr").ToString.Replace("'", "''") & "'")
+            If eanSource = "0" Then
+                ean = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & i("ArtikelNr").ToString.Replace("'", "''") & "'")
             Else
-                If ean = "1" OrElse ean = "2" OrElse ean = "3" OrElse ean = "4" OrElse ean = "5" OrElse ean = "6" Then
-                    icn = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & i("ArtikelNr").ToString.Replace("'", "''") & "'")
+                If eanSource = "1" OrElse eanSource = "2" OrElse eanSource = "3" OrElse eanSource = "4" OrElse eanSource = "5" OrElse eanSource = "6" Then
+                    ean = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & i("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Else
-                    icn = Replace(i("ArtikelNr").ToString.Trim, "-", "")
+                    ean = Replace(i("ArtikelNr").ToString.Trim, "-", "")
                 End If
             End If
 
             'LIN Item Number
             If selectedProfile.ItemPosNrAusDatei Then
-                stream.write("LIN+" & i("szPosNr") & "++" & icn & ":EN'")
+                stream.write("LIN+" & i("szPosNr") & "++" & ean & ":EN'")
             Else
-                stream.write("LIN+" & liefernr & "++" & icn & ":EN'")
+                stream.write("LIN+" & posNr & "++" & ean & ":EN'")
             End If
             segmentcount += 1
 
             ' The check comes after LIN is written, so the stream already holds the LIN with the
             ' empty code when this returns.
-            If String.IsNullOrEmpty(icn) Then
+            If String.IsNullOrEmpty(ean) Then
                 RaiseEvent Message("EAN Code wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
             End If
@@ -241,8 +241,8 @@ Partial Public Class EDI
                 'QTY Lieferscheinmenge
                 stream.write("QTY+46:" & i("Artikel_Menge").ToString.Replace(",", ".") & ":PCE'")
                 segmentcount += 1
-                ' liefernr advances in both branches, so LIN numbers run on without gaps.
-                liefernr += 1
+                ' posNr advances in both branches, so LIN numbers run on without gaps.
+                posNr += 1
             Else
                 stream.write("IMD+C++CU'")
                 segmentcount += 1
@@ -291,7 +291,7 @@ Partial Public Class EDI
                     stream.write("MOA+25:" & Math.Round(((i("dftArtikelpreisNetto") * i("Artikel_Menge"))), 2).ToString.Replace(",", ".") & "'")
                     segmentcount += 1
                 End If
-                liefernr += 1
+                posNr += 1
 
             End If
         Next
@@ -327,13 +327,13 @@ Partial Public Class EDI
         segmentcount += 1
         stream.write("DTM+137:" & Now.ToString("yyyyMMdd") & ":102'")
         segmentcount += 1
-        stream.write("NAD+SU+" & seiteneGLN & "::9" & GetAdress(seiteneGLN, "FK_Kunde", False) & "'")
+        stream.write("NAD+SU+" & eigeneGLN & "::9" & GetAdress(eigeneGLN, "FK_Kunde", False) & "'")
         segmentcount += 1
-        stream.write("NAD+CPE+" & lieferAdr & "::9" & GetAdress(lieferAdr, "FK_Kunde", False) & "'")
+        stream.write("NAD+CPE+" & rgEmpfGLNOriginal & "::9" & GetAdress(rgEmpfGLNOriginal, "FK_Kunde", False) & "'")
         segmentcount += 1
-        stream.write("NAD+PR+" & lieferAdr & "::9" & GetAdress(lieferAdr, "FK_Kunde", False) & "'")
+        stream.write("NAD+PR+" & rgEmpfGLNOriginal & "::9" & GetAdress(rgEmpfGLNOriginal, "FK_Kunde", False) & "'")
         segmentcount += 1
-        stream.write("NAD+PE+" & seiteneGLN & "::9" & GetAdress(seiteneGLN, "FK_Kunde", False) & "'")
+        stream.write("NAD+PE+" & eigeneGLN & "::9" & GetAdress(eigeneGLN, "FK_Kunde", False) & "'")
         segmentcount += 1
         stream.write("TAX+7+VAT+++:::" & orderitems.Rows(0)("Summen_ust_proz").ToString.Replace(",", ".") & "'")
         segmentcount += 1

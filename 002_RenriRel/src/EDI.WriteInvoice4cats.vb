@@ -22,9 +22,9 @@ Partial Public Class EDI
         Dim sKaeuferGLN = GetGLN(order, RG, GLNTyp.Käufer)
         Dim counter As Integer = 0
         Dim bestellnummer As String = ""
-        Dim posNr As String = ""
+        Dim ean As String = ""
         Dim dteDate As Date
-        Dim sumsum As Double = 0
+        Dim lineNetTotal As Double = 0
         If selectedProfile.OrderRFFAFFChk = True Then
             If order("szUserdefined" & selectedProfile.OrderRFFAFFFreifeld).ToString.Contains("B?:") Then
                 Dim temp As String = order("szUserdefined" & selectedProfile.OrderRFFAFFFreifeld).ToString
@@ -227,42 +227,42 @@ Partial Public Class EDI
             counter = counter + 1
         End If
         For Each row As DataRow In orderitems.Rows
-            posNr = lc.GetValue("SELECT szUserdefined6 FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
-            If Not String.IsNullOrEmpty(posNr) Then
-                If posNr.Contains(";") Then
-                    Dim posNrParts() = Split(posNr, ";")
-                    posNr = posNrParts(0)
-                    If IsNumeric(posNrParts(1).Replace(".", ",")) Then
-                        Dim ValueOfVPE As Double = posNrParts(1).Replace(".", ",")
+            ean = lc.GetValue("SELECT szUserdefined6 FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
+            If Not String.IsNullOrEmpty(ean) Then
+                If ean.Contains(";") Then
+                    Dim eanParts() = Split(ean, ";")
+                    ean = eanParts(0)
+                    If IsNumeric(eanParts(1).Replace(".", ",")) Then
+                        Dim ValueOfVPE As Double = eanParts(1).Replace(".", ",")
                     End If
                 End If
             End If
             ' Setting EAN 0 selects the main barcode, 1 to 6 select szUserdefined1 to 6, and
-            ' anything else uses the article number. Each branch sets posNr, replacing the value
+            ' anything else uses the article number. Each branch sets ean, replacing the value
             ' read above.
             Dim barcodetype As String = rw.Read("EAN", 0)
             If barcodetype = "0" Then 'da EAN 0=Hauptbarcode Datensatz
-                posNr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
+                ean = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
             ElseIf barcodetype = "1" Or barcodetype = "2" Or barcodetype = "3" Or barcodetype = "4" Or barcodetype = "5" Or barcodetype = "6" Then
                 '//               EAN = Freifeld 1
                 '(2=freifeld 2, 3 = Freifeld 3, 4 = Freifeld 4, 5=Freifeld 5, 6=Freifeld 6, )
-                posNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1) & " FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
-                If Not String.IsNullOrEmpty(posNr) Then
+                ean = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1) & " FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
+                If Not String.IsNullOrEmpty(ean) Then
                     ' Field values may hold "barcode;pack size"; only the part before ";" becomes
                     ' the barcode.
-                    If posNr.Contains(";") Then
-                        Dim posNrr() = Split(posNr, ";")
-                        posNr = posNrr(0)
-                        If IsNumeric(posNrr(1).Replace(".", ",")) Then
-                            Dim ValueOfVPE As Double = posNrr(1).Replace(".", ",")
+                    If ean.Contains(";") Then
+                        Dim eanParts() = Split(ean, ";")
+                        ean = eanParts(0)
+                        If IsNumeric(eanParts(1).Replace(".", ",")) Then
+                            Dim ValueOfVPE As Double = eanParts(1).Replace(".", ",")
                         End If
                     End If
                 End If
             Else 'fallback für hauptbarcode, angeblich akzeptiert wenn EAN datenzeile gefehlt
                 ' Article number trimmed and stripped of hyphens, e.g. " 12-345" gives "12345".
-                posNr = Replace(row("ArtikelNr").ToString.Trim, "-", "")
+                ean = Replace(row("ArtikelNr").ToString.Trim, "-", "")
             End If
-            stream.write("LIN+" & row("szPosNr") & "++" & posNr & ":EN'") 'note: positionnr does not need to be a number or linenummer etc. it can be text, but we use numbers
+            stream.write("LIN+" & row("szPosNr") & "++" & ean & ":EN'") 'note: positionnr does not need to be a number or linenummer etc. it can be text, but we use numbers
             counter = counter + 1
             stream.write("PIA+1+" & row("ArtikelNr") & ":SA'")
             counter = counter + 1
@@ -275,7 +275,7 @@ Partial Public Class EDI
 
             stream.write("MOA+203:" & row("Summen_netto_nach_Aufrab").ToString.Replace(",", ".") & "'") 'positionen preis vor anderungen
             ' The running total of the lines' net amounts becomes MOA+79. It is written unrounded.
-            sumsum = sumsum + row("Summen_netto_nach_Aufrab")
+            lineNetTotal = lineNetTotal + row("Summen_netto_nach_Aufrab")
             counter = counter + 1
 
             ' Net unit price = line net / quantity, rounded to 2 places. Example: 25.00 / 3 gives
@@ -314,7 +314,7 @@ Partial Public Class EDI
         counter = counter + 1
 
         'MOA_79
-        stream.write("MOA+79:" & sumsum.ToString.Replace(",", ".") & "'")
+        stream.write("MOA+79:" & lineNetTotal.ToString.Replace(",", ".") & "'")
         counter = counter + 1
 
         'MOA_125 'SummeNullsteuersatz nicht in der Datenbank

@@ -23,7 +23,7 @@ Partial Public Class EDI
         Dim Rechnungsempfänger As String = GetGLN(order, RG, GLNTyp.Renchnungsempf)
         Dim Warenendempfänger As String = GetGLN(order, RG, GLNTyp.Warenendempf, Warenempfänger)
         Dim Käufer As String = GetGLN(order, RG, GLNTyp.Käufer)
-        Dim LinCount = 0
+        Dim segmentCount = 0
         Dim Bestellnummer = ""
         Dim Referenz = ""
         Dim DatumAb As Date
@@ -84,13 +84,13 @@ Partial Public Class EDI
         End If
 
         stream.write("UNH+" & order("SheetNr") & "+INVOIC:D:96B:UN:ITEK35'")
-        LinCount += 1
+        segmentCount += 1
         stream.write("BGM+380+" & order("AuftragsNr") & "+9'")
-        LinCount += 1
+        segmentCount += 1
 
         DatumAb = order("Datum_erfassung")
         stream.write("DTM+3:" & DatumAb.ToString("yyyyMMdd") & ":102'")
-        LinCount += 1
+        segmentCount += 1
 
         If selectedProfile.DeliveryDateChk Then
             If IsDate(order("szuserdefined" & selectedProfile.DeliveryDateFreifeld)) Then
@@ -101,7 +101,7 @@ Partial Public Class EDI
                     Return False
                 End If
                 stream.write("DTM+35:" & DatumAb.ToString("yyyyMMdd") & ":102'")
-                LinCount += 1
+                segmentCount += 1
             Else
                 RaiseEvent Message("im Freifeld " & selectedProfile.DeliveryDateFreifeld & " befindet sich kein Anlieferdatum", "", frmTransferImport.LogIcons.Exclamation)
                 DatumAb = Now
@@ -116,7 +116,7 @@ Partial Public Class EDI
                     Case Else
                         stream.write("DTM+35:" & DateAdd(DateInterval.Day, 3, DatumAb).ToString("yyyyMMdd") & ":102'")
                 End Select
-                LinCount += 1
+                segmentCount += 1
             End If
 
         Else
@@ -126,7 +126,7 @@ Partial Public Class EDI
         ' The payment terms text is mandatory and an empty text aborts the export.
         If Not String.IsNullOrEmpty(order("Konditionen_Skonto_Text_Rechng")) Then
             stream.write("FTX+OSI++HAE::89+" & TrimTextlength(UmlauteTauschen(order("Konditionen_Skonto_Text_Rechng"), True), 70, 5, "Konditionen Skonto Text Rechnung") & "'")
-            LinCount += 1
+            segmentCount += 1
         Else
             RaiseEvent Message("kein Text für Zahlungsbedingung angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
@@ -134,12 +134,12 @@ Partial Public Class EDI
 
         ' Only the header text up to the first blank line is used.
         stream.write("FTX+INV+++" & TrimTextlength(UmlauteTauschen(Split(order("Texte_Kopftext"), vbCrLf & vbCrLf)(0), True), 70, 5, "Vorbemerkungen") & "'")
-        LinCount += 1
+        segmentCount += 1
 
         If Not String.IsNullOrEmpty(Lieferant) Then
             stream.write("NAD+SU+" & Lieferant & "::ZZZ" & GetAdress(Lieferant) & "'")
             RaiseEvent Message("Lieferant exportiert", "", frmTransferImport.LogIcons.Success)
-            LinCount += 1
+            segmentCount += 1
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
@@ -149,7 +149,7 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(UStID) Then
             stream.write("RFF+VA:" & UStID.Replace(" ", "") & "'")
             RaiseEvent Message("UstID exportiert", "", frmTransferImport.LogIcons.Success)
-            LinCount += 1
+            segmentCount += 1
         Else
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
@@ -157,14 +157,14 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(Rechnungsempfänger) Then
             stream.write("NAD+IV+" & Rechnungsempfänger & "::9" & GetAdress(Rechnungsempfänger) & "'")
             RaiseEvent Message("Rechnungsempfänger exportiert", "", frmTransferImport.LogIcons.Success)
-            LinCount += 1
+            segmentCount += 1
         Else
             ' Falls back to the sender GLN from the user-defined field when no invoicee GLN is
             ' found.
             If Not String.IsNullOrEmpty(order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF)) Then
                 stream.write("NAD+IV+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & "::9" & GetAdress(order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF)) & "'")
                 RaiseEvent Message("Rechnungsempfänger exportiert", "", frmTransferImport.LogIcons.Success)
-                LinCount += 1
+                segmentCount += 1
             Else
                 RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
@@ -176,15 +176,15 @@ Partial Public Class EDI
             ' number is sent with code ZZZ.
             If Warenempfänger.Length = 13 Then
                 stream.write("NAD+WS+" & Warenempfänger & "::9" & GetAdress(Warenempfänger) & "'")
-                LinCount += 1
+                segmentCount += 1
             Else
                 RaiseEvent Message("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", frmTransferImport.LogIcons.Info)
                 stream.write("NAD+WS+" & order("KundenNr") & "::ZZZ" & GetAdressFromKundenNr(order("KundenNr")) & "'")
-                LinCount += 1
+                segmentCount += 1
             End If
         Else
             stream.write("NAD+WS+" & order("KundenNr") & "::ZZZ" & GetAdressFromKundenNr(order("KundenNr")) & "'")
-            LinCount += 1
+            segmentCount += 1
         End If
 
         If order("Texte_Kopftext").ToString.Contains("Lieferadresse?:") Then
@@ -193,7 +193,7 @@ Partial Public Class EDI
                 ' that address does not already contain it.
                 If Not GetAdressFromKopftext(order("Texte_Kopftext"), True).Contains("+" & Warenempfänger & ":") And Not String.IsNullOrEmpty(Warenempfänger) Then
                     stream.write("NAD+ST+" & GetAdressFromKopftext(order("Texte_Kopftext"), True) & "'")
-                    LinCount += 1
+                    segmentCount += 1
                 End If
             Else
                 RaiseEvent Message("Lieferadresse in den Vorbemerkungen kann nicht erkannt werden", "", frmTransferImport.LogIcons.Error)
@@ -202,46 +202,45 @@ Partial Public Class EDI
             If Not String.IsNullOrEmpty(Warenendempfänger) Then
                 If Warenendempfänger.Length = 13 Then
                     stream.write("NAD+ST+" & Warenendempfänger & "::9" & GetAdress(Warenendempfänger) & "'")
-                    LinCount += 1
+                    segmentCount += 1
                 Else
                     RaiseEvent Message("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", frmTransferImport.LogIcons.Info)
                     stream.write("NAD+ST+" & order("KundenNr") & "::ZZZ" & GetAdressFromKundenNr(order("KundenNr")) & "'")
-                    LinCount += 1
+                    segmentCount += 1
                 End If
             Else
                 stream.write("NAD+ST+" & order("KundenNr") & "::ZZZ" & GetAdressFromKundenNr(order("KundenNr")) & "'")
-                LinCount += 1
+                segmentCount += 1
             End If
         End If
 
         stream.write("CUX+2:EUR'")
-        LinCount += 1
+        segmentCount += 1
 
         For Each posrow As DataRow In orderitems.Rows
             Dim GTIN As String
-            Dim SelectString As String
             Dim Verweis_weiter_aus_nr As String
             Dim Verweis_weiter_aus_nr_2 As String
             ' EAN setting "0" reads the main barcode, and "1" to "6" read the user-defined field
             ' named by the second EAN setting. Any other value uses the article number without
             ' hyphens, so "12-345" gives "12345".
-            Dim UseBarcode As String = rw.Read("EAN", 0)
-            If UseBarcode = "0" Then
+            Dim eanSource As String = rw.Read("EAN", 0)
+            If eanSource = "0" Then
                 GTIN = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & posrow("ArtikelNr").ToString.Replace("'", "''") & "'")
-            ElseIf UseBarcode = "1" OrElse UseBarcode = "2" OrElse UseBarcode = "3" OrElse UseBarcode = "4" OrElse UseBarcode = "5" OrElse UseBarcode = "6" Then
+            ElseIf eanSource = "1" OrElse eanSource = "2" OrElse eanSource = "3" OrElse eanSource = "4" OrElse eanSource = "5" OrElse eanSource = "6" Then
                 GTIN = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1) & " FROM FK_Artikel WHERE ArtikelNr = '" & posrow("ArtikelNr").ToString.Replace("'", "''") & "'")
             Else
                 GTIN = Replace(posrow("ArtikelNr").ToString.Trim, "-", "")
             End If
 
             stream.write("LIN+" & posrow("szPosNr") & "++" & GTIN & ":MF'")
-            LinCount += 1
-            stream.write(MultiLineTrimTextExpert("IMD+++SP:::", UmlauteTauschen(posrow("Artikel_Bezeichnung"), True), 5, "'", LinCount, 2))
-            stream.write(MultiLineTrimTextExpert("IMD+++ZU:::", UmlauteTauschen(posrow("PosText"), True), 5, "'", LinCount, 8))
+            segmentCount += 1
+            stream.write(MultiLineTrimTextExpert("IMD+++SP:::", UmlauteTauschen(posrow("Artikel_Bezeichnung"), True), 5, "'", segmentCount, 2))
+            stream.write(MultiLineTrimTextExpert("IMD+++ZU:::", UmlauteTauschen(posrow("PosText"), True), 5, "'", segmentCount, 8))
             ' Values are converted with the current culture, so decimal commas are replaced with
             ' points as EDIFACT requires; the same applies to every amount below.
             stream.write("QTY+12:" & posrow("Artikel_Menge").ToString.Replace(",", ".") & ":PCE'")
-            LinCount += 1
+            segmentCount += 1
             ' Repeats the header delivery date logic for each position, including the abort on an
             ' old date.
             If selectedProfile.DeliveryDateChk Then
@@ -252,7 +251,7 @@ Partial Public Class EDI
                         Return False
                     End If
                     stream.write("DTM+35:" & DatumAb.ToString("yyyyMMdd") & ":102'")
-                    LinCount += 1
+                    segmentCount += 1
                 Else
                     RaiseEvent Message("im Freifeld " & selectedProfile.DeliveryDateFreifeld & " befindet sich kein Anlieferdatum", "", frmTransferImport.LogIcons.Exclamation)
                     DatumAb = Now
@@ -264,7 +263,7 @@ Partial Public Class EDI
                         Case Else
                             stream.write("DTM+35:" & DateAdd(DateInterval.Day, 3, DatumAb).ToString("yyyyMMdd") & ":102'")
                     End Select
-                    LinCount += 1
+                    segmentCount += 1
                 End If
             Else
                 DatumAb = Now
@@ -274,62 +273,61 @@ Partial Public Class EDI
             ' The net unit price is the line net divided by quantity, rounded to 2 places: 25.00 /
             ' 3 gives 8.33. The quantity must be non-zero.
             stream.write("PRI+NTP:" & Math.Round(posrow("Summen_netto") / CDbl(posrow("Artikel_Menge")), 2).ToString.Replace(",", ".") & ":::1:PCE'")
-            LinCount += 1
+            segmentCount += 1
             stream.write("PRI+GRP:" & posrow("Summen_preis").ToString.Replace(",", ".") & ":::1:PCE'")
-            LinCount += 1
+            segmentCount += 1
             stream.write("RFF+VN:" & Bestellnummer & "'")
-            LinCount += 1
+            segmentCount += 1
 
             ' Follows the reference chain twice: this order points to a preceding document, and
             ' that one points to another. DTM+4 takes the date of the second. RFF+AAJ and DTM+2
             ' take the number and date of the first.
-            SelectString = "SELECT Verweis_weiter_aus_nr FROM FK_Auftrag WHERE SheetNr = '" & order("SheetNr") & "'"
-            Verweis_weiter_aus_nr = lc.GetValue(SelectString)
+            Verweis_weiter_aus_nr = lc.GetValue("SELECT Verweis_weiter_aus_nr FROM FK_Auftrag WHERE SheetNr = '" & order("SheetNr") & "'")
 
             Verweis_weiter_aus_nr_2 = lc.GetValue("SELECT Verweis_weiter_aus_nr FROM FK_Auftrag WHERE SheetNr = '" & Verweis_weiter_aus_nr & "'")
 
             DatumAb = lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE SheetNr = '" & Verweis_weiter_aus_nr_2 & "'")
 
             stream.write("DTM+4:" & DatumAb.ToString("yyyyMMdd") & ":102'")
-            LinCount += 1
+            segmentCount += 1
 
             stream.write("RFF+LI:" & posrow("szPosNr") & "'")
-            LinCount += 1
+            segmentCount += 1
 
             DatumAb = lc.GetValue("SELECT Datum_erfassung FROM FK_Auftrag WHERE SheetNr = '" & Verweis_weiter_aus_nr & "'")
             stream.write("RFF+AAJ:" & lc.GetValue("SELECT AuftragsNr FROM FK_Auftrag WHERE SheetNr = '" & Verweis_weiter_aus_nr & "'") & "'")
-            LinCount += 1
+            segmentCount += 1
 
             stream.write("DTM+2:" & DatumAb.ToString("yyyyMMdd") & ":102'")
-            LinCount += 1
+            segmentCount += 1
 
             stream.write("RFF+FI:" & posrow("szPosNr") & "'")
-            LinCount += 1
+            segmentCount += 1
 
             If posrow("Summen_rabatt_proz") > 0 Then
 
                 stream.write("ALC+A++++SF'")
-                LinCount += 1
+                segmentCount += 1
                 ' Turns the discount percent into a price factor: 15 % gives (100 - 15) / 100 =
                 ' 0.85. PCD+1 carries the factor and PCD+3 the percent.
                 Dim faktor As Double = Math.Round((100 - posrow("Summen_rabatt_proz")) / 100, 4)
                 stream.write("PCD+1:" & faktor.ToString.Replace(",", ".") & "'")
-                LinCount += 1
+                segmentCount += 1
 
                 stream.write("ALC+A++++DI'")
-                LinCount += 1
+                segmentCount += 1
                 stream.write("PCD+3:" & Math.Round(posrow("Summen_rabatt_proz"), 2).ToString.Replace(",", ".") & "'")
-                LinCount += 1
+                segmentCount += 1
                 stream.write("MOA+8:" & Math.Round(posrow("Summen_preis") * CDbl(posrow("Artikel_Menge")) * posrow("Summen_rabatt_proz") / 100, 2).ToString.Replace(",", ".") & "'")
-                LinCount += 1
+                segmentCount += 1
             Else
 
                 stream.write("ALC+A++++SF'")
-                LinCount += 1
+                segmentCount += 1
                 ' Without a discount the factor is written as 1, so every line carries an ALC+A SF
                 ' group.
                 stream.write("PCD+1:1'")
-                LinCount += 1
+                segmentCount += 1
             End If
 
             RaiseEvent Message("Artikel " & posrow("ArtikelNr") & " exportiert", "", frmTransferImport.LogIcons.Success)
@@ -338,48 +336,48 @@ Partial Public Class EDI
         RaiseEvent Message("alle Artikel exportiert", "", frmTransferImport.LogIcons.Success)
 
         stream.write("UNS+S'")
-        LinCount += 1
+        segmentCount += 1
         stream.write("MOA+79:" & Summennetto.ToString.Replace(",", ".") & "'")
-        LinCount += 1
+        segmentCount += 1
 
         ' The amount after the header discount is net sum minus Konditionen_Rabatt, so 1000 - 50
         ' gives 950.
         stream.write("MOA+56:" & (Summennetto - order("Konditionen_Rabatt")).ToString.Replace(",", ".") & "'")
-        LinCount += 1
+        segmentCount += 1
         ' The taxable amount is derived from the gross claim minus total VAT, so 1190 - 190 gives
         ' 1000.
         stream.write("MOA+125:" & (order("Summen_abschlag_forderung") - order("Summen_ust_gesamt")).ToString.Replace(",", ".") & "'")
-        LinCount += 1
+        segmentCount += 1
 
 
         stream.write("MOA+9:" & order("Summen_abschlag_forderung").ToString.Replace(",", ".") & "'")
-        LinCount += 1
+        segmentCount += 1
 
         ' Only the first position's VAT rate is written, so one rate is assumed for the whole
         ' invoice.
         stream.write("TAX+7+VAT+++:::" & orderitems.Rows(0)("Summen_ust_proz") & "'")
-        LinCount += 1
+        segmentCount += 1
         stream.write("MOA+150:" & order("Summen_ust_gesamt").ToString.Replace(",", ".") & "'")
-        LinCount += 1
+        segmentCount += 1
         If order("Konditionen_Rabatt") > 0 Then
             stream.write("ALC+A++++DI'")
-            LinCount += 1
+            segmentCount += 1
             stream.write("MOA+8:" & order("Konditionen_Rabatt").ToString.Replace(",", ".") & "'")
-            LinCount += 1
+            segmentCount += 1
         End If
         ' The freight charge is the net sum of positions whose article is in the configured list
         ' with AuftragsKennung 3 on this order. It is written only when the sum is greater than
         ' zero.
         If lc.GetValue("SELECT SUM(Summen_netto) FROM FK_AuftragPos WHERE ArtikelNr IN ('" & frmTransferEDIExport.FormatArtikelStringSybase() & "') AND AuftragsKennung = 3 AND AuftragsNr = '" & order("AuftragsNr") & "'") > 0 Then
             stream.write("ALC+C++++FC'")
-            LinCount += 1
+            segmentCount += 1
             stream.write("MOA+8:" & lc.GetValue("SELECT SUM(Summen_netto) FROM FK_AuftragPos WHERE ArtikelNr IN ('" & frmTransferEDIExport.FormatArtikelStringSybase() & "') AND AuftragsKennung = 3 AND AuftragsNr = '" & order("AuftragsNr") & "'").ToString.Replace(",", ".") & "'")
-            LinCount += 1
+            segmentCount += 1
         End If
-        ' The UNT segment count includes UNT itself, hence LinCount + 1. Every segment from UNH
-        ' onward must raise LinCount, or the count is off; the IMD lines hand LinCount to their
+        ' The UNT segment count includes UNT itself, hence segmentCount + 1. Every segment from UNH
+        ' onward must raise segmentCount, or the count is off; the IMD lines hand segmentCount to their
         ' helper instead of raising it here.
-        stream.write("UNT+" & LinCount + 1 & "+" & order("SheetNr") & "'")
+        stream.write("UNT+" & segmentCount + 1 & "+" & order("SheetNr") & "'")
         ' The interchange reference SheetNr + 1 must match the one written in UNB.
         stream.write("UNZ+1+" & order("SheetNr") + 1 & "'")
         Return True

@@ -141,9 +141,9 @@ Partial Public Class EDI
             ' column named by the second setting value. Anything else sends the article number
             ' without dashes, so "12-345" becomes "12345".
             Select Case rw.Read("EAN", 0, "")
-                Case 0
+                Case EANTyp.Artikel
                     art = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & SqlLiteral(row("ArtikelNr")) & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     art = lc.GetValue("SELECT szUserdefined" + rw.Read("EAN", 1, "") + " FROM FK_Artikel WHERE ArtikelNr = '" & SqlLiteral(row("ArtikelNr")) & "'")
 
                 Case Else

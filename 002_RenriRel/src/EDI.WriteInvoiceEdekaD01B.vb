@@ -174,9 +174,9 @@ Partial Public Class EDI
             ' A read value of 0 uses the main barcode. For 1 to 6, the value read at index 1 names
             ' the szUserdefined column. Any other value uses the article number without hyphens.
             Select Case rw.Read("EAN", 0, "")
-                Case 0
+                Case EANTyp.Artikel
                     ArtNr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & item("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     ArtNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & item("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case Else
                     ArtNr = Replace(item("ArtikelNr").ToString.Trim, "-", "")

@@ -9,10 +9,9 @@ Partial Public Class EDI
     ''' GLN or an item barcode is missing, otherwise True; other missing data is only logged.
     ''' </summary>
     Private Function WriteInvoiceHagebau(order As DataRow, orderitems As DataTable, RG As DataRow, possum As DataTable) As Boolean
-        Dim success As Boolean
 
         ' Spaces are stripped from the tax number before it is used in RFF+FC.
-        Dim RGUstID As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim EUID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
 
         Dim GLN_Warenempf = GetGLN(order, RG, GLNTyp.Warenempf, "")
@@ -202,8 +201,8 @@ Partial Public Class EDI
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         'supplier tax number
-        If Not String.IsNullOrEmpty(RGUstID) Then
-            stream.write("RFF+FC:" & RGUstID & "'")
+        If Not String.IsNullOrEmpty(steuerNr) Then
+            stream.write("RFF+FC:" & steuerNr & "'")
             cLineCount += 1
         Else
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -246,9 +245,9 @@ Partial Public Class EDI
             ' Setting 0 uses the main barcode, and 1 to 6 a user field of the article. Any other
             ' value uses the article number without hyphens.
             Select Case rw.Read("EAN", 0, "")
-                Case 0
+                Case EANTyp.Artikel
                     src = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & orderdatarow.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     ' The column suffix comes from the second rw.Read call, not from the matched
                     ' case value.
                     src = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & orderdatarow.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
@@ -327,9 +326,7 @@ Partial Public Class EDI
         stream.write("UNT+" & cLineCount + 1 & "+" & order.Item("SheetNr") & "'")
         stream.write("UNZ+1+" & order.Item("SheetNr") + 1 & "'")
 
-        success = True
 
-
-        Return success
+        Return True
     End Function
 End Class

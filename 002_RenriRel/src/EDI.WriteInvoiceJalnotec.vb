@@ -12,7 +12,6 @@ Partial Public Class EDI
         Dim KäuferGLN As String = GetGLN(order, RG, GLNTyp.Käufer, "")
         Dim strEans As String
         Dim segmentcount As Integer = 0
-        Dim NeueZeile As String
         If Not String.IsNullOrEmpty(EigeneGLN) And EigeneGLN.Length = 13 Then
             ' VB applies + before &, so the interchange reference is the number SheetNr + 1 (for
             ' example 4711 gives 4712). UNZ repeats the same expression, and the two must stay
@@ -165,9 +164,9 @@ Partial Public Class EDI
             ' user field named by a second setting, and any other value is the article number
             ' without hyphens, so "12-345" becomes "12345".
             Select Case Main.rw.Read("EAN", 0, "")
-                Case 0
+                Case EANTyp.Artikel
                     strEans = Main.lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & r("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     strEans = Main.lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & r("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case Else
                     strEans = Replace(r("ArtikelNr").ToString.Trim, "-", "")
@@ -190,8 +189,7 @@ Partial Public Class EDI
                 stream.write("PIA+1+" & r("ArtikelNr") & ":SA::91'")
                 segmentcount = segmentcount + 1
                 'Artikeltext
-                NeueZeile = MultiLineTrimText("IMD+A++:::", r("Artikel_Bezeichnung"), "'", segmentcount)
-                stream.write(NeueZeile)
+                stream.write(MultiLineTrimText("IMD+A++:::", r("Artikel_Bezeichnung"), "'", segmentcount))
             End If
             stream.write("IMD+C++IN'")
             segmentcount = segmentcount + 1

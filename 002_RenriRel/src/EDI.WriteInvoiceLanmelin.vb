@@ -26,9 +26,9 @@ Partial Public Class EDI
         Dim GLNWarenempfänger As String
         Dim GLNEigene As String
         Dim iZeile As Integer
-        Dim ainZeile As Integer
+        Dim posNr As Integer
         Dim Datum As Date
-        Dim strArtikelNr As String
+        Dim ean As String
         GetGLN(order, RG, GLNTyp.LiefNrbeiKd, "")
         Dim strSteuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim strEUID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
@@ -41,7 +41,7 @@ Partial Public Class EDI
         GetGLN(order, RG, GLNTyp.Warenendempf, GLNWarenempfänger)
         GetGLN(order, RG, GLNTyp.Käufer, GLNRechnungsempfänger)
 
-        Dim strEANCode As String
+        Dim eanSource As String
         iZeile = 0
 
         If Not String.IsNullOrEmpty(GLNEigene) And GLNEigene.Length = 13 Then
@@ -169,29 +169,29 @@ Partial Public Class EDI
             iZeile = iZeile + 1
         End If
 
-        ainZeile = 1
+        posNr = 1
 
         For Each itemrow As DataRow In orderitems.Rows
-            strEANCode = rw.Read("EAN", "0", "") 'Quelle des EAN Codes (Default = 0 -> szHauptbarcode) 1-6 = szUserdefined1-6; 7 = ArtikelNr ohne Bindestriche
-            If strEANCode = "0" Then
-                strArtikelNr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & itemrow.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
-            ElseIf strEANCode = "1" OrElse strEANCode = "2" OrElse strEANCode = "3" OrElse strEANCode = "4" OrElse strEANCode = "5" OrElse strEANCode = "6" Then
-                strArtikelNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", "1", "") & " FROM FK_Artikel WHERE ArtikelNr = '" & itemrow.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
-            ElseIf strEANCode = "7" Then
-                strArtikelNr = Replace(itemrow.Item("ArtikelNr").ToString.Trim, "-", "")
+            eanSource = rw.Read("EAN", "0", "") 'Quelle des EAN Codes (Default = 0 -> szHauptbarcode) 1-6 = szUserdefined1-6; 7 = ArtikelNr ohne Bindestriche
+            If eanSource = "0" Then
+                ean = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & itemrow.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
+            ElseIf eanSource = "1" OrElse eanSource = "2" OrElse eanSource = "3" OrElse eanSource = "4" OrElse eanSource = "5" OrElse eanSource = "6" Then
+                ean = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", "1", "") & " FROM FK_Artikel WHERE ArtikelNr = '" & itemrow.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
+            ElseIf eanSource = "7" Then
+                ean = Replace(itemrow.Item("ArtikelNr").ToString.Trim, "-", "")
             Else
-                strArtikelNr = ""
+                ean = ""
             End If
 
             ' Takes the position number either from the item's szPosNr or from the running
             ' counter, which starts at 1.
             If Main.selectedProfile.ItemPosNrAusDatei = True Then
-                stream.write("LIN+" & itemrow.Item("szPosNr") & IIf(String.IsNullOrEmpty(strArtikelNr), "'", "++" & strArtikelNr & ":EN'"))
+                stream.write("LIN+" & itemrow.Item("szPosNr") & IIf(String.IsNullOrEmpty(ean), "'", "++" & ean & ":EN'"))
             Else
-                stream.write("LIN+" & ainZeile & IIf(String.IsNullOrEmpty(strArtikelNr), "'", "++" & strArtikelNr & ":EN'"))
+                stream.write("LIN+" & posNr & IIf(String.IsNullOrEmpty(ean), "'", "++" & ean & ":EN'"))
             End If
             iZeile = iZeile + 1
-            If String.IsNullOrEmpty(strArtikelNr) Then RaiseEvent Message("EAN Code wurde nicht angegeben", "", LogIcons.Info)
+            If String.IsNullOrEmpty(ean) Then RaiseEvent Message("EAN Code wurde nicht angegeben", "", LogIcons.Info)
             stream.write("PIA+5+" & itemrow.Item("ArtikelNr") & ":SA'")
             iZeile = iZeile + 1
             ' iZeile is passed in here, so the IMD lines are counted only if that call advances
@@ -222,7 +222,7 @@ Partial Public Class EDI
                 stream.write("MOA+25:" & Math.Round(itemrow.Item("dftArtikelpreisNetto") * itemrow.Item("Artikel_Menge"), 2).ToString.Replace(",", ".") & "'")
                 iZeile = iZeile + 1
             End If
-            ainZeile = ainZeile + 1
+            posNr = posNr + 1
         Next
 
         If order.Item("Konditionen_Rabatt") > 0 Then

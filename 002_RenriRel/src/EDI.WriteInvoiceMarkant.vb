@@ -7,7 +7,7 @@ Partial Public Class EDI
 
     Private Function WriteInvoiceMarkant(order As DataRow, orderitems As DataTable, RG As DataRow, possum As DataTable) As Boolean
         ' Tax number of the VAT tax office, with all spaces removed.
-        Dim Value As String = Main.lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = Main.lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim EUUStIDNr As String = Main.lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
         Dim WarenempfGLN As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
         Dim EigeneGLN As String = GetGLN(order, RG, GLNTyp.Eigene, "")
@@ -95,8 +95,8 @@ Partial Public Class EDI
 
         End If
 
-        If Not String.IsNullOrEmpty(Value) Then
-            stream.write("RFF" + "+" + "FC" + ":" + Value + "'")
+        If Not String.IsNullOrEmpty(steuerNr) Then
+            stream.write("RFF" + "+" + "FC" + ":" + steuerNr + "'")
             linecounter += 1 '9
         Else : RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
@@ -132,7 +132,7 @@ Partial Public Class EDI
             stream.write("DTM" + "+" + "12" + ":" + CType(order("Datum_erfassung"), Date).AddDays(order("Konditionen_Ziel_Tage")).ToString("yyyyMMdd") + ":" + "102" + "'")
             linecounter += 1 '15
         End If
-        Dim actint = 1
+        Dim posNr = 1
         For Each Items As DataRow In orderitems.Rows
             ' Setting 0 uses the main barcode. Settings 1 to 6 use szUserdefined with the same
             ' number. Any other value uses the article number without hyphens, so "12-345" becomes
@@ -151,7 +151,7 @@ Partial Public Class EDI
             If Main.selectedProfile.ItemPosNrAusDatei Then
                 stream.write("LIN" + "+" & Items("szPosNr") & "++" & Ean & ":EN" + "'")
             Else
-                stream.write("LIN" + "+" & actint & "++" & Ean & ":EN" + "'") '2
+                stream.write("LIN" + "+" & posNr & "++" & Ean & ":EN" + "'") '2
             End If
             linecounter += 1 '16
             If String.IsNullOrEmpty(Ean) Then
@@ -175,7 +175,7 @@ Partial Public Class EDI
             ' example, 25,00 / 3 gives "8.33".
             stream.write("PRI" + "+" + "AAB" + ":" + Math.Round(Items("Summen_netto_nach_Aufrab") / Items("Artikel_Menge"), 2).ToString.Replace(",", ".") + ":" + ":" + ":" + "1" + ":" + "PCE" + "'")
             linecounter += 1 '21
-            actint += 1
+            posNr += 1
         Next
         stream.write("UNS" + "+" + "S" + "'")
         linecounter += 1 '22

@@ -4,11 +4,11 @@ Imports System.IO
 Partial Public Class EDI
 
     Private Function WriteInvoiceMüller(order As DataRow, orderitems As DataTable, RG As DataRow, possum As DataTable) As Boolean
-        Dim ustid As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim eigeneEourUStID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
 
-        Dim GLN_Käufer As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
-        Dim GLN_War_Empf As String = GetGLN(order, RG, GLNTyp.Warenempf, GLN_Käufer)
+        Dim GLN_Rechnungsempf As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
+        Dim GLN_War_Empf As String = GetGLN(order, RG, GLNTyp.Warenempf, GLN_Rechnungsempf)
 
         Dim GLN_Eigene As String = GetGLN(order, RG, GLNTyp.Eigene, "")
         Dim GLN_War_Endempf As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_War_Empf)
@@ -21,7 +21,7 @@ Partial Public Class EDI
         If Not String.IsNullOrEmpty(GLN_Eigene) And GLN_Eigene.Length = 13 Then
             ' The interchange reference is SheetNr plus one (4711 gives 4712), and UNZ repeats
             ' that same value. The + binds before &, so this is numeric addition.
-            stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Käufer & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM'")
+            stream.write("UNB+UNOC:3+" & GLN_Eigene & ":14+" & GLN_Rechnungsempf & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++INVOIC+++EANCOM'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
@@ -76,8 +76,8 @@ Partial Public Class EDI
             End If
         End If
 
-        If GLN_Käufer.Length > 0 Then
-            stream.write("NAD+IV+" & GLN_Käufer & "::9" & GetAdress(GLN_Käufer, "FK_Kunde", False) & "'")
+        If GLN_Rechnungsempf.Length > 0 Then
+            stream.write("NAD+IV+" & GLN_Rechnungsempf & "::9" & GetAdress(GLN_Rechnungsempf, "FK_Kunde", False) & "'")
             i += 1
         Else
             RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -116,7 +116,7 @@ Partial Public Class EDI
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
-        If String.IsNullOrEmpty(ustid) Then
+        If String.IsNullOrEmpty(steuerNr) Then
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         ' The header VAT rate comes from the first item row, so at least one item is required. The
@@ -142,9 +142,9 @@ Partial Public Class EDI
             ' number comes from a second setting. Any other value uses the article number without
             ' dashes, so "40-123-45" gives "4012345".
             Select Case rw.Read("EAN", 0, "")
-                Case 0
+                Case EANTyp.Artikel
                     EANCode = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & drItem("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     EANCode = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & drItem("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case Else
                     EANCode = Replace(drItem("ArtikelNr").ToString.Trim, "-", "")

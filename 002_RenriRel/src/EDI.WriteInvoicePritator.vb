@@ -25,7 +25,7 @@ Partial Public Class EDI
 
         ' ISNULL returns an empty string when nothing is stored, so the IsNullOrEmpty checks below
         ' cover both cases.
-        Dim Umsatzsteuer_ID As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim UmsatzsteuerID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
 
         'Abfrage der EA-Nr aus Kopftabelle
@@ -180,8 +180,8 @@ Partial Public Class EDI
         Else
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
-        If Not String.IsNullOrEmpty(Umsatzsteuer_ID) Then
-            stream.write("RFF+FC:" & Umsatzsteuer_ID & "'")
+        If Not String.IsNullOrEmpty(steuerNr) Then
+            stream.write("RFF+FC:" & steuerNr & "'")
             seqSegmentCount += 1
         Else
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -206,11 +206,11 @@ Partial Public Class EDI
             ' The value read here picks the EAN source: "0" is the main barcode, "1" to "6" a
             ' szUserdefined column, anything else the article number with hyphens removed
             ' (12-345-6 becomes 123456).
-            Dim checkEan As String = rw.Read("EAN", 0, "")
+            Dim eanSource As String = rw.Read("EAN", 0, "")
 
-            If checkEan = "0" Then
+            If eanSource = "0" Then
                 EANArtikel = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & row.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
-            ElseIf checkEan = "1" OrElse checkEan = "2" OrElse checkEan = "3" OrElse checkEan = "4" OrElse checkEan = "5" OrElse checkEan = "6" Then
+            ElseIf eanSource = "1" OrElse eanSource = "2" OrElse eanSource = "3" OrElse eanSource = "4" OrElse eanSource = "5" OrElse eanSource = "6" Then
                 EANArtikel = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & row.Item("ArtikelNr").ToString.Replace("'", "''") & "'")
             Else
                 EANArtikel = Replace(row.Item("ArtikelNr").ToString.Trim, "-", "")

@@ -10,7 +10,7 @@ Partial Public Class EDI
 
     Private Function WriteInvoiceStornoVMI(order As DataRow, orderitems As DataTable, RG As DataRow, possum As DataTable) As Boolean
         Dim i As Integer = 0
-        Dim UstIdent As String
+        Dim steuerNr As String
         Dim UstIdentEigene As String
         Dim szGLNNr_Rechnungsempf As String = GetGLN(order, RG, GLNTyp.Renchnungsempf)
         Dim szGLNNr_Warenempf As String = GetGLN(order, RG, GLNTyp.Warenempf, szGLNNr_Rechnungsempf)
@@ -18,7 +18,7 @@ Partial Public Class EDI
         Dim szGLNNr_EndWarenempf As String = GetGLN(order, RG, GLNTyp.Warenendempf, szGLNNr_Warenempf)
         Dim szGLNNr_Käufer As String = GetGLN(order, RG, GLNTyp.Käufer)
         Dim ArtikelNr As String
-        UstIdent = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        steuerNr = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         UstIdentEigene = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
 
         ' Header
@@ -87,9 +87,9 @@ Partial Public Class EDI
             ' Setting 0 takes the main barcode, 1 to 6 a user-defined field, anything else the
             ' article number with hyphens removed.
             Select Case rw.Read("EAN", 0)
-                Case 0
+                Case EANTyp.Artikel
                     ArtikelNr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & item("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     ArtikelNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1) & " FROM FK_Artikel WHERE ArtikelNr = '" & item("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case Else
                     ArtikelNr = Replace(item("ArtikelNr").ToString.Trim, "-", "")

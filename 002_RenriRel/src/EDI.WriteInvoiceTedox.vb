@@ -114,27 +114,27 @@ Partial Public Class EDI
         stream.write("CUX+2:EUR:4'") : segmentCount += 1
         Position = 1
         For Each Row As DataRow In orderitems.Rows
-            Dim Pos As String
+            Dim ean As String
             ' Setting 0 uses the main barcode and settings 1 to 6 use the article field named by
             ' the second setting. Any other value uses the article number without dashes, so
             ' "400-12" becomes "40012".
             Select Case Main.rw.Read("EAN", 0, "")
-                Case 0
-                    Pos = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & Row("ArtikelNr").ToString().Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
-                    Pos = lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & Row("ArtikelNr").ToString().Replace("'", "''") & "'")
+                Case EANTyp.Artikel
+                    ean = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & Row("ArtikelNr").ToString().Replace("'", "''") & "'")
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
+                    ean = lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & Row("ArtikelNr").ToString().Replace("'", "''") & "'")
                 Case Else
-                    Pos = Replace(Row("ArtikelNr").ToString().Trim(), "-", "")
+                    ean = Replace(Row("ArtikelNr").ToString().Trim(), "-", "")
             End Select
 
             ' The position is either taken from the file or counted from 1 in row order.
             If selectedProfile.ItemPosNrAusDatei = True Then
-                stream.write("LIN+" & Row("szPosNr") & "++" & Pos & ":EN'") : segmentCount += 1
+                stream.write("LIN+" & Row("szPosNr") & "++" & ean & ":EN'") : segmentCount += 1
             Else
-                stream.write("LIN+" & Position & "++" & Pos & ":EN'") : segmentCount += 1
+                stream.write("LIN+" & Position & "++" & ean & ":EN'") : segmentCount += 1
             End If
 
-            If String.IsNullOrEmpty(Pos) Then
+            If String.IsNullOrEmpty(ean) Then
                 RaiseEvent Message("EAN Code wurde nicht angegeben, Artikelnummer " & Row("ArtikelNr"), "", frmTransferImport.LogIcons.Error)
                 Return False
             Else

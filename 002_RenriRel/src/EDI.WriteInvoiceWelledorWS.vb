@@ -7,13 +7,13 @@ Partial Public Class EDI
     ''' stream is not rolled back.
     ''' </summary>
     Private Function WriteInvoiceWelledorWS(order As DataRow, orderitems As DataTable, RG As DataRow, possum As DataTable) As Boolean
-        Dim Ust_IDNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim Ust_EUID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
 
-        Dim GLNrGKG As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
-        Dim GLNrMWST As String = GetGLN(order, RG, GLNTyp.Warenempf, GLNrGKG)
+        Dim GLNrRechnungsempf As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
+        Dim GLNrWarenempf As String = GetGLN(order, RG, GLNTyp.Warenempf, GLNrRechnungsempf)
         Dim GLNrUnser As String = GetGLN(order, RG, GLNTyp.Eigene, "")
-        Dim GLNrEndEmpf As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLNrMWST)
+        Dim GLNrEndEmpf As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLNrWarenempf)
         Dim GLNrKaeufer As String = GetGLN(order, RG, GLNTyp.Käufer, "")
         Dim EAN As String
         Dim segmentcount As Integer = 0
@@ -81,16 +81,16 @@ Partial Public Class EDI
         stream.write("RFF+CT:DE4399902442299'")
         segmentcount += 1
 
-        If GLNrGKG.Length > 0 Then
-            stream.write("NAD+BY+" & GLNrGKG & "::9'")
+        If GLNrRechnungsempf.Length > 0 Then
+            stream.write("NAD+BY+" & GLNrRechnungsempf & "::9'")
             segmentcount += 1
         Else
             RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
         End If
 
-        If GLNrMWST.Length > 0 Then
-            stream.write("NAD+DP+" & GLNrMWST & "::9'")
+        If GLNrWarenempf.Length > 0 Then
+            stream.write("NAD+DP+" & GLNrWarenempf & "::9'")
             segmentcount += 1
         Else
             RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht im Freifeld angegeben oder Lieferschein existiert nicht", "", frmTransferImport.LogIcons.Error)
@@ -127,11 +127,11 @@ Partial Public Class EDI
             ' A setting of "0" uses the main barcode, and "1" to "6" use the szUserdefined column
             ' named by the setting at index 1. Anything else uses the article number with dashes
             ' removed, so "AB-12-3" becomes "AB123".
-            Dim EANTyp As String = rw.Read("EAN", 0, "")
+            Dim eanSource As String = rw.Read("EAN", 0, "")
 
-            If EANTyp = "0" Then
+            If eanSource = "0" Then
                 EAN = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & ArtRow("ArtikelNr").ToString.Replace("'", "''") & "'")
-            ElseIf EANTyp = "1" OrElse EANTyp = "2" OrElse EANTyp = "3" OrElse EANTyp = "4" OrElse EANTyp = "5" OrElse EANTyp = "6" Then
+            ElseIf eanSource = "1" OrElse eanSource = "2" OrElse eanSource = "3" OrElse eanSource = "4" OrElse eanSource = "5" OrElse eanSource = "6" Then
                 EAN = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & ArtRow("ArtikelNr").ToString.Replace("'", "''") & "'")
             Else
                 EAN = Replace(ArtRow("ArtikelNr").ToString.Trim, "-", "")

@@ -7,13 +7,13 @@ Partial Public Class EDI
 
         Dim mwst As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim euid As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
-        Dim ybin As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
-        ' IV gets ybin and dp gets IV as their last argument, so these GetGLN calls must stay in
-        ' this order.
-        Dim IV As String = GetGLN(order, RG, GLNTyp.Warenempf, ybin)
+        Dim GLN_Rechnungsempf As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
+        ' GLN_Warenempf gets GLN_Rechnungsempf and GLN_Warenendempf gets GLN_Warenempf as their last
+        ' argument, so these GetGLN calls must stay in this order.
+        Dim GLN_Warenempf As String = GetGLN(order, RG, GLNTyp.Warenempf, GLN_Rechnungsempf)
         Dim su As String = GetGLN(order, RG, GLNTyp.Eigene, "")
-        Dim dp As String = GetGLN(order, RG, GLNTyp.Warenendempf, IV)
-        Dim ll As String = GetGLN(order, RG, GLNTyp.Käufer, "")
+        Dim GLN_Warenendempf As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLN_Warenempf)
+        Dim GLN_Kaeufer As String = GetGLN(order, RG, GLNTyp.Käufer, "")
         Dim EANCode As String
         'write header
 
@@ -64,8 +64,8 @@ Partial Public Class EDI
                 RaiseEvent Message("keine Lieferscheinnummer im Freifeld angegeben", "", LogIcons.Info)
             End If
         End If
-        If ybin.Length > 0 Then
-            stream.write("NAD+IV+" & ybin & "::9" & GetAdress(ybin, "FK_Kunde", False) & "'")
+        If GLN_Rechnungsempf.Length > 0 Then
+            stream.write("NAD+IV+" & GLN_Rechnungsempf & "::9" & GetAdress(GLN_Rechnungsempf, "FK_Kunde", False) & "'")
             lineCount += 1
         Else
             RaiseEvent Message("Rechnungsempfänger GLN Nummer wurde nicht angegeben", "", LogIcons.Error)
@@ -77,8 +77,8 @@ Partial Public Class EDI
         End If
         ' Profiles with special code 1055 skip the GLN delivery party even when one exists and use
         ' the delivery note address.
-        If IV.Length > 0 And selectedProfile.SpecialCode.Contains("1055") = False Then
-            stream.write("NAD+DP+" & IV & "::9" & GetAdress(IV, "FK_Kunde", False) & "'")
+        If GLN_Warenempf.Length > 0 And selectedProfile.SpecialCode.Contains("1055") = False Then
+            stream.write("NAD+DP+" & GLN_Warenempf & "::9" & GetAdress(GLN_Warenempf, "FK_Kunde", False) & "'")
             lineCount += 1
         ElseIf lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE SheetNr = '" & order.Item("Verweis_weiter_aus_nr").ToString.Replace("'", "''") & "' AND AuftragsKennung = 2") Then
             RaiseEvent Message("Adresse aus Lieferschein wird verwendet", "", LogIcons.Info)
@@ -133,10 +133,10 @@ Partial Public Class EDI
             ' EAN setting 0 uses the main barcode. Settings 1 to 6 read the user field numbered by
             ' the setting's second value. Any other value uses the article number with hyphens
             ' removed.
-            Dim eantyp As String = Main.rw.Read("EAN", 0, "")
-            If eantyp = "0" Then
+            Dim eanSource As String = Main.rw.Read("EAN", 0, "")
+            If eanSource = "0" Then
                 EANCode = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
-            ElseIf eantyp = "1" Or eantyp = "2" Or eantyp = "3" Or eantyp = "4" Or eantyp = "5" Or eantyp = "6" Then
+            ElseIf eanSource = "1" Or eanSource = "2" Or eanSource = "3" Or eanSource = "4" Or eanSource = "5" Or eanSource = "6" Then
                 EANCode = lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
             Else
                 EANCode = Replace(row("ArtikelNr").ToString.Trim(), "-", "")

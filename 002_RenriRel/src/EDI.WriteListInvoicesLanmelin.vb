@@ -10,7 +10,7 @@ Partial Public Class EDI
         Dim GLNSU As String = Me.GetGLN(order, RG, GLNTyp.Eigene, "")
         Dim GLNend As String = Me.GetGLN(order, RG, GLNTyp.Warenendempf, GLNEmp)
         Dim GLNKauf As String = Me.GetGLN(order, RG, GLNTyp.Käufer, "")
-        Dim ItemGLN As String
+        Dim ean As String
         Dim counterlines As Integer = 0
         ' Every stream.write below is followed by counterlines += 1, because the UNT segment
         ' reports that segment count.
@@ -130,25 +130,25 @@ Partial Public Class EDI
             ' EAN setting: 0 uses the main barcode, 1 to 6 use the free field named by the
             ' setting's second value, 7 uses the item number without hyphens. Any other value
             ' writes LIN without an item code.
-            Dim EAN As String = Main.rw.Read("EAN", 0, "")
-            If EAN = CStr(0) Then
-                ItemGLN = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString().Replace("'", "''") & "'")
-            ElseIf EAN = CStr(1) OrElse EAN = CStr(2) OrElse EAN = CStr(3) OrElse EAN = CStr(4) OrElse EAN = CStr(5) OrElse EAN = CStr(6) Then
-                ItemGLN = lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString().Replace("'", "''") & "'")
-            ElseIf EAN = CStr(7) Then
-                ItemGLN = Replace(row("ArtikelNr").ToString.Trim, "-", "")
+            Dim eanSource As String = Main.rw.Read("EAN", 0, "")
+            If eanSource = CStr(0) Then
+                ean = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString().Replace("'", "''") & "'")
+            ElseIf eanSource = CStr(1) OrElse eanSource = CStr(2) OrElse eanSource = CStr(3) OrElse eanSource = CStr(4) OrElse eanSource = CStr(5) OrElse eanSource = CStr(6) Then
+                ean = lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString().Replace("'", "''") & "'")
+            ElseIf eanSource = CStr(7) Then
+                ean = Replace(row("ArtikelNr").ToString.Trim, "-", "")
             Else
-                ItemGLN = ""
+                ean = ""
             End If
             ' The position number comes from szPosNr when the profile says so, otherwise from a
             ' running counter starting at 1.
             If Main.selectedProfile.ItemPosNrAusDatei Then
-                stream.write("LIN+" & row("szPosNr") & IIf(String.IsNullOrEmpty(ItemGLN), "'", "++" & ItemGLN & ":EN'"))
+                stream.write("LIN+" & row("szPosNr") & IIf(String.IsNullOrEmpty(ean), "'", "++" & ean & ":EN'"))
             Else
-                stream.write("LIN+" & lineNr & IIf(String.IsNullOrEmpty(ItemGLN), "'", "++" & ItemGLN & ":EN'"))
+                stream.write("LIN+" & lineNr & IIf(String.IsNullOrEmpty(ean), "'", "++" & ean & ":EN'"))
             End If
             counterlines += 1
-            If String.IsNullOrEmpty(ItemGLN) Then
+            If String.IsNullOrEmpty(ean) Then
                 RaiseEvent Message("EAN Code wurde nicht angegeben", "", frmTransferImport.LogIcons.Info)
             End If
             stream.write("PIA+5+" & row("ArtikelNr") & ":SA'")

@@ -13,7 +13,7 @@ Partial Public Class EDI
 
     Private Function WriteListORDR(order As DataRow, orderitems As DataTable, RG As DataRow, possum As DataTable) As Boolean
         ' Tax number of the office whose type is 'Umsatzsteuer', with all spaces removed.
-        Dim lID_Finamt As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim EUID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
         Dim LieferantenGLN As String = GetGLN(order, RG, GLNTyp.Eigene, "")
         Dim KundenGLN As String = GetGLN(order, RG, GLNTyp.Eigene, "")
@@ -94,8 +94,8 @@ Partial Public Class EDI
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
-        If String.IsNullOrEmpty(lID_Finamt) = False Then
-            stream.write("RFF+FC:" & lID_Finamt & "'")
+        If String.IsNullOrEmpty(steuerNr) = False Then
+            stream.write("RFF+FC:" & steuerNr & "'")
             seg += 1
         Else
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -110,9 +110,9 @@ Partial Public Class EDI
             ' The EAN setting picks the source: 0 is the main barcode, 1–6 a szUserdefined column,
             ' 7 the article number with hyphens removed, anything else none.
             Select Case rw.Read("EAN", 0, "")
-                Case 0
+                Case EANTyp.Artikel
                     EAN = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & article("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     EAN = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & article("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case 7
                     EAN = Replace(article("ArtikelNr").ToString.Trim, "-", "")

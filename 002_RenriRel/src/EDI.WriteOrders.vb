@@ -21,7 +21,7 @@ Partial Public Class EDI
         Dim lfNrItemEx As Integer = Main.rw.Read("lfNrItemEx", 0, "") + 1
         ' Counts segments from UNH onward; UNA and UNB are not part of the message and are never
         ' counted.
-        Dim PositionCount As Integer = 0
+        Dim segmentCount As Integer = 0
         Dim ZählerPositionen As Integer = 0
 
         Dim receiver_GLN As String = Main.rw.Read("txtEmpfängerGLN", "", "")
@@ -40,27 +40,27 @@ Partial Public Class EDI
             ' The message reference equals the interchange reference, and UNT at the end repeats
             ' it.
             stream.write("UNH+" & lfNrItemEx & "+PRICAT:D:01B:UN:EAN009'")
-            PositionCount += 1
+            segmentCount += 1
             stream.write("BGM+9+" & lfNrItemEx & "+9'")
-            PositionCount += 1
+            segmentCount += 1
             stream.write("DTM+137:" & Now.ToString("yyyyMMdd") & ":102'")
-            PositionCount += 1
+            segmentCount += 1
             stream.write("DTM+157:" & Now.ToString("yyyyMMdd") & ":102'")
-            PositionCount += 1
+            segmentCount += 1
             stream.write("DTM+21E:" & Now.ToString("yyyyMMdd") & ":102'")
-            PositionCount += 1
+            segmentCount += 1
 
             stream.write("NAD+SU+" & Main.selectedProfile.GLNFirma & "::9" & GetAdress(Main.selectedProfile.GLNFirma, "FK_Kunde", False) & "'")
-            PositionCount += 1
+            segmentCount += 1
             stream.write("NAD+BY+" & receiver_GLN & "::9" & GetAdress(receiver_GLN, "FK_Kunde", False) & "'")
-            PositionCount += 1
+            segmentCount += 1
             ' Every item is declared with a fixed 19 percent VAT rate.
             stream.write("TAX+7+VAT+++:::19+S'")
-            PositionCount += 1
+            segmentCount += 1
             stream.write("CUX+2:EUR:8'")
-            PositionCount += 1
+            segmentCount += 1
             stream.write("PGI+3'")
-            PositionCount += 1
+            segmentCount += 1
 
             For Each dr As DataRow In dt.Rows
                 ZählerPositionen += 1
@@ -69,29 +69,29 @@ Partial Public Class EDI
                 ' error is reported, but the export continues and can still return True.
                 If Not String.IsNullOrEmpty(dr("szHauptbarcode")) Then
                     stream.write("LIN+" & ZählerPositionen & "++" & dr("szHauptbarcode") & ":SRV:9'")
-                    PositionCount += 1
+                    segmentCount += 1
                 Else
                     stream.write("LIN+" & ZählerPositionen & "'")
-                    PositionCount += 1
+                    segmentCount += 1
                     RaiseEvent Message("Artikel " & dr("ArtikelNr") & " enthält keine EAN Nummer", "", frmTransferImport.LogIcons.Error)
                 End If
 
                 stream.write("PIA+1+" & EdiEscape(dr("ArtikelNr")) & ":SA'")
-                PositionCount += 1
+                segmentCount += 1
 
-                stream.write(MultiLineTrimTextExpert("IMD+F++:::", dr("Bezeichnung"), 5, "'", PositionCount, 2))
+                stream.write(MultiLineTrimTextExpert("IMD+F++:::", dr("Bezeichnung"), 5, "'", segmentCount, 2))
 
                 ' MEA is only written for a non-zero weight.
                 If dr("Gewicht") <> 0 Then
                     ' A decimal comma would break the '.' decimal mark declared in UNA, so commas
                     ' are replaced.
                     stream.write("MEA+PD+AAA+KGM:" & dr("Gewicht").ToString.Replace(",", ".") & "'")
-                    PositionCount += 1
+                    segmentCount += 1
                 End If
                 stream.write("QTY+53:1:PCE'")
-                PositionCount += 1
+                segmentCount += 1
                 stream.write("ALI+DE'")
-                PositionCount += 1
+                segmentCount += 1
 
                 ' The price is read from quantity tier 1 of price group 1. Single quotes are
                 ' doubled so the article number stays inside the SQL literal.
@@ -100,14 +100,14 @@ Partial Public Class EDI
                 ' The price gets the same comma-to-dot swap as the weight, to match the UNA
                 ' decimal mark.
                 stream.write("PRI+AAA:" & vk_preis_eur.ToString.Replace(",", ".") & ":LIU:1:PCE'")
-                PositionCount += 1
+                segmentCount += 1
             Next
 
             ' UNT counts every segment from UNH onward plus UNT itself, hence the +1. For example,
             ' the ten header segments from UNH to PGI plus one item with barcode, weight and a
-            ' one-line description (LIN, PIA, IMD, MEA, QTY, ALI, PRI) give PositionCount 17, so
+            ' one-line description (LIN, PIA, IMD, MEA, QTY, ALI, PRI) give segmentCount 17, so
             ' UNT reports 18.
-            stream.write("UNT+" & PositionCount + 1 & "+" & lfNrItemEx & "'")
+            stream.write("UNT+" & segmentCount + 1 & "+" & lfNrItemEx & "'")
             stream.write("UNZ+1+" & lfNrItemEx & "'")
 
         Catch ex As Exception

@@ -13,7 +13,7 @@ Partial Public Class EDI
 
     Private Function WriteResponse(order As DataRow, orderitems As DataTable, RG As DataRow) As Boolean
 
-        Dim UstIDNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim EUID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
         Dim gln As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
         Dim GLNSender As String = GetGLN(order, RG, GLNTyp.Eigene, "")
@@ -76,8 +76,8 @@ Partial Public Class EDI
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
-        If Not String.IsNullOrEmpty(UstIDNr) Then
-            stream.write("RFF+FC:" & UstIDNr & "'")
+        If Not String.IsNullOrEmpty(steuerNr) Then
+            stream.write("RFF+FC:" & steuerNr & "'")
             count += 1
         Else
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -93,12 +93,12 @@ Partial Public Class EDI
             ' EAN setting index 0 chooses the code source: "0" is the main barcode, "1" to "6" use
             ' the user-defined field named by index 1, and anything else uses ArtikelNr without
             ' hyphens.
-            Dim value As String = rw.Read("EAN", 0, "")
+            Dim eanSource As String = rw.Read("EAN", 0, "")
 
-            If value = "0" Then
+            If eanSource = "0" Then
                 ' Single quotes are doubled so the article number stays inside the SQL literal.
                 artnr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & item("ArtikelNr").ToString.Replace("'", "''") & "'")
-            ElseIf value = "1" OrElse value = "2" OrElse value = "3" OrElse value = "4" OrElse value = "5" OrElse value = "6" Then
+            ElseIf eanSource = "1" OrElse eanSource = "2" OrElse eanSource = "3" OrElse eanSource = "4" OrElse eanSource = "5" OrElse eanSource = "6" Then
                 artnr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & item("ArtikelNr").ToString.Replace("'", "''") & "'")
             Else
                 artnr = Replace(item("ArtikelNr").ToString.Trim, "-", "")

@@ -23,7 +23,7 @@ Partial Public Class EDI
     ''' reference, own GLN or an article code is missing; date problems only set er and log.
     ''' </summary>
     Private Function WriteResponse4cats(order As DataRow, orderitems As DataTable, RG As DataRow) As Boolean
-        Dim USTID As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim UIDNR As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
 
         Dim WarenempfGLN As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
@@ -116,7 +116,7 @@ Partial Public Class EDI
             End If
 
             If String.IsNullOrEmpty(UIDNR) Then RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", LogIcons.Error)
-            If String.IsNullOrEmpty(USTID) Then RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", LogIcons.Error)
+            If String.IsNullOrEmpty(steuerNr) Then RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", LogIcons.Error)
 
 
 
@@ -187,26 +187,26 @@ Partial Public Class EDI
                     bFinishLoops = True
                 End If
 
-                Dim artEAN As String
+                Dim packSize As String
 
                 'Auswahlregel Artikel Artikelnummer ändern
                 Select Case rw.Read("EAN", 0, "")
                     ' Setting 0 uses the main barcode, 1 to 6 read the free field named by the
                     ' second EAN setting, and any other value uses the article number without
                     ' hyphens, e.g. "-123-4" gives "1234".
-                    Case = 0 'is 0
+                    Case = EANTyp.Artikel 'is 0
                         varArtikelNr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & drow("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case = 1 'is 1
+                    Case = EANTyp.AS1 'is 1
                         varArtikelNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & drow("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case = 2 'is 2
+                    Case = EANTyp.AS2 'is 2
                         varArtikelNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & drow("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case = 3 'is 3
+                    Case = EANTyp.AS3 'is 3
                         varArtikelNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & drow("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case = 4 'is 4
+                    Case = EANTyp.AS4 'is 4
                         varArtikelNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & drow("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case = 5 'is 5
+                    Case = EANTyp.AS5 'is 5
                         varArtikelNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & drow("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case = 6 'is 6
+                    Case = EANTyp.AS6 'is 6
                         varArtikelNr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & drow("ArtikelNr").ToString.Replace("'", "''") & "'")
                     Case Else '----------------------------------------------------------------------------------------------entfernen der trennzeichen sonderzeichen falls negative nummer
                         varArtikelNr = Replace(drow("ArtikelNr").ToString.Trim, "-", "")
@@ -237,13 +237,13 @@ Partial Public Class EDI
 
                 ' szUserdefined6 holds "text;pieces per pack". QTY+1 is the ordered packs times
                 ' that number, e.g. 3 × "…;12" gives 36.
-                artEAN = lc.GetValue("SELECT szUserdefined6 FROM FK_Artikel WHERE ArtikelNr = '" & drow("ArtikelNr").ToString.Replace("'", "''") & "'")
+                packSize = lc.GetValue("SELECT szUserdefined6 FROM FK_Artikel WHERE ArtikelNr = '" & drow("ArtikelNr").ToString.Replace("'", "''") & "'")
 
 
-                If Not String.IsNullOrEmpty(artEAN) AndAlso artEAN.Contains(";") Then
-                    artEAN = Split(artEAN, ";")(1)
-                    If IsNumeric(artEAN) Then
-                        stream.write("QTY+1:" & (drow("Artikel_Menge") * artEAN).ToString.Replace(",", ".") & ":PCE'")
+                If Not String.IsNullOrEmpty(packSize) AndAlso packSize.Contains(";") Then
+                    packSize = Split(packSize, ";")(1)
+                    If IsNumeric(packSize) Then
+                        stream.write("QTY+1:" & (drow("Artikel_Menge") * packSize).ToString.Replace(",", ".") & ":PCE'")
                         SatzNr += 1
                     Else
                         ' A non-numeric pack size falls back to the ordered quantity and is logged

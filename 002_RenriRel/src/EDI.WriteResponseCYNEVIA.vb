@@ -13,11 +13,11 @@ Partial Public Class EDI
         '/////////////// Variable declaration ///////////////
         Dim UmsatzSteuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim UmsatzsteuerId As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
-        Dim GLNLieferant As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
+        Dim GLNWarenempfänger As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
         Dim GLNEigene As String = GetGLN(order, RG, GLNTyp.Eigene, "")
-        Dim GLNBestellempfänger As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
-        Dim GLNEndempfänger As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLNLieferant)
-        Dim GLNDeliveryparty As String = GetGLN(order, RG, GLNTyp.Käufer, "")
+        Dim GLNRechnungsempfänger As String = GetGLN(order, RG, GLNTyp.Renchnungsempf, "")
+        Dim GLNEndempfänger As String = GetGLN(order, RG, GLNTyp.Warenendempf, GLNWarenempfänger)
+        Dim GLNKäufer As String = GetGLN(order, RG, GLNTyp.Käufer, "")
         Dim EANNR As String
         Dim counter As Integer = 0
         Dim currentBestellnummer As String = ""
@@ -151,12 +151,12 @@ Partial Public Class EDI
 
 
             'end point, GLN ist bei Code 1002
-            If Not String.IsNullOrEmpty(GLNLieferant) Then
+            If Not String.IsNullOrEmpty(GLNWarenempfänger) Then
                 ' Only a 13-character value goes out with code list "9". Any other length falls
                 ' back to the customer number with qualifier ZZZ.
-                If GLNLieferant.Length = 13 Then
+                If GLNWarenempfänger.Length = 13 Then
                     'NAD+WS+GLN+adressnummer+qualifizierende code+EAN code++tel+fax+mailadresse
-                    stream.write("NAD+WS+" & GLNLieferant & "::9" + GetAdress(GLNLieferant, "FK_Kunde", True) + "'")
+                    stream.write("NAD+WS+" & GLNWarenempfänger & "::9" + GetAdress(GLNWarenempfänger, "FK_Kunde", True) + "'")
                     counter += 1
                 Else
                     RaiseEvent Message("GLN Nummer wurde nicht angegeben, Kundennummer " & order("KundenNr") & " wird verwendet", "", frmTransferImport.LogIcons.Info)
@@ -172,9 +172,9 @@ Partial Public Class EDI
             'Lieferadresse die sich nicht im Kopftext befindet als ein adresse unter Userdefined6 end point.
             If order("Texte_Kopftext").ToString.Contains("Lieferadresse?:") Then
                 If Not String.IsNullOrEmpty(GetAdressFromKopftext(order("Texte_Kopftext"), False, "")) Then
-                    ' NAD+ST from the header text is skipped when it already carries the supplier
-                    ' GLN, and also when GLNLieferant is empty.
-                    If GetAdressFromKopftext(order("Texte_Kopftext"), True, "").Contains("+" & GLNLieferant & ":") = False And Not String.IsNullOrEmpty(GLNLieferant) Then
+                    ' NAD+ST from the header text is skipped when it already carries the goods recipient
+                    ' GLN, and also when GLNWarenempfänger is empty.
+                    If GetAdressFromKopftext(order("Texte_Kopftext"), True, "").Contains("+" & GLNWarenempfänger & ":") = False And Not String.IsNullOrEmpty(GLNWarenempfänger) Then
                         stream.write("NAD+ST+" & GetAdressFromKopftext(order("Texte_Kopftext"), True, "") & "'")
                         counter += 1
 
@@ -241,15 +241,15 @@ Partial Public Class EDI
                 'EAN-Code entweder von FK_ARTIKEL
                 'End-Point
                 'EPG Code wird als Hochlegung der Artikelnummer nötig, später wird es durch der Einstellung "Userdefined") umgerechnet
-                Dim epgNr As String = rw.Read("EAN", 0, "")
+                Dim eanSource As String = rw.Read("EAN", 0, "")
 
                 ' The "EAN" setting picks the code source. "0" uses the main barcode, and "1" to
                 ' "6" use the szUserdefined column named by the second setting. Anything else uses
                 ' the article number trimmed with hyphens removed, so " 12-345" becomes "12345".
                 ' Quotes are doubled to keep the SQL literal intact.
-                If epgNr = "0" Then
+                If eanSource = "0" Then
                     EANNR = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & currentRow("ArtikelNr").ToString.Replace("'", "''") & "'")
-                ElseIf epgNr = "1" Or epgNr = "2" Or epgNr = "3" Or epgNr = "4" Or epgNr = "5" Or epgNr = "6" Then
+                ElseIf eanSource = "1" Or eanSource = "2" Or eanSource = "3" Or eanSource = "4" Or eanSource = "5" Or eanSource = "6" Then
                     EANNR = lc.GetValue("SELECT szUserdefined" + rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & currentRow("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Else
                     EANNR = Replace(currentRow("ArtikelNr").ToString.Trim, "-", "")

@@ -17,7 +17,7 @@ Partial Public Class EDI
         Dim KäuferLGN As String = GetGLN(order, RG, GLNTyp.Käufer, "")
 
         Dim itmnr As String
-        Dim posnr As Integer = 0
+        Dim segmentCount As Integer = 0
         If selectedProfile.OrderAbsenderEDIChk And Not String.IsNullOrEmpty(order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF)) Then
             stream.write("UNB+UNOC:3+" & EigeneGLN & ":14+" & order("szUserdefined" & selectedProfile.OrderAbsenderEDIFF) & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "++ORDRSP+++EANCOM+1'")
         Else
@@ -38,17 +38,17 @@ Partial Public Class EDI
             End If
         End If
         stream.write("UNH+" & order("SheetNr") & "+ORDRSP:D:96A:UN:EAN008'")
-        posnr += 1
+        segmentCount += 1
         stream.write("BGM+231+" & order("SheetNr") & "+9'")
-        posnr += 1
+        segmentCount += 1
         stream.write("DTM+137:" & Now.ToString("yyyyMMdd") & ":102'")
-        posnr += 1
+        segmentCount += 1
 
         ' An empty buyer GLN skips NAD+BY. A non-empty GLN must be 13 characters.
         If Not String.IsNullOrEmpty(KäuferLGN) Then
             If KäuferLGN.Length = 13 Then
                 stream.write("NAD+BY+" & KäuferLGN & "::9" & GetAdress(KäuferLGN, "FK_Kunde", False) & "'")
-                posnr += 1
+                segmentCount += 1
             Else
                 RaiseEvent Message("Warenendempfänger GLN Nummer wurde nicht im Freifeld angegeben", "", frmTransferImport.LogIcons.Error)
                 Return False
@@ -57,7 +57,7 @@ Partial Public Class EDI
 
         If Not String.IsNullOrEmpty(EigeneGLN) Then
             stream.write("NAD+SU+" & EigeneGLN & "::9" & GetAdress(EigeneGLN, "FK_Kunde", False) & "'")
-            posnr += 1
+            segmentCount += 1
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht/falsch angegeben", "", frmTransferImport.LogIcons.Error)
             Return False
@@ -66,27 +66,27 @@ Partial Public Class EDI
         ' A missing VAT ID or tax number is only logged, and the message is still written.
         If Not String.IsNullOrEmpty(euID) Then
             stream.write("RFF+VA:" & euID.Replace(" ", "") & "'")
-            posnr += 1
+            segmentCount += 1
         Else
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         If Not String.IsNullOrEmpty(steuerNr) Then
             stream.write("RFF+FC:" & steuerNr & "'")
-            posnr += 1
+            segmentCount += 1
         Else
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
 
         stream.write("CUX+1:EUR:9'")
-        posnr += 1
+        segmentCount += 1
 
         Dim itempos As Integer = 1
         For Each itm As DataRow In orderitems.Rows
             Select Case rw.Read("EAN", 0, "")
-                Case 0
+                Case EANTyp.Artikel
                     itmnr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & itm("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     itmnr = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & itm("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case Else
                     itmnr = Replace(itm("ArtikelNr").ToString.Trim, "-", "")
@@ -97,7 +97,7 @@ Partial Public Class EDI
             Else
                 stream.write("LIN+" & itempos & "++" & itmnr & ":EN'")
             End If
-            posnr += 1
+            segmentCount += 1
             ' The LIN segment is already written, so returning here leaves a partial message.
             If String.IsNullOrEmpty(itmnr) Then
                 RaiseEvent Message("EAN Code wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -105,25 +105,25 @@ Partial Public Class EDI
             End If
 
             stream.write("PIA+1+" & Replace(itm("ArtikelNr").ToString.Trim, "-", "") & ":SA'")
-            posnr += 1
-            stream.write(MultiLineTrimText("IMD+A++:::", itm("Artikel_Bezeichnung"), "'", posnr))
+            segmentCount += 1
+            stream.write(MultiLineTrimText("IMD+A++:::", itm("Artikel_Bezeichnung"), "'", segmentCount))
             ' Commas are replaced with points so that a culture with a decimal comma still writes
             ' EDIFACT decimal points.
             stream.write("QTY+21:" & itm("Artikel_Menge").ToString.Replace(",", ".") & ":PCE'")
-            posnr += 1
+            segmentCount += 1
             Try
                 'Lieferdatum --> PosText ?
                 If itm("PosText").ToString.Contains("Liefertermin?: ") Then
                     ' The offset 15 is the length of "Liefertermin?: ", and the next 10 characters
                     ' must parse as a date. A short text or a non-date throws before the write, so
-                    ' no DTM is written and posnr stays correct.
+                    ' no DTM is written and segmentCount stays correct.
                     Dim lf As String = itm("PosText").ToString.Substring(itm("PosTExt").ToString.LastIndexOf("Liefertermin?: ") + 15, 10)
                     stream.write("DTM+2:" & CDate(lf).ToString("yyyyMMdd") & ":102'")
-                    posnr += 1
+                    segmentCount += 1
                 ElseIf itm("PosText").ToString.Contains("Liefertermin?:") Then
                     Dim lf As String = itm("PosText").ToString.Substring(itm("PosTExt").ToString.LastIndexOf("Liefertermin?:") + 14, 10)
                     stream.write("DTM+2:" & CDate(lf).ToString("yyyyMMdd") & ":102'")
-                    posnr += 1
+                    segmentCount += 1
                 End If
                 'Ende
             Catch ex As Exception
@@ -132,23 +132,23 @@ Partial Public Class EDI
             ' The unit price is the discounted net line total divided by quantity, rounded to 2
             ' places. For example, 25.00 / 3 gives 8.33.
             stream.write("PRI+AAA:" & Math.Round(itm("Summen_netto_nach_Aufrab") / itm("Artikel_Menge"), 2).ToString.Replace(",", ".") & ":::1:PCE'")
-            posnr += 1
+            segmentCount += 1
             stream.write("RFF+ON:" & order("BestellNr") & ":" & itm("szPosNr") & "'")
-            posnr += 1
+            segmentCount += 1
             itempos = itempos + 1
         Next
 
         stream.write("UNS+S'")
-        posnr += 1
+        segmentCount += 1
         stream.write("MOA+79:" & (order("Summen_netto_haupt") - order("Konditionen_Rabatt")).ToString.Replace(",", ".") & "'")
-        posnr += 1
+        segmentCount += 1
         ' itempos - 1 is the number of items, even when LIN numbers come from the file.
         stream.write("CNT+2:" & CStr(itempos - 1) & "'")
-        posnr += 1
-        ' UNT must count every segment from UNH through UNT. posnr counts the segments written
-        ' since UNH, and the +1 adds UNT itself. Any new segment in between needs its own posnr
+        segmentCount += 1
+        ' UNT must count every segment from UNH through UNT. segmentCount counts the segments written
+        ' since UNH, and the +1 adds UNT itself. Any new segment in between needs its own segmentCount
         ' increment.
-        stream.write("UNT+" & (posnr + 1) & "+" & order("SheetNr") & "'")
+        stream.write("UNT+" & (segmentCount + 1) & "+" & order("SheetNr") & "'")
         ' UNZ must repeat the interchange reference from UNB, which is SheetNr + 1, while UNH and
         ' UNT use SheetNr itself.
         stream.write("UNZ+1+" & order("SheetNr") + 1 & "'")

@@ -95,29 +95,29 @@ Partial Public Class EDI
         Dim posnr As Integer = 1
         Dim EanCustomNr As String
 
-        For Each rw As DataRow In orderitems.Rows
+        For Each itemRow As DataRow In orderitems.Rows
 
-            Dim EanBy As String
+            Dim eanSource As String
             ' Setting 0 uses the main barcode and 1 to 6 use a user-defined article field. Any
             ' other value falls back to the article number with dashes removed.
-            EanBy = Main.rw.Read("EAN", 0, "")
+            eanSource = Main.rw.Read("EAN", 0, "")
 
             'feste Ean Nr durch Feldauswahl
-            If EanBy = CStr(0) Then
-                EanCustomNr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & Replace(rw("ArtikelNr").ToString, "'", "''") & "'")
-            ElseIf EanBy = CStr(1) OrElse EanBy = CStr(2) OrElse EanBy = CStr(3) OrElse EanBy = CStr(4) OrElse EanBy = CStr(5) OrElse EanBy = CStr(6) Then
-                EanCustomNr = lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & Replace(rw("ArtikelNr").ToString, "'", "''") & "'")
+            If eanSource = CStr(0) Then
+                EanCustomNr = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & Replace(itemRow("ArtikelNr").ToString, "'", "''") & "'")
+            ElseIf eanSource = CStr(1) OrElse eanSource = CStr(2) OrElse eanSource = CStr(3) OrElse eanSource = CStr(4) OrElse eanSource = CStr(5) OrElse eanSource = CStr(6) Then
+                EanCustomNr = lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & Replace(itemRow("ArtikelNr").ToString, "'", "''") & "'")
             Else
-                EanCustomNr = Replace(rw("ArtikelNr").ToString.Trim, "-", "")
+                EanCustomNr = Replace(itemRow("ArtikelNr").ToString.Trim, "-", "")
             End If
 
             If selectedProfile.ItemPosNrAusDatei Then
-                If rw("szPosNr") = posnr Then
+                If itemRow("szPosNr") = posnr Then
                     ' When the file position equals the running count, it is scaled by ten. For
                     ' example, position 2 is written as LIN+20.
                     stream.write("LIN+" & posnr * 10 & "++" & EanCustomNr & ":SRV'")
                 Else
-                    stream.write("LIN+" & rw("szPosNr") & "++" & EanCustomNr & ":SRV'")
+                    stream.write("LIN+" & itemRow("szPosNr") & "++" & EanCustomNr & ":SRV'")
                 End If
             Else
                 stream.write("LIN+" & posnr & "++" & EanCustomNr & ":SRV'")
@@ -129,16 +129,16 @@ Partial Public Class EDI
                 Return False
             End If
 
-            stream.write("PIA+1+" & rw("ArtikelNr") & ":SA'")
+            stream.write("PIA+1+" & itemRow("ArtikelNr") & ":SA'")
             counter += 1
 
             ' No counter increment follows here, so the IMD segments are counted only through the
             ' counter passed in.
-            stream.write(MultiLineTrimText("IMD+A++:::", rw("Artikel_Bezeichnung"), "'", counter))
+            stream.write(MultiLineTrimText("IMD+A++:::", itemRow("Artikel_Bezeichnung"), "'", counter))
 
             ' Commas become dots so a comma-decimal culture still yields an EDIFACT decimal. For
             ' example, 1,5 becomes 1.5.
-            stream.write("QTY+83:" & rw("Artikel_Menge").ToString.Replace(",", ".") & ":PCE'")
+            stream.write("QTY+83:" & itemRow("Artikel_Menge").ToString.Replace(",", ".") & ":PCE'")
             counter += 1
 
             stream.write("DTM+17:20990101:102'")
@@ -146,11 +146,11 @@ Partial Public Class EDI
 
             ' The unit price is the line net after discount divided by the quantity, rounded to
             ' two places. For example, 25 / 3 gives 8.33.
-            stream.write("PRI+AAA:" & Math.Round(rw("Summen_netto_nach_Aufrab") / rw("Artikel_Menge"), 2).ToString.Replace(",", ".") & ":::1:PCE'")
+            stream.write("PRI+AAA:" & Math.Round(itemRow("Summen_netto_nach_Aufrab") / itemRow("Artikel_Menge"), 2).ToString.Replace(",", ".") & ":::1:PCE'")
             counter += 1
 
             If selectedProfile.ItemPosNrAusDatei Then
-                stream.write("RFF+LI:" & rw("szPosNr") & "'")
+                stream.write("RFF+LI:" & itemRow("szPosNr") & "'")
                 counter += 1
             End If
 
