@@ -64,16 +64,16 @@ Partial Public Class EDI
             objDtaData.Auftrag.Adresse.fSteuerbar = "NEIN"
         End If
         If selectedProfile.OrderRFFAFFChk Then
-            Dim RFFIVvar As String
+            Dim bestellNrText As String
             ' The order number is taken from the free field, from after "B?:" up to the first ";".
             ' "X B?:4711;Y" gives "4711". With no ";" the rest of the field is used.
             If AuftragRow("szUserdefined" & selectedProfile.OrderRFFAFFFreifeld).ToString.Contains("B?:") Then
-                RFFIVvar = AuftragRow("szUserdefined" & selectedProfile.OrderRFFAFFFreifeld).ToString
-                RFFIVvar = RFFIVvar.Substring(RFFIVvar.IndexOf("B?:") + "B?:".Length)
-                If RFFIVvar.Contains(";") Then
-                    objDtaData.Auftrag.Bestellnummer = RFFIVvar.Substring(0, RFFIVvar.IndexOf(";"))
+                bestellNrText = AuftragRow("szUserdefined" & selectedProfile.OrderRFFAFFFreifeld).ToString
+                bestellNrText = bestellNrText.Substring(bestellNrText.IndexOf("B?:") + "B?:".Length)
+                If bestellNrText.Contains(";") Then
+                    objDtaData.Auftrag.Bestellnummer = bestellNrText.Substring(0, bestellNrText.IndexOf(";"))
                 Else
-                    objDtaData.Auftrag.Bestellnummer = RFFIVvar
+                    objDtaData.Auftrag.Bestellnummer = bestellNrText
                 End If
             ElseIf Not String.IsNullOrEmpty(AuftragRow("szUserdefined" & selectedProfile.OrderRFFAFFFreifeld).ToString) Then ' Freifeld
                 objDtaData.Auftrag.Bestellnummer = AuftragRow("szUserdefined" & selectedProfile.OrderRFFAFFFreifeld).ToString.Trim

@@ -53,7 +53,7 @@ Partial Public Class EDI
                             Case Is < 7
                                 GetGLN = RG("szUserdefined" & selectedProfile.OrderClientIdIdx)
                             Case Else
-                                If order!AuftragsKennung = 5 Then
+                                If order!AuftragsKennung = IPlugin.Ordertype.Bestellung Then
                                 Else
                                     GetGLN = lc.GetValue("SELECT Anschrift_Zusatz FROM FK_Kunde WHERE KundenNr = '" & RG("KundenNr").ToString.Replace("'", "''") & "'")
                                 End If
@@ -82,18 +82,18 @@ Partial Public Class EDI
                             ' kind 2 order. Kind 4 must point at a kind 3 order that in turn
                             ' points at a kind 2 order.
                             Case 7
-                                If order!AuftragsKennung = 2 Then
+                                If order!AuftragsKennung = IPlugin.Ordertype.Lieferschein Then
                                     GetGLN = order!Anschrift_Zusatz
-                                ElseIf order!AuftragsKennung = 3 Then
-                                    If lc.GetValue("SELECT AuftragsKennung FROM FK_Auftrag WHERE SheetNr = '" & order!Verweis_weiter_aus_nr.ToString.Replace("'", "''") & "'") = 2 Then
+                                ElseIf order!AuftragsKennung = IPlugin.Ordertype.Rechnung Then
+                                    If lc.GetValue("SELECT AuftragsKennung FROM FK_Auftrag WHERE SheetNr = '" & order!Verweis_weiter_aus_nr.ToString.Replace("'", "''") & "'") = IPlugin.Ordertype.Lieferschein Then
                                         GetGLN = lc.GetValue("SELECT Anschrift_Zusatz FROM FK_Auftrag WHERE SheetNr = '" & order!Verweis_weiter_aus_nr.ToString.Replace("'", "''") & "'")
                                     Else
                                         GetGLN = ""
                                     End If
-                                ElseIf order!AuftragsKennung = 4 Then
-                                    If lc.GetValue("SELECT AuftragsKennung FROM FK_Auftrag WHERE SheetNr = '" & order!Verweis_weiter_aus_nr.ToString.Replace("'", "''") & "'") = 3 Then
+                                ElseIf order!AuftragsKennung = IPlugin.Ordertype.Rechnungskorrektur Then
+                                    If lc.GetValue("SELECT AuftragsKennung FROM FK_Auftrag WHERE SheetNr = '" & order!Verweis_weiter_aus_nr.ToString.Replace("'", "''") & "'") = IPlugin.Ordertype.Rechnung Then
                                         Dim tnr As Integer = lc.GetValue("SELECT Verweis_weiter_aus_nr FROM FK_Auftrag WHERE SheetNr = '" & order!Verweis_weiter_aus_nr.ToString.Replace("'", "''") & "'")
-                                        If lc.GetValue("SELECT AuftragsKennung FROM FK_Auftrag WHERE SheetNr = '" & tnr & "'") = 2 Then
+                                        If lc.GetValue("SELECT AuftragsKennung FROM FK_Auftrag WHERE SheetNr = '" & tnr & "'") = IPlugin.Ordertype.Lieferschein Then
                                             GetGLN = lc.GetValue("SELECT Anschrift_Zusatz FROM FK_Auftrag WHERE SheetNr = '" & tnr & "'")
                                         Else
                                             GetGLN = ""

@@ -22,7 +22,7 @@ Partial Public Class EDI
         order.OrderInfo6 = ""
 
         ' This stays empty until an ACD reference starts a sub-order.
-        Dim cpi As String = ""
+        Dim teilbestellPrefix As String = ""
         order.Items = New Collection
 
         For Each s As Collection In seg
@@ -240,7 +240,7 @@ Partial Public Class EDI
                         End If
                         ' LIN starts the next buffered line. The previous one must already be
                         ' flushed above, or it is overwritten.
-                        aktIValue = LIN(s, cpi)
+                        aktIValue = LIN(s, teilbestellPrefix)
 
 
                     Case "NAD"
@@ -532,10 +532,10 @@ Partial Public Class EDI
                             Dim it As New IPlugin.Item
                             it.PosTyp = IPlugin.PosTyp.Textposition
                             it.Desc = "Teilbestellung :" & order.ID
-                            ' Desc and cpi must read order.ID before the next line replaces it
-                            ' with the collective number. The cpi prefix is passed to every later
+                            ' Desc and teilbestellPrefix must read order.ID before the next line replaces it
+                            ' with the collective number. The teilbestellPrefix prefix is passed to every later
                             ' LIN.
-                            cpi = order.ID & ":"
+                            teilbestellPrefix = order.ID & ":"
                             order.Items.Add(it)
                             order.ID = GetC(s, 2, 1)
 

@@ -10,7 +10,7 @@ Partial Public Class EDI
 
         ' Stays True until UNS. After that, MOA amounts go to the order rather than the item, and
         ' the final flush is skipped.
-        Dim IsOrder As Boolean = True
+        Dim beforeUNS As Boolean = True
         ' Set by BGM YC2. Decides whether a UD address replaces the shipping address.
         Dim KZIstKopie As Boolean = False
         Dim FillingItem As IPlugin.Item
@@ -275,7 +275,7 @@ Partial Public Class EDI
                     Case "MOA"
                         ' MOA before UNS belongs to the pending item. After UNS it holds document
                         ' totals.
-                        If IsOrder = True Then
+                        If beforeUNS = True Then
                             FillingItem = MOA(part, FillingItem)
                         Else
                             Order = MOA(part, Order)
@@ -610,7 +610,7 @@ Partial Public Class EDI
                                 Order.Items = NewItemCollection
                             End If
                         End If
-                        IsOrder = False
+                        beforeUNS = False
 
                     Case "UNB"
                         Try
@@ -644,7 +644,7 @@ Partial Public Class EDI
         ' The final flush runs only if no UNS was seen, because UNS already flushed the pending
         ' item. Only here is PosTyp set to Standard, and only here does the own-price flag also
         ' depend on the order type.
-        If Not FillingItem.OrderQuantity = 0 And IsOrder = True Then
+        If Not FillingItem.OrderQuantity = 0 And beforeUNS = True Then
             FillingItem.PosTyp = IPlugin.PosTyp.Standard
             If Main.selectedProfile.EDIEinzelpreisAusLexware = True And Order.Ordertype = IPlugin.Ordertype.AuswahlCombobox Then
                 FillingItem.EinzelpreisAusLexware = True

@@ -10,7 +10,7 @@ Partial Public Class EDI
     ''' being collected. Returns the Order, or Nothing when Main.er is set after the walk.
     ''' </summary>
     Private Function GetOrderD96B(ByVal seg As Collection, ByVal absender As String) As Object
-        Dim esdFound As Boolean = False
+        Dim bgm126Found As Boolean = False
 
         Dim myOrder As New Order
         ' Must start as an empty string so the Contains and Insert calls in the 1006 branch have
@@ -20,23 +20,23 @@ Partial Public Class EDI
         Dim myPos As New Item
         ' Passed to LIN for every new position. It is empty unless an ACD reference sets it while
         ' orders are merged by order number.
-        Dim previousLIN As String = ""
+        Dim teilbestellPrefix As String = ""
         myOrder.Items = New Collection
-        For Each myNADsegment As Collection In seg
-            If myNADsegment.Count > 0 Then
-                Select Case GetC(myNADsegment, 1)
+        For Each segment As Collection In seg
+            If segment.Count > 0 Then
+                Select Case GetC(segment, 1)
                     Case "ALC"
                         'Rabatte
                         If myPos.OrderQuantity > 0 Then
-                            Dim addPos As Boolean = False
-                            Dim matePos As New Collection
+                            Dim foundSameItem As Boolean = False
+                            Dim mergedItems As New Collection
                             If Main.selectedProfile.ItemsZusammenfassen Then
                                 For Each oldPos As Item In myOrder.Items
                                     If oldPos.ItemNo = myPos.ItemNo And Not String.IsNullOrEmpty(myPos.ItemNo) Then
                                         oldPos.OrderQuantity += myPos.OrderQuantity
-                                        addPos = True
+                                        foundSameItem = True
                                     End If
-                                    matePos.Add(oldPos)
+                                    mergedItems.Add(oldPos)
                                 Next
                             End If
 
@@ -45,21 +45,21 @@ Partial Public Class EDI
                             Else
                                 myPos.EinzelpreisAusLexware = False
                             End If
-                            If addPos = False Then
+                            If foundSameItem = False Then
                                 myOrder.Items.Add(myPos)
                             Else
-                                myOrder.Items = matePos
+                                myOrder.Items = mergedItems
                             End If
                         End If
-                        myPos = ALC(myNADsegment, myPos)
+                        myPos = ALC(segment, myPos)
                     Case "BGM"
                         ' Under 1022 the document number also serves as the project number.
                         If Main.selectedProfile.SpecialCode.Contains("1022") Then
-                            myOrder.OrderProjektNr = BGM(myNADsegment)
+                            myOrder.OrderProjektNr = BGM(segment)
                         End If
-                        myOrder.ID = BGM(myNADsegment)
-                        If GetC(myNADsegment, 2) = "126" Then
-                            esdFound = True
+                        myOrder.ID = BGM(segment)
+                        If GetC(segment, 2) = "126" Then
+                            bgm126Found = True
                         End If
                     Case "CNT"
                         'Contol
@@ -70,16 +70,16 @@ Partial Public Class EDI
                             If String.IsNullOrEmpty(myOrder.OrderInfoVor) Then
                                 ' The contact name comes from the third element when it has one,
                                 ' else from the second.
-                                If myNADsegment.Count > 2 AndAlso Not String.IsNullOrEmpty(GetCList(myNADsegment(3), 0, 2)) Then
-                                    myOrder.OrderInfoVor = "Kontakt: " & GetCList(myNADsegment(3), 0, 2)
+                                If segment.Count > 2 AndAlso Not String.IsNullOrEmpty(GetCList(segment(3), 0, 2)) Then
+                                    myOrder.OrderInfoVor = "Kontakt: " & GetCList(segment(3), 0, 2)
                                 Else
-                                    myOrder.OrderInfoVor = "Kontakt: " & GetCList(myNADsegment(2), 0, 2)
+                                    myOrder.OrderInfoVor = "Kontakt: " & GetCList(segment(2), 0, 2)
                                 End If
                             Else
-                                If myNADsegment.Count > 2 AndAlso Not String.IsNullOrEmpty(GetCList(myNADsegment(3), 0, 2)) Then
-                                    myOrder.OrderInfoVor &= vbNewLine & "Kontakt: " & GetCList(myNADsegment(3), 0, 2)
+                                If segment.Count > 2 AndAlso Not String.IsNullOrEmpty(GetCList(segment(3), 0, 2)) Then
+                                    myOrder.OrderInfoVor &= vbNewLine & "Kontakt: " & GetCList(segment(3), 0, 2)
                                 Else
-                                    myOrder.OrderInfoVor &= vbNewLine & "Kontakt: " & GetCList(myNADsegment(2), 0, 2)
+                                    myOrder.OrderInfoVor &= vbNewLine & "Kontakt: " & GetCList(segment(2), 0, 2)
                                 End If
                             End If
                         End If
@@ -88,22 +88,22 @@ Partial Public Class EDI
                             If String.IsNullOrEmpty(myOrder.OrderInfoVor) Then
                                 ' If the second element has no second component, the third element
                                 ' is used instead.
-                                If String.IsNullOrEmpty(GetCList(myNADsegment(2), 1, 2)) Then
-                                    myOrder.OrderInfoVor = "Kommunikation: " & GetCList(myNADsegment(3), 0, 2)
+                                If String.IsNullOrEmpty(GetCList(segment(2), 1, 2)) Then
+                                    myOrder.OrderInfoVor = "Kommunikation: " & GetCList(segment(3), 0, 2)
                                 Else
-                                    myOrder.OrderInfoVor = "Kommunikation: " & GetCList(myNADsegment(2), 0, 2)
+                                    myOrder.OrderInfoVor = "Kommunikation: " & GetCList(segment(2), 0, 2)
                                 End If
                             Else
-                                If String.IsNullOrEmpty(GetCList(myNADsegment(2), 1, 2)) Then
-                                    myOrder.OrderInfoVor &= vbNewLine & "Kommunikation: " & GetCList(myNADsegment(3), 0, 2)
+                                If String.IsNullOrEmpty(GetCList(segment(2), 1, 2)) Then
+                                    myOrder.OrderInfoVor &= vbNewLine & "Kommunikation: " & GetCList(segment(3), 0, 2)
                                 Else
-                                    myOrder.OrderInfoVor &= vbNewLine & "Kommunikation: " & GetCList(myNADsegment(2), 0, 2)
+                                    myOrder.OrderInfoVor &= vbNewLine & "Kommunikation: " & GetCList(segment(2), 0, 2)
                                 End If
                             End If
                         End If
                     Case "CUX"
                         ' CUX only sets Main.er, so a flag left by earlier segments is kept.
-                        If Not CUX(myNADsegment) Then
+                        If Not CUX(segment) Then
                             Main.er = True
                         End If
                     Case "DTM"
@@ -112,16 +112,16 @@ Partial Public Class EDI
                             ' Only while no position is stored yet may a position date set the
                             ' order delivery date.
                             If myOrder.Items.Count = 0 Then
-                                If IsDate(DTM(myNADsegment, "2", myOrder.OrderDeliveryDate)) Then
-                                    myOrder.OrderDeliveryDate = DTM(myNADsegment, "2", myOrder.OrderDeliveryDate)
+                                If IsDate(DTM(segment, "2", myOrder.OrderDeliveryDate)) Then
+                                    myOrder.OrderDeliveryDate = DTM(segment, "2", myOrder.OrderDeliveryDate)
                                 End If
-                                If IsDate(DTM(myNADsegment, "17", myOrder.OrderDeliveryDate)) Then
-                                    myOrder.OrderDeliveryDate = DTM(myNADsegment, "17", myOrder.OrderDeliveryDate)
+                                If IsDate(DTM(segment, "17", myOrder.OrderDeliveryDate)) Then
+                                    myOrder.OrderDeliveryDate = DTM(segment, "17", myOrder.OrderDeliveryDate)
                                 End If
                             End If
-                            myPos.itemDeliverydate = DTM(myNADsegment, "2", myOrder.OrderDeliveryDate)
+                            myPos.itemDeliverydate = DTM(segment, "2", myOrder.OrderDeliveryDate)
                             If myOrder.Items.Count = 0 Then
-                                myOrder.OrderDeliveryDate = DTM(myNADsegment, "2", myOrder.OrderDeliveryDate)
+                                myOrder.OrderDeliveryDate = DTM(segment, "2", myOrder.OrderDeliveryDate)
                             Else
                                 ' After the first position, the order delivery date becomes the
                                 ' earliest position date.
@@ -132,22 +132,22 @@ Partial Public Class EDI
 
                             ' The call for 137 runs after the one for 4, so when both give a date,
                             ' 137 is the one kept.
-                            myOrder.OrderDate = DTM(myNADsegment, "4", myOrder.OrderDate)
+                            myOrder.OrderDate = DTM(segment, "4", myOrder.OrderDate)
 
-                            myOrder.OrderDate = DTM(myNADsegment, "137", myOrder.OrderDate)
+                            myOrder.OrderDate = DTM(segment, "137", myOrder.OrderDate)
 
 
                             Try
                                 'lieferdatum
 
-                                myOrder.OrderDeliveryDate = DTM(myNADsegment, "2", myOrder.OrderDeliveryDate)
+                                myOrder.OrderDeliveryDate = DTM(segment, "2", myOrder.OrderDeliveryDate)
                                 ' The latest of the dates found for qualifiers 2, 17, 35, 63 and
                                 ' 64 is kept. If reading or comparing fails, the date becomes
                                 ' seven days from now.
-                                myOrder.OrderDeliveryDate = IIf(myOrder.OrderDeliveryDate > DTM(myNADsegment, "17", myOrder.OrderDeliveryDate), myOrder.OrderDeliveryDate, DTM(myNADsegment, "17", myOrder.OrderDeliveryDate))
-                                myOrder.OrderDeliveryDate = IIf(myOrder.OrderDeliveryDate > DTM(myNADsegment, "35", myOrder.OrderDeliveryDate), myOrder.OrderDeliveryDate, DTM(myNADsegment, "35", myOrder.OrderDeliveryDate))
-                                myOrder.OrderDeliveryDate = IIf(myOrder.OrderDeliveryDate > DTM(myNADsegment, "63", myOrder.OrderDeliveryDate), myOrder.OrderDeliveryDate, DTM(myNADsegment, "63", myOrder.OrderDeliveryDate))
-                                myOrder.OrderDeliveryDate = IIf(myOrder.OrderDeliveryDate > DTM(myNADsegment, "64", myOrder.OrderDeliveryDate), myOrder.OrderDeliveryDate, DTM(myNADsegment, "64", myOrder.OrderDeliveryDate))
+                                myOrder.OrderDeliveryDate = IIf(myOrder.OrderDeliveryDate > DTM(segment, "17", myOrder.OrderDeliveryDate), myOrder.OrderDeliveryDate, DTM(segment, "17", myOrder.OrderDeliveryDate))
+                                myOrder.OrderDeliveryDate = IIf(myOrder.OrderDeliveryDate > DTM(segment, "35", myOrder.OrderDeliveryDate), myOrder.OrderDeliveryDate, DTM(segment, "35", myOrder.OrderDeliveryDate))
+                                myOrder.OrderDeliveryDate = IIf(myOrder.OrderDeliveryDate > DTM(segment, "63", myOrder.OrderDeliveryDate), myOrder.OrderDeliveryDate, DTM(segment, "63", myOrder.OrderDeliveryDate))
+                                myOrder.OrderDeliveryDate = IIf(myOrder.OrderDeliveryDate > DTM(segment, "64", myOrder.OrderDeliveryDate), myOrder.OrderDeliveryDate, DTM(segment, "64", myOrder.OrderDeliveryDate))
                             Catch ex As Exception
                                 myOrder.OrderDeliveryDate = Now.AddDays(7)
                             End Try
@@ -160,38 +160,38 @@ Partial Public Class EDI
                                         ' With format 616 and six characters the value is year
                                         ' plus week. Example: "202415" becomes "KW 15 2024".
                                         ' Otherwise the delivery date is written as dd.MM.yyyy.
-                                        If CDbl(GetC(myNADsegment, 2, 2)) = 616 And GetC(myNADsegment, 2, 1).Length() = 6 Then
-                                            myOrder.OrderInfo = "KW " & GetC(myNADsegment, 2, 1).Substring(4, 2) & " " & GetC(myNADsegment, 2, 1).Substring(0, 4)
+                                        If CDbl(GetC(segment, 2, 2)) = 616 And GetC(segment, 2, 1).Length() = 6 Then
+                                            myOrder.OrderInfo = "KW " & GetC(segment, 2, 1).Substring(4, 2) & " " & GetC(segment, 2, 1).Substring(0, 4)
                                         Else
                                             myOrder.OrderInfo = myOrder.OrderDeliveryDate.ToString("dd.MM.yyyy")
                                         End If
                                     Case 2
-                                        If CDbl(GetC(myNADsegment, 2, 2)) = 616 And GetC(myNADsegment, 2, 1).Length() = 6 Then
-                                            myOrder.OrderInfo2 = "KW " & GetC(myNADsegment, 2, 1).Substring(4, 2) & " " & GetC(myNADsegment, 2, 1).Substring(0, 4)
+                                        If CDbl(GetC(segment, 2, 2)) = 616 And GetC(segment, 2, 1).Length() = 6 Then
+                                            myOrder.OrderInfo2 = "KW " & GetC(segment, 2, 1).Substring(4, 2) & " " & GetC(segment, 2, 1).Substring(0, 4)
                                         Else
                                             myOrder.OrderInfo2 = myOrder.OrderDeliveryDate.ToString("dd.MM.yyyy")
                                         End If
                                     Case 3
-                                        If CDbl(GetC(myNADsegment, 2, 2)) = 616 And GetC(myNADsegment, 2, 1).Length() = 6 Then
-                                            myOrder.OrderInfo3 = "KW " & GetC(myNADsegment, 2, 1).Substring(4, 2) & " " & GetC(myNADsegment, 2, 1).Substring(0, 4)
+                                        If CDbl(GetC(segment, 2, 2)) = 616 And GetC(segment, 2, 1).Length() = 6 Then
+                                            myOrder.OrderInfo3 = "KW " & GetC(segment, 2, 1).Substring(4, 2) & " " & GetC(segment, 2, 1).Substring(0, 4)
                                         Else
                                             myOrder.OrderInfo3 = myOrder.OrderDeliveryDate.ToString("dd.MM.yyyy")
                                         End If
                                     Case 4
-                                        If CDbl(GetC(myNADsegment, 2, 2)) = 616 And GetC(myNADsegment, 2, 1).Length() = 6 Then
-                                            myOrder.OrderInfo4 = "KW " & GetC(myNADsegment, 2, 1).Substring(4, 2) & " " & GetC(myNADsegment, 2, 1).Substring(0, 4)
+                                        If CDbl(GetC(segment, 2, 2)) = 616 And GetC(segment, 2, 1).Length() = 6 Then
+                                            myOrder.OrderInfo4 = "KW " & GetC(segment, 2, 1).Substring(4, 2) & " " & GetC(segment, 2, 1).Substring(0, 4)
                                         Else
                                             myOrder.OrderInfo4 = myOrder.OrderDeliveryDate.ToString("dd.MM.yyyy")
                                         End If
                                     Case 5
-                                        If CDbl(GetC(myNADsegment, 2, 2)) = 616 And GetC(myNADsegment, 2, 1).Length() = 6 Then
-                                            myOrder.OrderInfo5 = "KW " & GetC(myNADsegment, 2, 1).Substring(4, 2) & " " & GetC(myNADsegment, 2, 1).Substring(0, 4)
+                                        If CDbl(GetC(segment, 2, 2)) = 616 And GetC(segment, 2, 1).Length() = 6 Then
+                                            myOrder.OrderInfo5 = "KW " & GetC(segment, 2, 1).Substring(4, 2) & " " & GetC(segment, 2, 1).Substring(0, 4)
                                         Else
                                             myOrder.OrderInfo5 = myOrder.OrderDeliveryDate.ToString("dd.MM.yyyy")
                                         End If
                                     Case 6
-                                        If CDbl(GetC(myNADsegment, 2, 2)) = 616 And GetC(myNADsegment, 2, 1).Length() = 6 Then
-                                            myOrder.OrderInfo6 = "KW " & GetC(myNADsegment, 2, 1).Substring(4, 2) & " " & GetC(myNADsegment, 2, 1).Substring(0, 4)
+                                        If CDbl(GetC(segment, 2, 2)) = 616 And GetC(segment, 2, 1).Length() = 6 Then
+                                            myOrder.OrderInfo6 = "KW " & GetC(segment, 2, 1).Substring(4, 2) & " " & GetC(segment, 2, 1).Substring(0, 4)
                                         Else
                                             myOrder.OrderInfo6 = myOrder.OrderDeliveryDate.ToString("dd.MM.yyyy")
                                         End If
@@ -200,27 +200,27 @@ Partial Public Class EDI
                         End If
                     Case "FTX"
                         'freitext
-                        If TypeOf FTX(myNADsegment, myPos, myOrder) Is Order Then
-                            myOrder = FTX(myNADsegment, myPos, myOrder)
+                        If TypeOf FTX(segment, myPos, myOrder) Is Order Then
+                            myOrder = FTX(segment, myPos, myOrder)
                         End If
-                        If TypeOf FTX(myNADsegment, myPos, myOrder) Is Item Then
-                            myPos = FTX(myNADsegment, myPos, myOrder)
+                        If TypeOf FTX(segment, myPos, myOrder) Is Item Then
+                            myPos = FTX(segment, myPos, myOrder)
                         End If
                     Case "IMD"
                         'produkt/verfahren freitext
-                        myPos = IMD(myNADsegment, myPos)
+                        myPos = IMD(segment, myPos)
                     Case "LIN"
                         'ArtikelNr
                         If myPos.OrderQuantity > 0 Then
-                            Dim addPos As Boolean = False
-                            Dim matePos As New Collection
+                            Dim foundSameItem As Boolean = False
+                            Dim mergedItems As New Collection
                             If Main.selectedProfile.ItemsZusammenfassen Then
                                 For Each oldPos As Item In myOrder.Items
                                     If oldPos.ItemNo = myPos.ItemNo And Not String.IsNullOrEmpty(myPos.ItemNo) Then
                                         oldPos.OrderQuantity += myPos.OrderQuantity
-                                        addPos = True
+                                        foundSameItem = True
                                     End If
-                                    matePos.Add(oldPos)
+                                    mergedItems.Add(oldPos)
                                 Next
                             End If
                             If Main.selectedProfile.EDIEinzelpreisAusLexware Then
@@ -228,15 +228,15 @@ Partial Public Class EDI
                             Else
                                 myPos.EinzelpreisAusLexware = False
                             End If
-                            If addPos = False Then
+                            If foundSameItem = False Then
                                 myOrder.Items.Add(myPos)
                             Else
                                 ' The rebuilt collection holds the same earlier positions, one of
                                 ' them with its raised quantity, and the pending one is dropped.
-                                myOrder.Items = matePos
+                                myOrder.Items = mergedItems
                             End If
                         End If
-                        myPos = LIN(myNADsegment, previousLIN)
+                        myPos = LIN(segment, teilbestellPrefix)
                     Case "MOA"
 
                     Case "NAD"
@@ -244,64 +244,64 @@ Partial Public Class EDI
                         If Main.selectedProfile.SpecialCode.Contains("1006") Then
                             ' Under 1006, field 6 collects "letter:id;" entries, one per distinct
                             ' party id.
-                            If Not String.IsNullOrEmpty(GetC(myNADsegment, 3)) AndAlso myOrder.OrderInfo6.Contains(GetC(myNADsegment, 3)) Then
+                            If Not String.IsNullOrEmpty(GetC(segment, 3)) AndAlso myOrder.OrderInfo6.Contains(GetC(segment, 3)) Then
                                 ' The same party id seen again adds its qualifier letter in front
                                 ' of the colon of the existing entry. Example: "D:123;" plus a "S"
                                 ' party with 123 becomes "DS:123;".
-                                myOrder.OrderInfo6 = myOrder.OrderInfo6.Insert(myOrder.OrderInfo6.IndexOf(GetC(myNADsegment, 3)) - 1, GetC(myNADsegment, 2).First)
+                                myOrder.OrderInfo6 = myOrder.OrderInfo6.Insert(myOrder.OrderInfo6.IndexOf(GetC(segment, 3)) - 1, GetC(segment, 2).First)
                             Else
-                                myOrder.OrderInfo6 &= GetC(myNADsegment, 2).First & ":" & GetC(myNADsegment, 3) & ";"
+                                myOrder.OrderInfo6 &= GetC(segment, 2).First & ":" & GetC(segment, 3) & ";"
                             End If
                         Else
                             ' A party id has to be found as an address addition in FK_Kunde or
                             ' FK_Anschrift. Otherwise an error is logged and the order is rejected
                             ' through Main.er. ST and DP follow one profile switch, UC and SN the
                             ' other. Only ST skips an empty id.
-                            If GetC(myNADsegment, 2) = "ST" And Main.selectedProfile.OrderGLNWarenempfängerfreifeldChk And Not String.IsNullOrEmpty(GetC(myNADsegment, 3)) Then
-                                If Main.lc.CheckExistance("SELECT * FROM FK_Kunde WHERE Liefer_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "' OR Anschrift_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "'") Or Main.lc.CheckExistance("SELECT * FROM FK_Anschrift WHERE Anschrift_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "'") Then
-                                    myOrder = GetOrderGLN(myOrder, "ST", myNADsegment)
+                            If GetC(segment, 2) = "ST" And Main.selectedProfile.OrderGLNWarenempfängerfreifeldChk And Not String.IsNullOrEmpty(GetC(segment, 3)) Then
+                                If Main.lc.CheckExistance("SELECT * FROM FK_Kunde WHERE Liefer_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "' OR Anschrift_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "'") Or Main.lc.CheckExistance("SELECT * FROM FK_Anschrift WHERE Anschrift_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "'") Then
+                                    myOrder = GetOrderGLN(myOrder, "ST", segment)
                                 Else
-                                    RaiseEvent Message("Warenendempfänger zu GLN " & GetC(myNADsegment, 3) & " im Adresszusatz nicht gefunden", "", frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("Warenendempfänger zu GLN " & GetC(segment, 3) & " im Adresszusatz nicht gefunden", "", frmTransferImport.LogIcons.Error)
                                     Main.er = True
                                 End If
                             End If
-                            If GetC(myNADsegment, 2) = "UC" And Main.selectedProfile.OrderGLNWarenendempfängerfreifeldChk Then
-                                If Main.lc.CheckExistance("SELECT * FROM FK_Kunde WHERE Liefer_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "' OR Anschrift_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "'") Or Main.lc.CheckExistance("SELECT * FROM FK_Anschrift WHERE Anschrift_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "'") Then
-                                    myOrder = GetOrderGLN(myOrder, "UC", myNADsegment)
+                            If GetC(segment, 2) = "UC" And Main.selectedProfile.OrderGLNWarenendempfängerfreifeldChk Then
+                                If Main.lc.CheckExistance("SELECT * FROM FK_Kunde WHERE Liefer_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "' OR Anschrift_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "'") Or Main.lc.CheckExistance("SELECT * FROM FK_Anschrift WHERE Anschrift_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "'") Then
+                                    myOrder = GetOrderGLN(myOrder, "UC", segment)
                                 Else
-                                    RaiseEvent Message("Warenendempfänger zu GLN " & GetC(myNADsegment, 3) & " im Adresszusatz nicht gefunden", "", frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("Warenendempfänger zu GLN " & GetC(segment, 3) & " im Adresszusatz nicht gefunden", "", frmTransferImport.LogIcons.Error)
                                     Main.er = True
                                 End If
                             End If
-                            If GetC(myNADsegment, 2) = "SN" And Main.selectedProfile.OrderGLNWarenendempfängerfreifeldChk Then
-                                If Main.lc.CheckExistance("SELECT * FROM FK_Kunde WHERE Liefer_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "' OR Anschrift_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "'") Or Main.lc.CheckExistance("SELECT * FROM FK_Anschrift WHERE Anschrift_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "'") Then
-                                    myOrder = GetOrderGLN(myOrder, "SN", myNADsegment)
+                            If GetC(segment, 2) = "SN" And Main.selectedProfile.OrderGLNWarenendempfängerfreifeldChk Then
+                                If Main.lc.CheckExistance("SELECT * FROM FK_Kunde WHERE Liefer_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "' OR Anschrift_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "'") Or Main.lc.CheckExistance("SELECT * FROM FK_Anschrift WHERE Anschrift_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "'") Then
+                                    myOrder = GetOrderGLN(myOrder, "SN", segment)
                                 Else
-                                    RaiseEvent Message("Warenendempfänger zu GLN " & GetC(myNADsegment, 3) & " im Adresszusatz nicht gefunden", "", frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("Warenendempfänger zu GLN " & GetC(segment, 3) & " im Adresszusatz nicht gefunden", "", frmTransferImport.LogIcons.Error)
                                     Main.er = True
                                 End If
                             End If
-                            If GetC(myNADsegment, 2) = "DP" And Main.selectedProfile.OrderGLNWarenempfängerfreifeldChk Then
-                                If Main.lc.CheckExistance("SELECT * FROM FK_Kunde WHERE Liefer_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "' OR Anschrift_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "'") Or Main.lc.CheckExistance("SELECT * FROM FK_Anschrift WHERE Anschrift_Zusatz = '" & SqlLiteralValue(GetC(myNADsegment, 3)) & "'") Then
-                                    myOrder = GetOrderGLN(myOrder, "DP", myNADsegment)
+                            If GetC(segment, 2) = "DP" And Main.selectedProfile.OrderGLNWarenempfängerfreifeldChk Then
+                                If Main.lc.CheckExistance("SELECT * FROM FK_Kunde WHERE Liefer_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "' OR Anschrift_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "'") Or Main.lc.CheckExistance("SELECT * FROM FK_Anschrift WHERE Anschrift_Zusatz = '" & SqlLiteralValue(GetC(segment, 3)) & "'") Then
+                                    myOrder = GetOrderGLN(myOrder, "DP", segment)
                                 Else
-                                    RaiseEvent Message("Warenempfänger zu GLN " & GetC(myNADsegment, 3) & " im Adresszusatz nicht gefunden", "", frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("Warenempfänger zu GLN " & GetC(segment, 3) & " im Adresszusatz nicht gefunden", "", frmTransferImport.LogIcons.Error)
                                     Main.er = True
                                 End If
                             End If
                         End If
-                        If GetC(myNADsegment, 2) = "DP" Then
-                            myOrder.ShippingAddress = NAD(myNADsegment, "DP", myOrder.ShippingAddress)
+                        If GetC(segment, 2) = "DP" Then
+                            myOrder.ShippingAddress = NAD(segment, "DP", myOrder.ShippingAddress)
                         End If
-                        If GetC(myNADsegment, 2) = "ST" Then
-                            myOrder.ShippingAddress = NAD(myNADsegment, "ST", myOrder.ShippingAddress)
-                            ' Document code 126 in BGM sets esdFound, which makes the ST address
+                        If GetC(segment, 2) = "ST" Then
+                            myOrder.ShippingAddress = NAD(segment, "ST", myOrder.ShippingAddress)
+                            ' Document code 126 in BGM sets bgm126Found, which makes the ST address
                             ' also appear as text in the header info.
-                            If esdFound Or Main.selectedProfile.SpecialCode.Contains("1026") And String.IsNullOrEmpty(myOrder.ShippingAddress.MiddleName) Then
+                            If bgm126Found Or Main.selectedProfile.SpecialCode.Contains("1026") And String.IsNullOrEmpty(myOrder.ShippingAddress.MiddleName) Then
                                 If String.IsNullOrEmpty(myOrder.OrderInfoVor) Then
-                                    myOrder.OrderInfoVor = GenerateAddressText(myNADsegment, "Lieferadresse:")
+                                    myOrder.OrderInfoVor = GenerateAddressText(segment, "Lieferadresse:")
                                 Else
-                                    myOrder.OrderInfoVor &= vbNewLine & vbNewLine & GenerateAddressText(myNADsegment, "Lieferadresse:")
+                                    myOrder.OrderInfoVor &= vbNewLine & vbNewLine & GenerateAddressText(segment, "Lieferadresse:")
                                 End If
                             End If
                         End If
@@ -317,8 +317,8 @@ Partial Public Class EDI
                             If Main.selectedProfile.SpecialCode.Contains("1022") Then
                                 billingQualifier = "IV"
                             End If
-                            myOrder.BillingAddress = NAD(myNADsegment, billingQualifier, myOrder.BillingAddress)
-                            If GetC(myNADsegment, 2) = "WS" Then
+                            myOrder.BillingAddress = NAD(segment, billingQualifier, myOrder.BillingAddress)
+                            If GetC(segment, 2) = "WS" Then
                                 If Main.selectedProfile.SpecialCode.Contains("1026") Then
                                     ' Only the first WS segment sets the customer under 1026.
                                     ' Later ones find CustomerID filled and are skipped.
@@ -344,18 +344,18 @@ Partial Public Class EDI
                                                     Main.er = True
                                                 End If
                                         End Select
-                                        myOrder = GetOrderGLN(myOrder, "WS", myNADsegment)
-                                        myOrder.ShippingAddress = NAD(myNADsegment, "WS", myOrder.ShippingAddress)
+                                        myOrder = GetOrderGLN(myOrder, "WS", segment)
+                                        myOrder.ShippingAddress = NAD(segment, "WS", myOrder.ShippingAddress)
                                     End If
-                                ElseIf GetC(myNADsegment, 3).Length = 13 Then
-                                    myOrder.CustomerID = GetC(myNADsegment, 3)
+                                ElseIf GetC(segment, 3).Length = 13 Then
+                                    myOrder.CustomerID = GetC(segment, 3)
                                     billingQualifier = "WS"
                                 Else
-                                    myOrder.CustomerID = GetC(myNADsegment, 3)
+                                    myOrder.CustomerID = GetC(segment, 3)
                                 End If
                             End If
-                            If Main.selectedProfile.OrderClientIdChk And GetC(myNADsegment, 2) = billingQualifier Then
-                                myOrder.CustomerID = GetC(myNADsegment, 3)
+                            If Main.selectedProfile.OrderClientIdChk And GetC(segment, 2) = billingQualifier Then
+                                myOrder.CustomerID = GetC(segment, 3)
                                 Select Case Main.selectedProfile.OrderClientIdIdx
                                     Case 0
                                     Case Is < 7
@@ -379,91 +379,91 @@ Partial Public Class EDI
                         'Zahlungsbedingungen
                     Case "PCD"
                         'Prozentuale Angabe
-                        myOrder = PCD(myNADsegment, myOrder)
+                        myOrder = PCD(segment, myOrder)
                     Case "PIA"
                         ''Zusätzliche Produktarchitekturen
-                        myPos = PIA(myNADsegment, myPos)
+                        myPos = PIA(segment, myPos)
                     Case "PRI"
                         'Preisdetails
-                        myPos = PRI(myNADsegment, myPos)
+                        myPos = PRI(segment, myPos)
                     Case "QTY"
                         'Mengenangaben
-                        myPos = QTY(myNADsegment, myPos)
+                        myPos = QTY(segment, myPos)
                     Case "RFF"
                         'Bezug
                         If Main.selectedProfile.OrderRFFAFFChk Then
                             If String.IsNullOrEmpty(myOrder.OrderInfoVor) Then
-                                myOrder.OrderInfoVor = RFF(myNADsegment, True)
+                                myOrder.OrderInfoVor = RFF(segment, True)
                             Else
-                                myOrder.OrderInfoVor &= vbNewLine & RFF(myNADsegment, True)
+                                myOrder.OrderInfoVor &= vbNewLine & RFF(segment, True)
                             End If
                             Select Case Main.selectedProfile.OrderRFFAFFFreifeld
                                 Case 1
-                                    myOrder.OrderInfo &= RFF(myNADsegment, True) & ";"
+                                    myOrder.OrderInfo &= RFF(segment, True) & ";"
                                 Case 2
-                                    myOrder.OrderInfo2 &= RFF(myNADsegment, True) & ";"
+                                    myOrder.OrderInfo2 &= RFF(segment, True) & ";"
                                 Case 3
-                                    myOrder.OrderInfo3 &= RFF(myNADsegment, True) & ";"
+                                    myOrder.OrderInfo3 &= RFF(segment, True) & ";"
                                 Case 4
-                                    myOrder.OrderInfo4 &= RFF(myNADsegment, True) & ";"
+                                    myOrder.OrderInfo4 &= RFF(segment, True) & ";"
                                 Case 5
-                                    myOrder.OrderInfo5 &= RFF(myNADsegment, True) & ";"
+                                    myOrder.OrderInfo5 &= RFF(segment, True) & ";"
                                 Case 6
-                                    myOrder.OrderInfo6 &= RFF(myNADsegment, True) & ";"
+                                    myOrder.OrderInfo6 &= RFF(segment, True) & ";"
                             End Select
                         Else
                             If String.IsNullOrEmpty(myOrder.OrderInfoVor) Then
-                                myOrder.OrderInfoVor = RFF(myNADsegment, False)
+                                myOrder.OrderInfoVor = RFF(segment, False)
                             Else
-                                myOrder.OrderInfoVor &= vbNewLine & RFF(myNADsegment, False)
+                                myOrder.OrderInfoVor &= vbNewLine & RFF(segment, False)
                             End If
                         End If
 
                         '---Sammelbestellnummer
                         'AA,IU, ACD
-                        If GetC(myNADsegment, 2) = "ACD" Then
+                        If GetC(segment, 2) = "ACD" Then
                             Select Case Main.selectedProfile.OrderSammelbestellnummerFreifeld
                                 Case "1"
-                                    myOrder.OrderInfo = GetC(myNADsegment, 2, 1)
+                                    myOrder.OrderInfo = GetC(segment, 2, 1)
                                 Case "2"
-                                    myOrder.OrderInfo2 = GetC(myNADsegment, 2, 1)
+                                    myOrder.OrderInfo2 = GetC(segment, 2, 1)
                                 Case "3"
-                                    myOrder.OrderInfo3 = GetC(myNADsegment, 2, 1)
+                                    myOrder.OrderInfo3 = GetC(segment, 2, 1)
                                 Case "4"
-                                    myOrder.OrderInfo4 = GetC(myNADsegment, 2, 1)
+                                    myOrder.OrderInfo4 = GetC(segment, 2, 1)
                                 Case "5"
-                                    myOrder.OrderInfo5 = GetC(myNADsegment, 2, 1)
+                                    myOrder.OrderInfo5 = GetC(segment, 2, 1)
                                 Case "6"
-                                    myOrder.OrderInfo6 = GetC(myNADsegment, 2, 1)
+                                    myOrder.OrderInfo6 = GetC(segment, 2, 1)
                             End Select
                         End If
                         ' The text position is built from the old ID before the collective number
-                        ' replaces it. previousLIN then carries the old ID with a colon for the
+                        ' replaces it. teilbestellPrefix then carries the old ID with a colon for the
                         ' following LIN segments.
-                        If GetC(myNADsegment, 2) = "ACD" And Main.selectedProfile.OrdersZusammenfassen And Main.selectedProfile.OrdersZusammenfassenUeber = Profile.ZusammenfassenAuftraege.Auftragsnummer Then
+                        If GetC(segment, 2) = "ACD" And Main.selectedProfile.OrdersZusammenfassen And Main.selectedProfile.OrdersZusammenfassenUeber = Profile.ZusammenfassenAuftraege.Auftragsnummer Then
                             Dim textPos As New Item
                             textPos.PosTyp = PosTyp.Textposition
                             textPos.Desc = "Teilbestellung :" & myOrder.ID
-                            previousLIN = myOrder.ID & ":"
+                            teilbestellPrefix = myOrder.ID & ":"
                             myOrder.Items.Add(textPos)
-                            myOrder.ID = GetC(myNADsegment, 2, 1)
+                            myOrder.ID = GetC(segment, 2, 1)
                         End If
 
                     Case "TAX"
                     Case "TDT"
-                        myOrder.OrderLieferart = TDT(myNADsegment)
+                        myOrder.OrderLieferart = TDT(segment)
                     Case "TOD"
                         ' The delivery type from TOD is used only when no TDT has set one before
                         ' it. A later TDT still replaces it.
                         If String.IsNullOrEmpty(myOrder.OrderLieferart) Then
-                            myOrder.OrderLieferart = TOD(myNADsegment)
+                            myOrder.OrderLieferart = TOD(segment)
                         End If
                     Case "UNB"
                         'datenaustauschköpfe
                         Try
                             ' The order type comes from item 8 of the interchange header. If the
                             ' item is absent, the type stays unset.
-                            myOrder.OrderInternalInfo.EDIOrderType = myNADsegment(8)(0)
+                            myOrder.OrderInternalInfo.EDIOrderType = segment(8)(0)
                         Catch ex As Exception
 
                         End Try
@@ -479,7 +479,7 @@ Partial Public Class EDI
                     ' Any segment tag not listed here marks the order as failed.
                     Case Else
                         Main.er = True
-                        RaiseEvent Message("unbekannter Key '" & myNADsegment(1)(0) & "' in Datei enthalten", "", frmTransferImport.LogIcons.Error)
+                        RaiseEvent Message("unbekannter Key '" & segment(1)(0) & "' in Datei enthalten", "", frmTransferImport.LogIcons.Error)
                 End Select
             Else
                 ' An empty segment also marks the order as failed.

@@ -22,7 +22,7 @@ Partial Public Class EDI
             Return Nothing
         End Try
         '' Aufteilen in Aufträge
-        Dim command As New Collection
+        Dim messageSegments As New Collection
         Dim orders As New Collection
         Dim sender As String = ""
         Dim idf As String = ""
@@ -55,9 +55,9 @@ Partial Public Class EDI
                             ' identifier stays empty.
                             idf = seg.Split(":"c, "+"c)(2)
                         End If
-                        ' The interchange header goes into the current command collection, which
+                        ' The interchange header goes into the current messageSegments collection, which
                         ' becomes part of the first message's order.
-                        command.Add(SplitSegments(seg.Split("+")))
+                        messageSegments.Add(SplitSegments(seg.Split("+")))
                     Case "UNH"
                         ' For "UNH+1+ORDERS:D:96A:UN" the parts are {UNH, 1, ORDERS, D, 96A, UN},
                         ' so ver is "D" and rel is "96A". Together they form "D96A".
@@ -70,10 +70,10 @@ Partial Public Class EDI
                         ' This only runs if no UNT closed a message. A file without UNT then still
                         ' yields one order holding every segment.
                         If orders.Count = 0 Then
-                            If command.Count > 0 Then
-                                orders.Add(command)
+                            If messageSegments.Count > 0 Then
+                                orders.Add(messageSegments)
                                 notices.Add(notice)
-                                command = New Collection
+                                messageSegments = New Collection
                                 notice = String.Empty
                             End If
                         End If
@@ -81,17 +81,17 @@ Partial Public Class EDI
                     Case "UNT"
                         ' Each UNT adds one order and one notice together, so notices(i - 1)
                         ' belongs to orders(i). Collection is 1-based and List is 0-based.
-                        If command.Count > 0 Then
-                            orders.Add(command)
+                        If messageSegments.Count > 0 Then
+                            orders.Add(messageSegments)
                             notices.Add(notice)
-                            command = New Collection
+                            messageSegments = New Collection
                             notice = String.Empty
                         End If
                     Case Else
                         ' An escaped "+" ("?+") is parked as a line feed, none being left after
                         ' reading, and an escaped "?" ("??") as a backspace, so the split on "+"
                         ' keeps both. SplitSegments puts "+" and "??" back.
-                        command.Add(SplitSegments(seg.Replace("??", vbBack).Replace("?+", vbLf).Split("+")))
+                        messageSegments.Add(SplitSegments(seg.Replace("??", vbBack).Replace("?+", vbLf).Split("+")))
                         ' The note keeps only the message body; UNA, UNB, UNH, UNT and UNZ
                         ' segments are not included.
                         notice &= seg & vbNewLine
@@ -241,7 +241,7 @@ Partial Public Class EDI
     ''' Trennt Segmente bei "+" und ":"
     ''' </summary>
     Private Function SplitSegments(ByVal segs As String()) As Collection
-        Dim command As New Collection
+        Dim elements As New Collection
         For Each seg In segs
             ' The escaped colon "?:" is parked as "?'" during the split and restored afterwards.
             ' "?'" cannot still occur here because ImportOrders already replaced it. Example:
@@ -250,9 +250,9 @@ Partial Public Class EDI
             For i = 0 To feld.Count - 1
                 feld(i) = Replace(Replace(Replace(feld(i), "?'", ":"), vbLf, "+"), vbBack, "??")
             Next
-            command.Add(feld)
+            elements.Add(feld)
         Next
-        Return command
+        Return elements
     End Function
 
 End Class

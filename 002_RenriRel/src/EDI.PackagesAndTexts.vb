@@ -54,7 +54,7 @@ Partial Public Class EDI
 
     Private Function Calculate1045(item As IPlugin.Item) As IPlugin.Item
 
-        If Main.rw.Read("EAN", 0, "") > 0 Then
+        If Main.rw.Read("EAN", 0, "") > EANTyp.Artikel Then
             If Not String.IsNullOrEmpty(item.EAN) Then
                 ' If more than one article matches, Main.er is set and the quantity is left
                 ' unchanged.
@@ -122,12 +122,8 @@ Partial Public Class EDI
         Return liztxt
     End Function
     Private Function GetKW(d As Date) As Integer
-        Dim out As Integer
-
         ' Weeks start on Monday, and week 1 is the first with at least four days in the new year.
-        out = DatePart(DateInterval.WeekOfYear, d, FirstDayOfWeek.Monday, FirstWeekOfYear.FirstFourDays)
-
-        Return out
+        Return DatePart(DateInterval.WeekOfYear, d, FirstDayOfWeek.Monday, FirstWeekOfYear.FirstFourDays)
     End Function
 
     Private Function GenerateNVE(GLNSub_7stellig As String, LSNr_6stellig As String, counter_3stellig As String) As String

@@ -78,7 +78,7 @@ Partial Public Class EDI
             Case "86" 'Gesamtpreis
                 ' Amount 86 is only taken when Preisangaben is 0; both the line price and the unit
                 ' price receive the same value.
-                If selectedProfile.Preisangaben <> 0 Then
+                If selectedProfile.Preisangaben <> Profile.preise.Brutto Then
                     Exit Select
                 End If
                 item.OrderPrice = Math.Abs(Val(GetC(col, 2, 1)))

@@ -46,8 +46,8 @@ Partial Public Class EDI
     End Sub
 
     Private Function WriteResponseHagebau(order As DataRow, orderitems As DataTable, RG As DataRow) As Boolean
-        Dim USID As String = CStr(lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')"))
-        Dim sys As String = CStr(lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1"))
+        Dim steuerNr As String = CStr(lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')"))
+        Dim euId As String = CStr(lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1"))
 
         Dim gln_nr_warenEG As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
 
@@ -151,9 +151,9 @@ Partial Public Class EDI
             itemvorgabe = rw.Read("EAN", 0, "")
             Select Case itemvorgabe
                 'EAN Code aus Standard-Artikeltabellenfeld
-                Case 0
+                Case EANTyp.Artikel
                     GTINs = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
-                Case 1, 2, 3, 4, 5, 6
+                Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                     GTINs = lc.GetValue("SELECT szUserdefined" & rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & row("ArtikelNr").ToString.Replace("'", "''") & "'")
                 Case Else
                     GTINs = Replace(row("ArtikelNr").ToString.Trim, "-", "")

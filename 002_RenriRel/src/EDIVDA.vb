@@ -181,8 +181,8 @@ Public Class EDIVDA
             Return Nothing
         End Try
 
-        Dim cold As New Collection
-        Dim coll As New Collection
+        Dim recordGroup As New Collection
+        Dim recordGroups As New Collection
         ' Only CR LF ends a line. A file with bare LF endings reads as one long line and fails the
         ' length check.
         For Each zeile As String In Split(result, vbCrLf)
@@ -203,39 +203,37 @@ Public Class EDIVDA
                             orderstring = zeile
                         Case "512"
                             ' A 512 starts a new group; an open group is closed and stored first.
-                            If cold.Count > 0 Then
+                            If recordGroup.Count > 0 Then
                                 ' The group closed here gets the first 519 line found anywhere in
                                 ' the file, not one that follows the group. When the file has no
                                 ' 519 line, Get519 returns an empty string and the length test
                                 ' skips the add.
                                 If Get519(result).Length = 128 Then
-                                    cold.Add(Get519(result), "519")
+                                    recordGroup.Add(Get519(result), "519")
                                 End If
-                                coll.Add(cold)
-                                cold = New Collection
+                                recordGroups.Add(recordGroup)
+                                recordGroup = New Collection
                             End If
 
                             ' Every group starts with a copy of the latest 511 line, so several
                             ' 512 groups after one 511 share its customer, supplier and
                             ' transmission fields.
-                            cold.Add(orderstring, "511")
-                            cold.Add(zeile, "512")
+                            recordGroup.Add(orderstring, "511")
+                            recordGroup.Add(zeile, "512")
 
                         Case "513"
-                            cold.Add(zeile, "513")
+                            recordGroup.Add(zeile, "513")
                         Case "514"
-                            cold.Add(zeile, "514")
+                            recordGroup.Add(zeile, "514")
                         Case "518"
-                            cold.Add(zeile, "518")
+                            recordGroup.Add(zeile, "518")
                         Case "519"
-                            Dim rowstring As String = zeile
-
                             ' A 519 closes the open group; one that arrives with no open group is
                             ' ignored.
-                            If cold.Count > 0 Then
-                                cold.Add(rowstring, "519")
-                                coll.Add(cold)
-                                cold = New Collection
+                            If recordGroup.Count > 0 Then
+                                recordGroup.Add(zeile, "519")
+                                recordGroups.Add(recordGroup)
+                                recordGroup = New Collection
                             End If
                         ' Other codes, such as 517, are skipped.
                         Case Else
@@ -250,10 +248,10 @@ Public Class EDIVDA
             End If
         Next
         ' Reports the order count; zero groups aborts the import.
-        If coll.Count > 1 Then
-            RaiseEvent Message(coll.Count & " Aufträge erkannt", "", frmTransferImport.LogIcons.Info)
-        ElseIf coll.Count = 1 Then
-            RaiseEvent Message(coll.Count & " Auftrag erkannt", "", frmTransferImport.LogIcons.Info)
+        If recordGroups.Count > 1 Then
+            RaiseEvent Message(recordGroups.Count & " Aufträge erkannt", "", frmTransferImport.LogIcons.Info)
+        ElseIf recordGroups.Count = 1 Then
+            RaiseEvent Message(recordGroups.Count & " Auftrag erkannt", "", frmTransferImport.LogIcons.Info)
         Else
             RaiseEvent Message("keinen Auftrag erkannt, Import wird beendet", "", frmTransferImport.LogIcons.Info)
             er = True
@@ -261,7 +259,7 @@ Public Class EDIVDA
         End If
 
         Dim res As New Collection
-        For Each c As Collection In coll
+        For Each c As Collection In recordGroups
             Dim CurrentOrder As Object = GetOrder(c)
 
             If CurrentOrder IsNot Nothing Then
@@ -438,11 +436,11 @@ Public Class EDIVDA
             Case CombotToRecordtypes.Type_519
                 Recordtype = Recordtypes.Type_519
         End Select
-        For Each rw As String In col
+        For Each line As String In col
             ' This text-to-enum comparison only matches while each Recordtypes value equals its
             ' code. The first matching line wins.
-            If rw.Substring(0, 3) = Recordtype Then
-                row = rw
+            If line.Substring(0, 3) = Recordtype Then
+                row = line
                 Exit For
             End If
 

@@ -13,7 +13,7 @@ Partial Public Class EDI
 
     Private Function WriteGSMarkant(ByVal order As DataRow,
                                     ByVal orderitems As DataTable, ByVal RG As DataRow, ByVal possum As DataTable) As Boolean
-        Dim szUstIdNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim szSteuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
         Dim szEuID As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
         Dim szGLNWarenempf As String = GetGLN(order, RG, GLNTyp.Warenempf, "")
         Dim szGLNEigene As String = GetGLN(order, RG, GLNTyp.Eigene, "")
@@ -109,8 +109,8 @@ Partial Public Class EDI
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
         End If
         ' Write Steuernummer
-        If Not String.IsNullOrEmpty(szUstIdNr) Then
-            stream.write("RFF+FC:" & szUstIdNr & "'")
+        If Not String.IsNullOrEmpty(szSteuerNr) Then
+            stream.write("RFF+FC:" & szSteuerNr & "'")
             SegmentCount += 1
         Else
             RaiseEvent Message("die Steuernummer für Umsatzsteuer wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)

@@ -2,9 +2,9 @@ Partial Public Class EDI
 
     Private Function WriteDeliveryEdekaD01B(ByVal order As DataRow, ByVal orderitems As DataTable, ByVal RG As DataRow) As Boolean
 
-        Dim Umsatzsteuer_KO As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
-        Dim Umsatzsteuer_BY As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
-        Dim LieferantGLN As String
+        Dim steuerNr As String = lc.GetValue("SELECT REPLACE(ISNULL(f.szSteuerNr,'',f.szSteuerNr),' ','') FROM LX_FINAMT f WHERE f.lID_FinAmtTyp = (SELECT lID_FinAmtTyp FROM LX_FINAMTTYP WHERE szBezeichnung = 'Umsatzsteuer')")
+        Dim ustIdNr As String = lc.GetValue("SELECT ISNULL(szEUID,'',szEUID) FROM LX_FIRMA WHERE lID_Firma = 1")
+        Dim WarenempfGLN As String
         Dim OwnGLN As String
         Dim ReGLN As String
         Dim WENGLN As String
@@ -15,10 +15,10 @@ Partial Public Class EDI
         Dim RowCount As Integer
         Dim Schl As String
 
-        LieferantGLN = GetGLN(order, RG, EDI.GLNTyp.Warenempf, "")
+        WarenempfGLN = GetGLN(order, RG, EDI.GLNTyp.Warenempf, "")
         OwnGLN = GetGLN(order, RG, EDI.GLNTyp.Eigene, "")
         ReGLN = GetGLN(order, RG, EDI.GLNTyp.Renchnungsempf, "")
-        WENGLN = GetGLN(order, RG, EDI.GLNTyp.Warenendempf, LieferantGLN)
+        WENGLN = GetGLN(order, RG, EDI.GLNTyp.Warenendempf, WarenempfGLN)
         KundenGLN = GetGLN(order, RG, EDI.GLNTyp.Käufer, "")
 
         ' An invalid own GLN only logs here; the NAD+SU check further down returns False.
@@ -68,8 +68,8 @@ Partial Public Class EDI
                 Return False
             End If
         End If
-        If Not String.IsNullOrEmpty(LieferantGLN) Then
-            stream.write("NAD+DP+" & LieferantGLN & "::9'")
+        If Not String.IsNullOrEmpty(WarenempfGLN) Then
+            stream.write("NAD+DP+" & WarenempfGLN & "::9'")
             SN = SN + 1
         Else
             RaiseEvent Message("Warenempfänger GLN Nummer wurde nicht/falsch im Freifeld/Zusatz angegeben", "", frmTransferImport.LogIcons.Error)
@@ -83,8 +83,8 @@ Partial Public Class EDI
             Return False
         End If
         ' A missing VAT ID is logged but does not stop the message.
-        If Not String.IsNullOrEmpty(Umsatzsteuer_BY) Then
-            stream.write("RFF+VA:" & Umsatzsteuer_BY.Replace(" ", "") & "'")
+        If Not String.IsNullOrEmpty(ustIdNr) Then
+            stream.write("RFF+VA:" & ustIdNr.Replace(" ", "") & "'")
             SN = SN + 1
         Else
             RaiseEvent Message("Die Umsatzsteuer ID wurde in den Firmendaten nicht angegeben", "", frmTransferImport.LogIcons.Error)
@@ -134,9 +134,9 @@ Partial Public Class EDI
                 ' the second setting value, and anything else uses the article number without
                 ' hyphens.
                 Select Case Main.rw.Read("EAN", 0, "")
-                    Case 0
+                    Case EANTyp.Artikel
                         Schl = lc.GetValue("SELECT szHauptbarcode FROM FK_Artikel WHERE ArtikelNr = '" & Itemrow("ArtikelNr").ToString.Replace("'", "''") & "'")
-                    Case 1, 2, 3, 4, 5, 6
+                    Case EANTyp.AS1, EANTyp.AS2, EANTyp.AS3, EANTyp.AS4, EANTyp.AS5, EANTyp.AS6
                         Schl = lc.GetValue("SELECT szUserdefined" & Main.rw.Read("EAN", 1, "") & " FROM FK_Artikel WHERE ArtikelNr = '" & Itemrow("ArtikelNr").ToString.Replace("'", "''") & "'")
                     Case Else
                         Schl = Replace(Itemrow("ArtikelNr").ToString.Trim, "-", "")
