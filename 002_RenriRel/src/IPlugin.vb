@@ -386,7 +386,7 @@ Public Class IPlugin
     ''' </summary>
     Structure Charge
         Dim Menge As Double
-        Dim ak As String
+        Dim ChargenNr As String
     End Structure
     Structure Staffel
         Dim Preis2 As Double

@@ -36,9 +36,9 @@ Public Class LexMOBIL
         If nodes.Count = 0 Then Return Nothing
         OrderString = nodes(0)
 
-        Dim ass As New IPlugin.Order
+        Dim order As New IPlugin.Order
 
-        ass.Bearbeiter = ReadNode(OrderString, "f0103")
+        order.Bearbeiter = ReadNode(OrderString, "f0103")
         Return Nothing
     End Function
     Private Function GetNodeCount(ByVal stream As String, ByVal nodename As String) As Integer

@@ -15,18 +15,18 @@ Partial Public Class Lexware
     ''' each amount.
     ''' </summary>
     Public Function AddOrderItem(appNo As String, Order As IPlugin.Order, orderItem As IPlugin.Item, serialNo As Integer, appType As Type, clientID As String, Optional ByVal Rabatt As Double = 1.0) As Integer
-        Dim ust_satz As Integer
+        Dim erloesKonto As Integer
         Dim kundenID As Integer
         Dim val_netto_nach_Aufrab As Double
         Dim val_einzelpreis_netto As Double
-        Dim val_brutto As Double
-        Dim val_netto As Double
+        Dim val_einzelpreis_brutto As Double
+        Dim val_brutto_gesamt As Double
         Dim i As Integer
         Dim cmd As Sap.Data.SQLAnywhere.SACommand
         Dim lagerbindung As Integer
         Dim lagerbestand As Double
         Dim val_ek_preis As Double
-        Dim LTSBugCounter As Integer = 0
+        Dim insertRetryCount As Integer = 0
         ' Read before anything else, because it picks the tax account columns below and a non-zero
         ' value forces tax 0.
         Dim Kontierungsgruppe As Integer = lc.GetValue("SELECT bKontierungUmkehr_13b FROM FK_Auftrag WHERE AuftragsNr = '" & Replace(appNo, "'", "''") & "' AND AuftragsKennung = '" & appType & "'")
@@ -156,34 +156,34 @@ keineChargenêChecks:
                 Select Case Order.ShippingAddress.Geozone
                     Case IPlugin.GeoZoneType.Inland
                         If appType = Type.B Or appType = Type.BA Or appType = Type.ER Or appType = Type.WE Or appType = Type.LG Or appType = Type.GT Then
-                            ust_satz = lc.GetValue("SELECT lKontierungWE_inland FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
+                            erloesKonto = lc.GetValue("SELECT lKontierungWE_inland FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
                         Else
-                            ust_satz = lc.GetValue("SELECT Kontierung_inland FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
+                            erloesKonto = lc.GetValue("SELECT Kontierung_inland FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
                         End If
                     Case IPlugin.GeoZoneType.Ausland
                         If appType = Type.B Or appType = Type.BA Or appType = Type.ER Or appType = Type.WE Or appType = Type.LG Or appType = Type.GT Then
-                            ust_satz = lc.GetValue("SELECT lKontierungWE_ausland FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
+                            erloesKonto = lc.GetValue("SELECT lKontierungWE_ausland FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
                         Else
-                            ust_satz = lc.GetValue("SELECT Kontierung_ausland FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
+                            erloesKonto = lc.GetValue("SELECT Kontierung_ausland FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
                         End If
                     Case IPlugin.GeoZoneType.AuslandEGsteuerfrei
                         If appType = Type.B Or appType = Type.BA Or appType = Type.ER Or appType = Type.WE Or appType = Type.LG Or appType = Type.GT Then
-                            ust_satz = lc.GetValue("SELECT lKontierungWE_EG_steuerfrei FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
+                            erloesKonto = lc.GetValue("SELECT lKontierungWE_EG_steuerfrei FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
                         Else
-                            ust_satz = lc.GetValue("SELECT Kontierung_EG_steuerfrei FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
+                            erloesKonto = lc.GetValue("SELECT Kontierung_EG_steuerfrei FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
                         End If
                 End Select
             Case 1
-                ust_satz = lc.GetValue("SELECT lKontierung_Bau FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
+                erloesKonto = lc.GetValue("SELECT lKontierung_Bau FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
             Case 2
-                ust_satz = lc.GetValue("SELECT lKontierung_EG13b FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
+                erloesKonto = lc.GetValue("SELECT lKontierung_EG13b FROM FK_Warengruppe WHERE WarengrpNr=" & artikel_drow("WarengrpNr"))
         End Select
 
         If selectedProfile.ItemSteuerChk = False And selectedProfile.ItemSteuerEURChk = False Then
             ' Takes the newest tax-automation entry for this account that is valid now, then its
             ' percentage. This runs only when neither item tax option is set; otherwise the
             ' incoming orderItem.Tax is kept.
-            orderItem.Tax = lc.GetValue("SELECT dftProzent FROM BH_STEUERSCHLUESSEL WHERE lNr = (SELECT FIRST(lSteuer) FROM BH_STEUERAUTOMATIK WHERE lKonto = '" & ust_satz & "' AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC)")
+            orderItem.Tax = lc.GetValue("SELECT dftProzent FROM BH_STEUERSCHLUESSEL WHERE lNr = (SELECT FIRST(lSteuer) FROM BH_STEUERAUTOMATIK WHERE lKonto = '" & erloesKonto & "' AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC)")
         End If
 
         ' Accepts rates given as fractions: 0.19 becomes 19 and 19 stays 19. A rate of 0 stays 0.
@@ -205,11 +205,11 @@ keineChargenêChecks:
         ' set.
         If orderItem.EinzelpreisAusLexware = False And selectedProfile.SpecialCode.Contains("1012") = False Then
             ' The incoming unit price is gross. Example: 11.90 at 19%, quantity 2, Discount 0.1
-            ' gives unit net 10.00, val_netto 21.42 (gross) and val_netto_nach_Aufrab 18.00 (net).
+            ' gives unit net 10.00, val_brutto_gesamt 21.42 (gross) and val_netto_nach_Aufrab 18.00 (net).
             If selectedProfile.Preisangaben = Profile.preise.brutto Then
                 val_einzelpreis_netto = Math.Round(orderItem.Einzelpreis / (1 + (orderItem.Tax / 100)), ConfigNachkommastellen_Preis)
-                val_brutto = orderItem.Einzelpreis
-                val_netto = Math.Round(val_brutto * orderItem.OrderQuantity * (1 - orderItem.Discount), 2)
+                val_einzelpreis_brutto = orderItem.Einzelpreis
+                val_brutto_gesamt = Math.Round(val_einzelpreis_brutto * orderItem.OrderQuantity * (1 - orderItem.Discount), 2)
                 val_netto_nach_Aufrab = Math.Round(orderItem.Einzelpreis * orderItem.OrderQuantity * (1 - orderItem.Discount) / (1 + (orderItem.Tax / 100)), 2)
             End If
 
@@ -218,13 +218,13 @@ keineChargenêChecks:
             ' when it is stored.
             If selectedProfile.Preisangaben = Profile.preise.netto Then
                 val_einzelpreis_netto = orderItem.Einzelpreis
-                val_brutto = Math.Round(orderItem.Einzelpreis * (1 + (orderItem.Tax / 100)), ConfigNachkommastellen_Preis)
+                val_einzelpreis_brutto = Math.Round(orderItem.Einzelpreis * (1 + (orderItem.Tax / 100)), ConfigNachkommastellen_Preis)
                 val_netto_nach_Aufrab = Math.Round(val_einzelpreis_netto * orderItem.OrderQuantity * (1 - orderItem.Discount), 2)
 
                 If ConfigUseNetto = True Then
-                    val_netto = Math.Round(val_einzelpreis_netto * orderItem.OrderQuantity * (1 - orderItem.Discount), 2) * (1 + (orderItem.Tax / 100))
+                    val_brutto_gesamt = Math.Round(val_einzelpreis_netto * orderItem.OrderQuantity * (1 - orderItem.Discount), 2) * (1 + (orderItem.Tax / 100))
                 Else
-                    val_netto = Math.Round(val_einzelpreis_netto * orderItem.OrderQuantity * (1 - orderItem.Discount), 2) * (1 + (orderItem.Tax / 100))
+                    val_brutto_gesamt = Math.Round(val_einzelpreis_netto * orderItem.OrderQuantity * (1 - orderItem.Discount), 2) * (1 + (orderItem.Tax / 100))
                 End If
             End If
         Else
@@ -282,14 +282,14 @@ keineChargenêChecks:
             ' 35.70.
             If ConfigUseNetto = False Then
                 val_einzelpreis_netto = Math.Round(orderItem.Einzelpreis / (1 + (orderItem.Tax / 100)), ConfigNachkommastellen_Preis)
-                val_brutto = orderItem.Einzelpreis
+                val_einzelpreis_brutto = orderItem.Einzelpreis
                 val_netto_nach_Aufrab = Math.Round(val_einzelpreis_netto * orderItem.OrderQuantity * (1 - orderItem.Discount), 2)
-                val_netto = orderItem.Einzelpreis * orderItem.OrderQuantity * (1 - orderItem.Discount)
+                val_brutto_gesamt = orderItem.Einzelpreis * orderItem.OrderQuantity * (1 - orderItem.Discount)
             Else
                 val_einzelpreis_netto = orderItem.Einzelpreis
-                val_brutto = Math.Round(orderItem.Einzelpreis * (1 + (orderItem.Tax / 100)), ConfigNachkommastellen_Preis)
+                val_einzelpreis_brutto = Math.Round(orderItem.Einzelpreis * (1 + (orderItem.Tax / 100)), ConfigNachkommastellen_Preis)
                 val_netto_nach_Aufrab = Math.Round(val_einzelpreis_netto * orderItem.OrderQuantity * (1 - orderItem.Discount), ConfigNachkommastellen_Preis)
-                val_netto = Math.Round(val_netto_nach_Aufrab * (1 + (orderItem.Tax / 100)), ConfigNachkommastellen_Preis)
+                val_brutto_gesamt = Math.Round(val_netto_nach_Aufrab * (1 + (orderItem.Tax / 100)), ConfigNachkommastellen_Preis)
             End If
         End If
 
@@ -297,52 +297,52 @@ keineChargenêChecks:
         ' totals. The totals above already applied the incoming Discount fraction; Discount is
         ' overwritten here. DiscountAmount is gross in brutto mode and net in netto mode. The ct
         ' variants are in cents, and the per-piece variants are multiplied by quantity. The
-        ' val_netto <> 0 check keeps the divisions off zero. Example, netto mode: net 100.00 at
+        ' val_brutto_gesamt <> 0 check keeps the divisions off zero. Example, netto mode: net 100.00 at
         ' 19% with 5.00 off (or 500 ct) gives Discount 0.05, net 95.00, gross 113.05.
-        If selectedProfile.ItemRabattProzChk And val_netto <> 0 Then
+        If selectedProfile.ItemRabattProzChk And val_brutto_gesamt <> 0 Then
             Select Case selectedProfile.ItemRabattangabeIn
                 Case Profile.DiscountInput.BetragGesamt
                     If selectedProfile.Preisangaben = Profile.preise.brutto Then
-                        orderItem.Discount = (orderItem.DiscountAmount / val_netto)
-                        val_netto = val_netto - orderItem.DiscountAmount
+                        orderItem.Discount = (orderItem.DiscountAmount / val_brutto_gesamt)
+                        val_brutto_gesamt = val_brutto_gesamt - orderItem.DiscountAmount
                         val_netto_nach_Aufrab = val_netto_nach_Aufrab - (orderItem.DiscountAmount / (1 + (orderItem.Tax / 100)))
                     End If
                     If selectedProfile.Preisangaben = Profile.preise.netto Then
                         orderItem.Discount = (orderItem.DiscountAmount / val_netto_nach_Aufrab)
-                        val_netto = val_netto - (orderItem.DiscountAmount * (1 + (orderItem.Tax / 100)))
+                        val_brutto_gesamt = val_brutto_gesamt - (orderItem.DiscountAmount * (1 + (orderItem.Tax / 100)))
                         val_netto_nach_Aufrab = val_netto_nach_Aufrab - orderItem.DiscountAmount
                     End If
                 Case Profile.DiscountInput.ctBetragGesamt
                     If selectedProfile.Preisangaben = Profile.preise.brutto Then
-                        orderItem.Discount = (orderItem.DiscountAmount / 100 / val_netto)
-                        val_netto = val_netto - (orderItem.DiscountAmount / 100)
+                        orderItem.Discount = (orderItem.DiscountAmount / 100 / val_brutto_gesamt)
+                        val_brutto_gesamt = val_brutto_gesamt - (orderItem.DiscountAmount / 100)
                         val_netto_nach_Aufrab = val_netto_nach_Aufrab - ((orderItem.DiscountAmount / (1 + (orderItem.Tax / 100))) / 100)
                     End If
                     If selectedProfile.Preisangaben = Profile.preise.netto Then
                         orderItem.Discount = (orderItem.DiscountAmount / 100 / val_netto_nach_Aufrab)
-                        val_netto = val_netto - ((orderItem.DiscountAmount * (1 + (orderItem.Tax / 100))) / 100)
+                        val_brutto_gesamt = val_brutto_gesamt - ((orderItem.DiscountAmount * (1 + (orderItem.Tax / 100))) / 100)
                         val_netto_nach_Aufrab = val_netto_nach_Aufrab - (orderItem.DiscountAmount / 100)
                     End If
                 Case Profile.DiscountInput.BetragProStück
                     If selectedProfile.Preisangaben = Profile.preise.brutto Then
-                        orderItem.Discount = (orderItem.DiscountAmount * orderItem.OrderQuantity / val_netto)
-                        val_netto = val_netto - (orderItem.DiscountAmount * orderItem.OrderQuantity)
+                        orderItem.Discount = (orderItem.DiscountAmount * orderItem.OrderQuantity / val_brutto_gesamt)
+                        val_brutto_gesamt = val_brutto_gesamt - (orderItem.DiscountAmount * orderItem.OrderQuantity)
                         val_netto_nach_Aufrab = (val_netto_nach_Aufrab - (orderItem.DiscountAmount * orderItem.OrderQuantity / (1 + (orderItem.Tax / 100))))
                     End If
                     If selectedProfile.Preisangaben = Profile.preise.netto Then
                         orderItem.Discount = (orderItem.DiscountAmount * orderItem.OrderQuantity / val_netto_nach_Aufrab)
-                        val_netto = val_netto - ((orderItem.DiscountAmount * orderItem.OrderQuantity) * (1 + (orderItem.Tax / 100)))
+                        val_brutto_gesamt = val_brutto_gesamt - ((orderItem.DiscountAmount * orderItem.OrderQuantity) * (1 + (orderItem.Tax / 100)))
                         val_netto_nach_Aufrab = val_netto_nach_Aufrab - (orderItem.DiscountAmount * orderItem.OrderQuantity)
                     End If
                 Case Profile.DiscountInput.ctBetragProStück
                     If selectedProfile.Preisangaben = Profile.preise.brutto Then
-                        orderItem.Discount = (orderItem.DiscountAmount * orderItem.OrderQuantity / 100 / val_netto)
-                        val_netto = val_netto - (orderItem.DiscountAmount * orderItem.OrderQuantity / 100)
+                        orderItem.Discount = (orderItem.DiscountAmount * orderItem.OrderQuantity / 100 / val_brutto_gesamt)
+                        val_brutto_gesamt = val_brutto_gesamt - (orderItem.DiscountAmount * orderItem.OrderQuantity / 100)
                         val_netto_nach_Aufrab = (val_netto_nach_Aufrab - ((orderItem.DiscountAmount * orderItem.OrderQuantity / (1 + (orderItem.Tax / 100))) / 100))
                     End If
                     If selectedProfile.Preisangaben = Profile.preise.netto Then
                         orderItem.Discount = (orderItem.DiscountAmount * orderItem.OrderQuantity / 100 / val_netto_nach_Aufrab)
-                        val_netto = val_netto - ((orderItem.DiscountAmount * orderItem.OrderQuantity) * (1 + (orderItem.Tax / 100)) / 100)
+                        val_brutto_gesamt = val_brutto_gesamt - ((orderItem.DiscountAmount * orderItem.OrderQuantity) * (1 + (orderItem.Tax / 100)) / 100)
                         val_netto_nach_Aufrab = val_netto_nach_Aufrab - (orderItem.DiscountAmount * orderItem.OrderQuantity / 100)
                     End If
             End Select
@@ -351,12 +351,12 @@ keineChargenêChecks:
         ' Derived only when not supplied, and only after the discount step so it reflects the
         ' reduced totals. Example: 119.00 - 100.00 = 19.00.
         If orderItem.TaxAmount = 0 Then
-            orderItem.TaxAmount = Math.Round((val_netto - val_netto_nach_Aufrab), 4)
+            orderItem.TaxAmount = Math.Round((val_brutto_gesamt - val_netto_nach_Aufrab), 4)
         End If
 
 ' Retry target for the position insert. LfdNr, PosNr and LNr are queried again on each pass, so a
 ' retry picks up rows that were inserted in the meantime.
-ltsbug:
+retryInsert:
 
         Dim lexcmd As New LexCommandBuilder()
 
@@ -434,7 +434,7 @@ ltsbug:
 
         lexcmd.AddParameter("ArtikelNr", orderItem.ItemNo, Sap.Data.SQLAnywhere.SADbType.VarChar)
 
-        lexcmd.AddParameter("ErloesKonto", UpdErloesKonto(ust_satz, Order.ShippingAddress, False), Sap.Data.SQLAnywhere.SADbType.VarChar)
+        lexcmd.AddParameter("ErloesKonto", UpdErloesKonto(erloesKonto, Order.ShippingAddress, False), Sap.Data.SQLAnywhere.SADbType.VarChar)
         lexcmd.AddParameter("WarengrpNr", artikel_drow("WarengrpNr"), Sap.Data.SQLAnywhere.SADbType.VarChar)
         lexcmd.AddParameter("Artikel_Matchcode", artikel_drow("Matchcode"), Sap.Data.SQLAnywhere.SADbType.VarChar)
         ' The master unit is used when it matches (case-insensitively) or when the file gives no
@@ -467,7 +467,7 @@ ltsbug:
 
         If orderItem.PreisPro > 0 Then
             val_netto_nach_Aufrab = Math.Round(val_netto_nach_Aufrab / orderItem.PreisPro, 2)
-            val_netto = Math.Round(val_netto / orderItem.PreisPro, 2)
+            val_brutto_gesamt = Math.Round(val_brutto_gesamt / orderItem.PreisPro, 2)
             orderItem.TaxAmount = Math.Round(orderItem.TaxAmount / orderItem.PreisPro, 2)
         End If
 
@@ -475,13 +475,13 @@ ltsbug:
         If ConfigUseNetto Then
             lexcmd.AddParameter("Summen_preis", Math.Round(val_einzelpreis_netto, ConfigNachkommastellen_Preis), Sap.Data.SQLAnywhere.SADbType.Double)
         Else
-            lexcmd.AddParameter("Summen_preis", Math.Round(val_brutto, ConfigNachkommastellen_Preis), Sap.Data.SQLAnywhere.SADbType.Double)
+            lexcmd.AddParameter("Summen_preis", Math.Round(val_einzelpreis_brutto, ConfigNachkommastellen_Preis), Sap.Data.SQLAnywhere.SADbType.Double)
         End If
 
-        ' val_netto_nach_Aufrab is the net line total and val_netto the gross line total, hence
+        ' val_netto_nach_Aufrab is the net line total and val_brutto_gesamt the gross line total, hence
         ' the swapped column names here.
         lexcmd.AddParameter("Summen_netto", Math.Round(val_netto_nach_Aufrab, 2), Sap.Data.SQLAnywhere.SADbType.Double)
-        lexcmd.AddParameter("Summen_brutto", Math.Round(val_netto, 2), Sap.Data.SQLAnywhere.SADbType.Double)
+        lexcmd.AddParameter("Summen_brutto", Math.Round(val_brutto_gesamt, 2), Sap.Data.SQLAnywhere.SADbType.Double)
 
         lexcmd.AddParameter("Summen_ust_proz", orderItem.Tax, Sap.Data.SQLAnywhere.SADbType.Double)
         lexcmd.AddParameter("Summen_ust_gesamt", Math.Round(orderItem.TaxAmount, 2), Sap.Data.SQLAnywhere.SADbType.Double)
@@ -499,7 +499,7 @@ ltsbug:
 
         lexcmd.AddParameter("Summen_ust_nach_Aufrab", Math.Round(orderItem.TaxAmount * (1 - Rabatt), 2), Sap.Data.SQLAnywhere.SADbType.Double)
         lexcmd.AddParameter("Summen_netto_nach_Aufrab", Math.Round(val_netto_nach_Aufrab * (1 - Rabatt), 2), Sap.Data.SQLAnywhere.SADbType.Double)
-        lexcmd.AddParameter("Summen_brutto_nach_Aufrab", Math.Round(val_netto * (1 - Rabatt), 2), Sap.Data.SQLAnywhere.SADbType.Double)
+        lexcmd.AddParameter("Summen_brutto_nach_Aufrab", Math.Round(val_brutto_gesamt * (1 - Rabatt), 2), Sap.Data.SQLAnywhere.SADbType.Double)
 
 
         lexcmd.AddParameter("Summen_rabatt", Math.Round(orderItem.DiscountAmount, 4), Sap.Data.SQLAnywhere.SADbType.Double)
@@ -525,7 +525,7 @@ ltsbug:
         lexcmd.AddParameter("szArtikel_Kurzbezeichnung", artikel_drow("Bezeichnung"), Sap.Data.SQLAnywhere.SADbType.VarChar)
 
         lexcmd.AddParameter("dftArtikelpreisNetto", val_einzelpreis_netto, Sap.Data.SQLAnywhere.SADbType.Double)
-        lexcmd.AddParameter("dftArtikelpreisBrutto", val_brutto, Sap.Data.SQLAnywhere.SADbType.Double)
+        lexcmd.AddParameter("dftArtikelpreisBrutto", val_einzelpreis_brutto, Sap.Data.SQLAnywhere.SADbType.Double)
         lexcmd.AddParameter("dftArtikel_Selbstkosten", val_ek_preis, Sap.Data.SQLAnywhere.SADbType.Double)
         lexcmd.AddParameter("lStdLeistungID", 0, Sap.Data.SQLAnywhere.SADbType.Integer)
         lexcmd.AddParameter("lVerweis_LNrAB", 0, Sap.Data.SQLAnywhere.SADbType.Integer)
@@ -555,11 +555,11 @@ ltsbug:
             lc.ExecuteNonQuery(cmd)
             RaiseEvent Message("Auftragsposition Artikelnummer " & orderItem.ItemNo & ", " & orderItem.OrderQuantity & " Stück hinzugefügt", LogIcons.Success)
         Catch ex As Exception
-            If LTSBugCounter < 10 Then
+            If insertRetryCount < 10 Then
                 RaiseEvent Message("Hinzufügen Stammartikel " & orderItem.ItemNo & ", " & ex.Message & " erneuter Versuch...", LogIcons.Error)
                 Thread.Sleep(1000)
-                LTSBugCounter += 1
-                GoTo ltsbug
+                insertRetryCount += 1
+                GoTo retryInsert
             Else
                 RaiseEvent Message("Error 1218, Hinzufügen Stammartikel " & orderItem.ItemNo & ", Abbruch", LogIcons.Error)
                 er = True
@@ -739,12 +739,12 @@ ltsbug:
                                 cmd = lexcmd.InsertCommand("FK_Lagerjournal")
                                 Try
                                     lc.ExecuteNonQuery(cmd)
-                                    If selectedProfile.ItemChargeChk AndAlso Not String.IsNullOrEmpty(chg.ak) Then
+                                    If selectedProfile.ItemChargeChk AndAlso Not String.IsNullOrEmpty(chg.ChargenNr) Then
                                         ' A false result is only logged; er is not set.
-                                        If Chargenzubuchung(artikel_drow("SheetNr"), chg.ak, chg.Menge, i, appNo, appType, lagerbindung, lNr) = True Then
-                                            RaiseEvent Message("Artikel " & orderItem.ItemNo & ", Charge " & chg.ak & ", Menge " & chg.Menge & " zugebucht", LogIcons.Success)
+                                        If Chargenzubuchung(artikel_drow("SheetNr"), chg.ChargenNr, chg.Menge, i, appNo, appType, lagerbindung, lNr) = True Then
+                                            RaiseEvent Message("Artikel " & orderItem.ItemNo & ", Charge " & chg.ChargenNr & ", Menge " & chg.Menge & " zugebucht", LogIcons.Success)
                                         Else
-                                            RaiseEvent Message("Fehler Artikel " & orderItem.ItemNo & ", Charge " & chg.ak & ", Menge " & chg.Menge & " nicht zugebucht", LogIcons.Error)
+                                            RaiseEvent Message("Fehler Artikel " & orderItem.ItemNo & ", Charge " & chg.ChargenNr & ", Menge " & chg.Menge & " nicht zugebucht", LogIcons.Error)
                                         End If
                                     End If
                                     RaiseEvent Message("Lagerbuchung für Artikelnummer " & orderItem.ItemNo & " durchgeführt ", LogIcons.Success)
@@ -753,7 +753,7 @@ ltsbug:
                                     er = True
                                 End Try
                             ElseIf artikel_drow("bStatus_lager") = 1 And Snr = True Then
-                                RaiseEvent Message("Error 1220, Lagerbuchung Seriennummerartikel " & orderItem.ItemNo & ", " & chg.ak & " Fehler. Seriennummern können nicht über Menge 1 gebucht werden", LogIcons.Error)
+                                RaiseEvent Message("Error 1220, Lagerbuchung Seriennummerartikel " & orderItem.ItemNo & ", " & chg.ChargenNr & " Fehler. Seriennummern können nicht über Menge 1 gebucht werden", LogIcons.Error)
                             End If
                         Next
                     Else

@@ -64,9 +64,7 @@ Partial Public Class Lexware
                 ' the setting currently in force is used.
                 lKTOUst = lc.GetValue("SELECT lKonto FROM BH_STEUERAUTOMATIK WHERE lSteuer = '" & lSteuer & "' AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC")
                 lSteuer = lc.GetValue("SELECT lNr FROM BH_STEUERSCHLUESSEL WHERE  szKurz LIKE 'VST%' AND dftProzent= '" & CStr(tax).Replace(",", ".") & "'")
-                Dim lKTOVorst As String
-                lKTOVorst = lc.GetValue("SELECT lKonto FROM BH_STEUERAUTOMATIK WHERE lSteuer = '" & lSteuer & "' AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC")
-                konten(4) = lKTOVorst
+                konten(4) = lc.GetValue("SELECT lKonto FROM BH_STEUERAUTOMATIK WHERE lSteuer = '" & lSteuer & "' AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC")
                 ' No revenue account for this rate means no group is created and -1 is returned;
                 ' the input tax account is already set by then but is discarded.
                 If lKTOUst = 0 Then Return -1

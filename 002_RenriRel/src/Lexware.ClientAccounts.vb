@@ -16,7 +16,7 @@ Partial Public Class Lexware
     Private Function UpdateSEPAMandat(ByVal KundenNr As String, ByVal payment As IPlugin.PaymentMethod, ByVal OrderDate As DateTime) As Boolean
         Dim sc As New LexCommandBuilder
         Dim cmd As SACommand
-        Dim MandatNr As Integer
+        Dim mandatID As Integer
         ' The mandate links to the customer's SheetNr, not to the customer number.
         Dim lCustomerId As Integer = lc.GetValue("SELECT SheetNr FROM FK_Kunde WHERE KundenNr = '" & Replace(KundenNr, "'", "''") & "'")
         ' With no mandate number given, the customer number becomes the mandate number. All dates
@@ -25,13 +25,13 @@ Partial Public Class Lexware
             ' An existing mandate for this customer keeps its lID, so a repeat import updates the
             ' row instead of adding a second one.
             If lc.CheckExistance("FK_SEPAMandat", "lCustomerId = " & lCustomerId) Then
-                MandatNr = lc.GetValue("SELECT lID FROM FK_SEPAMandat WHERE lCustomerId = " & lCustomerId)
+                mandatID = lc.GetValue("SELECT lID FROM FK_SEPAMandat WHERE lCustomerId = " & lCustomerId)
             Else
                 ' A new key is the current maximum plus one. It is read just before the write, so
                 ' a parallel insert can take it first.
-                MandatNr = lc.GetMax("FK_SEPAMandat", "lID") + 1
+                mandatID = lc.GetMax("FK_SEPAMandat", "lID") + 1
             End If
-            sc.AddParameter("lID", MandatNr, SADbType.Integer)
+            sc.AddParameter("lID", mandatID, SADbType.Integer)
             sc.AddParameter("szMandateNr", KundenNr, SADbType.VarChar)
             sc.AddParameter("lType", 0, SADbType.Integer)
             sc.AddParameter("lRecurrent", 1, SADbType.Integer)
@@ -44,16 +44,16 @@ Partial Public Class Lexware
             sc.AddParameter("datExpiration", OrderDate.Date.AddYears(2), SADbType.TimeStamp)
             sc.AddParameter("lCustomerId", lCustomerId, SADbType.Integer)
             If lc.CheckExistance("FK_SEPAMandat", "lCustomerId = " & lCustomerId) Then
-                cmd = sc.UpdateCommand("FK_SEPAMandat", "lID='" & MandatNr & "'")
+                cmd = sc.UpdateCommand("FK_SEPAMandat", "lID='" & mandatID & "'")
             Else
                 cmd = sc.InsertCommand("FK_SEPAMandat")
             End If
         Else
             ' A mandate number that is already stored is looked up by that number. A result of
             ' zero is treated as no match and gets a new key.
-            MandatNr = lc.GetValue("SELECT lID FROM FK_SEPAMandat WHERE szMandateNr = '" & Replace(payment.SEPA.MandateNr, "'", "''") & "'")
-            If MandatNr = 0 Then MandatNr = lc.GetMax("FK_SEPAMandat", "lID") + 1
-            sc.AddParameter("lID", MandatNr, SADbType.Integer)
+            mandatID = lc.GetValue("SELECT lID FROM FK_SEPAMandat WHERE szMandateNr = '" & Replace(payment.SEPA.MandateNr, "'", "''") & "'")
+            If mandatID = 0 Then mandatID = lc.GetMax("FK_SEPAMandat", "lID") + 1
+            sc.AddParameter("lID", mandatID, SADbType.Integer)
             sc.AddParameter("szMandateNr", payment.SEPA.MandateNr, SADbType.VarChar)
             sc.AddParameter("lType", payment.SEPA.lType, SADbType.Integer)
             sc.AddParameter("lRecurrent", payment.SEPA.lRecurrent, SADbType.Integer)
@@ -68,8 +68,8 @@ Partial Public Class Lexware
             sc.AddParameter("lCustomerId", lCustomerId, SADbType.Integer)
             ' Here the insert or update choice depends on the lID, because the mandate was matched
             ' by number, not by customer.
-            If lc.CheckExistance("FK_SEPAMandat", "lID = " & MandatNr) Then
-                cmd = sc.UpdateCommand("FK_SEPAMandat", "lID='" & MandatNr & "'")
+            If lc.CheckExistance("FK_SEPAMandat", "lID = " & mandatID) Then
+                cmd = sc.UpdateCommand("FK_SEPAMandat", "lID='" & mandatID & "'")
             Else
                 cmd = sc.InsertCommand("FK_SEPAMandat")
             End If

@@ -16,7 +16,7 @@ Partial Public Class Lexware
 
         Dim lcb As New LexCommandBuilder
 
-        Dim SACommand As Global.Sap.Data.SQLAnywhere.SACommand
+        Dim insertCmd As Global.Sap.Data.SQLAnywhere.SACommand
 
         Dim matchcode As String = ""
         Dim KundenNr As String
@@ -107,19 +107,19 @@ Partial Public Class Lexware
                 count += 1
             End While
         End If
-        Dim macNr As Integer
+        Dim debitorNr As Integer
 
         ' The number for the debtor account comes from the order's debit ID if it is positive,
         ' then from a numeric customer number. Only as a last resort is a further "KD" number
         ' drawn.
         If clientInfos.CustomerDebitID > 0 Then
-            macNr = clientInfos.CustomerDebitID
+            debitorNr = clientInfos.CustomerDebitID
         ElseIf IsNumeric(KundenNr) Then
-            macNr = CInt(KundenNr)
+            debitorNr = CInt(KundenNr)
         Else
-            macNr = lc.NumberRegionNextValue("KD", True)
-            While lc.CheckExistance("SELECT * FROM FK_Kunde WHERE KundenNr='" & macNr & "'")
-                macNr = lc.NumberRegionNextValue("KD", True)
+            debitorNr = lc.NumberRegionNextValue("KD", True)
+            While lc.CheckExistance("SELECT * FROM FK_Kunde WHERE KundenNr='" & debitorNr & "'")
+                debitorNr = lc.NumberRegionNextValue("KD", True)
                 count += 1
             End While
         End If
@@ -345,7 +345,7 @@ Partial Public Class Lexware
         ElseIf selectedProfile.DebitorenkontoFestChk Then
             lcb.AddParameter("Kontierung_DebitorenNr", selectedProfile.DebitorenkontoFest, SADbType.Integer)
         Else
-            DebNr = CreateDebtorsAccount(macNr, matchcode, False)
+            DebNr = CreateDebtorsAccount(debitorNr, matchcode, False)
             lcb.AddParameter("Kontierung_DebitorenNr", DebNr, SADbType.Integer)
         End If
 
@@ -361,12 +361,12 @@ Partial Public Class Lexware
         lcb.AddParameter("System_updated", Now(), SADbType.Date)
         lcb.AddParameter("System_updated_user", "RenriRel", SADbType.VarChar)
 
-        SACommand = lcb.InsertCommand("FK_Kunde")
+        insertCmd = lcb.InsertCommand("FK_Kunde")
 
         ' A failed insert is logged and flags er. Numbers and debtor accounts created above are
         ' not undone here.
         Try
-            lc.ExecuteNonQuery(SACommand)
+            lc.ExecuteNonQuery(insertCmd)
             RaiseEvent Message("neuer Kunde " & KundenNr & " erfolgreich angelegt", frmTransferImport.LogIcons.Success)
         Catch ex As Exception
             RaiseEvent Message("Error 1206 " & KundenNr & ": CreateClient, " & ex.Message, frmTransferImport.LogIcons.Error)

@@ -7,7 +7,7 @@ Partial Public Class Lexware
     ''' product group can be resolved for the item's tax rate.
     ''' </summary>
     Public Sub CreateItem(item As IPlugin.Item)
-        Dim lkzNr As Integer
+        Dim warengrpNr As Integer
         Dim counter As Integer = 0
         Dim command As SACommand
 
@@ -29,8 +29,8 @@ Partial Public Class Lexware
 
         If selectedProfile.ItemSteuerChk Then
             ' Any rate below 1 is read as a fraction, so 0.19 becomes 19 and 0.075 becomes 7.5.
-            If CDbl(item.Tax) < 1 Then
-                item.Tax = Math.Round(CDbl(item.Tax) * 100, 2)
+            If item.Tax < 1 Then
+                item.Tax = Math.Round(item.Tax * 100, 2)
             End If
         Else
             item.Tax = selectedProfile.Standardsteuer
@@ -40,7 +40,7 @@ Partial Public Class Lexware
         ' no group has that short name.
         If selectedProfile.SpecialCode.Contains("1016") Then
             If lc.CheckExistance("SELECT * FROM FK_Warengruppe WHERE Bezeichnung_kurz = '" & Microsoft.VisualBasic.Left(item.ItemNo, 2).Replace("'", "''") & "'") Then
-                lkzNr = lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung_kurz = '" & Microsoft.VisualBasic.Left(item.ItemNo, 2).Replace("'", "''") & "'")
+                warengrpNr = lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung_kurz = '" & Microsoft.VisualBasic.Left(item.ItemNo, 2).Replace("'", "''") & "'")
             Else
                 er = True
                 RaiseEvent Message("Warengruppe mit Kurzbezeichnung '" & Microsoft.VisualBasic.Left(item.ItemNo, 2) & "' nicht angelegt", frmTransferImport.LogIcons.Error)
@@ -62,19 +62,19 @@ Partial Public Class Lexware
                 item.Warengruppe = item.Warengruppe_kurz
             End If
             If lc.CheckExistance("SELECT * FROM FK_Warengruppe WHERE Bezeichnung_kurz = '" & item.Warengruppe_kurz.Replace("'", "''") & "'") Then
-                lkzNr = CInt(lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung_kurz = '" & item.Warengruppe_kurz.Replace("'", "''") & "'"))
+                warengrpNr = CInt(lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung_kurz = '" & item.Warengruppe_kurz.Replace("'", "''") & "'"))
                 ' This checks the group's current tax rate, taken from the newest tax key valid
                 ' now for its domestic account. If it differs from the item's rate, the article
                 ' moves to the "RenriRel <rate>%" group so the chosen group does not change the
                 ' tax.
-                If CDbl(lc.GetValue("SELECT dftProzent FROM BH_STEUERSCHLUESSEL s WHERE lNr = (SELECT FIRST(lSteuer) FROM BH_STEUERAUTOMATIK WHERE lKonto = (SELECT Kontierung_inland FROM FK_Warengruppe w WHERE WarengrpNr = '" & lkzNr & "') AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC)")) <> item.Tax Then
+                If CDbl(lc.GetValue("SELECT dftProzent FROM BH_STEUERSCHLUESSEL s WHERE lNr = (SELECT FIRST(lSteuer) FROM BH_STEUERAUTOMATIK WHERE lKonto = (SELECT Kontierung_inland FROM FK_Warengruppe w WHERE WarengrpNr = '" & warengrpNr & "') AND datGueltigAb <= '" & Now.ToString("yyyy-MM-dd HH:mm:ss.fff") & "' ORDER BY datGueltigAb DESC)")) <> item.Tax Then
                     If lc.CheckExistance("SELECT * FROM FK_Warengruppe WHERE Bezeichnung='RenriRel " & CStr(item.Tax) & "%'") Then
-                        lkzNr = CInt(lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung='RenriRel " & CStr(item.Tax) & "%'"))
+                        warengrpNr = CInt(lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung='RenriRel " & CStr(item.Tax) & "%'"))
                     Else
                         ' CreateClassOfGoods returns -1 when no tax account exists for the rate.
                         ' The item is then not created.
-                        lkzNr = CreateClassOfGoods("RenriRel " & CStr(item.Tax) & "%", "RenriRel " & CStr(item.Tax) & "%", CDbl(CStr(item.Tax)), 0, 0)
-                        If lkzNr = -1 Then
+                        warengrpNr = CreateClassOfGoods("RenriRel " & CStr(item.Tax) & "%", "RenriRel " & CStr(item.Tax) & "%", CDbl(CStr(item.Tax)), 0, 0)
+                        If warengrpNr = -1 Then
                             er = True
                             RaiseEvent Message("Lexware: kein Steuerkonto für " & CStr(item.Tax) & "% Steuer hinterlegt", frmTransferImport.LogIcons.Error)
                             Exit Sub
@@ -82,18 +82,18 @@ Partial Public Class Lexware
                     End If
                 End If
             Else
-                lkzNr = CreateClassOfGoods(item.Warengruppe, item.Warengruppe_kurz, CDbl(CStr(item.Tax)), 0, 0)
-                If lkzNr = -1 Then
+                warengrpNr = CreateClassOfGoods(item.Warengruppe, item.Warengruppe_kurz, CDbl(CStr(item.Tax)), 0, 0)
+                If warengrpNr = -1 Then
                     er = True
                     RaiseEvent Message("Lexware: kein Steuerkonto für " & CStr(item.Tax) & "% Steuer hinterlegt", frmTransferImport.LogIcons.Error)
                     Exit Sub
                 End If
             End If
         ElseIf lc.CheckExistance("SELECT * FROM FK_Warengruppe WHERE Bezeichnung='RenriRel " & CStr(item.Tax) & "%'") Then
-            lkzNr = CInt(lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung='RenriRel " & CStr(item.Tax) & "%'"))
+            warengrpNr = CInt(lc.GetValue("SELECT MIN(WarenGrpNr) FROM FK_Warengruppe WHERE Bezeichnung='RenriRel " & CStr(item.Tax) & "%'"))
         Else
-            lkzNr = CreateClassOfGoods("RenriRel " & CStr(item.Tax) & "%", "RenriRel " & CStr(item.Tax) & "%", CDbl(CStr(item.Tax)), 0, 0)
-            If lkzNr = -1 Then
+            warengrpNr = CreateClassOfGoods("RenriRel " & CStr(item.Tax) & "%", "RenriRel " & CStr(item.Tax) & "%", CDbl(CStr(item.Tax)), 0, 0)
+            If warengrpNr = -1 Then
                 er = True
                 RaiseEvent Message("Lexware: kein Steuerkonto für " & CStr(item.Tax) & "% Steuer hinterlegt", frmTransferImport.LogIcons.Error)
                 Exit Sub
@@ -130,7 +130,7 @@ Partial Public Class Lexware
         While True
             Dim cb As New LexCommandBuilder
             cb.AddParameter("ArtikelNr", item.ItemNo, SADbType.VarChar)
-            cb.AddParameter("WarengrpNr", lkzNr, SADbType.Integer)
+            cb.AddParameter("WarengrpNr", warengrpNr, SADbType.Integer)
             ' An empty name falls back to the article number.
             cb.AddParameter("Bezeichnung", IIf(String.IsNullOrEmpty(item.Name), item.ItemNo, item.Name), SADbType.VarChar)
             cb.AddParameter("Beschreibung", item.Desc, SADbType.VarChar)

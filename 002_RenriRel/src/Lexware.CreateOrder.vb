@@ -16,7 +16,7 @@ Partial Public Class Lexware
                                 Optional ByVal appNo As String = "") As String
 
         Dim dr, paymentterm As DataRow
-        Dim proNr As Integer
+        Dim sheetNr As Integer
         Dim vorgangNr As Integer = 0
         Dim comm As SACommand
         ' Retry counter for the insert. It is declared before label 1 so that a jump back does not
@@ -186,13 +186,13 @@ Partial Public Class Lexware
 
         ' Links back to the document one type earlier (appType - 1). This relies on Type values
         ' running in workflow order, and the bounds keep appType between 1 and RE - 1.
-        If (selectedProfile.SpecialCode.Contains("1074") AndAlso Not String.IsNullOrEmpty(order.VerweisVonAuftragsNr)) And appType < Type.RE And appType > 0 Then
+        If (selectedProfile.SpecialCode.Contains("1074") AndAlso Not String.IsNullOrEmpty(order.VerweisVonAuftragsNr)) And appType < Type.RE And appType > Type.AG Then
 
             builder.AddParameter("Verweis_weiter_aus_nr", lc.GetValue("SELECT SheetNr FROM FK_Auftrag WHERE AuftragsNr = '" & EscapeSql(order.VerweisVonAuftragsNr) & "' AND AuftragsKennung = '" & appType - 1 & "'"), SADbType.Integer)
         End If
         ' Links forward to the document one type later (appType + 1). appType stays between 0 and
         ' GU - 1, so the successor type exists.
-        If (selectedProfile.SpecialCode.Contains("1075") AndAlso Not String.IsNullOrEmpty(order.VerweisZuAuftragsNr)) And appType < Type.GU And appType >= 0 Then
+        If (selectedProfile.SpecialCode.Contains("1075") AndAlso Not String.IsNullOrEmpty(order.VerweisZuAuftragsNr)) And appType < Type.GU And appType >= Type.AG Then
             builder.AddParameter("Verweis_weiter_in_nr", lc.GetValue("SELECT SheetNr FROM FK_Auftrag WHERE AuftragsNr = '" & EscapeSql(order.VerweisZuAuftragsNr) & "' AND AuftragsKennung = '" & appType + 1 & "'"), SADbType.Integer)
         End If
         builder.AddParameter("AuftragsNr", appNo, SADbType.VarChar)
@@ -623,8 +623,8 @@ Partial Public Class Lexware
         ' SheetNr is the table maximum plus one, read just before the insert. If another writer
         ' takes the same number first, the insert fails and the retry at label 1 reads the maximum
         ' again.
-        proNr = lc.GetMax("FK_Auftrag", "SheetNr") + 1
-        builder.AddParameter("SheetNr", proNr, SADbType.Integer)
+        sheetNr = lc.GetMax("FK_Auftrag", "SheetNr") + 1
+        builder.AddParameter("SheetNr", sheetNr, SADbType.Integer)
 
         comm = builder.InsertCommand("FK_Auftrag")
 
@@ -636,11 +636,11 @@ Partial Public Class Lexware
             ' Marks the predecessor document (type appType - 1) as continued and points it at the
             ' new SheetNr. This runs inside the insert's Try, so an exception here also jumps back
             ' to label 1.
-            If (selectedProfile.SpecialCode.Contains("1074") AndAlso Not String.IsNullOrEmpty(order.VerweisVonAuftragsNr)) And appType < Type.RE And appType > 0 Then
-                lc.ExecuteNonQuery("UPDATE FK_Auftrag SET bStatus_weitergefuehrt = 1, Verweis_weiter_in_nr = '" & proNr & "' WHERE AuftragsNr = '" & EscapeSql(order.VerweisVonAuftragsNr) & "' AND AuftragsKennung = '" & appType - 1 & "'")
+            If (selectedProfile.SpecialCode.Contains("1074") AndAlso Not String.IsNullOrEmpty(order.VerweisVonAuftragsNr)) And appType < Type.RE And appType > Type.AG Then
+                lc.ExecuteNonQuery("UPDATE FK_Auftrag SET bStatus_weitergefuehrt = 1, Verweis_weiter_in_nr = '" & sheetNr & "' WHERE AuftragsNr = '" & EscapeSql(order.VerweisVonAuftragsNr) & "' AND AuftragsKennung = '" & appType - 1 & "'")
             End If
-            If (selectedProfile.SpecialCode.Contains("1075") AndAlso Not String.IsNullOrEmpty(order.VerweisZuAuftragsNr)) And appType < Type.GU And appType >= 0 Then
-                lc.ExecuteNonQuery("UPDATE FK_Auftrag SET bStatus_weitergefuehrt = 1, Verweis_weiter_aus_nr = '" & proNr & "' WHERE AuftragsNr = '" & EscapeSql(order.VerweisZuAuftragsNr) & "' AND AuftragsKennung = '" & appType + 1 & "'")
+            If (selectedProfile.SpecialCode.Contains("1075") AndAlso Not String.IsNullOrEmpty(order.VerweisZuAuftragsNr)) And appType < Type.GU And appType >= Type.AG Then
+                lc.ExecuteNonQuery("UPDATE FK_Auftrag SET bStatus_weitergefuehrt = 1, Verweis_weiter_aus_nr = '" & sheetNr & "' WHERE AuftragsNr = '" & EscapeSql(order.VerweisZuAuftragsNr) & "' AND AuftragsKennung = '" & appType + 1 & "'")
             End If
         Catch ex As Exception
             If i < 100 Then
@@ -672,13 +672,13 @@ Partial Public Class Lexware
                 If order.VorgangNr > 0 Then
                     vorgangNr = order.VorgangNr
                 Else
-                    vorgangNr = NewProcessID(proNr, appType)
+                    vorgangNr = NewProcessID(sheetNr, appType)
                     order.VorgangNr = vorgangNr
                 End If
 
                 builder = New LexCommandBuilder()
                 builder.AddParameter("VorgangNr", vorgangNr, SADbType.Integer)
-                comm = builder.UpdateCommand("FK_Auftrag", "SheetNr=" & proNr)
+                comm = builder.UpdateCommand("FK_Auftrag", "SheetNr=" & sheetNr)
 
                 Try
                     lc.ExecuteNonQuery(comm)
@@ -743,7 +743,7 @@ Partial Public Class Lexware
                 ' linked to this document and process. At least one of city, company, last name or
                 ' GLN must be present.
                 If selectedProfile.Anschrift2Vorgang AndAlso Not String.IsNullOrEmpty(order.ShippingAddress.City & order.ShippingAddress.Company & order.ShippingAddress.LastName & order.ShippingAddress.GLN) Then
-                    lc.ExecuteNonQuery("UPDATE FK_Auftrag SET lAnschriftID = '" & CreateAnschrift(order, CType(appType, IPlugin.Ordertype), vorgangNr) & "' WHERE SheetNr = '" & proNr & "'")
+                    lc.ExecuteNonQuery("UPDATE FK_Auftrag SET lAnschriftID = '" & CreateAnschrift(order, CType(appType, IPlugin.Ordertype), vorgangNr) & "' WHERE SheetNr = '" & sheetNr & "'")
                 End If
 
                 ' Stores the order's payment method and date in the customer master after each

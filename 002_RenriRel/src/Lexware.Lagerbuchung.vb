@@ -107,9 +107,9 @@ Partial Public Class Lexware
 
         cmdl.AddParameter("dftBestand", bestand, SADbType.Double)
         cmdl.AddParameter("dftBestellt", CurrentItem("Menge_bestellt"), SADbType.Double)
-        Dim cmdEK3 As SACommand = cmdl.InsertCommand("FK_Lagerjournal")
+        Dim journalCmd As SACommand = cmdl.InsertCommand("FK_Lagerjournal")
         Try
-            lc.ExecuteNonQuery(cmdEK3)
+            lc.ExecuteNonQuery(journalCmd)
             RaiseEvent Message("Lagerbuchung für Artikelnummer " & ArtikelNr & " durchgeführt ", frmTransferImport.LogIcons.Success)
         Catch ex As Exception
             RaiseEvent Message("Error 1219, Lagerbuchung Fehler " & ex.Message, frmTransferImport.LogIcons.Error)
@@ -187,29 +187,29 @@ Partial Public Class Lexware
     End Function
 
     ''' <summary>
-    ''' Errechnet den Rohgewinn pro Artikel (Gesamter Preis / Anzahl der Lieferanten)
+    ''' Errechnet den durchschnittlichen Netto-EK pro Artikel (Gesamter Preis / Anzahl der Lieferanten)
     ''' </summary>
     ''' <param name="ArtNr">Artikelnummer</param>
-    Private Shared Function Rohgewinn(ByVal ArtNr As String, ByVal steuer_dezimal As Double) As Double
+    Private Shared Function DurchschnittEkNetto(ByVal ArtNr As String, ByVal steuer_dezimal As Double) As Double
         'Wenn Artikel existiert
         If lc.CheckExistance("SELECT * FROM FK_ArtikelBezugsQ WHERE ArtikelNr = '" & Replace(ArtNr, "'", "''") & "'") Then
             Dim dt As DataTable = lc.GetTable("SELECT * FROM FK_ArtikelBezugsQ WHERE ArtikelNr = '" & Replace(ArtNr, "'", "''") & "'")
             ' Values above 1 are read as percent, so 19 becomes 0.19.
             If steuer_dezimal > 1 Then steuer_dezimal = Math.Round(steuer_dezimal / 100, 4)
-            Dim netto_preis_cent As Double
+            Dim ekNettoSumme As Double
             For Each dr As DataRow In dt.Rows
                 If lc.GetValue("SELECT bKonditionen_EK_brutto FROM FK_Lieferant WHERE LieferantenNr ='" & Replace(dr("LieferantenNr").ToString, "'", "''") & "'") = 1 Then
                     ' Suppliers with gross purchase conditions have the tax taken out first. The
                     ' price factor turns the price into a per-unit price, and 0 counts as 1.
                     ' Example: 119 gross at 19% with factor 1 gives 100.
-                    netto_preis_cent += (dr("EK_preis_eur") / (1 + steuer_dezimal)) / IIf(dr("dftEK_Preisfaktor") = 0, 1, dr("dftEK_Preisfaktor"))
+                    ekNettoSumme += (dr("EK_preis_eur") / (1 + steuer_dezimal)) / IIf(dr("dftEK_Preisfaktor") = 0, 1, dr("dftEK_Preisfaktor"))
                 Else
-                    netto_preis_cent += (dr("EK_preis_eur")) / IIf(dr("dftEK_Preisfaktor") = 0, 1, dr("dftEK_Preisfaktor"))
+                    ekNettoSumme += (dr("EK_preis_eur")) / IIf(dr("dftEK_Preisfaktor") = 0, 1, dr("dftEK_Preisfaktor"))
                 End If
             Next
             ' Plain mean over all supplier rows. For example 100 and 90 give 95. Without supplier
             ' rows the result is 0.
-            Return netto_preis_cent / IIf(dt.Rows.Count = 0, 1, dt.Rows.Count)
+            Return ekNettoSumme / IIf(dt.Rows.Count = 0, 1, dt.Rows.Count)
         Else
             Return 0
         End If

@@ -25,13 +25,13 @@ Partial Public Class Lexware
         Dim Artikel_Br As Double
         Dim Artikel_Br_gesamt As Double
         Dim Artikel_ne_gesamt As Double
-        Dim Artikel_ne_ab As Double
+        Dim Artikel_ust_ab As Double
 
         ' 0 selects the zone-dependent revenue account. 1 and 2 select the Bau and EG13b accounts
         ' and force tax to 0. Any other value leaves kontierungsnummer at "0".
-        Dim kontierungID As Integer = CInt(lc.GetValue("SELECT bKontierungUmkehr_13b FROM FK_Auftrag WHERE AuftragsNr = '" & SqlText(appNo) & "' AND AuftragsKennung = '" & appType & "'"))
+        Dim kontierungUmkehr13b As Integer = CInt(lc.GetValue("SELECT bKontierungUmkehr_13b FROM FK_Auftrag WHERE AuftragsNr = '" & SqlText(appNo) & "' AND AuftragsKennung = '" & appType & "'"))
         Dim kontierungsnummer As String
-        Dim downCount As Integer = 0
+        Dim retryCount As Integer = 0
 
         kontierungsnummer = "0"
 
@@ -70,7 +70,7 @@ Partial Public Class Lexware
             End If
         End If
 
-        Select Case kontierungID
+        Select Case kontierungUmkehr13b
             Case 0
                 Select Case ShippingAddress.Geozone
                     Case IPlugin.GeoZoneType.Inland
@@ -112,7 +112,7 @@ Partial Public Class Lexware
         ' When Preisangaben is 0, Einzelpreis is taken as gross. Example: 11.90 at 19 % with
         ' quantity 3 and Discount 0.1 gives net 10.00, gross total 11.90*3*0.9 = 32.13 and net
         ' total 35.70*0.9/1.19 = 27.00. If Preisangaben is neither 0 nor netto, all prices stay 0.
-        If selectedProfile.Preisangaben = 0 Then
+        If selectedProfile.Preisangaben = Profile.preise.Brutto Then
             Artikel_Ne = Math.Round((orderItem.Einzelpreis / (1 + orderItem.Tax / 100)), ConfigNachkommastellen_Preis)
             Artikel_Br = orderItem.Einzelpreis
             Artikel_Br_gesamt = Math.Round((Artikel_Br * orderItem.OrderQuantity * (1 - orderItem.Discount)), 2)
@@ -140,7 +140,7 @@ Partial Public Class Lexware
         End If
         ' This is the tax after discount, stored as Summen_ust_nach_Aufrab. Unlike TaxAmount it is
         ' always recomputed.
-        Artikel_ne_ab = Artikel_Br_gesamt - Artikel_ne_gesamt
+        Artikel_ust_ab = Artikel_Br_gesamt - Artikel_ne_gesamt
 
 ' On any insert failure control jumps back here and rebuilds the whole command. LfdNr, PosNr and
 ' LNr are therefore read again, so a number taken by another row between read and insert is
@@ -197,7 +197,7 @@ Jump:
         lCom.AddParameter("System_created_user", "RenriRel", SADbType.VarChar)
         lCom.AddParameter("System_updated", Now.ToString("yyyy-MM-dd HH:mm:ss.fff"), SADbType.DateTime)
         lCom.AddParameter("System_updated_user", "RenriRel", SADbType.VarChar)
-        lCom.AddParameter("Summen_ust_nach_Aufrab", Math.Round(Artikel_ne_ab, 2), SADbType.Double)
+        lCom.AddParameter("Summen_ust_nach_Aufrab", Math.Round(Artikel_ust_ab, 2), SADbType.Double)
         lCom.AddParameter("Summen_netto_nach_Aufrab", Math.Round(Artikel_ne_gesamt, 2), SADbType.Double)
         lCom.AddParameter("Summen_brutto_nach_Aufrab", Math.Round(Artikel_Br_gesamt, 2), SADbType.Double)
         lCom.AddParameter("Summen_rabatt", orderItem.DiscountAmount, SADbType.Double)
@@ -224,8 +224,8 @@ Jump:
             lc.ExecuteNonQuery(cmd)
             RaiseEvent Message("Lohnleistung hinzugefügt", frmTransferImport.LogIcons.Success)
         Catch ex As Exception
-            If downCount < 1000 Then
-                downCount = downCount + 1
+            If retryCount < 1000 Then
+                retryCount = retryCount + 1
 
             Else
                 RaiseEvent Message("Error 1240, Hinzufügen Textposition " & ex.Message, frmTransferImport.LogIcons.Error)

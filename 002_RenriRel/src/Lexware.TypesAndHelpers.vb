@@ -121,11 +121,11 @@ Partial Public Class Lexware
     End Function
 
     ''' <summary>
-    ''' New process number (VorgangNr) for the sales document proNr of type appType: the highest
+    ''' New process number (VorgangNr) for the sales document sheetNr of type appType: the highest
     ''' VorgangNr in FK_Auftrag plus one, the way the program numbers its other new keys. The new
     ''' document itself has none yet, so it does not count.
     ''' </summary>
-    Private Function NewProcessID(proNr As Integer, appType As Type) As Integer
+    Private Function NewProcessID(sheetNr As Integer, appType As Type) As Integer
         Return lc.GetMax("FK_Auftrag", "VorgangNr") + 1
     End Function
 

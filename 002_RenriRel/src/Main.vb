@@ -157,9 +157,7 @@ Module Main
 
 
     Public Function isEU(country As String) As Boolean
-        Dim result As String
-        result = GetIsoCode(country, isocode.ISO_3166_ALPHA_2)
-        Select Case result
+        Select Case GetIsoCode(country, isocode.ISO_3166_ALPHA_2)
             ' Two-letter input passes straight through GetIsoCode, so "EL" and "EU" are accepted
             ' as given. A name that GetIsoCode cannot resolve throws instead of returning False.
             Case "BE", "BG", "DK", "DE", "EE", "FI", "FR", "GR", "EL", "IE", "IT", "HR", "LV", "LT", "LU", "MT", "NL", "AT", "PL", "PT", "RO", "SE", "SK", "SI", "ES", "CZ", "HU", "CY", "EU"

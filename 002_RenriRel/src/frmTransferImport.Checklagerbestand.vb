@@ -14,11 +14,11 @@ Partial Public Class frmTransferImport
         For Each it As IPlugin.Item In Order.Items
             ' Only import types with Kennung 0, 1, 2, 3 or 8 are checked. All other types return
             ' True.
-            If cmbImportType.SelectedItem("Kennung").ToString = 0 Or
-                cmbImportType.SelectedItem("Kennung").ToString = 1 Or
-                        cmbImportType.SelectedItem("Kennung").ToString = 2 Or
-                        cmbImportType.SelectedItem("Kennung").ToString = 3 Or
-                        cmbImportType.SelectedItem("Kennung").ToString = 8 Then
+            If cmbImportType.SelectedItem("Kennung").ToString = Type.Angebot Or
+                cmbImportType.SelectedItem("Kennung").ToString = Type.Auftragsbestätigung Or
+                        cmbImportType.SelectedItem("Kennung").ToString = Type.Lieferschein Or
+                        cmbImportType.SelectedItem("Kennung").ToString = Type.Rechnung Or
+                        cmbImportType.SelectedItem("Kennung").ToString = Type.Internetauftrag Then
                 ' Apostrophes are doubled so an item number containing a quote stays inside the
                 ' SQL string literal.
                 If lc.CheckExistance("SELECT bStatus_lager FROM FK_Artikel WHERE ArtikelNr = '" & Replace(it.ItemNo, "'", "''") & "'") Then
@@ -67,12 +67,12 @@ Partial Public Class frmTransferImport
                         itt.Chargenliste = New Collection
                         Dim Ch As New IPlugin.Charge
                         Ch.Menge = itt.OrderQuantity
-                        Ch.ak = itt.Charge
+                        Ch.ChargenNr = itt.Charge
                         itt.Chargenliste.Add(Ch)
                     End If
                     Dim CH1 As New IPlugin.Charge
                     CH1.Menge = it.OrderQuantity
-                    CH1.ak = it.Charge
+                    CH1.ChargenNr = it.Charge
                     itt.Chargenliste.Add(CH1)
 
                     itt.OrderQuantity += it.OrderQuantity

@@ -703,18 +703,18 @@ Public Class sqlite
 
 
     Function GetMax(table As String, field As String) As Object
-        Dim dummy As Object = GetValue("SELECT MAX(" & field & ") AS MaxVal FROM " & table)
-        If CStr(dummy) <> "" Then
-            Return dummy
+        Dim maxValue As Object = GetValue("SELECT MAX(" & field & ") AS MaxVal FROM " & table)
+        If CStr(maxValue) <> "" Then
+            Return maxValue
         Else
             Return 0
         End If
     End Function
 
     Function GetMax(table As String, field As String, whereClause As String) As Object
-        Dim dummy As Object = GetValue("SELECT MAX(" & field & ") AS MaxVal FROM " & table & " WHERE " & whereClause)
-        If CStr(dummy) <> "" Then
-            Return dummy
+        Dim maxValue As Object = GetValue("SELECT MAX(" & field & ") AS MaxVal FROM " & table & " WHERE " & whereClause)
+        If CStr(maxValue) <> "" Then
+            Return maxValue
         Else
             Return 0
         End If
