@@ -14,14 +14,14 @@ Partial Public Class frmTransferImport
         Dim cmd As String
         Dim AB As DataRow
         Dim LS As DataRow
-        Dim RK As DataRow
+        Dim ArtikelRow As DataRow
         Dim PosTable As DataTable
         Dim FreiePosTable As DataTable
         Dim SumTable As DataTable
         Dim SumTableNeben As DataTable
         Dim PosRow As DataRow
         Dim Artikel As DataRow
-        Dim Adresse As DataRow
+        Dim Position As DataRow
         Dim sql As String
         Dim FinanzamtsNr As String
         Dim GesamtNetto As Double
@@ -180,62 +180,62 @@ Partial Public Class frmTransferImport
         '----Positionen----
         ReDim xmlData.Auftrag.Auftragspos(PosTable.Rows.Count - 1)
         For p = 0 To PosTable.Rows.Count - 1
-            Adresse = FixRow4xsl(FixRow(PosTable.Rows(p)))
-            If Not String.IsNullOrEmpty(Adresse("ArtikelNr")) Then Artikel = FixRow4xsl(FixRow(lc.GetRow(String.Concat("SELECT * FROM FK_Artikel WHERE ArtikelNr = '", Adresse("ArtikelNr"), "'"))))
+            Position = FixRow4xsl(FixRow(PosTable.Rows(p)))
+            If Not String.IsNullOrEmpty(Position("ArtikelNr")) Then Artikel = FixRow4xsl(FixRow(lc.GetRow(String.Concat("SELECT * FROM FK_Artikel WHERE ArtikelNr = '", Position("ArtikelNr"), "'"))))
 
-            GesamtNetto += Adresse("Summen_netto")
+            GesamtNetto += Position("Summen_netto")
 
-            xmlData.Auftrag.Auftragspos(p).Artikel_EZP = Val(Adresse("Summen_preis")).ToString("0.0000")
-            xmlData.Auftrag.Auftragspos(p).Artikel_EZPbrutto = Val(Adresse("dftArtikelpreisBrutto")).ToString("0.0000")
-            xmlData.Auftrag.Auftragspos(p).Artikel_GSP = Val(Adresse("Summen_netto")).ToString("0.00")
-            xmlData.Auftrag.Auftragspos(p).Artikel_GSPbrutto = Val(Adresse.Item("Summen_netto") + Adresse.Item("Summen_ust_gesamt")).ToString("0.00")
-            xmlData.Auftrag.Auftragspos(p).Artikel_NR = Adresse("ArtikelNr")
-            xmlData.Auftrag.Auftragspos(p).Artikel_Rabatt = Val(Adresse("Summen_rabatt_proz")).ToString("0.00")
-            If String.IsNullOrEmpty(Adresse("Artikel_Bezeichnung")) Then
-                xmlData.Auftrag.Auftragspos(p).Artikel_Text = Adresse("PosText")
+            xmlData.Auftrag.Auftragspos(p).Artikel_EZP = Val(Position("Summen_preis")).ToString("0.0000")
+            xmlData.Auftrag.Auftragspos(p).Artikel_EZPbrutto = Val(Position("dftArtikelpreisBrutto")).ToString("0.0000")
+            xmlData.Auftrag.Auftragspos(p).Artikel_GSP = Val(Position("Summen_netto")).ToString("0.00")
+            xmlData.Auftrag.Auftragspos(p).Artikel_GSPbrutto = Val(Position.Item("Summen_netto") + Position.Item("Summen_ust_gesamt")).ToString("0.00")
+            xmlData.Auftrag.Auftragspos(p).Artikel_NR = Position("ArtikelNr")
+            xmlData.Auftrag.Auftragspos(p).Artikel_Rabatt = Val(Position("Summen_rabatt_proz")).ToString("0.00")
+            If String.IsNullOrEmpty(Position("Artikel_Bezeichnung")) Then
+                xmlData.Auftrag.Auftragspos(p).Artikel_Text = Position("PosText")
             Else
-                xmlData.Auftrag.Auftragspos(p).Artikel_Text = Adresse("Artikel_Bezeichnung")
-                xmlData.Auftrag.Auftragspos(p).Artikel_Text2 = Adresse("PosText")
+                xmlData.Auftrag.Auftragspos(p).Artikel_Text = Position("Artikel_Bezeichnung")
+                xmlData.Auftrag.Auftragspos(p).Artikel_Text2 = Position("PosText")
             End If
 
             If selectedProfile.SpecialCode.Contains("1044") Then
-                If xmlData.Auftrag.Auftragspos(p).Artikel_Text.Contains(selectedProfile.ItemBeschreibungText) AndAlso Adresse("PosText").ToString.Contains(" BZQ: ") Then
+                If xmlData.Auftrag.Auftragspos(p).Artikel_Text.Contains(selectedProfile.ItemBeschreibungText) AndAlso Position("PosText").ToString.Contains(" BZQ: ") Then
                     Dim idx As Integer = xmlData.Auftrag.Auftragspos(p).Artikel_Text.IndexOf(selectedProfile.ItemBeschreibungText) + selectedProfile.ItemBeschreibungText.Length
                     Dim tmp As String = xmlData.Auftrag.Auftragspos(p).Artikel_Text.Substring(idx)
                     xmlData.Auftrag.Auftragspos(p).Pos_MHD = tmp.Substring(0, tmp.IndexOf(" BZQ:"))
                     tmp = tmp.Substring(tmp.IndexOf(" BZQ:"))
                     xmlData.Auftrag.Auftragspos(p).Pos_Bezugsnummer = tmp.Replace(" BZQ: ", "")
-                    xmlData.Auftrag.Auftragspos(p).Artikel_Text = Adresse("Artikel_Bezeichnung")
-                    xmlData.Auftrag.Auftragspos(p).Artikel_Text2 = Adresse("PosText").ToString.Substring(0, Adresse("PosText").ToString.IndexOf(" BZQ: "))
-                ElseIf xmlData.Auftrag.Auftragspos(p).Artikel_Text2.Contains(selectedProfile.ItemBeschreibungText) AndAlso Adresse("PosText").ToString.Contains(" BZQ: ") Then
+                    xmlData.Auftrag.Auftragspos(p).Artikel_Text = Position("Artikel_Bezeichnung")
+                    xmlData.Auftrag.Auftragspos(p).Artikel_Text2 = Position("PosText").ToString.Substring(0, Position("PosText").ToString.IndexOf(" BZQ: "))
+                ElseIf xmlData.Auftrag.Auftragspos(p).Artikel_Text2.Contains(selectedProfile.ItemBeschreibungText) AndAlso Position("PosText").ToString.Contains(" BZQ: ") Then
                     Dim idx As Integer = xmlData.Auftrag.Auftragspos(p).Artikel_Text2.IndexOf(selectedProfile.ItemBeschreibungText) + selectedProfile.ItemBeschreibungText.Length
                     Dim tmp As String = xmlData.Auftrag.Auftragspos(p).Artikel_Text2.Substring(idx)
                     xmlData.Auftrag.Auftragspos(p).Pos_MHD = tmp.Substring(0, tmp.IndexOf(" BZQ:"))
                     tmp = tmp.Substring(tmp.IndexOf(" BZQ:"))
                     xmlData.Auftrag.Auftragspos(p).Pos_Bezugsnummer = tmp.Replace(" BZQ: ", "")
-                    xmlData.Auftrag.Auftragspos(p).Artikel_Text = Adresse("Artikel_Bezeichnung")
-                    xmlData.Auftrag.Auftragspos(p).Artikel_Text2 = Adresse("PosText").ToString.Substring(0, Adresse("PosText").ToString.IndexOf(" BZQ: "))
+                    xmlData.Auftrag.Auftragspos(p).Artikel_Text = Position("Artikel_Bezeichnung")
+                    xmlData.Auftrag.Auftragspos(p).Artikel_Text2 = Position("PosText").ToString.Substring(0, Position("PosText").ToString.IndexOf(" BZQ: "))
                 End If
             End If
 
-            xmlData.Auftrag.Auftragspos(p).Einheit = Adresse("Artikel_Einheit")
-            xmlData.Auftrag.Auftragspos(p).Pos_Gesamt_Gewicht = Math.Round(Adresse.Item("Artikel_kg_Einheit") * Adresse.Item("Artikel_Menge"), 4)
-            xmlData.Auftrag.Gesamtgewicht += Math.Round(Adresse.Item("Artikel_kg_Einheit") * Adresse.Item("Artikel_Menge"), 4)
-            xmlData.Auftrag.Auftragspos(p).Menge = Val(Adresse.Item("Artikel_Menge")).ToString("0.0000")
-            xmlData.Auftrag.Auftragspos(p).Pos_Gesamt_UST = Val(Adresse.Item("Summen_ust_gesamt")).ToString("0.00")
-            If Not (Adresse("PosTyp") = 3 Or Adresse("PosTyp") = 2) Then xmlData.Auftrag.Auftragspos(p).PositionNr = Adresse.Item("szPosNr")
+            xmlData.Auftrag.Auftragspos(p).Einheit = Position("Artikel_Einheit")
+            xmlData.Auftrag.Auftragspos(p).Pos_Gesamt_Gewicht = Math.Round(Position.Item("Artikel_kg_Einheit") * Position.Item("Artikel_Menge"), 4)
+            xmlData.Auftrag.Gesamtgewicht += Math.Round(Position.Item("Artikel_kg_Einheit") * Position.Item("Artikel_Menge"), 4)
+            xmlData.Auftrag.Auftragspos(p).Menge = Val(Position.Item("Artikel_Menge")).ToString("0.0000")
+            xmlData.Auftrag.Auftragspos(p).Pos_Gesamt_UST = Val(Position.Item("Summen_ust_gesamt")).ToString("0.00")
+            If Not (Position("PosTyp") = 3 Or Position("PosTyp") = 2) Then xmlData.Auftrag.Auftragspos(p).PositionNr = Position.Item("szPosNr")
 
             xmlData.Auftrag.Auftragspos(p).Uebertrag = Val(GesamtNetto).ToString("0.00")
-            xmlData.Auftrag.Auftragspos(p).Ust_Proz = Val(Adresse("Summen_ust_proz")).ToString("0.00")
+            xmlData.Auftrag.Auftragspos(p).Ust_Proz = Val(Position("Summen_ust_proz")).ToString("0.00")
 
             xmlData.Auftrag.Auftragspos(p).Zwischensumme = GesamtNetto
             xmlData.Auftrag.Auftragspos(p).Pos_Eingang = Now.ToString("dd.MM.yyyy")
             Try
-                RK = FixRow(lc.GetRow(String.Concat("SELECT * FROM FK_Artikel WHERE ArtikelNr = '", Adresse("ArtikelNr"), "'")))
-                If RK IsNot Nothing Then xmlData.Auftrag.Auftragspos(p).Pos_EAN = RK.Item("szHauptbarcode")
+                ArtikelRow = FixRow(lc.GetRow(String.Concat("SELECT * FROM FK_Artikel WHERE ArtikelNr = '", Position("ArtikelNr"), "'")))
+                If ArtikelRow IsNot Nothing Then xmlData.Auftrag.Auftragspos(p).Pos_EAN = ArtikelRow.Item("szHauptbarcode")
 
                 If selectedProfile.SpecialCode.Contains("1044") Then
-                    xmlData.Auftrag.Auftragspos(p).Pos_Etikettenanzahl = RK.Item("szUserdefined6")
+                    xmlData.Auftrag.Auftragspos(p).Pos_Etikettenanzahl = ArtikelRow.Item("szUserdefined6")
                 End If
             Catch ex As Exception
 

@@ -22,17 +22,17 @@ Partial Public Class frmTransferImport
 #Region "Timer Automatischer Import"
 
     Private Sub chkautomatischerImportScanner_CheckedChanged(sender As Object, e As EventArgs) Handles chkautomatischerImportScanner.CheckedChanged
-        Dim EP As Boolean = True ' True wenn ein Endtag immer da ist
+        Dim endtagAlwaysPresent As Boolean = True ' True wenn ein Endtag immer da ist
 
         cmbAutoImportKennungWA.Enabled = chkautomatischerImportScanner.Checked
         cmbAutoImportKennungWE.Enabled = chkautomatischerImportScanner.Checked
         If chkautomatischerImportScanner.Checked Then
             timerScannerimport10s.Start()
-            ' EP is always True, so this expression is always False: turning scanner auto-import
+            ' endtagAlwaysPresent is always True, so this expression is always False: turning scanner auto-import
             ' on always unchecks the end-tag option and locks its text box. The two options
             ' therefore never stay on together.
-            chkautomatischerImportEndtag.Checked = (chkautomatischerImportScanner.Checked Or EP) = False
-            txtautomatischerImportEndtag.Enabled = (chkautomatischerImportScanner.Checked Or EP) = False
+            chkautomatischerImportEndtag.Checked = (chkautomatischerImportScanner.Checked Or endtagAlwaysPresent) = False
+            txtautomatischerImportEndtag.Enabled = (chkautomatischerImportScanner.Checked Or endtagAlwaysPresent) = False
         Else
             timerScannerimport10s.Stop()
         End If
@@ -48,13 +48,13 @@ Partial Public Class frmTransferImport
     End Sub
 
     Private Sub chkautomatischerImportEndtag_CheckedChanged(sender As Object, e As EventArgs) Handles chkautomatischerImportEndtag.CheckedChanged
-        Dim EP As Boolean = True ' True wenn ein Endtag immer da ist
+        Dim endtagAlwaysPresent As Boolean = True ' True wenn ein Endtag immer da ist
 
         If chkautomatischerImportEndtag.Checked Then
             ' Same rule in the other direction: checking the end tag always unchecks scanner
             ' auto-import. That raises its CheckedChanged, which stops the 10 s timer and saves
             ' the setting.
-            chkautomatischerImportScanner.Checked = (chkautomatischerImportEndtag.Checked Or EP) = False
+            chkautomatischerImportScanner.Checked = (chkautomatischerImportEndtag.Checked Or endtagAlwaysPresent) = False
             txtautomatischerImportEndtag.Enabled = True
         Else
             txtautomatischerImportEndtag.Enabled = False
@@ -155,7 +155,7 @@ Partial Public Class frmTransferImport
             ' row with no icon.
             If lmsg.Length + word.Length > 70 Then
                 li = lstLog.Items.Add("")
-                If lmsg <> "" And icon > -1 Then
+                If lmsg <> "" And icon > LogIcons.NoIcon Then
                     li.ImageIndex = icon
                 End If
                 li.SubItems.Add(lmsg)
@@ -174,7 +174,7 @@ Partial Public Class frmTransferImport
             End If
         Next
         li = lstLog.Items.Add("")
-        If lmsg <> "" And icon > -1 Then
+        If lmsg <> "" And icon > LogIcons.NoIcon Then
             li.ImageIndex = icon
         End If
         li.SubItems.Add(lmsg)

@@ -128,7 +128,7 @@ Partial Public Class frmTransferImport
                                     Exit Sub
                                 End If
                             Else
-                                If ex.Open(filePath, True, "") = False Then
+                                If xlsImport.Open(filePath, True, "") = False Then
                                     AddLog("Maximalanzahl an Bearbeitern erreicht, Datei kann nicht gelesen werden", "", LogIcons.Exclamation)
                                     Exit Sub
                                 End If
@@ -376,8 +376,8 @@ Partial Public Class frmTransferImport
                                     csv.close()
                                 Else
                                     Orders = Nothing
-                                    Orders = ex.ImportOrders
-                                    ex.Close()
+                                    Orders = xlsImport.ImportOrders
+                                    xlsImport.Close()
                                 End If
                             Case FileType.StratoXMLImport, FileType.epagesXML
                                 Orders = Nothing
@@ -583,8 +583,8 @@ Partial Public Class frmTransferImport
                                     csv.close()
                                 Else
                                     Orders = Nothing
-                                    Orders = ex.ImportItems
-                                    ex.Close()
+                                    Orders = xlsImport.ImportItems
+                                    xlsImport.Close()
                                 End If
                             Case FileType.csvOhneExcelImport
                                 Orders = Nothing
@@ -637,7 +637,7 @@ Partial Public Class frmTransferImport
                     ' Lieferantenaufträge is applied only for import types with Kennung 5, 15, 16 or
                     ' 18, and only when OrderClientIdChk is off. The Kennung is compared as text
                     ' against numbers through implicit conversion.
-                    If selectedProfile.ImportOrders = True AndAlso (selectedProfile.OrderClientIdChk = False And (cmbImportType.SelectedItem("Kennung").ToString = 5 Or cmbImportType.SelectedItem("Kennung").ToString = 15 Or cmbImportType.SelectedItem("Kennung").ToString = 16 Or cmbImportType.SelectedItem("Kennung").ToString = 18)) Then
+                    If selectedProfile.ImportOrders = True AndAlso (selectedProfile.OrderClientIdChk = False And (cmbImportType.SelectedItem("Kennung").ToString = Type.Bestellung Or cmbImportType.SelectedItem("Kennung").ToString = Type.Bestellanfrage Or cmbImportType.SelectedItem("Kennung").ToString = Type.Wareneingang Or cmbImportType.SelectedItem("Kennung").ToString = Type.Eingangsrechnung)) Then
                         Orders = Lieferantenaufträge(Orders)
                     End If
                     ' Nothing at this point means no usable data, and the run ends before any write.

@@ -188,17 +188,17 @@ Partial Public Class frmTransferImport
     ''' This runs on HandleDestroyed rather than FormClosing. Each close sits in its own Try so a
     ''' failing FTP close cannot keep Excel from closing.
     ''' </summary>
-    Private Sub frmTransfer_FormClosing(sender As Object, e As EventArgs) Handles Me.HandleDestroyed
+    Private Sub frmTransfer_HandleDestroyed(sender As Object, e As EventArgs) Handles Me.HandleDestroyed
         Try
             ftpserver.CloseConnection()
         Catch exc As Exception
         End Try
         Try
-            ex.CloseApp()
+            xlsImport.CloseApp()
         Catch exc As Exception
         End Try
     End Sub
-    Private Sub VisibleChanged_cha(sender As Object, e As EventArgs) Handles Me.VisibleChanged
+    Private Sub frmTransfer_VisibleChangedProfile(sender As Object, e As EventArgs) Handles Me.VisibleChanged
 
         ' Only for csvOhneExcelImport does the form switch between the file list and the direct
         ' input box. The direct import csv types read from typed or scanned input instead of
@@ -277,7 +277,7 @@ Partial Public Class frmTransferImport
         Select Case Main.Lictype.FileType
             Case FileType.ExcelCSVImport
 
-                Select Case ex.Version
+                Select Case xlsImport.Version
                     Case Excel.ExcelVersion.keinExcel
                         AddLog("Auf diesem System ist kein Excel installiert", "", LogIcons.Error)
                     Case Excel.ExcelVersion.Excel2016
@@ -304,7 +304,7 @@ Partial Public Class frmTransferImport
                 AddLog("csv/txt Import", "", LogIcons.Info)
 
                 Select Case Main.selectedProfile.csvType
-                    ' Same switch as in VisibleChanged_cha, applied once while loading.
+                    ' Same switch as in frmTransfer_VisibleChangedProfile, applied once while loading.
                     Case Profile.csvTypelist.direktimport_komma, Profile.csvTypelist.direktimport_komma_kunde, Profile.csvTypelist.direktimport_komma_lieferant, Profile.csvTypelist.direktimport_semikolon, Profile.csvTypelist.direktimport_semikolon_kunde, Profile.csvTypelist.direktimport_semikolon_lieferant, Profile.csvTypelist.direktimport_semikolon_projekt, Profile.csvTypelist.direktimport_komma_projekt
                         Me.grpFiles.Visible = False
                         Me.grpInput.Visible = True
@@ -363,7 +363,7 @@ Partial Public Class frmTransferImport
         Catch exc As Exception
         End Try
     End Sub
-    Private Sub Excel_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles ex.Message
+    Private Sub Excel_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles xlsImport.Message
         AddLog(message, zeile, icon)
     End Sub
     Private Sub Shopfactory_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles xmlShopfactory.Message
@@ -485,9 +485,7 @@ Partial Public Class frmTransferImport
         rw.Save("cmbAutoImportKennungWE", CStr(cmbAutoImportKennungWE.SelectedIndex), "")
     End Sub
 
-    Private Sub txtInput_TextChanged(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles txtInput.KeyPress
-
-        Dim SendKey As Char
+    Private Sub txtInput_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles txtInput.KeyPress
 
         ' The timer is stopped on every key and restarted below, so the automatic import fires
         ' only after input has paused.
@@ -613,8 +611,7 @@ Partial Public Class frmTransferImport
         ' character never matches. The matching key is swallowed (ChrW(0)) so it never reaches the
         ' text, and the import starts.
         If chkautomatischerImportEndtag.Checked = True Then
-            SendKey = e.KeyChar
-            If SendKey.ToString = txtautomatischerImportEndtag.Text Then
+            If e.KeyChar.ToString = txtautomatischerImportEndtag.Text Then
                 e.KeyChar = ChrW(0)
                 btnImport.PerformClick()
 

@@ -200,10 +200,8 @@ Partial Public Class frmTransferImport
                     tmpOrder.CustomerID = tmpString
                     tmpOrder.OrderProjektNr = order.OrderProjektNr
                     tmpOrder.Items = New Collection()
-                    Dim tmpItem As IPlugin.Item = New IPlugin.Item()
                     ' The original item object is added, not a copy.
-                    tmpItem = item
-                    tmpOrder.Items.Add(tmpItem)
+                    tmpOrder.Items.Add(item)
                     tmpCol.Add(tmpOrder)
                 End If
             Next

@@ -260,9 +260,9 @@ Partial Public Class frmTransferImport
         Dim sqlCommand As String
         sqlCommand = "Select * FROM FK_Auftrag WHERE AuftragsKennung = '" & importtyp & "' AND AuftragsNr = '" & Replace(AuftragsNr, "'", "''") & "'"
 
-        Dim Lieferschein = Main.lc.GetRow(sqlCommand)
-        If Not Lieferschein Is Nothing Then
-            Lieferschein = FixRow(Lieferschein)
+        Dim Beleg = Main.lc.GetRow(sqlCommand)
+        If Not Beleg Is Nothing Then
+            Beleg = FixRow(Beleg)
         Else
             AddLog("es existiert kein Lieferschein " & AuftragsNr, "", LogIcons.Error)
             Return False
@@ -271,9 +271,9 @@ Partial Public Class frmTransferImport
         Dim _Absender As String = GetAbsender()
 
         ' Positions are looked up with the number stored in the fetched row.
-        Dim dtPositions = Main.lc.GetTable("SELECT * FROM FK_AuftragPos WHERE AuftragsKennung = '" & importtyp & "' AND AuftragsNr = '" & Replace(Lieferschein("AuftragsNr"), "'", "''") & "'")
+        Dim dtPositions = Main.lc.GetTable("SELECT * FROM FK_AuftragPos WHERE AuftragsKennung = '" & importtyp & "' AND AuftragsNr = '" & Replace(Beleg("AuftragsNr"), "'", "''") & "'")
         Try
-            _pdf.SavePDF(importtyp, AuftragsNr, _Absender, "", Lieferschein, dtPositions, PdfSharp.Vorlage.Inland)
+            _pdf.SavePDF(importtyp, AuftragsNr, _Absender, "", Beleg, dtPositions, PdfSharp.Vorlage.Inland)
         Catch ex As Exception
             AddLog(ex.Message, "", LogIcons.Error)
             AddLog("Fehler beim Erstellen/Speichern der PDF Datei", "", LogIcons.Error)
@@ -281,7 +281,7 @@ Partial Public Class frmTransferImport
         End Try
 
         ' bStatus_gedruckt is set only after SavePDF has succeeded.
-        Main.lc.ExecuteNonQuery("UPDATE FK_Auftrag SET bStatus_gedruckt = 1 WHERE AuftragsKennung = '" & importtyp & "' AND AuftragsNr = '" & Replace(Lieferschein("AuftragsNr"), "'", "''") & "'")
+        Main.lc.ExecuteNonQuery("UPDATE FK_Auftrag SET bStatus_gedruckt = 1 WHERE AuftragsKennung = '" & importtyp & "' AND AuftragsNr = '" & Replace(Beleg("AuftragsNr"), "'", "''") & "'")
 
         Return True
     End Function

@@ -94,8 +94,8 @@ Partial Public Class frmTransferImport
             ' "4711". Both the text and PosText must contain " BZQ: ".
             If Main.selectedProfile.SpecialCode.Contains("1044") AndAlso XmlData.Auftrag.Auftragspos(i).Artikel_Text.Contains(Main.selectedProfile.ItemBeschreibungText) Then
                 'Mhd Splitzung
-                Dim mhdstr As Integer = XmlData.Auftrag.Auftragspos(i).Artikel_Text.IndexOf(Main.selectedProfile.ItemBeschreibungText) + Main.selectedProfile.ItemBeschreibungText.Length
-                Dim k As String = XmlData.Auftrag.Auftragspos(i).Artikel_Text.Substring(mhdstr)
+                Dim mhdStart As Integer = XmlData.Auftrag.Auftragspos(i).Artikel_Text.IndexOf(Main.selectedProfile.ItemBeschreibungText) + Main.selectedProfile.ItemBeschreibungText.Length
+                Dim k As String = XmlData.Auftrag.Auftragspos(i).Artikel_Text.Substring(mhdStart)
                 If k.Contains(" BZQ:") AndAlso row.Item("PosText").ToString.Contains(" BZQ: ") Then
                     XmlData.Auftrag.Auftragspos(i).Pos_MHD = k.Substring(0, k.IndexOf(" BZQ:"))
                     k = k.Substring(k.IndexOf(" BZQ:"))
@@ -220,13 +220,13 @@ Partial Public Class frmTransferImport
     ''' </summary>
     Public Function PrintBonAddonWithFOP(ByVal AuftragsNr As String, AuftragsKennung As IPlugin.Ordertype, ByVal Vorlage As String, Order As IPlugin.Order) As Boolean
         Dim Datendatei As String
-        Dim extDatei As String = Main.selectedProfile.AuftragsExPDFDir
+        Dim pdfOrdner As String = Main.selectedProfile.AuftragsExPDFDir
         Dim pProcess As New Process
         Try
             Datendatei = ExportFOPXML(AuftragsNr, AuftragsKennung, Order)
             ' The timestamp to the second keeps repeated runs for one order from overwriting each
             ' other.
-            Dim ZielDateiPdf = extDatei & "\" & Order.CustomerID & " - " & AuftragsNr & " - " & Now.ToString("yyyyMMdd HHmmss") & ".pdf"
+            Dim ZielDateiPdf = pdfOrdner & "\" & Order.CustomerID & " - " & AuftragsNr & " - " & Now.ToString("yyyyMMdd HHmmss") & ".pdf"
 
             ' The data file is already written when this check returns False.
             If String.IsNullOrEmpty(Vorlage) Then
@@ -240,7 +240,7 @@ Partial Public Class frmTransferImport
             ' With this option the PDF name uses the BestellNr value in place of the order number.
             ' The log entries, mail address lookup and status update below keep the value passed in.
             If Main.selectedProfile.pdfDateinamemitBestellnummer = True AndAlso Not String.IsNullOrEmpty(Main.lc.GetValue("SELECT BestellNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & Replace(AuftragsNr, "'", "''") & "'")) Then
-                ZielDateiPdf = extDatei & "\" & Order.CustomerID & " - " & Main.lc.GetValue("SELECT BestellNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & Replace(AuftragsNr, "'", "''") & "'") & " - " & Now.ToString("yyyyMMdd HHmmss") & ".pdf"
+                ZielDateiPdf = pdfOrdner & "\" & Order.CustomerID & " - " & Main.lc.GetValue("SELECT BestellNr FROM FK_Auftrag WHERE AuftragsKennung = '" & AuftragsKennung & "' AND AuftragsNr = '" & Replace(AuftragsNr, "'", "''") & "'") & " - " & Now.ToString("yyyyMMdd HHmmss") & ".pdf"
             End If
 
             AddLog("Druck Vorlage erfolgreich erstellt, " & AuftragsNr, "", LogIcons.Success)

@@ -30,44 +30,44 @@ Partial Public Class frmTransferImport
                                 llItems(l).Desc = llItems(l).Zeit1 & " bis " & llItems(l).Zeit2 & ", " & DateDiff(DateInterval.Minute, llItems(l).Zeit1, llItems(l).Zeit2)
 
                                 If selectedProfile.OrderLLPause1Chk Then
-                                    Dim startP1Called As Integer = selectedProfile.OrderLLPause1StartH * 60 + selectedProfile.OrderLLPause1StartMin
-                                    Dim endP1Called As Integer = selectedProfile.OrderLLPause1StartH * 60 + selectedProfile.OrderLLPause1StartMin + selectedProfile.OrderLLPause1LängeMin
+                                    Dim pause1StartMin As Integer = selectedProfile.OrderLLPause1StartH * 60 + selectedProfile.OrderLLPause1StartMin
+                                    Dim pause1EndMin As Integer = selectedProfile.OrderLLPause1StartH * 60 + selectedProfile.OrderLLPause1StartMin + selectedProfile.OrderLLPause1LängeMin
 
-                                    Dim startInC As Integer = llItems(l).Zeit1.Hour * 60 + llItems(l).Zeit1.Minute
-                                    Dim endInC As Integer = llItems(l).Zeit2.Hour * 60 + llItems(l).Zeit2.Minute
+                                    Dim startMin As Integer = llItems(l).Zeit1.Hour * 60 + llItems(l).Zeit1.Minute
+                                    Dim endMin As Integer = llItems(l).Zeit2.Hour * 60 + llItems(l).Zeit2.Minute
 
-                                    If startInC < startP1Called And endInC > endP1Called Then
+                                    If startMin < pause1StartMin And endMin > pause1EndMin Then
                                         llItems(l).OrderQuantity -= selectedProfile.OrderLLPause1LängeMin
                                     End If
-                                    If startInC < startP1Called And endInC > startP1Called And endInC < endP1Called Then
-                                        llItems(l).OrderQuantity -= (endInC - startP1Called)
+                                    If startMin < pause1StartMin And endMin > pause1StartMin And endMin < pause1EndMin Then
+                                        llItems(l).OrderQuantity -= (endMin - pause1StartMin)
                                     End If
-                                    If startInC > startP1Called And endInC > startP1Called And endInC < endP1Called Then
+                                    If startMin > pause1StartMin And endMin > pause1StartMin And endMin < pause1EndMin Then
                                         llItems(l).OrderQuantity = 0
                                     End If
-                                    If startInC > startP1Called And startInC < endP1Called And endInC > endP1Called Then
-                                        llItems(l).OrderQuantity -= (endP1Called - startInC)
+                                    If startMin > pause1StartMin And startMin < pause1EndMin And endMin > pause1EndMin Then
+                                        llItems(l).OrderQuantity -= (pause1EndMin - startMin)
                                     End If
 
                                 End If
                                 If selectedProfile.OrderLLPause2Chk Then
-                                    Dim startP2Called As Integer = selectedProfile.OrderLLPause2StartH * 60 + selectedProfile.OrderLLPause2StartMin
-                                    Dim endP2Called As Integer = selectedProfile.OrderLLPause2StartH * 60 + selectedProfile.OrderLLPause2StartMin + selectedProfile.OrderLLPause2LängeMin
+                                    Dim pause2StartMin As Integer = selectedProfile.OrderLLPause2StartH * 60 + selectedProfile.OrderLLPause2StartMin
+                                    Dim pause2EndMin As Integer = selectedProfile.OrderLLPause2StartH * 60 + selectedProfile.OrderLLPause2StartMin + selectedProfile.OrderLLPause2LängeMin
 
-                                    Dim startInC As Integer = llItems(l).Zeit1.Hour * 60 + llItems(l).Zeit1.Minute
-                                    Dim endInC As Integer = llItems(l).Zeit2.Hour * 60 + llItems(l).Zeit2.Minute
+                                    Dim startMin As Integer = llItems(l).Zeit1.Hour * 60 + llItems(l).Zeit1.Minute
+                                    Dim endMin As Integer = llItems(l).Zeit2.Hour * 60 + llItems(l).Zeit2.Minute
 
-                                    If startInC < startP2Called And endInC > endP2Called Then
+                                    If startMin < pause2StartMin And endMin > pause2EndMin Then
                                         llItems(l).OrderQuantity -= selectedProfile.OrderLLPause2LängeMin
                                     End If
-                                    If startInC < startP2Called And endInC > startP2Called And endInC < endP2Called Then
-                                        llItems(l).OrderQuantity -= (endInC - startP2Called)
+                                    If startMin < pause2StartMin And endMin > pause2StartMin And endMin < pause2EndMin Then
+                                        llItems(l).OrderQuantity -= (endMin - pause2StartMin)
                                     End If
-                                    If startInC > startP2Called And endInC > startP2Called And endInC < endP2Called Then
+                                    If startMin > pause2StartMin And endMin > pause2StartMin And endMin < pause2EndMin Then
                                         llItems(l).OrderQuantity = 0
                                     End If
-                                    If startInC > startP2Called And startInC < endP2Called And endInC > endP2Called Then
-                                        llItems(l).OrderQuantity -= (endP2Called - startInC)
+                                    If startMin > pause2StartMin And startMin < pause2EndMin And endMin > pause2EndMin Then
+                                        llItems(l).OrderQuantity -= (pause2EndMin - startMin)
                                     End If
 
                                 End If
@@ -100,7 +100,7 @@ Partial Public Class frmTransferImport
             Dim mergedItems As Collection
             If selectedProfile.ItemsZusammenfassen Then
                 For Each actLLItem As IPlugin.Item In colllItems
-                    Dim getIt As Boolean = False
+                    Dim merged As Boolean = False
                     mergedItems = New Collection
 
                     Try
@@ -110,7 +110,7 @@ Partial Public Class frmTransferImport
                                     act.OrderQuantity += actLLItem.OrderQuantity
                                     act.Desc += vbCrLf & actLLItem.Desc
                                     act.issetZeit2 = True
-                                    getIt = True
+                                    merged = True
                                 End If
                                 mergedItems.Add(act)
                             Next
@@ -119,7 +119,7 @@ Partial Public Class frmTransferImport
 
                     End Try
 
-                    If Not getIt Then
+                    If Not merged Then
                         tmpColllItems.Add(actLLItem)
                     Else
                         tmpColllItems = mergedItems
@@ -140,10 +140,10 @@ Partial Public Class frmTransferImport
                 Dim calledSoFar As Integer = 0
 
                 If lc.CheckExistance("SELECT * FROM FK_AuftragPos WHERE ArtikelNr = '" & Replace(selectedProfile.OrderchkLLTicketNr, "'", "''") & "' AND PosTyp = 9 AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "'") Then
-                    Dim getTimeNow As String = lc.GetValue("SELECT szUserdefined" & (selectedProfile.OrderchkLLGesamtzeitAFF + 1) & " FROM FK_Auftrag WHERE AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "' AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "'")
-                    If Not String.IsNullOrEmpty(getTimeNow) AndAlso getTimeNow.Contains(";") Then
-                        If IsNumeric(Split(getTimeNow, ";")(0)) Then timeSoFar += Split(getTimeNow, ";")(0)
-                        If IsNumeric(Split(getTimeNow, ";")(1)) Then calledSoFar += Split(getTimeNow, ";")(1)
+                    Dim storedTimes As String = lc.GetValue("SELECT szUserdefined" & (selectedProfile.OrderchkLLGesamtzeitAFF + 1) & " FROM FK_Auftrag WHERE AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "' AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "'")
+                    If Not String.IsNullOrEmpty(storedTimes) AndAlso storedTimes.Contains(";") Then
+                        If IsNumeric(Split(storedTimes, ";")(0)) Then timeSoFar += Split(storedTimes, ";")(0)
+                        If IsNumeric(Split(storedTimes, ";")(1)) Then calledSoFar += Split(storedTimes, ";")(1)
                     End If
 
                     If timeSoFar < selectedProfile.OrderchkLLTicketZeit Then
@@ -152,8 +152,6 @@ Partial Public Class frmTransferImport
                                 If actItem.OrderQuantity + timeSoFar > selectedProfile.OrderchkLLTicketZeit Then
 
                                     If timeSoFar < selectedProfile.OrderchkLLTicketZeit Then
-                                        Dim getZeit As Integer = selectedProfile.OrderchkLLTicketZeit - timeSoFar
-
                                         actItem.OrderQuantity -= (selectedProfile.OrderchkLLTicketZeit - timeSoFar)
                                         calledSoFar += actItem.OrderQuantity
                                         lc.ExecuteNonQuery("UPDATE FK_AuftragPos SET PosText = ISNULL(PosText,'') + '" & actItem.Zeit1 & " bis " & DateAdd(DateInterval.Minute, selectedProfile.OrderchkLLTicketZeit - timeSoFar, actItem.Zeit1) & ", " & DateDiff(DateInterval.Minute, actItem.Zeit1, DateAdd(DateInterval.Minute, selectedProfile.OrderchkLLTicketZeit - timeSoFar, actItem.Zeit1)) & vbCrLf & "' WHERE ArtikelNr = '" & Replace(selectedProfile.OrderchkLLTicketNr, "'", "''") & "' AND PosTyp = 9 AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "'")
@@ -331,10 +329,10 @@ Partial Public Class frmTransferImport
                     ord.Items = colllItems
 
 
-                    Dim getTimeNow As String = lc.GetValue("SELECT szUserdefined" & (selectedProfile.OrderchkLLGesamtzeitAFF + 1) & " FROM FK_Auftrag WHERE AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "' AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "'")
-                    If Not String.IsNullOrEmpty(getTimeNow) AndAlso getTimeNow.Contains(";") Then
-                        If IsNumeric(Split(getTimeNow, ";")(0)) Then timeSoFar += Split(getTimeNow, ";")(0)
-                        If IsNumeric(Split(getTimeNow, ";")(1)) Then calledSoFar += Split(getTimeNow, ";")(1)
+                    Dim storedTimes As String = lc.GetValue("SELECT szUserdefined" & (selectedProfile.OrderchkLLGesamtzeitAFF + 1) & " FROM FK_Auftrag WHERE AuftragsNr = '" & Replace(ord.OrderNumber, "'", "''") & "' AND AuftragsKennung = '" & cmbImportType.SelectedItem("Kennung") & "'")
+                    If Not String.IsNullOrEmpty(storedTimes) AndAlso storedTimes.Contains(";") Then
+                        If IsNumeric(Split(storedTimes, ";")(0)) Then timeSoFar += Split(storedTimes, ";")(0)
+                        If IsNumeric(Split(storedTimes, ";")(1)) Then calledSoFar += Split(storedTimes, ";")(1)
                     End If
 
                     Select Case selectedProfile.OrderchkLLGesamtzeitAFF + 1

@@ -45,7 +45,6 @@ Partial Public Class frmTransferImport
                         Continue For
                     Else
                         If dtCheckOrders.Select("ArtikelNr = '" & dr.Item("ArtikelNr") & "' AND bStatus_weitergefuehrt = 1").Count > 0 Then
-                            Dim orderno = "SELECT * FROM FK_Auftrag a, FK_AuftragPos p WHERE a.bStatus_geliefert = 0 AND a.AuftragsKennung = p.AuftragsKennung and a.AuftragsNr = p.AuftragsNr AND a.AuftragsKennung = 5 AND SheetNr = '" & dtCheckOrders.Select("ArtikelNr = '" & dr.Item("ArtikelNr") & "' AND bStatus_weitergefuehrt = 1").FirstOrDefault.Item("Verweis_weiter_in_nr") & "'"
                             ' Only the first forwarded entry's Verweis_weiter_in_nr is followed.
                             ' The article is skipped only if that kind-5 document is undelivered
                             ' and contains it.

@@ -51,7 +51,7 @@ Partial Public Class frmTransferImport
         Dim dtBezugsquelle As DataTable = Main.lc.GetTable("SELECT ArtikelNr, LieferantenNr, BestellNr,Ek_preis_eur FROM FK_ArtikelBezugsQ")
         ' This is the row count per article over all price groups, used to detect an incomplete
         ' matrix.
-        Dim dtArtPreis As DataTable = Main.lc.GetTable("SELECT COUNT(*) AS matrix, ArtikelNr FROM FK_Preismatrix GROUP BY ArtikelNr")
+        Dim dtMatrixRowCount As DataTable = Main.lc.GetTable("SELECT COUNT(*) AS matrix, ArtikelNr FROM FK_Preismatrix GROUP BY ArtikelNr")
         AddLog("Lexwarepreise gelesen", "", LogIcons.Info)
 
         Dim curEinzelpreis1 As Double = 0
@@ -68,7 +68,7 @@ Partial Public Class frmTransferImport
                 ' An article with fewer than 12 rows in FK_Preismatrix, across all groups and
                 ' quantity levels, sets matrixImport. That forces an update for the first enabled
                 ' group with a price above zero, even when the stored price matches.
-                If Not dtArtPreis Is Nothing AndAlso dtArtPreis.Select("ArtikelNr = '" & Replace(item.ItemNo, "'", "''") & "' AND matrix < 12").Count > 0 Then
+                If Not dtMatrixRowCount Is Nothing AndAlso dtMatrixRowCount.Select("ArtikelNr = '" & Replace(item.ItemNo, "'", "''") & "' AND matrix < 12").Count > 0 Then
                     matrixImport = True
                     AddLog("Preismatrix muss aktualisiert werden", "", LogIcons.Info)
                 End If

@@ -55,7 +55,7 @@ Partial Public Class frmTransferImport
     ''' clauses; assigning a new instance to one of these fields moves the handlers to it and
     ''' detaches the old one.
     ''' </summary>
-    Private WithEvents ex As New Excel
+    Private WithEvents xlsImport As New Excel
     Private WithEvents csv As New csvImport
     Private WithEvents xmlStrato As New XMLStratoBusiness
     Private WithEvents lx As New Lexware
