@@ -98,7 +98,7 @@ Public Class csvExport
 #Region "i-Deal"
     ' Lexware columns are written under their own names, except address, communication, company and
     ' person, which carry the column names of i-Deal's tables as its transaction log reports them
-    ' (csvImport.CsvFields.vb, csvImport.GetAdress.vb GetAdressiDeal).
+    ' (csvImport.GetiClientData, csvImport.GetAdressiDeal).
 
     ''' <summary>
     ''' One line per position of GetOrder (FK_Auftrag joined with FK_AuftragPos).

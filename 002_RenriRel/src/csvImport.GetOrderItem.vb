@@ -9,7 +9,7 @@ Partial Public Class csvImport
     ''' in the textile rule and end-time lines.
     ''' </summary>
     Private Function GetOrderItem(line As String(), inc As Integer, lineindex As Integer) As Object
-        Dim cont As Boolean
+        Dim eof As Boolean
         Dim item As New IPlugin.Item
         item.IsDiscount = False
 
@@ -229,9 +229,8 @@ Partial Public Class csvImport
                         ' Only a Nothing element counts as missing here. An empty string still
                         ' goes through the unit conversion.
                         If Not line(Main.selectedProfile.ItemEinzelpreisIdx + inc) Is Nothing Then
-                            Dim preispro As Artikelpreis = Main.selectedProfile.ItemPreisePro
 
-                            Select Case preispro
+                            Select Case Main.selectedProfile.ItemPreisePro
                                 Case Profile.Artikelpreis.Stueckpreis
                                     item.Einzelpreis = GetDbl(line(Main.selectedProfile.ItemEinzelpreisIdx + inc))
 
@@ -346,9 +345,8 @@ Partial Public Class csvImport
                     If Main.selectedProfile.ItemEinzelpreisChk Then
 
                         If Not line(Main.selectedProfile.ItemEinzelpreisIdx + inc) Is Nothing Then
-                            Dim preispro As Artikelpreis = Main.selectedProfile.ItemPreisePro
 
-                            Select Case preispro
+                            Select Case Main.selectedProfile.ItemPreisePro
                                 Case Profile.Artikelpreis.Stueckpreis
                                     item.Einzelpreis = GetDbl(line(Main.selectedProfile.ItemEinzelpreisIdx + inc))
 
@@ -594,8 +592,8 @@ Partial Public Class csvImport
                     ' Looks through the following lines for one with a date in the end column and
                     ' the same item number. Only the local copy of lineindex is advanced, because
                     ' the parameter is passed by value.
-                    While SplitCSVString(txt, lineindex, cont) IsNot Nothing
-                        Dim nextline = SplitCSVString(txt, lineindex, cont)
+                    While SplitCSVString(txt, lineindex, eof) IsNot Nothing
+                        Dim nextline = SplitCSVString(txt, lineindex, eof)
 
                         If IsDate(nextline(Main.selectedProfile.OrderLLQtyBerechnenEndeIdx + inc)) And item.ItemNo = nextline(Main.selectedProfile.OrderItemNoIdx + inc) Then
                             RaiseEvent Message("passendes Lohnleistungsende gefunden", lineindex, frmTransferImport.LogIcons.Success)
@@ -700,14 +698,14 @@ Partial Public Class csvImport
             item.Weight = GetDbl(line(Main.selectedProfile.ItemGewichtIdx + inc))
 
             Select Case Main.selectedProfile.ItemGewichtsangaben
-                Case 0
+                Case Profile.Gewichtsangaben.Gramm
                     ' Type 0 divides by 1000 and type 2 multiplies by 1000, both rounded to 5
                     ' decimals. Example: 1250 becomes 1.25. Any other type keeps the value as
                     ' read.
                     item.Weight = Math.Round(item.Weight / 1000, 5)
-                Case 1
+                Case Profile.Gewichtsangaben.Kilogramm
                     item.Weight = item.Weight
-                Case 2
+                Case Profile.Gewichtsangaben.Tonnen
                     item.Weight = Math.Round(item.Weight * 1000, 5)
                 Case Else
             End Select
@@ -942,7 +940,7 @@ Partial Public Class csvImport
 #End Region
 
         If Main.selectedProfile.ItemSteuerEURChk Then
-            If Main.selectedProfile.Preisangaben = 0 Then
+            If Main.selectedProfile.Preisangaben = Profile.preise.Brutto Then
                 ' The rate is worked back from the tax amount. With Preisangaben 0 the line total
                 ' (price minus discount, times quantity) is taken to include the tax, so the tax
                 ' is subtracted to get the base. Multiplying by 20, rounding to one decimal and

@@ -17,7 +17,7 @@ Partial Public Class csvImport
         hasalist.Columns.Add("id")
         hasalist.Columns.Add("value")
         hasalist.Columns.Add("tag")
-        Dim Zusammenfassen As Boolean
+        Dim eof As Boolean
 
         If selectedProfile.OrderClientIdChk And selectedProfile.ClientNoAusDateiname = False Then
             'Bestellungen können keine richtige Kundennummer haben, frühestens, wenn die 
@@ -35,15 +35,15 @@ Partial Public Class csvImport
                 ' Any failure here, such as a missing line or column, is logged and leaves
                 ' CustomerID unset.
                 If orders IsNot Nothing Then
-                    order.CustomerID = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx)
+                    order.CustomerID = SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderClientIdIdx)
                     If selectedProfile.OrderMandantChk Then
-                        order.SetMandant = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderMandantZIdx)
+                        order.SetMandant = SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderMandantZIdx)
                     End If
                     If selectedProfile.OrderDeliveryDateChk Then
                         ' An invalid delivery date falls back to now and is logged, but er is not
                         ' set, so the order continues.
-                        If IsDate(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderDeliveryDateIdx)) Then
-                            order.OrderDeliveryDate = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderDeliveryDateIdx)
+                        If IsDate(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderDeliveryDateIdx)) Then
+                            order.OrderDeliveryDate = SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderDeliveryDateIdx)
                         Else
                             order.OrderDeliveryDate = Now
                             RaiseEvent Message("Lieferdatum hat ein falsches Format", linecounter, frmTransferImport.LogIcons.Error)
@@ -53,10 +53,10 @@ Partial Public Class csvImport
                     ' it again through linecounter - 1.
                     linecounter += 1
                 Else
-                    order.CustomerID = SplitCSVString(txt, selectedProfile.OrderClientIdZIdx + 1, Zusammenfassen)(selectedProfile.OrderClientIdIdx)
+                    order.CustomerID = SplitCSVString(txt, selectedProfile.OrderClientIdZIdx + 1, eof)(selectedProfile.OrderClientIdIdx)
                     If selectedProfile.OrderDeliveryDateChk Then
-                        If IsDate(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderDeliveryDateIdx)) Then
-                            order.OrderDeliveryDate = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderDeliveryDateIdx)
+                        If IsDate(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderDeliveryDateIdx)) Then
+                            order.OrderDeliveryDate = SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderDeliveryDateIdx)
                         Else
                             order.OrderDeliveryDate = Now
                             RaiseEvent Message("Lieferdatum hat ein falsches Format", linecounter, frmTransferImport.LogIcons.Error)
@@ -83,9 +83,9 @@ Partial Public Class csvImport
                 If orders IsNot Nothing Then
                     ' The order ID is taken from linecounter - 1, the line the customer step above
                     ' just consumed. This relies on that step having run and advanced linecounter.
-                    order.ID = SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderIDIdx)
+                    order.ID = SplitCSVString(txt, linecounter - 1, eof)(selectedProfile.OrderIDIdx)
                 Else
-                    order.ID = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderIDIdx)
+                    order.ID = SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderIDIdx)
                     linecounter += 1
                 End If
                 RaiseEvent Message("Bestellnummer " & order.ID & " erfolgreich gelesen", linecounter, frmTransferImport.LogIcons.Success)
@@ -95,8 +95,8 @@ Partial Public Class csvImport
             ' fields, editor and cost centre and cost carrier names are copied from it.
             If lic.License.LicenseType = 22 Then
                 'Sonderlocke Bestellnummer ist Auftragsnummer der vorhergehenden Auftragsbestätigung, Lieferantennummer steht da auch drin
-                If lc.CheckExistance("SELECT LieferantenNr FROM FK_Auftrag WHERE AuftragsKennung = 5 AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderIDIdx), "'", "''") & "'") Then
-                    Dim OriginalAB As DataRow = lc.GetRow("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 5 AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderIDIdx), "'", "''") & "'")
+                If lc.CheckExistance("SELECT LieferantenNr FROM FK_Auftrag WHERE AuftragsKennung = 5 AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter - 1, eof)(selectedProfile.OrderIDIdx), "'", "''") & "'") Then
+                    Dim OriginalAB As DataRow = lc.GetRow("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 5 AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter - 1, eof)(selectedProfile.OrderIDIdx), "'", "''") & "'")
                     order.CustomerID = OriginalAB!LieferantenNr
                     order.OrderProjektNr = OriginalAB!ProjektNr
                     order.OrderInfo = OriginalAB!szUserdefined1
@@ -110,9 +110,9 @@ Partial Public Class csvImport
                     ' table. An unknown ID yields whatever GetValue returns for no row.
                     order.OrderKostenstelle = lc.GetValue("SELECT szBezeichnung FROM LX_KOSTENSTELLE WHERE lID_Kostenstelle = '" & OriginalAB!Kostenstelle & "'")
                     order.OrderKostenträger = lc.GetValue("SELECT szBezeichnung FROM LX_KOSTENTRAEGER WHERE lID_Kostentraeger = '" & OriginalAB!Kostentraeger & "'")
-                    RaiseEvent Message("Lieferantennummer " & order.CustomerID & " aus Bestellung " & SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderIDIdx) & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
+                    RaiseEvent Message("Lieferantennummer " & order.CustomerID & " aus Bestellung " & SplitCSVString(txt, linecounter - 1, eof)(selectedProfile.OrderIDIdx) & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
                 Else
-                    RaiseEvent Message("Lieferantennummer aus Bestellung " & SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderIDIdx) & " nicht erkannt", linecounter, frmTransferImport.LogIcons.Error)
+                    RaiseEvent Message("Lieferantennummer aus Bestellung " & SplitCSVString(txt, linecounter - 1, eof)(selectedProfile.OrderIDIdx) & " nicht erkannt", linecounter, frmTransferImport.LogIcons.Error)
                 End If
 
             End If
@@ -127,18 +127,18 @@ Partial Public Class csvImport
                     ' unset.
                     If selectedProfile.SpecialCode.Contains("1074") Then
                         'Quellauftrag für Verweis Scnr
-                        order.VerweisVonAuftragsNr = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderIDIdx)
+                        order.VerweisVonAuftragsNr = SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderIDIdx)
                         RaiseEvent Message("Quellauftragsnummer " & order.VerweisVonAuftragsNr & " erfolgreich gelesen", linecounter, frmTransferImport.LogIcons.Success)
                     ElseIf selectedProfile.SpecialCode.Contains("1075") Then
                         'Verweis auf Ziel für Rückverweis
-                        order.VerweisZuAuftragsNr = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderIDIdx)
+                        order.VerweisZuAuftragsNr = SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderIDIdx)
                         RaiseEvent Message("Zielauftragsnummer " & order.VerweisZuAuftragsNr & " erfolgreich gelesen", linecounter, frmTransferImport.LogIcons.Success)
                     Else
                         ' The OrderNumberSuffix value goes in front of the file value and
                         ' OrderNumberPräfix after it. Example: Suffix "S", field "1001", Präfix
                         ' "P" give "S1001P". The database lookups below use the raw field without
                         ' these parts.
-                        order.OrderNumber = IIf(String.IsNullOrEmpty(selectedProfile.OrderNumberSuffix), "", selectedProfile.OrderNumberSuffix) & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & IIf(String.IsNullOrEmpty(selectedProfile.OrderNumberPräfix), "", selectedProfile.OrderNumberPräfix)
+                        order.OrderNumber = IIf(String.IsNullOrEmpty(selectedProfile.OrderNumberSuffix), "", selectedProfile.OrderNumberSuffix) & SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx) & IIf(String.IsNullOrEmpty(selectedProfile.OrderNumberPräfix), "", selectedProfile.OrderNumberPräfix)
                         ' Only when an affix is set, no customer number was read and positions are
                         ' to be appended do the customer and header data come from the
                         ' confirmation (AuftragsKennung 1) under the raw number.
@@ -151,7 +151,7 @@ Partial Public Class csvImport
                             If selectedProfile.OrderPosAnhängen_inkl_QuellauftragPos AndAlso Not lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsNr = '" & Replace(order.OrderNumber, "'", "''") & "' AND AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung") & "'") Then
                                 ' Rows come in PosNr order and are added before any item line of
                                 ' the file, so the merging below can add to them.
-                                Dim positions As DataTable = lc.GetTable("SELECT * FROM FK_AuftragPos WHERE AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "' AND AuftragsKennung = '1' ORDER BY PosNr")
+                                Dim positions As DataTable = lc.GetTable("SELECT * FROM FK_AuftragPos WHERE AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx), "'", "''") & "' AND AuftragsKennung = '1' ORDER BY PosNr")
                                 For Each Row As DataRow In positions.Rows
 
                                     Dim item1 As New IPlugin.Item
@@ -167,8 +167,8 @@ Partial Public Class csvImport
                                     RaiseEvent Message("Artikel aus Originalauftrag hinzugefügt", "", frmTransferImport.LogIcons.Success)
                                 Next
                             End If
-                            If lc.CheckExistance("SELECT KundenNr FROM FK_Auftrag WHERE AuftragsKennung = 1 AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
-                                Dim OriginalAB As DataRow = lc.GetRow("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "'")
+                            If lc.CheckExistance("SELECT KundenNr FROM FK_Auftrag WHERE AuftragsKennung = 1 AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
+                                Dim OriginalAB As DataRow = lc.GetRow("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = 1 AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx), "'", "''") & "'")
                                 order.CustomerID = OriginalAB!KundenNr
                                 order.OrderProjektNr = OriginalAB!ProjektNr
                                 order.OrderInfoVor = OriginalAB!Texte_Kopftext
@@ -182,9 +182,9 @@ Partial Public Class csvImport
                                 order.Bearbeiter = OriginalAB!Bearbeiter
                                 order.OrderKostenstelle = lc.GetValue("SELECT szBezeichnung FROM LX_KOSTENSTELLE WHERE lID_Kostenstelle = '" & OriginalAB!Kostenstelle & "'")
                                 order.OrderKostenträger = lc.GetValue("SELECT szBezeichnung FROM LX_KOSTENTRAEGER WHERE lID_Kostentraeger = '" & OriginalAB!Kostentraeger & "'")
-                                RaiseEvent Message("Kundennummer " & order.CustomerID & " aus Auftragsbestätigung " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
+                                RaiseEvent Message("Kundennummer " & order.CustomerID & " aus Auftragsbestätigung " & SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx) & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
                             Else
-                                RaiseEvent Message("Kundennummer aus Auftragsbestätigung " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & " nicht erkannt", linecounter, frmTransferImport.LogIcons.Error)
+                                RaiseEvent Message("Kundennummer aus Auftragsbestätigung " & SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx) & " nicht erkannt", linecounter, frmTransferImport.LogIcons.Error)
                             End If
 
                         ElseIf String.IsNullOrEmpty(order.CustomerID) And selectedProfile.OrderPosAnhängen Then
@@ -192,8 +192,8 @@ Partial Public Class csvImport
                             RaiseEvent Message("Option Positionen anhängen gesetzt, keine Kundennummer gelesen -> Kundennummer wird anhand der Auftragsnummer genommen", linecounter, frmTransferImport.LogIcons.Info)
                             ' Without affixes, or with a customer already known, the customer is
                             ' looked up under the raw number in the selected import type.
-                            If lc.CheckExistance("SELECT KundenNr FROM FK_Auftrag WHERE AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
-                                order.CustomerID = lc.GetValue("SELECT KundenNr FROM FK_Auftrag WHERE AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "'")
+                            If lc.CheckExistance("SELECT KundenNr FROM FK_Auftrag WHERE AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
+                                order.CustomerID = lc.GetValue("SELECT KundenNr FROM FK_Auftrag WHERE AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung") & "' AND AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx), "'", "''") & "'")
                                 RaiseEvent Message("Kundennummer " & order.CustomerID & " gelesen", linecounter, frmTransferImport.LogIcons.Success)
                             End If
                         End If
@@ -201,7 +201,7 @@ Partial Public Class csvImport
                     ' Advances past the order number line even when a reference branch above ran.
                     linecounter += 1
                 Else
-                    order.CustomerID = SplitCSVString(txt, selectedProfile.OrderClientIdZIdx + 1, Zusammenfassen)(selectedProfile.OrderClientIdIdx)
+                    order.CustomerID = SplitCSVString(txt, selectedProfile.OrderClientIdZIdx + 1, eof)(selectedProfile.OrderClientIdIdx)
                 End If
 
             Catch ex As Exception
@@ -226,46 +226,46 @@ Partial Public Class csvImport
             End If
             ' File text is appended only if it starts with "-". Without an order number column it
             ' is read from the fixed line, and only while linecounter is 2.
-            If selectedProfile.OrderNumberChk AndAlso SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderInfoVorIdx).StartsWith("-") Then
-                order.OrderInfoVor &= SplitCSVString(txt, linecounter - 1, Zusammenfassen)(selectedProfile.OrderInfoVorIdx)
+            If selectedProfile.OrderNumberChk AndAlso SplitCSVString(txt, linecounter - 1, eof)(selectedProfile.OrderInfoVorIdx).StartsWith("-") Then
+                order.OrderInfoVor &= SplitCSVString(txt, linecounter - 1, eof)(selectedProfile.OrderInfoVorIdx)
             ElseIf linecounter = 2 Then
-                order.OrderInfoVor &= SplitCSVString(txt, selectedProfile.OrderInfoVorLIdx + 1, Zusammenfassen)(selectedProfile.OrderInfoVorIdx)
+                order.OrderInfoVor &= SplitCSVString(txt, selectedProfile.OrderInfoVorLIdx + 1, eof)(selectedProfile.OrderInfoVorIdx)
             End If
         End If
         If selectedProfile.OrderInfoNachChk Then
-            order.OrderInfoNach = SplitCSVString(txt, selectedProfile.OrderInfoNachLIdx + 1, Zusammenfassen)(selectedProfile.OrderInfoNachIdx)
+            order.OrderInfoNach = SplitCSVString(txt, selectedProfile.OrderInfoNachLIdx + 1, eof)(selectedProfile.OrderInfoNachIdx)
         End If
 
         ' These fixed-line reads run after the confirmation lookup, so any enabled field replaces
         ' the value copied from there.
         If selectedProfile.OrderInfoChk Then
-            order.OrderInfo = SplitCSVString(txt, selectedProfile.OrderInfoLIdx + 1, Zusammenfassen)(selectedProfile.OrderInfoIdx)
+            order.OrderInfo = SplitCSVString(txt, selectedProfile.OrderInfoLIdx + 1, eof)(selectedProfile.OrderInfoIdx)
         End If
 
         If selectedProfile.OrderInfo2Chk Then
-            order.OrderInfo2 = SplitCSVString(txt, selectedProfile.OrderInfo2LIdx + 1, Zusammenfassen)(selectedProfile.OrderInfo2Idx)
+            order.OrderInfo2 = SplitCSVString(txt, selectedProfile.OrderInfo2LIdx + 1, eof)(selectedProfile.OrderInfo2Idx)
         End If
 
         If selectedProfile.OrderInfo3Chk Then
-            order.OrderInfo3 = SplitCSVString(txt, selectedProfile.OrderInfo3LIdx + 1, Zusammenfassen)(selectedProfile.OrderInfo3Idx)
+            order.OrderInfo3 = SplitCSVString(txt, selectedProfile.OrderInfo3LIdx + 1, eof)(selectedProfile.OrderInfo3Idx)
         End If
         If selectedProfile.OrderInfo4Chk Then
-            order.OrderInfo4 = SplitCSVString(txt, selectedProfile.OrderInfo4LIdx + 1, Zusammenfassen)(selectedProfile.OrderInfo4Idx)
+            order.OrderInfo4 = SplitCSVString(txt, selectedProfile.OrderInfo4LIdx + 1, eof)(selectedProfile.OrderInfo4Idx)
         End If
         If selectedProfile.OrderInfo5Chk Then
-            order.OrderInfo5 = SplitCSVString(txt, selectedProfile.OrderInfo5LIdx + 1, Zusammenfassen)(selectedProfile.OrderInfo5Idx)
+            order.OrderInfo5 = SplitCSVString(txt, selectedProfile.OrderInfo5LIdx + 1, eof)(selectedProfile.OrderInfo5Idx)
         End If
         If selectedProfile.OrderInfo6Chk Then
-            order.OrderInfo6 = SplitCSVString(txt, selectedProfile.OrderInfo6LIdx + 1, Zusammenfassen)(selectedProfile.OrderInfo6Idx)
+            order.OrderInfo6 = SplitCSVString(txt, selectedProfile.OrderInfo6LIdx + 1, eof)(selectedProfile.OrderInfo6Idx)
         End If
 
         If selectedProfile.OrderVersandartChk Then
             Try
                 If orders IsNot Nothing Then
-                    order.OrderLieferart = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderVersandartIdx)
+                    order.OrderLieferart = SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderVersandartIdx)
                     linecounter += 1
                 Else
-                    order.OrderLieferart = SplitCSVString(txt, selectedProfile.OrderVersandartLIdx + 1, Zusammenfassen)(selectedProfile.OrderVersandartIdx)
+                    order.OrderLieferart = SplitCSVString(txt, selectedProfile.OrderVersandartLIdx + 1, eof)(selectedProfile.OrderVersandartIdx)
                 End If
 
             Catch ex As Exception
@@ -277,10 +277,10 @@ Partial Public Class csvImport
         If selectedProfile.OrderKundengruppeChk Then
             Try
                 If orders IsNot Nothing Then
-                    order.ClientInfos.Kundengruppe = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderKundengruppeIdx)
+                    order.ClientInfos.Kundengruppe = SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderKundengruppeIdx)
                     linecounter += 1
                 Else
-                    order.ClientInfos.Kundengruppe = SplitCSVString(txt, selectedProfile.OrderKundengruppeZIdx + 1, Zusammenfassen)(selectedProfile.OrderKundengruppeIdx)
+                    order.ClientInfos.Kundengruppe = SplitCSVString(txt, selectedProfile.OrderKundengruppeZIdx + 1, eof)(selectedProfile.OrderKundengruppeIdx)
                 End If
 
             Catch ex As Exception
@@ -294,10 +294,10 @@ Partial Public Class csvImport
         If selectedProfile.KundenMatchcode Then
             Try
                 If orders IsNot Nothing Then
-                    order.CustomerID = SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.KundenMatchcodeIdx)
+                    order.CustomerID = SplitCSVString(txt, linecounter, eof)(selectedProfile.KundenMatchcodeIdx)
                     linecounter += 1
                 Else
-                    order.CustomerID = SplitCSVString(txt, selectedProfile.KundenMatchcodeZIdx + 1, Zusammenfassen)(selectedProfile.KundenMatchcodeIdx)
+                    order.CustomerID = SplitCSVString(txt, selectedProfile.KundenMatchcodeZIdx + 1, eof)(selectedProfile.KundenMatchcodeIdx)
                 End If
 
             Catch ex As Exception
@@ -310,7 +310,7 @@ Partial Public Class csvImport
                 If orders IsNot Nothing Then
                     ' The project number is always read from its fixed line and does not advance
                     ' linecounter.
-                    order.OrderProjektNr = SplitCSVString(txt, selectedProfile.OrderProjektNrZIdx + 1, Zusammenfassen)(selectedProfile.OrderProjektNrIdx)
+                    order.OrderProjektNr = SplitCSVString(txt, selectedProfile.OrderProjektNrZIdx + 1, eof)(selectedProfile.OrderProjektNrIdx)
                     If String.IsNullOrEmpty(order.CustomerID) Then
                         'z.B. Kunden, die "AB" als Auftragsart haben, meinen das aber nicht als ID
                         RaiseEvent Message("Option Positionen anhängen gesetzt, keine Kundennummer gelesen -> Kundennummer wird anhand der Projektnummer aus dem Projekt genommen", linecounter, frmTransferImport.LogIcons.Info)
@@ -339,7 +339,7 @@ Partial Public Class csvImport
                         End If
                     End If
                 Else
-                    order.OrderProjektNr = SplitCSVString(txt, selectedProfile.OrderProjektNrZIdx + 1, Zusammenfassen)(selectedProfile.OrderProjektNrIdx)
+                    order.OrderProjektNr = SplitCSVString(txt, selectedProfile.OrderProjektNrZIdx + 1, eof)(selectedProfile.OrderProjektNrIdx)
                 End If
 
             Catch ex As Exception
@@ -352,96 +352,96 @@ Partial Public Class csvImport
             RaiseEvent Message("Das Auslesen der Bankdaten wird in dieser Tabellenform nicht unterstützt", linecounter, frmTransferImport.LogIcons.[Error])
         End If
         If selectedProfile.OrderBearbeiterChk Then
-            order.Bearbeiter = SplitCSVString(txt, selectedProfile.OrderBearbeiterLIdx + 1, Zusammenfassen)(selectedProfile.OrderBearbeiterIdx)
+            order.Bearbeiter = SplitCSVString(txt, selectedProfile.OrderBearbeiterLIdx + 1, eof)(selectedProfile.OrderBearbeiterIdx)
         End If
 
         If selectedProfile.LieferAnschrift Then
 
             If selectedProfile.LieferAnrede Then
-                order.ShippingAddress.Title = SplitCSVString(txt, selectedProfile.LieferAnredeZIdx + 1, Zusammenfassen)(selectedProfile.LieferAnredeIdx)
+                order.ShippingAddress.Title = SplitCSVString(txt, selectedProfile.LieferAnredeZIdx + 1, eof)(selectedProfile.LieferAnredeIdx)
             End If
 
             If selectedProfile.LieferAnsprech Then
-                order.ShippingAddress.Ansprech = SplitCSVString(txt, selectedProfile.LieferAnsprechZIdx + 1, Zusammenfassen)(selectedProfile.LieferAnsprechIdx)
+                order.ShippingAddress.Ansprech = SplitCSVString(txt, selectedProfile.LieferAnsprechZIdx + 1, eof)(selectedProfile.LieferAnsprechIdx)
             End If
 
             If selectedProfile.LieferEmail Then
-                order.ShippingAddress.eMail = SplitCSVString(txt, selectedProfile.LieferEmailZIdx + 1, Zusammenfassen)(selectedProfile.LieferEmailIdx)
+                order.ShippingAddress.eMail = SplitCSVString(txt, selectedProfile.LieferEmailZIdx + 1, eof)(selectedProfile.LieferEmailIdx)
             End If
             If selectedProfile.LieferEmail2 Then
-                order.ShippingAddress.eMail2 = SplitCSVString(txt, selectedProfile.LieferEmail2ZIdx + 1, Zusammenfassen)(selectedProfile.LieferEmail2Idx)
+                order.ShippingAddress.eMail2 = SplitCSVString(txt, selectedProfile.LieferEmail2ZIdx + 1, eof)(selectedProfile.LieferEmail2Idx)
             End If
 
             If selectedProfile.LieferFax Then
-                order.ShippingAddress.Telefax = SplitCSVString(txt, selectedProfile.LieferFaxZIdx + 1, Zusammenfassen)(selectedProfile.LieferFaxIdx)
+                order.ShippingAddress.Telefax = SplitCSVString(txt, selectedProfile.LieferFaxZIdx + 1, eof)(selectedProfile.LieferFaxIdx)
             End If
 
             If selectedProfile.LieferFirma Then
-                order.ShippingAddress.Company = SplitCSVString(txt, selectedProfile.LieferFirmaZIdx + 1, Zusammenfassen)(selectedProfile.LieferFirmaIdx)
+                order.ShippingAddress.Company = SplitCSVString(txt, selectedProfile.LieferFirmaZIdx + 1, eof)(selectedProfile.LieferFirmaIdx)
             End If
 
             If selectedProfile.LieferLand Then
                 'wird bei der CSV so schon übergeben
-                order.ShippingAddress.Country = SplitCSVString(txt, selectedProfile.LieferLandZIdx + 1, Zusammenfassen)(selectedProfile.LieferLandIdx)
+                order.ShippingAddress.Country = SplitCSVString(txt, selectedProfile.LieferLandZIdx + 1, eof)(selectedProfile.LieferLandIdx)
             End If
 
             If selectedProfile.LieferMobil Then
-                order.ShippingAddress.Mobil = SplitCSVString(txt, selectedProfile.LieferMobilZIdx + 1, Zusammenfassen)(selectedProfile.LieferMobilIdx)
+                order.ShippingAddress.Mobil = SplitCSVString(txt, selectedProfile.LieferMobilZIdx + 1, eof)(selectedProfile.LieferMobilIdx)
             End If
 
             If selectedProfile.LieferName Then
-                order.ShippingAddress.LastName = SplitCSVString(txt, selectedProfile.LieferNameZIdx + 1, Zusammenfassen)(selectedProfile.LieferNameIdx)
+                order.ShippingAddress.LastName = SplitCSVString(txt, selectedProfile.LieferNameZIdx + 1, eof)(selectedProfile.LieferNameIdx)
             End If
 
             If selectedProfile.LieferOrt Then
-                order.ShippingAddress.City = SplitCSVString(txt, selectedProfile.LieferOrtZIdx + 1, Zusammenfassen)(selectedProfile.LieferOrtIdx)
+                order.ShippingAddress.City = SplitCSVString(txt, selectedProfile.LieferOrtZIdx + 1, eof)(selectedProfile.LieferOrtIdx)
             End If
 
             If selectedProfile.LieferPLZ Then
-                order.ShippingAddress.PostCode = SplitCSVString(txt, selectedProfile.LieferPLZZIdx + 1, Zusammenfassen)(selectedProfile.LieferPLZIdx)
+                order.ShippingAddress.PostCode = SplitCSVString(txt, selectedProfile.LieferPLZZIdx + 1, eof)(selectedProfile.LieferPLZIdx)
             End If
 
             If selectedProfile.LieferStrasse Then
 
-                order.ShippingAddress.Street = SplitCSVString(txt, selectedProfile.LieferStrasseZIdx + 1, Zusammenfassen)(selectedProfile.LieferStrasseIdx)
+                order.ShippingAddress.Street = SplitCSVString(txt, selectedProfile.LieferStrasseZIdx + 1, eof)(selectedProfile.LieferStrasseIdx)
 
             End If
             If selectedProfile.LieferHausnummer Then
                 ' Appended after one space, so the street must be read first. Without a street,
                 ' Street holds the number with a leading space.
-                order.ShippingAddress.Street &= " " & SplitCSVString(txt, selectedProfile.LieferHausnummerZIdx + 1, Zusammenfassen)(selectedProfile.LieferHausnummerIdx)
+                order.ShippingAddress.Street &= " " & SplitCSVString(txt, selectedProfile.LieferHausnummerZIdx + 1, eof)(selectedProfile.LieferHausnummerIdx)
             End If
 
             If selectedProfile.LieferTel1 Then
-                order.ShippingAddress.Telephone = SplitCSVString(txt, selectedProfile.LieferTel1ZIdx + 1, Zusammenfassen)(selectedProfile.LieferTel1Idx)
+                order.ShippingAddress.Telephone = SplitCSVString(txt, selectedProfile.LieferTel1ZIdx + 1, eof)(selectedProfile.LieferTel1Idx)
             End If
 
             If selectedProfile.LieferTel2 Then
-                order.ShippingAddress.Telephone2 = SplitCSVString(txt, selectedProfile.LieferTel2ZIdx + 1, Zusammenfassen)(selectedProfile.LieferTel2Idx)
+                order.ShippingAddress.Telephone2 = SplitCSVString(txt, selectedProfile.LieferTel2ZIdx + 1, eof)(selectedProfile.LieferTel2Idx)
             End If
 
             If selectedProfile.LieferTel3 Then
-                order.ShippingAddress.Telephone3 = SplitCSVString(txt, selectedProfile.LieferTel3ZIdx + 1, Zusammenfassen)(selectedProfile.LieferTel3Idx)
+                order.ShippingAddress.Telephone3 = SplitCSVString(txt, selectedProfile.LieferTel3ZIdx + 1, eof)(selectedProfile.LieferTel3Idx)
             End If
 
             If selectedProfile.LieferVorname Then
-                order.ShippingAddress.FirstName = SplitCSVString(txt, selectedProfile.LieferVornameZIdx + 1, Zusammenfassen)(selectedProfile.LieferVornameIdx)
+                order.ShippingAddress.FirstName = SplitCSVString(txt, selectedProfile.LieferVornameZIdx + 1, eof)(selectedProfile.LieferVornameIdx)
             End If
 
             If selectedProfile.LieferWeb Then
-                order.ShippingAddress.Web = SplitCSVString(txt, selectedProfile.LieferWebZIdx + 1, Zusammenfassen)(selectedProfile.LieferWebIdx)
+                order.ShippingAddress.Web = SplitCSVString(txt, selectedProfile.LieferWebZIdx + 1, eof)(selectedProfile.LieferWebIdx)
             End If
 
             If selectedProfile.LieferZusatz Then
-                order.ShippingAddress.MiddleName = SplitCSVString(txt, selectedProfile.LieferZusatzZIdx + 1, Zusammenfassen)(selectedProfile.LieferZusatzIdx)
+                order.ShippingAddress.MiddleName = SplitCSVString(txt, selectedProfile.LieferZusatzZIdx + 1, eof)(selectedProfile.LieferZusatzIdx)
                 'manche Kunden machen da Rabatte rein
             End If
         End If
 
         ' The loop ends in three ways. SplitCSVString returns Nothing at the end of the data. A
         ' line is recognised below as the head of the next order, and Exit Do leaves it unconsumed
-        ' so the next call starts there. Or Zusammenfassen is true after one item line.
-        Do While SplitCSVString(txt, linecounter, Zusammenfassen) IsNot Nothing
+        ' so the next call starts there. Or eof is true after one item line.
+        Do While SplitCSVString(txt, linecounter, eof) IsNot Nothing
 
             ' Keeps the form responsive on long files, but event handlers can run in the middle of
             ' reading an order.
@@ -449,7 +449,7 @@ Partial Public Class csvImport
 
             Try
 
-                Dim eins() As String = SplitCSVString(txt, linecounter, Zusammenfassen)
+                Dim lineFields() As String = SplitCSVString(txt, linecounter, eof)
 
                 'Kundennummer kann doch schon aus der ersten Zeile gelesen werden, wenn diese als Maske verwendet würde und Tabelle nur aus Perks o.ä. besteht
                 'und doch kann, aber nur über die zweite Version des Auftrages, in xls kann man wohl rückwärts suchen und kommt so zu EndeofFile
@@ -472,14 +472,13 @@ Partial Public Class csvImport
                         If selectedProfile.CheckKundenIDFreifeld Then
                             'Damit der Name nicht im Artikeltext landet muss hier zwischen Kunden- oder Artikelnummer unterschieden werden
                             'Das bringt zwar Probleme bei einer Sonderkunden/Artikel rein nach Nummer kaputt, aber die kennen wir
-                            'Der Fall der Fälle luegt an der ProgNachricht in urLaufwerksParser.VB
-                            If lc.CheckExistance("SELECT * FROM FK_Kunde WHERE szUserdefined" & selectedProfile.CheckKundenIDFreifeldNr & " = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") = True Then
+                            If lc.CheckExistance("SELECT * FROM FK_Kunde WHERE szUserdefined" & selectedProfile.CheckKundenIDFreifeldNr & " = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") = True Then
 
                                 'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
-                                If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") Then
+                                If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") Then
                                     'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                     er = True
-                                    RaiseEvent Message("Kundennummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("Kundennummer " & SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                     linecounter += 1
                                     Return Nothing
                                 Else
@@ -488,12 +487,12 @@ Partial Public Class csvImport
                             End If
                         Else
                             'Daran wird wohl nichts leichter
-                            If lc.CheckExistance("SELECT * FROM FK_Kunde WHERE KundenNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") = True Then
+                            If lc.CheckExistance("SELECT * FROM FK_Kunde WHERE KundenNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") = True Then
                                 'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
-                                If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") Then
+                                If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") Then
                                     'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                     er = True
-                                    RaiseEvent Message("Kundennummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("Kundennummer " & SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                     'Hier bin ich nicht mehr sicher, warum das auf Kopfdaten lesen anzuwenden ist und nicht auf Auftragsart.... Auftragsnummer kommt doch auch aus Kopf
                                     linecounter += 1
                                     Return Nothing
@@ -514,11 +513,11 @@ Partial Public Class csvImport
                         'Ist das Erkennungssystem eindeutig, könnte z.B. bei frmDirektimport in der einen und anderen Richtung geschaut werden,
                         'wenn dann beides vorhanden ist, Fehlermeldung
                         'Erstmal Priorität auf Kunde
-                        If lc.CheckExistance("SELECT * FROM FK_Lieferant WHERE LieferantenNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") = True Then
-                            If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") Then
+                        If lc.CheckExistance("SELECT * FROM FK_Lieferant WHERE LieferantenNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") = True Then
+                            If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderClientIdIdx), "'", "''") & "'") Then
                                 'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                 er = True
-                                RaiseEvent Message("Lieferantennummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                RaiseEvent Message("Lieferantennummer " & SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderClientIdIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                 linecounter += 1
                                 Return Nothing
                             Else
@@ -534,12 +533,12 @@ Partial Public Class csvImport
                 If selectedProfile.OrderProjektNrChk And (selectedProfile.csvType = Profile.csvTypelist.direktimport_komma_projekt Or
                                                  selectedProfile.csvType = Profile.csvTypelist.direktimport_semikolon_projekt) Then
                     Try
-                        If lc.CheckExistance("SELECT * FROM FK_Projekt WHERE ProjektNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderProjektNrIdx), "'", "''") & "'") = True Then
+                        If lc.CheckExistance("SELECT * FROM FK_Projekt WHERE ProjektNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderProjektNrIdx), "'", "''") & "'") = True Then
                             'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
-                            If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderProjektNrIdx), "'", "''") & "'") Then
+                            If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderProjektNrIdx), "'", "''") & "'") Then
                                 'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                 er = True
-                                RaiseEvent Message("Projektnummer " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderProjektNrIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                RaiseEvent Message("Projektnummer " & SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderProjektNrIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                 linecounter += 1
                                 Return Nothing
                             Else
@@ -557,7 +556,7 @@ Partial Public Class csvImport
                     'Wenn vorhandenen dann abbruch ohne Meldung
                     'Auftragsnummer abgeschnitten, wenn 9999 ansonsten
                     Try
-                        Dim AfrNr As String = IIf(String.IsNullOrEmpty(selectedProfile.OrderNumberSuffix), "", selectedProfile.OrderNumberSuffix) & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & IIf(String.IsNullOrEmpty(selectedProfile.OrderNumberPräfix), "", selectedProfile.OrderNumberPräfix)
+                        Dim AfrNr As String = IIf(String.IsNullOrEmpty(selectedProfile.OrderNumberSuffix), "", selectedProfile.OrderNumberSuffix) & SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx) & IIf(String.IsNullOrEmpty(selectedProfile.OrderNumberPräfix), "", selectedProfile.OrderNumberPräfix)
                         'Hier wird die Signatur des Lieferanten gebraucht, AfrNr gibt es ja doch noch nicht im Koppeltext, bei den Kopftexten muss es aber so sein
                         If lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = '" & frmTransferImport.cmbImportType.SelectedItem("Kennung") & "' AND  AuftragsNr = '" & Replace(AfrNr, "'", "''") & "'") Then
 
@@ -578,15 +577,15 @@ Partial Public Class csvImport
                             'Präfix, der Auftrag besteht schon, Datei wird aber anders interpretiert als eScript, weil AB Quellauftrag ist
                             'muss also anders interpretiert werden
                             'eScript kann das nicht, die interpretieren Kopftexte immer auf das Ziel
-                            If lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = '1' AND  AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
+                            If lc.CheckExistance("SELECT * FROM FK_Auftrag WHERE AuftragsKennung = '1' AND  AuftragsNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
 
                                 ' With a prefix set, the raw number is also checked against
                                 ' confirmations (AuftragsKennung '1'). An existing one likewise
                                 ' starts the next order.
-                                If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
+                                If lc.CheckExistance("SELECT * FROM FK_Artikel WHERE ArtikelNr = '" & Replace(SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx), "'", "''") & "'") Then
                                     'Kunde gefunden, passt, aber nicht eindeutig, könnte auch Artikel sein?
                                     er = True
-                                    RaiseEvent Message("wegen Präfix: Auftragsnummer AB " & SplitCSVString(txt, linecounter, Zusammenfassen)(selectedProfile.OrderNumberIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
+                                    RaiseEvent Message("wegen Präfix: Auftragsnummer AB " & SplitCSVString(txt, linecounter, eof)(selectedProfile.OrderNumberIdx) & " nicht eindeutig, kann auch Artikelnummer sein", linecounter, frmTransferImport.LogIcons.Error)
                                     linecounter += 1
                                     Return Nothing
                                 Else
@@ -601,31 +600,31 @@ Partial Public Class csvImport
                 End If
 
                 If selectedProfile.SpecialCode.Contains("1083") Then
-                    item = GetOrderItem1083(eins, 0, linecounter)
+                    item = GetOrderItem1083(lineFields, 0, linecounter)
                 Else
-                    item = GetOrderItem(eins, 0, linecounter)
+                    item = GetOrderItem(lineFields, 0, linecounter)
                 End If
                 ' A "tp" row fills only the first enabled OrderInfo field and is still added as an
                 ' item below.
                 If selectedProfile.SpecialCode.Contains("1027") AndAlso item.ItemNo.ToLower = "tp" Then
                     If selectedProfile.OrderInfoChk Then
-                        order.OrderInfo = GetTPText(eins, 0)
+                        order.OrderInfo = GetTPText(lineFields, 0)
                     ElseIf selectedProfile.OrderInfo2Chk Then
-                        order.OrderInfo2 = GetTPText(eins, 0)
+                        order.OrderInfo2 = GetTPText(lineFields, 0)
                     ElseIf selectedProfile.OrderInfo3Chk Then
-                        order.OrderInfo3 = GetTPText(eins, 0)
+                        order.OrderInfo3 = GetTPText(lineFields, 0)
                     ElseIf selectedProfile.OrderInfo4Chk Then
-                        order.OrderInfo4 = GetTPText(eins, 0)
+                        order.OrderInfo4 = GetTPText(lineFields, 0)
                     ElseIf selectedProfile.OrderInfo5Chk Then
-                        order.OrderInfo5 = GetTPText(eins, 0)
+                        order.OrderInfo5 = GetTPText(lineFields, 0)
                     ElseIf selectedProfile.OrderInfo6Chk Then
-                        order.OrderInfo6 = GetTPText(eins, 0)
+                        order.OrderInfo6 = GetTPText(lineFields, 0)
                     End If
                 End If
                 If selectedProfile.ItemBeschreibungZusatzMischen Then
                     ' Read from the profile's fixed line, not the current one, so every item gets
                     ' the same leading text.
-                    item.PosTextMischen = SplitCSVString(txt, selectedProfile.ItemBeschreibungZusatzMischenZIdx + 1, Zusammenfassen)(selectedProfile.ItemBeschreibungZusatzMischenIdx) & " " & item.PosText
+                    item.PosTextMischen = SplitCSVString(txt, selectedProfile.ItemBeschreibungZusatzMischenZIdx + 1, eof)(selectedProfile.ItemBeschreibungZusatzMischenIdx) & " " & item.PosText
                 End If
 
                 item.InternalInfo.line = linecounter
@@ -699,8 +698,8 @@ Partial Public Class csvImport
                             ' The order date is read from every item line, so the last valid one
                             ' wins. Years before 1990 or more than 100 years ahead fall back to
                             ' now and set er.
-                            If IsDate(eins(selectedProfile.OrderDateIdx)) Then
-                                order.OrderDate = eins(selectedProfile.OrderDateIdx)
+                            If IsDate(lineFields(selectedProfile.OrderDateIdx)) Then
+                                order.OrderDate = lineFields(selectedProfile.OrderDateIdx)
                                 If order.OrderDate.Year < 1990 Or order.OrderDate.Year > Now.Year + 100 Then
                                     er = True
                                     order.OrderDate = Now
@@ -715,7 +714,7 @@ Partial Public Class csvImport
 
                         ' Accumulates columns 7 and 45 of each line into hasalist. After the loop
                         ' each row becomes an extra item.
-                        hasalist = CollectHasaPositionen(hasalist, eins(7), eins(45))
+                        hasalist = CollectHasaPositionen(hasalist, lineFields(7), lineFields(45))
                     End If
 
                 Else
@@ -744,9 +743,9 @@ Partial Public Class csvImport
                 Return Nothing
             End Try
 
-            ' Zusammenfassen is never assigned in this method. If SplitCSVString sets it, the loop
+            ' eof is never assigned in this method. If SplitCSVString sets it, the loop
             ' ends after one item line.
-            If Zusammenfassen = True Then Exit Do
+            If eof = True Then Exit Do
         Loop
 
         If lic.License.Name = "LFHASA" Then
@@ -773,7 +772,7 @@ Partial Public Class csvImport
             ' The comparison is lower-cased but not trimmed, so " ab" falls to Else. Wareneingang
             ' also maps to Bestellung. An unknown or absent type leaves the choice to the import
             ' form's combo box.
-            Select Case SplitCSVString(txt, selectedProfile.OrderAuftragsartZIdx + 1, Zusammenfassen)(selectedProfile.OrderAuftragsartIdx).ToLower
+            Select Case SplitCSVString(txt, selectedProfile.OrderAuftragsartZIdx + 1, eof)(selectedProfile.OrderAuftragsartIdx).ToLower
                 Case "internetauftrag", "ia"
                     order.Ordertype = IPlugin.Ordertype.Internetauftrag
                 Case "angebot", "ag"

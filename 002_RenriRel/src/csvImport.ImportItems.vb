@@ -222,7 +222,7 @@ Partial Public Class csvImport
 
 
         Dim line
-        Dim zeilencount As Boolean
+        Dim eof As Boolean
         Dim activeRow As Integer = selectedProfile.ImportStartZeile
         ' Discards the rows before ImportStartZeile. A start row of 3 reads and drops 2 lines.
         For i As Integer = 1 To selectedProfile.ImportStartZeile - 1
@@ -240,7 +240,7 @@ Partial Public Class csvImport
                     itm = Nothing
                     While Not stream.EndOfStream
                         Try
-                            line = SplitCSVString(stream.ReadLine(), 1, zeilencount)
+                            line = SplitCSVString(stream.ReadLine(), 1, eof)
                             ' Logs progress only every 250 rows to keep the log short.
                             If activeRow Mod 250 = 0 Then RaiseEvent Message("Artikel bis Zeile " & activeRow & " wurden gelesen", activeRow, frmTransferImport.LogIcons.Info)
                             If line IsNot Nothing Then

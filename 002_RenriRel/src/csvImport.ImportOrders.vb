@@ -10,7 +10,7 @@ Partial Public Class csvImport
     ''' to offer rows in the per-row format.
     ''' </summary>
     Public Function ImportOrders(Optional Bearbeiter As String = Nothing) As Collection
-        Dim SplitFlag As Boolean
+        Dim eof As Boolean
         Dim Orders As New Collection
         ' The whole remaining text is kept in txt, and rows are cut from it by SplitCSVString
         ' using the row index ZeileStelle.
@@ -18,8 +18,7 @@ Partial Public Class csvImport
         ' Reading starts at the profile's configured start row, and the same counter is passed on
         ' as the row number in log messages.
         Dim ZeileStelle As Integer = Main.selectedProfile.ImportStartZeile 'Überschriften
-        Dim tblFmt As Profile.tblFormat = Main.selectedProfile.TableFormat
-        Select Case tblFmt
+        Select Case Main.selectedProfile.TableFormat
             ' With one order per file, GetOrderOne builds the order from the text at ZeileStelle
             ' and also receives the orders collected so far.
             Case Profile.tblFormat.AuftragProExcelDatei
@@ -34,7 +33,7 @@ Partial Public Class csvImport
                     ' Nothing in this loop advances ZeileStelle. The loop ends only when
                     ' SplitCSVString returns Nothing for the current position, so the calls that
                     ' receive ZeileStelle are what move it forward.
-                    Do Until (SplitCSVString(txt, ZeileStelle, SplitFlag) Is Nothing)
+                    Do Until (SplitCSVString(txt, ZeileStelle, eof) Is Nothing)
                         Order = GetOrderOne(txt, ZeileStelle, Orders)
                         If Order IsNot Nothing Then
                             ' Main.er is never reset in this method. Once it is set by an earlier
@@ -48,7 +47,7 @@ Partial Public Class csvImport
                             If Main.selectedProfile.OrdersZusammenfassen Then 'Aufträge zusammenfassen prüfen
                                 ' This stays True while no existing order has matched, and only
                                 ' then is the order added as a new entry.
-                                Dim zusammengefasst As Boolean = True
+                                Dim addAsNew As Boolean = True
                                 Select Case Main.selectedProfile.OrdersZusammenfassenUeber
                                     Case Profile.ZusammenfassenAuftraege.Auftragsnummer
                                         ' Only Nothing is excluded, so an empty order number still
@@ -88,11 +87,11 @@ Partial Public Class csvImport
                                                         Orders(i).Perks.Add(itm)
                                                     End If
                                                     RaiseEvent Message("Auftrag zusammengefasst, Auftragsnummer: " & Order.OrderNumber, ZeileStelle, frmTransferImport.LogIcons.Success)
-                                                    zusammengefasst = False
+                                                    addAsNew = False
                                                 End If
                                             Next
                                         End If
-                                        If zusammengefasst Then
+                                        If addAsNew Then
                                             Orders.Add(Order)
                                         End If
                                     Case Profile.ZusammenfassenAuftraege.Bestellnummer
@@ -114,11 +113,11 @@ Partial Public Class csvImport
                                                         Orders(i).Perks.Add(itm)
                                                     End If
                                                     RaiseEvent Message("Auftrag zusammengefasst, Bestellnummer: " & Order.ID, ZeileStelle, frmTransferImport.LogIcons.Success)
-                                                    zusammengefasst = False
+                                                    addAsNew = False
                                                 End If
                                             Next
                                         End If
-                                        If zusammengefasst Then
+                                        If addAsNew Then
                                             Orders.Add(Order)
                                         End If
                                     Case Profile.ZusammenfassenAuftraege.Email
@@ -143,11 +142,11 @@ Partial Public Class csvImport
                                                         Orders(i).Perks.Add(itm)
                                                     End If
                                                     RaiseEvent Message("Auftrag zusammengefasst, Email: " & Order.BillingAddress.eMail, ZeileStelle, frmTransferImport.LogIcons.Success)
-                                                    zusammengefasst = False
+                                                    addAsNew = False
                                                 End If
                                             Next
                                         End If
-                                        If zusammengefasst Then
+                                        If addAsNew Then
                                             Orders.Add(Order)
                                         End If
                                     Case Profile.ZusammenfassenAuftraege.Kundennummer
@@ -169,11 +168,11 @@ Partial Public Class csvImport
                                                         Orders(i).Perks.Add(itm)
                                                     End If
                                                     RaiseEvent Message("Auftrag zusammengefasst, KdNr: " & Order.CustomerID, ZeileStelle, frmTransferImport.LogIcons.Success)
-                                                    zusammengefasst = False
+                                                    addAsNew = False
                                                 End If
                                             Next
                                         End If
-                                        If zusammengefasst Then
+                                        If addAsNew Then
                                             Orders.Add(Order)
                                         End If
                                     Case Profile.ZusammenfassenAuftraege.Adresse
@@ -198,11 +197,11 @@ Partial Public Class csvImport
                                                         Orders(i).Perks.Add(itm)
                                                     End If
                                                     RaiseEvent Message("Auftrag für " & GetAdressString(Order.BillingAddress) & " zusammengefasst.", ZeileStelle, frmTransferImport.LogIcons.Success)
-                                                    zusammengefasst = False
+                                                    addAsNew = False
                                                 End If
                                             Next
                                         End If
-                                        If zusammengefasst Then
+                                        If addAsNew Then
                                             Orders.Add(Order)
                                         End If
                                     Case Profile.ZusammenfassenAuftraege.Projektnummer
@@ -226,11 +225,11 @@ Partial Public Class csvImport
                                                         Orders(i).Perks.Add(itm)
                                                     End If
                                                     RaiseEvent Message("Position zum Projekt " & Order.OrderProjektNr & " hinzugefügt.", ZeileStelle, frmTransferImport.LogIcons.Success)
-                                                    zusammengefasst = False
+                                                    addAsNew = False
                                                 End If
                                             Next
                                         End If
-                                        If zusammengefasst Then
+                                        If addAsNew Then
                                             Orders.Add(Order)
                                         End If
                                     Case Profile.ZusammenfassenAuftraege.Debitorennummer
@@ -252,11 +251,11 @@ Partial Public Class csvImport
                                                         Orders(i).Perks.Add(itm)
                                                     End If
                                                     RaiseEvent Message("Position zu DebitNr " & Order.DebitID & " hinzugefügt.", ZeileStelle, frmTransferImport.LogIcons.Success)
-                                                    zusammengefasst = False
+                                                    addAsNew = False
                                                 End If
                                             Next
                                         End If
-                                        If zusammengefasst Then
+                                        If addAsNew Then
                                             Orders.Add(Order)
                                         End If
                                 End Select
@@ -292,7 +291,7 @@ Partial Public Class csvImport
                         Order = Nothing
                         RaiseEvent Message("Zeile " & CStr(ZeileStelle) & " wird gelesen", CStr(ZeileStelle), frmTransferImport.LogIcons.Info)
                         Try
-                            Order = GetOrder(SplitCSVString(txt, ZeileStelle, SplitFlag), ZeileStelle, IPlugin.Ordertype.Angebot)
+                            Order = GetOrder(SplitCSVString(txt, ZeileStelle, eof), ZeileStelle, IPlugin.Ordertype.Angebot)
                             If Order IsNot Nothing Then
                                 ' For profiles whose SpecialCode contains "1067", rows with a
                                 ' DebitID longer than five characters are dropped without a
@@ -506,7 +505,7 @@ Partial Public Class csvImport
                     ElseIf Main.selectedProfile.OrderProjektNrChk And Main.selectedProfile.OrderProjektNameChk Then
                         ' This call has no Try, so an exception here leaves ImportOrders instead
                         ' of skipping the row. Project rows are never merged.
-                        Order = GetOrder(SplitCSVString(txt, ZeileStelle, SplitFlag), ZeileStelle, IPlugin.Ordertype.Projekt)
+                        Order = GetOrder(SplitCSVString(txt, ZeileStelle, eof), ZeileStelle, IPlugin.Ordertype.Projekt)
                         If Order IsNot Nothing Then
                             Order.Ordertype = IPlugin.Ordertype.Projekt
                             RaiseEvent Message("Projekt " & Order.OrderProjektNr & " erfolgreich gelesen", CStr(ZeileStelle), frmTransferImport.LogIcons.Success)
@@ -522,7 +521,7 @@ Partial Public Class csvImport
 ' exactly one row per pass.
 noHinzufügen:
                     ZeileStelle += 1
-                Loop Until ((Order Is Nothing) And (SplitCSVString(txt, ZeileStelle, SplitFlag) Is Nothing))
+                Loop Until ((Order Is Nothing) And (SplitCSVString(txt, ZeileStelle, eof) Is Nothing))
                 RaiseEvent Message("Dateiende wurde erreicht", CStr(ZeileStelle), frmTransferImport.LogIcons.Info)
         End Select
         Return Orders

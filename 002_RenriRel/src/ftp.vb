@@ -36,7 +36,7 @@ Public Class FTP
     Private _password As String = ""
     Private _server As String = ""
     Private _path As String = "/"
-    Private _port As Integer = 21
+    Private _port As Integer = ftpType.ftp
     Private _connectionString As String
     Private _connectionStringComplete As String
 
@@ -201,7 +201,7 @@ Public Class FTP
         Dim sOut As String
 
         'open a passive FTP connection
-        Dim isPassiv As Boolean = Main.selectedProfile.ftpActiveMode
+        Dim isActiveMode As Boolean = Main.selectedProfile.ftpActiveMode
         sOut = ""
 
         If _ftpType = ftpType.ftp Then

@@ -102,20 +102,20 @@ Public Class iDeal
             End If
         Next
 
-        Dim it As XmlNodeList
-        Dim items As XmlElement
-        it = OrderNode.GetElementsByTagName("Item")
+        Dim itemNodes As XmlNodeList
+        Dim itemNode As XmlElement
+        itemNodes = OrderNode.GetElementsByTagName("Item")
 
         'Im weiteren Verlaufe wird den Items die Nummer als key zugewiesen und dann das jeweilige Item auch unter dieser Nummer an XML Collection übergeben
-        Dim oCol2 As New Collection
+        Dim itemsById As New Collection
         Dim MaxItemNum As Integer
-        For Each items In it
-            orderItem = GetOrderItem(items, ord.BillingAddress.SteuerbareUmsaetze)
+        For Each itemNode In itemNodes
+            orderItem = GetOrderItem(itemNode, ord.BillingAddress.SteuerbareUmsaetze)
             ' The key is the trimmed id. A repeated id rejects the whole order.
-            If oCol2.Contains(GetAttributeValue(items, "id", "").ToString.Trim) Then Return Nothing
-            oCol2.Add(orderItem, GetAttributeValue(items, "id", "").ToString.Trim)
+            If itemsById.Contains(GetAttributeValue(itemNode, "id", "").ToString.Trim) Then Return Nothing
+            itemsById.Add(orderItem, GetAttributeValue(itemNode, "id", "").ToString.Trim)
             ' Val yields 0 for a non-numeric id.
-            MaxItemNum = Math.Max(Val(GetAttributeValue(items, "id", "")), MaxItemNum)
+            MaxItemNum = Math.Max(Val(GetAttributeValue(itemNode, "id", "")), MaxItemNum)
         Next
         ord.Items = New Collection
 
@@ -125,10 +125,10 @@ Public Class iDeal
         ' and gets dropped.
         For i = 0 To MaxItemNum
             Try
-                ord.Items.Add(oCol2(CStr(i)))
-                ord.SubTotalNetto += oCol2(CStr(i)).OrderPrice
+                ord.Items.Add(itemsById(CStr(i)))
+                ord.SubTotalNetto += itemsById(CStr(i)).OrderPrice
                 ' Gross is net times (1 + Tax). For example, 10 at 0.19 gives 11.9.
-                ord.SubTotalBrutto += oCol2(CStr(i)).OrderPrice * (1 + oCol2(CStr(i)).Tax)
+                ord.SubTotalBrutto += itemsById(CStr(i)).OrderPrice * (1 + itemsById(CStr(i)).Tax)
             Catch ex As Exception
 
             End Try
