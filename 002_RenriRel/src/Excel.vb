@@ -132,28 +132,28 @@ Public Class Excel
     End Sub
 
     ''' <summary>
-    ''' Writes the customer's header line for the backlog list into row posnr of sheet 1 and
+    ''' Writes the customer's header line for the backlog list into row sheetRow of sheet 1 and
     ''' returns the next row.
     ''' </summary>
-    Public Function ExportKunde1063(ByVal row As DataRow, ByVal posnr As Integer, ByVal dateFrom As Date, ByVal dateTo As Date) As Integer
+    Public Function ExportKunde1063(ByVal row As DataRow, ByVal sheetRow As Integer, ByVal dateFrom As Date, ByVal dateTo As Date) As Integer
         Dim ws As Object = wb.Worksheets(1)
-        ws.Cells(posnr, 1).Value = row("KundenNr")
-        ws.Cells(posnr, 2).Value = row("Anschrift")
-        ws.Cells(posnr, 3).Value = "Lieferrückstände vom " & dateFrom.ToString("dd.MM.yyyy") & " bis " & dateTo.ToString("dd.MM.yyyy")
-        Return posnr + 1
+        ws.Cells(sheetRow, 1).Value = row("KundenNr")
+        ws.Cells(sheetRow, 2).Value = row("Anschrift")
+        ws.Cells(sheetRow, 3).Value = "Lieferrückstände vom " & dateFrom.ToString("dd.MM.yyyy") & " bis " & dateTo.ToString("dd.MM.yyyy")
+        Return sheetRow + 1
     End Function
 
     ''' <summary>
-    ''' Writes one backlog position into row posnr of sheet 1 and returns the next row.
+    ''' Writes one backlog position into row sheetRow of sheet 1 and returns the next row.
     ''' </summary>
-    Public Function Export1063(ByVal row As DataRow, ByVal posnr As Integer) As Integer
+    Public Function Export1063(ByVal row As DataRow, ByVal sheetRow As Integer) As Integer
         Dim ws As Object = wb.Worksheets(1)
         Dim c As Integer = 1
         For Each f As String In {"AuftragsNr", "szUserdefined2", "ArtikelNr", "Artikel_Bezeichnung", "tsLieferTermin", "Restmenge"}
-            ws.Cells(posnr, c).Value = If(IsDBNull(row(f)), Nothing, row(f))
+            ws.Cells(sheetRow, c).Value = If(IsDBNull(row(f)), Nothing, row(f))
             c += 1
         Next
-        Return posnr + 1
+        Return sheetRow + 1
     End Function
 
     ''' <summary>

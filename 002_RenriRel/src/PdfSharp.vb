@@ -17,8 +17,8 @@ Public Class PdfSharp
     Dim font As New XFont("Arial", 9, XFontStyleEx.Regular)
     Dim font10 As New XFont("Arial", 10, XFontStyleEx.Regular)
     Dim font8u As New XFont("Arial", 8, XFontStyleEx.Underline)
-    Dim font3 As New XFont("Arial", 8, XFontStyleEx.Regular)
-    Dim font3b As New XFont("Arial", 8, XFontStyleEx.Bold)
+    Dim font8 As New XFont("Arial", 8, XFontStyleEx.Regular)
+    Dim font8b As New XFont("Arial", 8, XFontStyleEx.Bold)
     Dim font11b As New XFont("Arial", 11, XFontStyleEx.Bold)
     Dim font12b As New XFont("Arial", 12, XFontStyleEx.Bold)
     Dim fontBarcode As New XFont("Code-39-25", 24, XFontStyleEx.Regular)
@@ -270,9 +270,9 @@ Public Class PdfSharp
             Dim sp() As String = Split(Absender, ", ")
             For Each s As String In sp
                 If Absender.StartsWith(s) Then
-                    gfx.DrawString(s, font3b, XBrushes.Black, xleft, Ypos)
+                    gfx.DrawString(s, font8b, XBrushes.Black, xleft, Ypos)
                 Else
-                    gfx.DrawString(s, font3, XBrushes.Black, xleft, Ypos)
+                    gfx.DrawString(s, font8, XBrushes.Black, xleft, Ypos)
 
                 End If
                 Ypos += lineUp
@@ -283,18 +283,18 @@ Public Class PdfSharp
 
         Ypos += lineUp
         ' The receipt shows the time it was created, not a date from the order.
-        gfx.DrawString(Now.ToString("dd.MM.yyyy HH:mm"), font3, XBrushes.Black, xleft, Ypos)
+        gfx.DrawString(Now.ToString("dd.MM.yyyy HH:mm"), font8, XBrushes.Black, xleft, Ypos)
 
         Ypos += lineUp
         Ypos += lineUp
 
-        gfx.DrawString("Rechnung Nr.: " & orderrow("AuftragsNr"), font3b, XBrushes.Black, xleft, Ypos)
+        gfx.DrawString("Rechnung Nr.: " & orderrow("AuftragsNr"), font8b, XBrushes.Black, xleft, Ypos)
         Ypos += lineUp
 
         Ypos += lineUp
 
 
-        gfx.DrawString("Es bediente Sie " & orderrow("Bearbeiter"), font3, XBrushes.Black, xleft, Ypos)
+        gfx.DrawString("Es bediente Sie " & orderrow("Bearbeiter"), font8, XBrushes.Black, xleft, Ypos)
         Ypos += lineUp
 
         Ypos += lineUp
@@ -303,13 +303,13 @@ Public Class PdfSharp
         ' at Ypos plus half a line.
         rect = New XRect(xleft, Ypos + 4 - lineUp, page.Width.Point * 0.7 - xleft, lineUp)
         textFormatter.Alignment = XParagraphAlignment.Left
-        textFormatter.DrawString("Artikel", font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+        textFormatter.DrawString("Artikel", font8, XBrushes.Black, rect, XStringFormats.TopLeft)
 
         ' The column header box ends at page width minus xleft, like the amount boxes below.
         ' Example for 80 mm: it spans about 165 to 216.8 pt.
         rect = New XRect(page.Width.Point - page.Width.Point * 0.2725, Ypos + 4 - lineUp, page.Width.Point - page.Width.Point * 0.7275 - xleft, lineUp)
         textFormatter.Alignment = XParagraphAlignment.Right
-        textFormatter.DrawString("Betrag", font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+        textFormatter.DrawString("Betrag", font8, XBrushes.Black, rect, XStringFormats.TopLeft)
 
         Ypos += lineUp * 0.5
         gfx.DrawLine(XPens.Black, xleft, Ypos, page.Width.Point - xleft, Ypos)
@@ -323,7 +323,7 @@ Public Class PdfSharp
                 ' box.
                 rect = New XRect(xleft, Ypos - lineUp, page.Width.Point * 0.7 - xleft, lineUp)
                 textFormatter.Alignment = XParagraphAlignment.Left
-                textFormatter.DrawString(pos.Rows(i)("Artikel_Bezeichnung"), font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+                textFormatter.DrawString(pos.Rows(i)("Artikel_Bezeichnung"), font8, XBrushes.Black, rect, XStringFormats.TopLeft)
 
                 ' Amounts are right-aligned in a box from 71.5 % of the page width to page width
                 ' minus xleft. On 80 mm this is about 162.1 to 216.8 pt, so values line up with
@@ -331,7 +331,7 @@ Public Class PdfSharp
                 rect = New XRect(page.Width.Point - page.Width.Point * 0.285, Ypos - lineUp, page.Width.Point - page.Width.Point * 0.715 - xleft, lineUp)
                 Wert = Format(pos.Rows(i)("Summen_brutto"), "##,##0.00€")
                 textFormatter.Alignment = XParagraphAlignment.Right
-                textFormatter.DrawString(Wert, font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+                textFormatter.DrawString(Wert, font8, XBrushes.Black, rect, XStringFormats.TopLeft)
                 ' Ypos advances only after both cells are drawn. A row that throws above takes no
                 ' line.
                 Ypos += lineUp
@@ -349,13 +349,13 @@ Public Class PdfSharp
         Ypos += lineUp
         rect = New XRect(xleft, Ypos - lineUp, page.Width.Point * 0.7 - xleft, lineUp)
         textFormatter.Alignment = XParagraphAlignment.Left
-        textFormatter.DrawString("SUMME EUR", font3b, XBrushes.Black, rect, XStringFormats.TopLeft)
+        textFormatter.DrawString("SUMME EUR", font8b, XBrushes.Black, rect, XStringFormats.TopLeft)
 
 
         rect = New XRect(page.Width.Point - page.Width.Point * 0.285, Ypos - lineUp, page.Width.Point - page.Width.Point * 0.715 - xleft, lineUp)
         Wert = Format(orderrow("Summen_gesamt"), "##,##0.00€")
         textFormatter.Alignment = XParagraphAlignment.Right
-        textFormatter.DrawString(Wert, font3b, XBrushes.Black, rect, XStringFormats.TopLeft)
+        textFormatter.DrawString(Wert, font8b, XBrushes.Black, rect, XStringFormats.TopLeft)
 
 
 
@@ -366,30 +366,30 @@ Public Class PdfSharp
         textFormatter.Alignment = XParagraphAlignment.Left
         ' The rate in the label is fixed text. The amount comes from Summen_ust_gesamt and is not
         ' computed from it.
-        textFormatter.DrawString("MwSt 19,0%", font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+        textFormatter.DrawString("MwSt 19,0%", font8, XBrushes.Black, rect, XStringFormats.TopLeft)
         rect = New XRect(page.Width.Point - page.Width.Point * 0.285, Ypos - lineUp, page.Width.Point - page.Width.Point * 0.715 - xleft, lineUp)
         Wert = Format(orderrow("Summen_ust_gesamt"), "##,##0.00€")
         textFormatter.Alignment = XParagraphAlignment.Right
-        textFormatter.DrawString(Wert, font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+        textFormatter.DrawString(Wert, font8, XBrushes.Black, rect, XStringFormats.TopLeft)
 
 
         Ypos += lineUp
         rect = New XRect(xleft, Ypos - lineUp, page.Width.Point * 0.7 - xleft, lineUp)
         textFormatter.Alignment = XParagraphAlignment.Left
-        textFormatter.DrawString("Nettobetrag", font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+        textFormatter.DrawString("Nettobetrag", font8, XBrushes.Black, rect, XStringFormats.TopLeft)
         rect = New XRect(page.Width.Point - page.Width.Point * 0.285, Ypos - lineUp, page.Width.Point - page.Width.Point * 0.715 - xleft, lineUp)
         ' The net amount is the sum of the two stored net fields, for example 100.00 + 5.00 =
         ' 105,00€. It is not derived from the gross total.
         Wert = Format(orderrow("Summen_netto_haupt") + orderrow("Summen_netto_neben"), "##,##0.00€")
         textFormatter.Alignment = XParagraphAlignment.Right
-        textFormatter.DrawString(Wert, font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+        textFormatter.DrawString(Wert, font8, XBrushes.Black, rect, XStringFormats.TopLeft)
 
 
         Ypos += lineUp
 
         Ypos += lineUp
 
-        gfx.DrawString("Vielen Dank", font3, XBrushes.Black, xleft, Ypos)
+        gfx.DrawString("Vielen Dank", font8, XBrushes.Black, xleft, Ypos)
 
 
         ' All layouts save to AuftragsExPDFDir under the prefixed name plus ".pdf". This is the
@@ -403,7 +403,7 @@ Public Class PdfSharp
                            ByVal ABNr As String,
                            ByVal orderrow As DataRow,
                            ByVal pos As DataTable)
-        Dim Ypos, xBelegnr As Integer
+        Dim Ypos, infoRowY As Integer
         Dim doc As New PdfDocument
 
         If selectedProfile.SpecialCode.Contains("1028") Then
@@ -473,55 +473,55 @@ Public Class PdfSharp
             End If
 
 
-            xBelegnr = 2
+            infoRowY = 2
             ' Info block on the right: each line is 10 pt lower than the one before. The label
             ' baseline is 8 pt below the top of its value box, so label and right-aligned value
             ' sit on one line ending at x 535.
-            gfx.DrawString("Seite:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + xBelegnr + 8)
-            rect = New XRect(435, selectedProfile.PDFStartposition + xBelegnr, 100, 10)
+            gfx.DrawString("Seite:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + infoRowY + 8)
+            rect = New XRect(435, selectedProfile.PDFStartposition + infoRowY, 100, 10)
             textFormatter.Alignment = XParagraphAlignment.Right
             ' PageCount is read right after AddPage, so it is the 1-based number of the page being
             ' drawn.
             textFormatter.DrawString(doc.PageCount, font, XBrushes.Black, rect, XStringFormats.TopLeft)
 
-            xBelegnr += 10
-            gfx.DrawString("Kunden Nr.:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + xBelegnr + 8)
-            rect = New XRect(435, selectedProfile.PDFStartposition + xBelegnr, 100, 10)
+            infoRowY += 10
+            gfx.DrawString("Kunden Nr.:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + infoRowY + 8)
+            rect = New XRect(435, selectedProfile.PDFStartposition + infoRowY, 100, 10)
             textFormatter.Alignment = XParagraphAlignment.Right
             textFormatter.DrawString(orderrow("KundenNr"), font, XBrushes.Black, rect, XStringFormats.TopLeft)
 
-            xBelegnr += 10
-            gfx.DrawString("Bearbeiter:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + xBelegnr + 8)
+            infoRowY += 10
+            gfx.DrawString("Bearbeiter:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + infoRowY + 8)
             If Not String.IsNullOrEmpty(orderrow("Bearbeiter")) Then
-                rect = New XRect(435, selectedProfile.PDFStartposition + xBelegnr, 100, 10)
+                rect = New XRect(435, selectedProfile.PDFStartposition + infoRowY, 100, 10)
                 textFormatter.Alignment = XParagraphAlignment.Right
                 textFormatter.DrawString(orderrow("Bearbeiter"), font, XBrushes.Black, rect, XStringFormats.TopLeft)
             End If
 
-            xBelegnr += 10
-            gfx.DrawString("USt-IdNr.:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + xBelegnr + 8)
+            infoRowY += 10
+            gfx.DrawString("USt-IdNr.:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + infoRowY + 8)
             If Not String.IsNullOrEmpty(orderrow("Kontierung_EG_ID_Nr")) Then
 
-                rect = New XRect(435, selectedProfile.PDFStartposition + xBelegnr, 100, 10)
+                rect = New XRect(435, selectedProfile.PDFStartposition + infoRowY, 100, 10)
                 textFormatter.Alignment = XParagraphAlignment.Right
                 textFormatter.DrawString(orderrow("Kontierung_EG_ID_Nr"), font, XBrushes.Black, rect, XStringFormats.TopLeft)
             End If
 
-            xBelegnr += 10
-            gfx.DrawString("Lieferdatum:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + xBelegnr + 8)
-            rect = New XRect(435, selectedProfile.PDFStartposition + xBelegnr, 100, 10)
+            infoRowY += 10
+            gfx.DrawString("Lieferdatum:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + infoRowY + 8)
+            rect = New XRect(435, selectedProfile.PDFStartposition + infoRowY, 100, 10)
             textFormatter.Alignment = XParagraphAlignment.Right
             textFormatter.DrawString(orderrow("tsLieferTermin"), font, XBrushes.Black, rect, XStringFormats.TopLeft)
 
 
-            xBelegnr += 10
-            gfx.DrawString("Datum:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + xBelegnr + 8)
-            rect = New XRect(435, selectedProfile.PDFStartposition + xBelegnr, 100, 10)
+            infoRowY += 10
+            gfx.DrawString("Datum:", font, XBrushes.Black, xInfo, selectedProfile.PDFStartposition + infoRowY + 8)
+            rect = New XRect(435, selectedProfile.PDFStartposition + infoRowY, 100, 10)
             textFormatter.Alignment = XParagraphAlignment.Right
             textFormatter.DrawString(orderrow("Datum_erfassung"), font, XBrushes.Black, rect, XStringFormats.TopLeft)
 
 
-            xBelegnr += 10
+            infoRowY += 10
 
             If selectedProfile.pdfBelegBarcode Then
 
@@ -1205,13 +1205,13 @@ Public Class PdfSharp
                 ' 1234.5 becomes "1.234,50€".
                 Wwert = Format(pos.Rows(i)("dftArtikelpreisBrutto"), "##,##0.00€")
                 textFormatter.Alignment = XParagraphAlignment.Right
-                textFormatter.DrawString(Wwert, font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+                textFormatter.DrawString(Wwert, font8, XBrushes.Black, rect, XStringFormats.TopLeft)
                 rect = New XRect(col7, Ypos - 6.5, 56, Ypos + 7.5)
 
 
                 Wwert = Format(pos.Rows(i)("Summen_brutto_nach_Aufrab"), "##,##0.00€")
                 textFormatter.Alignment = XParagraphAlignment.Right
-                textFormatter.DrawString(Wwert, font3, XBrushes.Black, rect, XStringFormats.TopLeft)
+                textFormatter.DrawString(Wwert, font8, XBrushes.Black, rect, XStringFormats.TopLeft)
 
                 If selectedProfile.pdfSpalteGewichtausblenden Then
                     Ypos = Mehrzeiler(gfx, col4, Ypos, 11, pos.Rows(i)("Artikel_Bezeichnung") & vbNewLine & pos.Rows(i)("PosText"), 300)
@@ -1458,38 +1458,38 @@ Public Class PdfSharp
             ' position whose PosText is empty gets no extra blank line after its Bezeichnung.
             ' Trim(vbCr) then strips any carriage return left at either end.
             Dim zeilen() As String = Split(src.Trim.Trim(vbCr), vbNewLine)
-            Dim spacestart As Integer = 0
+            Dim wordIndex As Integer = 0
             Dim satz As String = ""
             For Each z As String In zeilen
-                Dim aB() As String = Split(z, " ")
+                Dim words() As String = Split(z, " ")
                 Dim xx As XSize
-                For spacestart = 0 To aB.Count - 1
+                For wordIndex = 0 To words.Count - 1
                     ' Widths are always measured and drawn with the 9 pt regular font, whatever
                     ' font the caller uses elsewhere. maxX arrives as a String and is converted to
                     ' a number for this comparison.
-                    xx = gfx.MeasureString(satz & aB(spacestart), font)
+                    xx = gfx.MeasureString(satz & words(wordIndex), font)
                     If xx.Width > maxX Then
                         ' The words collected so far are drawn, and the word that did not fit
                         ' starts the next line. Every drawn line keeps a trailing space.
                         gfx.DrawString(satz, font, XBrushes.Black, xstart, ystart)
                         ystart += Zeilenabstand
-                        satz = aB(spacestart) & " "
+                        satz = words(wordIndex) & " "
                         ' If the overflowing word is also the last word of the text line, it is
                         ' drawn on its own line straight away. This keeps it from being carried
                         ' into the next text line.
-                        If spacestart = aB.Count - 1 Then
+                        If wordIndex = words.Count - 1 Then
                             gfx.DrawString(satz, font, XBrushes.Black, xstart, ystart)
                             ystart += Zeilenabstand
                             satz = ""
                         End If
 
-                    ElseIf spacestart = aB.Count - 1 Then
-                        satz &= aB(spacestart) & " "
+                    ElseIf wordIndex = words.Count - 1 Then
+                        satz &= words(wordIndex) & " "
                         gfx.DrawString(satz, font, XBrushes.Black, xstart, ystart)
                         ystart += Zeilenabstand
                         satz = ""
                     Else
-                        satz &= aB(spacestart) & " "
+                        satz &= words(wordIndex) & " "
                     End If
 
                 Next

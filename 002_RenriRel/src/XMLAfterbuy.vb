@@ -25,7 +25,7 @@ Public Class XMLAfterbuy
 
         Dim cOrders As New Collection
         Dim orders As XmlNodeList
-        Dim ass As Object
+        Dim order As Object
 
         ' Progress runs one step per Artikel element, including elements that are later merged or
         ' skipped.
@@ -34,20 +34,20 @@ Public Class XMLAfterbuy
         For Each OrderNode As XmlElement In orders
             frmMain.barLines.Value += 1
             Try
-                ass = GetOrder(OrderNode)
-                If ass IsNot Nothing Then
-                    If ass.CustomerID <> "" Then
+                order = GetOrder(OrderNode)
+                If order IsNot Nothing Then
+                    If order.CustomerID <> "" Then
 
                         ' zusammenfassen der Aufträge bei eBay
                         For x As Integer = 1 To cOrders.Count
                             ' An order whose CustomerID matches an earlier one only hands over its
                             ' items. Its totals, perks and addresses are dropped.
-                            If cOrders(x).CustomerID = ass.CustomerID Then
-                                RaiseEvent Message("Auftrag wird zusammengefasst, KdNr: " & ass.CustomerID, "", frmTransferImport.LogIcons.Info)
-                                For Each item As IPlugin.Item In ass.Items
+                            If cOrders(x).CustomerID = order.CustomerID Then
+                                RaiseEvent Message("Auftrag wird zusammengefasst, KdNr: " & order.CustomerID, "", frmTransferImport.LogIcons.Info)
+                                For Each item As IPlugin.Item In order.Items
                                     cOrders(x).Items.Add(item)
                                 Next
-                                RaiseEvent Message("Auftrag zusammengefasst, KdNr: " & ass.CustomerID, "", frmTransferImport.LogIcons.Success)
+                                RaiseEvent Message("Auftrag zusammengefasst, KdNr: " & order.CustomerID, "", frmTransferImport.LogIcons.Success)
                                 ' Leaving the Try skips the Add below, so a merged order never
                                 ' appears on its own.
                                 Exit Try
@@ -55,7 +55,7 @@ Public Class XMLAfterbuy
                         Next
                     End If
                     RaiseEvent Message("Auftrag erfolgreich gelesen", "", frmTransferImport.LogIcons.Success)
-                    cOrders.Add(ass)
+                    cOrders.Add(order)
                 Else
                     er = True
                     RaiseEvent Message("Datei enthält nicht verwertbare Daten", "", frmTransferImport.LogIcons.Info)
@@ -72,67 +72,67 @@ Public Class XMLAfterbuy
     ''' </summary>
     Private Function GetOrder(ByVal OrderNode As XmlElement)
         Dim myItem As Object
-        Dim ass As New IPlugin.Order
+        Dim order As New IPlugin.Order
         RaiseEvent Message("Bestelldaten lesen", "", frmTransferImport.LogIcons.Info)
 
-        ass.Ordertype = IPlugin.Ordertype.AuswahlCombobox
-        ass.CustomerID = GetNodeValue(OrderNode, "Kundennummer")
-        ass.GrandTotal = GetNodeValue(OrderNode, "Gruppensumme")
-        ass.OrderNumber = GetNodeValue(OrderNode, "EbayTransID")
+        order.Ordertype = IPlugin.Ordertype.AuswahlCombobox
+        order.CustomerID = GetNodeValue(OrderNode, "Kundennummer")
+        order.GrandTotal = GetNodeValue(OrderNode, "Gruppensumme")
+        order.OrderNumber = GetNodeValue(OrderNode, "EbayTransID")
 
-        ass.OrderDate = GetNodeValue(OrderNode, "EndeDerAuktion")
+        order.OrderDate = GetNodeValue(OrderNode, "EndeDerAuktion")
         ' Years outside 1990 to now plus 100 are treated as invalid. The order gets the current
         ' date and the run is flagged with er.
-        If ass.OrderDate.Year < 1990 Or ass.OrderDate.Year > Now.Year + 100 Then
+        If order.OrderDate.Year < 1990 Or order.OrderDate.Year > Now.Year + 100 Then
             er = True
-            ass.OrderDate = Now
+            order.OrderDate = Now
             RaiseEvent Message("Auftragsdatum ist kein gültiges Datum", "", frmTransferImport.LogIcons.Error)
         End If
-        RaiseEvent Message("Bestelldaten Nr.:" & ass.ID & " gelesen", "", frmTransferImport.LogIcons.Success)
+        RaiseEvent Message("Bestelldaten Nr.:" & order.ID & " gelesen", "", frmTransferImport.LogIcons.Success)
 
         ' Rechnungsadresse auslesen
         RaiseEvent Message("Adressdaten lesen", "", frmTransferImport.LogIcons.Info)
         Dim Adresse = GetAddress(OrderNode)
         If Adresse IsNot Nothing Then
-            ass.BillingAddress = CType(Adresse, IPlugin.Address)
+            order.BillingAddress = CType(Adresse, IPlugin.Address)
         End If
         ' The delivery address uses the same tags with the prefix L, such as LVorname.
-        Dim SenderAdress = GetAddress(OrderNode, "L")
+        Dim DeliveryAddress = GetAddress(OrderNode, "L")
         ' Country and telephone are not checked, so a delivery address holding only those still
         ' falls back to the billing address.
-        If SenderAdress.FirstName & SenderAdress.LastName & SenderAdress.Street & SenderAdress.PostCode & SenderAdress.City & SenderAdress.eMail = "" Then
+        If DeliveryAddress.FirstName & DeliveryAddress.LastName & DeliveryAddress.Street & DeliveryAddress.PostCode & DeliveryAddress.City & DeliveryAddress.eMail = "" Then
             'es wird Adresse als Versandadresse gesetzt, wenn die Lieferadresse leer ist
-            ass.ShippingAddress = CType(Adresse, IPlugin.Address)
+            order.ShippingAddress = CType(Adresse, IPlugin.Address)
         Else
-            ass.ShippingAddress = CType(SenderAdress, IPlugin.Address)
+            order.ShippingAddress = CType(DeliveryAddress, IPlugin.Address)
         End If
 
         RaiseEvent Message("Adressdaten gelesen", "", frmTransferImport.LogIcons.Success)
         ' Positionen auslesen
-        ass.Items = New Collection
+        order.Items = New Collection
         ' The order element itself holds the item fields, so each order carries exactly one item.
         myItem = GetOrderItem(OrderNode)
         If myItem IsNot Nothing Then
-            ass.Items.Add(myItem)
+            order.Items.Add(myItem)
         End If
         RaiseEvent Message("Positionen gelesen", "", frmTransferImport.LogIcons.Success)
         RaiseEvent Message("Zusatzdaten lesen", "", frmTransferImport.LogIcons.Info)
-        ass.Perks = New Collection
+        order.Perks = New Collection
         ' Versandkosten auslesen
         myItem = GetShipping(OrderNode)
         If myItem IsNot Nothing Then
-            ass.Perks.Add(myItem)
+            order.Perks.Add(myItem)
         End If
         myItem = GetPayment(OrderNode)
         If myItem IsNot Nothing Then
             ' A zero surcharge adds no perk, but the payment method text is still taken.
             If myItem.Amount > 0 Then
-                ass.Perks.Add(myItem)
+                order.Perks.Add(myItem)
             End If
-            ass.PaymentMethod.MethodText = myItem.Title
+            order.PaymentMethod.MethodText = myItem.Title
         End If
         RaiseEvent Message("Zusatzdaten gelesen", "", frmTransferImport.LogIcons.Success)
-        Return ass
+        Return order
     End Function
     Private Function GetOrderItem(ByVal itemNode As XmlElement)
         Dim singleItem As New IPlugin.Item
@@ -197,11 +197,9 @@ Public Class XMLAfterbuy
         End If
     End Function
     Private Function GetNodeValue(ByVal orderNode As XmlElement, ByVal name As String, Optional ByVal defaultreturn As Object = "", Optional ByVal maxlength As Integer = -1) As Object
-        Dim myCount As Integer
 
         ' The count covers descendants at any depth, so a single match is read wherever it sits.
-        myCount = orderNode.GetElementsByTagName(name).Count
-        Select Case myCount
+        Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return defaultreturn
             Case 1

@@ -250,24 +250,24 @@ Public Class XMLLexware
         Return Item
     End Function
 
-    Private Function GetAdress(ByVal BillEl As Xml.XmlElement)
+    Private Function GetAdress(ByVal adrEl As Xml.XmlElement)
         Dim result As IPlugin.Address
 
 
-        result.Title = GetNodeValue(BillEl, "Anrede")
-        If String.IsNullOrEmpty(result.Title) Then result.Title = GetNodeValue(BillEl, "KundeAnrede")
+        result.Title = GetNodeValue(adrEl, "Anrede")
+        If String.IsNullOrEmpty(result.Title) Then result.Title = GetNodeValue(adrEl, "KundeAnrede")
 
-        result.Company = GetNodeValue(BillEl, "Firma")
-        If String.IsNullOrEmpty(result.Company) Then result.Company = GetNodeValue(BillEl, "KundeFirma")
+        result.Company = GetNodeValue(adrEl, "Firma")
+        If String.IsNullOrEmpty(result.Company) Then result.Company = GetNodeValue(adrEl, "KundeFirma")
 
-        result.FirstName = GetNodeValue(BillEl, "Vorname")
-        result.LastName = GetNodeValue(BillEl, "Name")
+        result.FirstName = GetNodeValue(adrEl, "Vorname")
+        result.LastName = GetNodeValue(adrEl, "Name")
         If String.IsNullOrEmpty(result.FirstName & result.LastName) Then
             Try
                 ' The first word becomes the first name and the rest the last name. With no space,
                 ' index 1 throws after FirstName is already set, so LastName stays empty.
-                result.FirstName = Split(GetNodeValue(BillEl, "KundeNameVorname"), " ", 2)(0)
-                result.LastName = Split(GetNodeValue(BillEl, "KundeNameVorname"), " ", 2)(1)
+                result.FirstName = Split(GetNodeValue(adrEl, "KundeNameVorname"), " ", 2)(0)
+                result.LastName = Split(GetNodeValue(adrEl, "KundeNameVorname"), " ", 2)(1)
 
             Catch ex As Exception
 
@@ -275,34 +275,34 @@ Public Class XMLLexware
         End If
 
 
-        result.MiddleName = GetNodeValue(BillEl, "Zusatz")
-        result.Ansprech = GetNodeValue(BillEl, "Ansprech")
+        result.MiddleName = GetNodeValue(adrEl, "Zusatz")
+        result.Ansprech = GetNodeValue(adrEl, "Ansprech")
 
-        result.Street = GetNodeValue(BillEl, "Strasse")
-        If GetNodeValue(BillEl, "Nr") <> "" Then result.Street &= " " & GetNodeValue(BillEl, "Nr")
+        result.Street = GetNodeValue(adrEl, "Strasse")
+        If GetNodeValue(adrEl, "Nr") <> "" Then result.Street &= " " & GetNodeValue(adrEl, "Nr")
 
         ' This fallback applies only when both Strasse and Nr are empty.
-        If String.IsNullOrEmpty(result.Street) Then result.Street = GetNodeValue(BillEl, "KundeStrasse")
+        If String.IsNullOrEmpty(result.Street) Then result.Street = GetNodeValue(adrEl, "KundeStrasse")
 
-        result.PostCode = GetNodeValue(BillEl, "PLZ")
-        result.City = GetNodeValue(BillEl, "ORT")
+        result.PostCode = GetNodeValue(adrEl, "PLZ")
+        result.City = GetNodeValue(adrEl, "ORT")
 
         If String.IsNullOrEmpty(result.PostCode & result.City) Then
             Try
                 ' "12345 Musterstadt" splits at the first space into postcode and city.
-                result.PostCode = Split(GetNodeValue(BillEl, "KundePLZ_ORT"), " ", 2)(0)
-                result.City = Split(GetNodeValue(BillEl, "KundePLZ_ORT"), " ", 2)(1)
+                result.PostCode = Split(GetNodeValue(adrEl, "KundePLZ_ORT"), " ", 2)(0)
+                result.City = Split(GetNodeValue(adrEl, "KundePLZ_ORT"), " ", 2)(1)
 
             Catch ex As Exception
 
             End Try
         End If
-        result.Country = GetNodeValue(BillEl, "Land")
-        result.Telephone = GetNodeValue(BillEl, "Telefon")
-        result.eMail = GetNodeValue(BillEl, "Email")
+        result.Country = GetNodeValue(adrEl, "Land")
+        result.Telephone = GetNodeValue(adrEl, "Telefon")
+        result.eMail = GetNodeValue(adrEl, "Email")
 
         ' Only the exact text "JA" counts as taxable.
-        result.SteuerbareUmsaetze = IIf(GetNodeValue(BillEl, "fSteuerbar") = "JA", True, False)
+        result.SteuerbareUmsaetze = IIf(GetNodeValue(adrEl, "fSteuerbar") = "JA", True, False)
 
         Return result
     End Function

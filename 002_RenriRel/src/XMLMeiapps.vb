@@ -46,13 +46,13 @@ Public Class XMLMeiapps
         ' The bar's Value is not reset here. A Value above Maximum raises an exception, so the bar
         ' must start at zero for the increments to stay in range.
         frmMain.barLines.Maximum = nl.Count
-        Dim exists
+        Dim order
         For Each el As XmlElement In nl
             frmMain.barLines.Value += 1
-            exists = GetOrder(el)
-            If exists IsNot Nothing Then
+            order = GetOrder(el)
+            If order IsNot Nothing Then
                 RaiseEvent Message("Auftrag erfolgreich gelesen", "", frmTransferImport.LogIcons.Success)
-                colOrders.Add(exists)
+                colOrders.Add(order)
             Else
                 er = True
                 RaiseEvent Message("Datei enthält nicht verwertbare Daten", "", frmTransferImport.LogIcons.Info)
@@ -379,16 +379,16 @@ Public Class XMLMeiapps
 
         ' The number-range short label for the order's Kennung prefixes the file name. Single
         ' quotes in the Kennung are doubled for the SQL literal.
-        Dim qt As String = lc.GetValue("SELECT Bezeichnung_Kurz FROM FK_Nummerkreis WHERE Kennung = '" & rowOrder("AuftragsKennung").ToString.Replace("'", "''") & "'")
+        Dim kennungKurz As String = lc.GetValue("SELECT Bezeichnung_Kurz FROM FK_Nummerkreis WHERE Kennung = '" & rowOrder("AuftragsKennung").ToString.Replace("'", "''") & "'")
 
 
         ' The file name is ExportDir\ + label + AuftragsNr + ".xml", and Save overwrites an
         ' existing file of that name.
-        xml.Save(rw.Read("ExportDir") & "\" & qt & rowOrder("AuftragsNr") & ".xml")
-        RaiseEvent Message("Auftrag " & rowOrder("AuftragsNr") & " erfolgreich in Datei '" & qt & rowOrder("AuftragsNr") & ".xml' exportiert", "", frmTransferImport.LogIcons.Success)
+        xml.Save(rw.Read("ExportDir") & "\" & kennungKurz & rowOrder("AuftragsNr") & ".xml")
+        RaiseEvent Message("Auftrag " & rowOrder("AuftragsNr") & " erfolgreich in Datei '" & kennungKurz & rowOrder("AuftragsNr") & ".xml' exportiert", "", frmTransferImport.LogIcons.Success)
 
     End Sub
-    Private Function GetRowitemFormat(o)
+    Private Function HasValue(o)
 
         ' DBNull is tested first because String.IsNullOrEmpty cannot take a DBNull value.
         If IsDBNull(o) Then
@@ -408,25 +408,25 @@ Public Class XMLMeiapps
     ''' </summary>
     Function CreateAdressText(row As DataRow, praefix As String) As String
         Dim s As String = ""
-        If GetRowitemFormat(row(praefix & "_Firma")) Then
+        If HasValue(row(praefix & "_Firma")) Then
             s &= row(praefix & "_Firma") & " "
         End If
-        If GetRowitemFormat(row(praefix & "_Vorname")) Then
+        If HasValue(row(praefix & "_Vorname")) Then
             s &= row(praefix & "_Vorname") & " "
         End If
-        If GetRowitemFormat(row(praefix & "_Name")) Then
+        If HasValue(row(praefix & "_Name")) Then
             s &= row(praefix & "_Name") & " "
         End If
-        If GetRowitemFormat(row(praefix & "_Strasse")) Then
+        If HasValue(row(praefix & "_Strasse")) Then
             s &= row(praefix & "_Strasse") & " "
         End If
-        If GetRowitemFormat(row(praefix & "_HausNr")) Then
+        If HasValue(row(praefix & "_HausNr")) Then
             s &= " " & row(praefix & "_HausNr") & " "
         End If
-        If GetRowitemFormat(row(praefix & "_Plz")) Then
+        If HasValue(row(praefix & "_Plz")) Then
             s &= row(praefix & "_Plz") & " "
         End If
-        If GetRowitemFormat(row(praefix & "_Ort")) Then
+        If HasValue(row(praefix & "_Ort")) Then
             s &= row(praefix & "_Ort") & " "
         End If
 
@@ -453,7 +453,7 @@ Public Class XMLMeiapps
         Dim newItem As XmlNode
         newItem = xml.CreateNode("element", elementname, "")
 
-        If GetRowitemFormat(row(rowname)) Then
+        If HasValue(row(rowname)) Then
             newItem.InnerText = row(rowname)
         End If
 
@@ -471,45 +471,45 @@ Public Class XMLMeiapps
         newItem = xml.CreateNode("element", "materialeintrag", "")
 
         childitem = xml.CreateNode("element", "bezeichnung", "")
-        If GetRowitemFormat(row("Artikel_Bezeichnung")) Then
+        If HasValue(row("Artikel_Bezeichnung")) Then
             childitem.InnerText = row("Artikel_Bezeichnung")
-        ElseIf GetRowitemFormat(row("PosText")) Then
+        ElseIf HasValue(row("PosText")) Then
             childitem.InnerText = row("PosText")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "artikelnr", "")
-        If GetRowitemFormat(row("ArtikelNr")) Then
+        If HasValue(row("ArtikelNr")) Then
             childitem.InnerText = row("ArtikelNr")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "menge", "")
-        If GetRowitemFormat(row("Artikel_Menge")) Then
+        If HasValue(row("Artikel_Menge")) Then
             childitem.InnerText = row("Artikel_Menge")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "verpackungseinheit", "")
-        If GetRowitemFormat(row("Artikel_Einheit")) Then
+        If HasValue(row("Artikel_Einheit")) Then
             childitem.InnerText = row("Artikel_Einheit")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "einzelpreis", "")
-        If GetRowitemFormat(row("Summen_preis")) Then
+        If HasValue(row("Summen_preis")) Then
             childitem.InnerText = row("Summen_preis")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "gesamtpreis", "")
-        If GetRowitemFormat(row("Summen_netto")) Then
+        If HasValue(row("Summen_netto")) Then
             childitem.InnerText = row("Summen_netto")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "steuersatz", "")
-        If GetRowitemFormat(row("Summen_ust_proz")) Then
+        If HasValue(row("Summen_ust_proz")) Then
             childitem.InnerText = row("Summen_ust_proz")
         End If
         newItem.AppendChild(childitem)
@@ -555,61 +555,61 @@ Public Class XMLMeiapps
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "firma", "")
-        If GetRowitemFormat(row(prefix & "_Firma")) Then
+        If HasValue(row(prefix & "_Firma")) Then
             childitem.InnerText = row(prefix & "_Firma")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "anrede", "")
-        If GetRowitemFormat(row(prefix & "_Anrede")) Then
+        If HasValue(row(prefix & "_Anrede")) Then
             childitem.InnerText = row(prefix & "_Anrede")
         End If
         newItem.AppendChild(childitem)
         childitem = xml.CreateNode("element", "vorname", "")
-        If GetRowitemFormat(row(prefix & "_Vorname")) Then
+        If HasValue(row(prefix & "_Vorname")) Then
             childitem.InnerText = row(prefix & "_Vorname")
         End If
         newItem.AppendChild(childitem)
         childitem = xml.CreateNode("element", "name", "")
-        If GetRowitemFormat(row(prefix & "_Name")) Then
+        If HasValue(row(prefix & "_Name")) Then
             childitem.InnerText = row(prefix & "_Name")
         End If
         newItem.AppendChild(childitem)
         childitem = xml.CreateNode("element", "strasseHausnr", "")
-        If GetRowitemFormat(row(prefix & "_Strasse")) Then
+        If HasValue(row(prefix & "_Strasse")) Then
             childitem.InnerText = row(prefix & "_Strasse")
         End If
-        If GetRowitemFormat(row(prefix & "_HausNr")) Then
+        If HasValue(row(prefix & "_HausNr")) Then
             childitem.InnerText &= " " & row(prefix & "_HausNr")
         End If
         newItem.AppendChild(childitem)
         childitem = xml.CreateNode("element", "plz", "")
-        If GetRowitemFormat(row(prefix & "_Plz")) Then
+        If HasValue(row(prefix & "_Plz")) Then
             childitem.InnerText = row(prefix & "_Plz")
         End If
         newItem.AppendChild(childitem)
         childitem = xml.CreateNode("element", "ort", "")
-        If GetRowitemFormat(row(prefix & "_Ort")) Then
+        If HasValue(row(prefix & "_Ort")) Then
             childitem.InnerText = row(prefix & "_Ort")
         End If
         newItem.AppendChild(childitem)
         childitem = xml.CreateNode("element", "land", "")
-        If GetRowitemFormat(row(prefix & "_Land")) Then
+        If HasValue(row(prefix & "_Land")) Then
             childitem.InnerText = row(prefix & "_Land")
         End If
         newItem.AppendChild(childitem)
         childitem = xml.CreateNode("element", "telefon", "")
-        If GetRowitemFormat(row(prefix & "_Tel1")) Then
+        If HasValue(row(prefix & "_Tel1")) Then
             childitem.InnerText = row(prefix & "_Tel1")
         End If
         newItem.AppendChild(childitem)
         childitem = xml.CreateNode("element", "telefax", "")
-        If GetRowitemFormat(row(prefix & "_Fax")) Then
+        If HasValue(row(prefix & "_Fax")) Then
             childitem.InnerText = row(prefix & "_Fax")
         End If
         newItem.AppendChild(childitem)
         childitem = xml.CreateNode("element", "mail", "")
-        If GetRowitemFormat(row(prefix & "_Email")) Then
+        If HasValue(row(prefix & "_Email")) Then
             childitem.InnerText = row(prefix & "_Email")
         End If
         newItem.AppendChild(childitem)
@@ -639,82 +639,82 @@ Public Class XMLMeiapps
 
         childitem = xml.CreateNode("element", "nr", "")
         ' The import reads this nr back as the order's CustomerID.
-        If GetRowitemFormat(row("KundenNr")) Then
+        If HasValue(row("KundenNr")) Then
             childitem.InnerText = row("KundenNr")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "matchcode", "")
-        If GetRowitemFormat(row("KundenMatchcode")) Then
+        If HasValue(row("KundenMatchcode")) Then
             childitem.InnerText = row("KundenMatchcode")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "firma", "")
-        If GetRowitemFormat(row("Anschrift_Firma")) Then
+        If HasValue(row("Anschrift_Firma")) Then
             childitem.InnerText = row("Anschrift_Firma")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "anrede", "")
-        If GetRowitemFormat(row("Anschrift_Anrede")) Then
+        If HasValue(row("Anschrift_Anrede")) Then
             childitem.InnerText = row("Anschrift_Anrede")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "vorname", "")
-        If GetRowitemFormat(row("Anschrift_Vorname")) Then
+        If HasValue(row("Anschrift_Vorname")) Then
             childitem.InnerText = row("Anschrift_Vorname")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "name", "")
-        If GetRowitemFormat(row("Anschrift_Name")) Then
+        If HasValue(row("Anschrift_Name")) Then
             childitem.InnerText = row("Anschrift_Name")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "strasseHausnr", "")
-        If GetRowitemFormat(row("Anschrift_Strasse")) Then
+        If HasValue(row("Anschrift_Strasse")) Then
             childitem.InnerText = row("Anschrift_Strasse")
         End If
-        If GetRowitemFormat(row("Anschrift_HausNr")) Then
+        If HasValue(row("Anschrift_HausNr")) Then
             childitem.InnerText &= " " & row("Anschrift_HausNr")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "plz", "")
-        If GetRowitemFormat(row("Anschrift_Plz")) Then
+        If HasValue(row("Anschrift_Plz")) Then
             childitem.InnerText = row("Anschrift_Plz")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "ort", "")
-        If GetRowitemFormat(row("Anschrift_Ort")) Then
+        If HasValue(row("Anschrift_Ort")) Then
             childitem.InnerText = row("Anschrift_Ort")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "land", "")
-        If GetRowitemFormat(row("Anschrift_Land")) Then
+        If HasValue(row("Anschrift_Land")) Then
             childitem.InnerText = row("Anschrift_Land")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "telefon", "")
-        If GetRowitemFormat(row("Anschrift_Tel1")) Then
+        If HasValue(row("Anschrift_Tel1")) Then
             childitem.InnerText = row("Anschrift_Tel1")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "telefax", "")
-        If GetRowitemFormat(row("Anschrift_Fax")) Then
+        If HasValue(row("Anschrift_Fax")) Then
             childitem.InnerText = row("Anschrift_Fax")
         End If
         newItem.AppendChild(childitem)
 
         childitem = xml.CreateNode("element", "mail", "")
-        If GetRowitemFormat(row("Anschrift_Email")) Then
+        If HasValue(row("Anschrift_Email")) Then
             childitem.InnerText = row("Anschrift_Email")
         End If
         newItem.AppendChild(childitem)
@@ -783,12 +783,12 @@ Public Class XMLMeiapps
 
         maincode = xml.CreateNode("element", "n", "")
         drittnode = xml.CreateNode("element", "surname", Nothing)
-        If GetRowitemFormat(row("Anschrift_Name")) Then
+        If HasValue(row("Anschrift_Name")) Then
             drittnode.InnerText = row("Anschrift_Name")
         End If
         maincode.AppendChild(drittnode)
         drittnode = xml.CreateNode("element", "given", "")
-        If GetRowitemFormat(row("Anschrift_Vorname")) Then
+        If HasValue(row("Anschrift_Vorname")) Then
             ' The Anrede, when present, is put before the given name with one space between them.
             drittnode.InnerText = IIf(
                 String.IsNullOrEmpty(row("Anschrift_Anrede")), "", row("Anschrift_Anrede") & " ") & row("Anschrift_Vorname")
@@ -796,7 +796,7 @@ Public Class XMLMeiapps
         maincode.AppendChild(drittnode)
         rootnode.AppendChild(maincode)
 
-        If GetRowitemFormat(row("Anschrift_Firma")) Then
+        If HasValue(row("Anschrift_Firma")) Then
             maincode = xml.CreateNode("element", "org", "")
             drittnode = xml.CreateNode("element", "text", "")
             drittnode.InnerText = row("Anschrift_Firma")
@@ -807,24 +807,24 @@ Public Class XMLMeiapps
 
         maincode = xml.CreateNode("element", "adr", "")
         drittnode = xml.CreateNode("element", "street", "")
-        If GetRowitemFormat(row("Anschrift_Strasse")) Then
+        If HasValue(row("Anschrift_Strasse")) Then
             drittnode.InnerText = row("Anschrift_Strasse") & IIf(
                 String.IsNullOrEmpty(row("Anschrift_HausNr")), "", " " & row("Anschrift_HausNr"))
         End If
         maincode.AppendChild(drittnode)
         drittnode = xml.CreateNode("element", "locality", "")
-        If GetRowitemFormat(row("Anschrift_Ort")) Then
+        If HasValue(row("Anschrift_Ort")) Then
             drittnode.InnerText = row("Anschrift_Ort")
         End If
         maincode.AppendChild(drittnode)
         drittnode = xml.CreateNode("element", "code", "")
-        If GetRowitemFormat(row("Anschrift_Plz")) Then
+        If HasValue(row("Anschrift_Plz")) Then
             drittnode.InnerText = row("Anschrift_Plz")
         End If
         maincode.AppendChild(drittnode)
         rootnode.AppendChild(maincode)
 
-        If GetRowitemFormat(row("Anschrift_Tel1")) Then
+        If HasValue(row("Anschrift_Tel1")) Then
             maincode = xml.CreateNode("element", "tel", "")
             drittnode = xml.CreateNode("element", "parameters", "")
             viertnode = xml.CreateNode("element", "type", "")
@@ -837,7 +837,7 @@ Public Class XMLMeiapps
             rootnode.AppendChild(maincode)
         End If
 
-        If GetRowitemFormat(row("Anschrift_MobilTel")) Then
+        If HasValue(row("Anschrift_MobilTel")) Then
             maincode = xml.CreateNode("element", "tel", "")
             drittnode = xml.CreateNode("element", "parameters", "")
             viertnode = xml.CreateNode("element", "type", "")
@@ -850,7 +850,7 @@ Public Class XMLMeiapps
             rootnode.AppendChild(maincode)
         End If
 
-        If GetRowitemFormat(row("Anschrift_Fax")) Then
+        If HasValue(row("Anschrift_Fax")) Then
             maincode = xml.CreateNode("element", "tel", "")
             drittnode = xml.CreateNode("element", "parameters", "")
             viertnode = xml.CreateNode("element", "type", "")
@@ -863,7 +863,7 @@ Public Class XMLMeiapps
             rootnode.AppendChild(maincode)
         End If
 
-        If GetRowitemFormat(row("Anschrift_Email")) Then
+        If HasValue(row("Anschrift_Email")) Then
             maincode = xml.CreateNode("element", "email", "")
             drittnode = xml.CreateNode("element", "text", "")
             drittnode.InnerText = row("Anschrift_Email")
@@ -873,7 +873,7 @@ Public Class XMLMeiapps
 
         maincode = xml.CreateNode("element", "x-nr", "")
         drittnode = xml.CreateNode("element", "text", "")
-        If GetRowitemFormat(row("KundenNr")) Then
+        If HasValue(row("KundenNr")) Then
             drittnode.InnerText = row("KundenNr")
         End If
         maincode.AppendChild(drittnode)
@@ -885,7 +885,7 @@ Public Class XMLMeiapps
         maincode.AppendChild(drittnode)
         rootnode.AppendChild(maincode)
 
-        If GetRowitemFormat(row("Skonto_Tage")) Then
+        If HasValue(row("Skonto_Tage")) Then
             maincode = xml.CreateNode("element", "x-zahlungszieltagemitskonto", "")
             drittnode = xml.CreateNode("element", "text", "")
             drittnode.InnerText = row("Skonto_Tage")
@@ -893,7 +893,7 @@ Public Class XMLMeiapps
             rootnode.AppendChild(maincode)
         End If
 
-        If GetRowitemFormat(row("ZahlungszielTage")) Then
+        If HasValue(row("ZahlungszielTage")) Then
             maincode = xml.CreateNode("element", "x-zahlungszieltageohneskonto", "")
             drittnode = xml.CreateNode("element", "text", "")
             drittnode.InnerText = row("ZahlungszielTage")
@@ -908,7 +908,7 @@ Public Class XMLMeiapps
         rootnode.AppendChild(maincode)
 
 
-        If GetRowitemFormat(row("Skonto_Proz")) Then
+        If HasValue(row("Skonto_Proz")) Then
             maincode = xml.CreateNode("element", "x-zahlungszielskonto", "")
             drittnode = xml.CreateNode("element", "text", "")
             drittnode.InnerText = row("Skonto_Proz")
@@ -916,7 +916,7 @@ Public Class XMLMeiapps
             rootnode.AppendChild(maincode)
         End If
 
-        If GetRowitemFormat(row("Matchcode")) Then
+        If HasValue(row("Matchcode")) Then
             maincode = xml.CreateNode("element", "x-matchcode", "")
             drittnode = xml.CreateNode("element", "text", "")
             drittnode.InnerText = row("Matchcode")

@@ -886,19 +886,19 @@ Public Class XMLOpencofakt
     ''' Never returns Nothing, and missing tags become empty strings. name2 fills both FirstName and
     ''' LastName, and Country keeps the raw land_kz code for GetOrder to map.
     ''' </summary>
-    Private Function GetAdress(ByVal BillEl As XmlElement) As Object
+    Private Function GetAdress(ByVal adrEl As XmlElement) As Object
 
         Dim Adr As New IPlugin.Address
 
-        Adr.Title = GetNodeValue(BillEl, "anrede")
-        Adr.Company = GetNodeValue(BillEl, "name1")
-        Adr.FirstName = GetNodeValue(BillEl, "name2")
-        Adr.LastName = GetNodeValue(BillEl, "name2")
-        Adr.MiddleName = GetNodeValue(BillEl, "name3")
-        Adr.Street = GetNodeValue(BillEl, "strasse")
-        Adr.PostCode = GetNodeValue(BillEl, "plz")
-        Adr.City = GetNodeValue(BillEl, "ort")
-        Adr.Country = GetNodeValue(BillEl, "land_kz")
+        Adr.Title = GetNodeValue(adrEl, "anrede")
+        Adr.Company = GetNodeValue(adrEl, "name1")
+        Adr.FirstName = GetNodeValue(adrEl, "name2")
+        Adr.LastName = GetNodeValue(adrEl, "name2")
+        Adr.MiddleName = GetNodeValue(adrEl, "name3")
+        Adr.Street = GetNodeValue(adrEl, "strasse")
+        Adr.PostCode = GetNodeValue(adrEl, "plz")
+        Adr.City = GetNodeValue(adrEl, "ort")
+        Adr.Country = GetNodeValue(adrEl, "land_kz")
 
         Return Adr
 
@@ -1023,10 +1023,7 @@ Public Class XMLOpencofakt
     ''' decode for this one letter only, and every other letter stays as it is.
     ''' </summary>
     Private Function ConvertString(ByVal str As String) As String
-        Dim desc As String
-        desc = str.Replace("Ã¼", "ü")
-
-        Return desc
+        Return str.Replace("Ã¼", "ü")
 
     End Function
 
@@ -1038,14 +1035,14 @@ Public Class XMLOpencofakt
     ''' </summary>
     Private Function decode(ByVal txt As String) As String
 
-        Dim ascii_bytes As Byte()
-        Dim utf8_bytes As Byte()
+        Dim utf8Bytes As Byte()
+        Dim latin1Bytes As Byte()
 
-        utf8_bytes = System.Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(txt)
-        ascii_bytes = System.Text.Encoding.Convert(System.Text.Encoding.GetEncoding("ISO-8859-1"), _
-                    System.Text.Encoding.UTF8, utf8_bytes)
+        latin1Bytes = System.Text.Encoding.GetEncoding("ISO-8859-1").GetBytes(txt)
+        utf8Bytes = System.Text.Encoding.Convert(System.Text.Encoding.GetEncoding("ISO-8859-1"), _
+                    System.Text.Encoding.UTF8, latin1Bytes)
 
-        Return System.Text.Encoding.Default.GetString(ascii_bytes)
+        Return System.Text.Encoding.Default.GetString(utf8Bytes)
 
     End Function
 
@@ -1088,7 +1085,7 @@ Public Class XMLOpencofakt
 
                 ' The delivery customer is the one whose KundenNr is in szUserdefined1. If no such
                 ' customer exists, the export stops with False.
-                Dim AddEl As DataRow
+                Dim adrRow As DataRow
 
                 '/**** Lieferanschrift ****/
 
@@ -1096,54 +1093,54 @@ Public Class XMLOpencofakt
                     ' First choice is an extra address of that customer whose
                     ' LieferantenNr_beim_Kunden equals the order's LieferantenNr. The count of all
                     ' its extra addresses decides the second fallback below.
-                    AddEl = Lc.GetRow("SELECT * FROM FK_Anschrift WHERE lKundeID = (SELECT SheetNr FROM FK_Kunde WHERE KundenNr = '" & SqlValue(orders.Rows(i).Item("szUserdefined1")) & "') AND LieferantenNr_beim_Kunden = '" & SqlValue(orders.Rows(i).Item("LieferantenNr")) & "'")
+                    adrRow = Lc.GetRow("SELECT * FROM FK_Anschrift WHERE lKundeID = (SELECT SheetNr FROM FK_Kunde WHERE KundenNr = '" & SqlValue(orders.Rows(i).Item("szUserdefined1")) & "') AND LieferantenNr_beim_Kunden = '" & SqlValue(orders.Rows(i).Item("LieferantenNr")) & "'")
                     Dim Anzahl_Lieferadressen As Integer = CInt(Lc.GetValue("SELECT COUNT(*) FROM FK_Anschrift WHERE lKundeID = (SELECT SheetNr FROM FK_Kunde WHERE KundenNr = '" & SqlValue(orders.Rows(i).Item("szUserdefined1")) & "')"))
 
                     ' No matching extra address, so the customer record is used. Its main address
                     ' wins when RA_LieferantenNr_beim_Kunden matches or no delivery street and
                     ' city are stored. Its Liefer_ fields win when their supplier number matches
                     ' or the customer has no extra addresses. Otherwise the export stops.
-                    If AddEl Is Nothing Then
+                    If adrRow Is Nothing Then
 
-                        AddEl = Lc.GetRow("SELECT * FROM FK_Kunde WHERE KundenNr = '" & SqlValue(orders.Rows(i).Item("szUserdefined1")) & "'")
+                        adrRow = Lc.GetRow("SELECT * FROM FK_Kunde WHERE KundenNr = '" & SqlValue(orders.Rows(i).Item("szUserdefined1")) & "'")
 
-                        If (AddEl("RA_LieferantenNr_beim_Kunden") = orders.Rows(i).Item("LieferantenNr") Or
-                            String.IsNullOrEmpty(AddEl("Liefer_Ort") & AddEl("Liefer_Strasse"))) Then
+                        If (adrRow("RA_LieferantenNr_beim_Kunden") = orders.Rows(i).Item("LieferantenNr") Or
+                            String.IsNullOrEmpty(adrRow("Liefer_Ort") & adrRow("Liefer_Strasse"))) Then
 
-                            stap.auftrag(i).lieferanschrift.anrede = AddEl("Anschrift_Anrede")
+                            stap.auftrag(i).lieferanschrift.anrede = adrRow("Anschrift_Anrede")
                             Try
                                 ' A country that GetIsoCode cannot convert is only logged; land_kz
                                 ' stays empty and the export goes on.
-                                stap.auftrag(i).lieferanschrift.land_kz = GetIsoCode(AddEl("Anschrift_Land"), isocode.ISO_3166_ALPHA_2)
+                                stap.auftrag(i).lieferanschrift.land_kz = GetIsoCode(adrRow("Anschrift_Land"), isocode.ISO_3166_ALPHA_2)
                             Catch ex As Exception
                                 RaiseEvent Message(ex.Message, "", frmTransferImport.LogIcons.Error)
                             End Try
-                            stap.auftrag(i).lieferanschrift.name1 = AddEl("Anschrift_Firma")
+                            stap.auftrag(i).lieferanschrift.name1 = adrRow("Anschrift_Firma")
                             ' First and last name are joined with a space, and GetAdress reads
                             ' name2 back into both name fields.
-                            stap.auftrag(i).lieferanschrift.name2 = AddEl("Anschrift_Vorname") & " " & AddEl("Anschrift_Name")
-                            stap.auftrag(i).lieferanschrift.name3 = AddEl("Anschrift_Zusatz")
-                            stap.auftrag(i).lieferanschrift.ort = AddEl("Anschrift_Ort")
-                            stap.auftrag(i).lieferanschrift.plz = AddEl("Anschrift_Plz")
+                            stap.auftrag(i).lieferanschrift.name2 = adrRow("Anschrift_Vorname") & " " & adrRow("Anschrift_Name")
+                            stap.auftrag(i).lieferanschrift.name3 = adrRow("Anschrift_Zusatz")
+                            stap.auftrag(i).lieferanschrift.ort = adrRow("Anschrift_Ort")
+                            stap.auftrag(i).lieferanschrift.plz = adrRow("Anschrift_Plz")
                             ' Street and house number are joined with a space, so an empty house
                             ' number leaves a trailing space.
-                            stap.auftrag(i).lieferanschrift.strasse = AddEl("Anschrift_Strasse") & " " & AddEl("Anschrift_HausNr")
+                            stap.auftrag(i).lieferanschrift.strasse = adrRow("Anschrift_Strasse") & " " & adrRow("Anschrift_HausNr")
 
-                        ElseIf (AddEl("LieferantenNr_beim_Kunden") = orders.Rows(i).Item("LieferantenNr") Or
+                        ElseIf (adrRow("LieferantenNr_beim_Kunden") = orders.Rows(i).Item("LieferantenNr") Or
                             Anzahl_Lieferadressen = 0) Then
 
-                            stap.auftrag(i).lieferanschrift.anrede = AddEl("Liefer_Anrede")
+                            stap.auftrag(i).lieferanschrift.anrede = adrRow("Liefer_Anrede")
                             Try
-                                stap.auftrag(i).lieferanschrift.land_kz = GetIsoCode(AddEl("Liefer_Land"), isocode.ISO_3166_ALPHA_2)
+                                stap.auftrag(i).lieferanschrift.land_kz = GetIsoCode(adrRow("Liefer_Land"), isocode.ISO_3166_ALPHA_2)
                             Catch ex As Exception
                                 RaiseEvent Message(ex.Message, "", frmTransferImport.LogIcons.Error)
                             End Try
-                            stap.auftrag(i).lieferanschrift.name1 = AddEl("Liefer_Firma")
-                            stap.auftrag(i).lieferanschrift.name2 = AddEl("Liefer_Vorname") & " " & AddEl("Liefer_Name")
-                            stap.auftrag(i).lieferanschrift.name3 = AddEl("Liefer_Zusatz")
-                            stap.auftrag(i).lieferanschrift.ort = AddEl("Liefer_Ort")
-                            stap.auftrag(i).lieferanschrift.plz = AddEl("Liefer_Plz")
-                            stap.auftrag(i).lieferanschrift.strasse = AddEl("Liefer_Strasse") & " " & AddEl("Liefer_HausNr")
+                            stap.auftrag(i).lieferanschrift.name1 = adrRow("Liefer_Firma")
+                            stap.auftrag(i).lieferanschrift.name2 = adrRow("Liefer_Vorname") & " " & adrRow("Liefer_Name")
+                            stap.auftrag(i).lieferanschrift.name3 = adrRow("Liefer_Zusatz")
+                            stap.auftrag(i).lieferanschrift.ort = adrRow("Liefer_Ort")
+                            stap.auftrag(i).lieferanschrift.plz = adrRow("Liefer_Plz")
+                            stap.auftrag(i).lieferanschrift.strasse = adrRow("Liefer_Strasse") & " " & adrRow("Liefer_HausNr")
                         Else
                             RaiseEvent Message("Fehler beim Bestimmen der Lieferadresse in Auftrag " & orders.Rows(i).Item("AuftragsNr") & " Lieferantennummer beim Kd wurde nicht gefunden", "", frmTransferImport.LogIcons.Error)
                             er = True
@@ -1152,37 +1149,37 @@ Public Class XMLOpencofakt
                     Else
                         ' A matched extra address uses the same Anschrift_ columns as the
                         ' customer's main address.
-                        stap.auftrag(i).lieferanschrift.anrede = AddEl("Anschrift_Anrede")
+                        stap.auftrag(i).lieferanschrift.anrede = adrRow("Anschrift_Anrede")
                         Try
-                            stap.auftrag(i).lieferanschrift.land_kz = GetIsoCode(AddEl("Anschrift_Land"), isocode.ISO_3166_ALPHA_2)
+                            stap.auftrag(i).lieferanschrift.land_kz = GetIsoCode(adrRow("Anschrift_Land"), isocode.ISO_3166_ALPHA_2)
                         Catch ex As Exception
                             RaiseEvent Message(ex.Message, "", frmTransferImport.LogIcons.Error)
                         End Try
-                        stap.auftrag(i).lieferanschrift.name1 = AddEl("Anschrift_Firma")
-                        stap.auftrag(i).lieferanschrift.name2 = AddEl("Anschrift_Vorname") & " " & AddEl("Anschrift_Name")
-                        stap.auftrag(i).lieferanschrift.name3 = AddEl("Anschrift_Zusatz")
-                        stap.auftrag(i).lieferanschrift.ort = AddEl("Anschrift_Ort")
-                        stap.auftrag(i).lieferanschrift.plz = AddEl("Anschrift_Plz")
-                        stap.auftrag(i).lieferanschrift.strasse = AddEl("Anschrift_Strasse") & " " & AddEl("Anschrift_HausNr")
+                        stap.auftrag(i).lieferanschrift.name1 = adrRow("Anschrift_Firma")
+                        stap.auftrag(i).lieferanschrift.name2 = adrRow("Anschrift_Vorname") & " " & adrRow("Anschrift_Name")
+                        stap.auftrag(i).lieferanschrift.name3 = adrRow("Anschrift_Zusatz")
+                        stap.auftrag(i).lieferanschrift.ort = adrRow("Anschrift_Ort")
+                        stap.auftrag(i).lieferanschrift.plz = adrRow("Anschrift_Plz")
+                        stap.auftrag(i).lieferanschrift.strasse = adrRow("Anschrift_Strasse") & " " & adrRow("Anschrift_HausNr")
                     End If
 
                     '/**** Rechnungsanschrift ****/
-                    AddEl = Lc.GetRow("SELECT * FROM FK_Kunde WHERE KundenNr = '083'")
+                    adrRow = Lc.GetRow("SELECT * FROM FK_Kunde WHERE KundenNr = '083'")
                     ' The billing address always comes from customer 083's main address, whatever
                     ' customer the order belongs to. Without that customer the export stops.
-                    If AddEl IsNot Nothing Then
-                        stap.auftrag(i).rechnungsanschrift.anrede = AddEl("Anschrift_Anrede")
+                    If adrRow IsNot Nothing Then
+                        stap.auftrag(i).rechnungsanschrift.anrede = adrRow("Anschrift_Anrede")
                         Try
-                            stap.auftrag(i).rechnungsanschrift.land_kz = GetIsoCode(AddEl("Anschrift_Land"), isocode.ISO_3166_ALPHA_2)
+                            stap.auftrag(i).rechnungsanschrift.land_kz = GetIsoCode(adrRow("Anschrift_Land"), isocode.ISO_3166_ALPHA_2)
                         Catch ex As Exception
                             RaiseEvent Message(ex.Message, "", frmTransferImport.LogIcons.Error)
                         End Try
-                        stap.auftrag(i).rechnungsanschrift.name1 = AddEl("Anschrift_Firma")
-                        stap.auftrag(i).rechnungsanschrift.name2 = AddEl("Anschrift_Vorname") & " " & AddEl("Anschrift_Name")
-                        stap.auftrag(i).rechnungsanschrift.name3 = AddEl("Anschrift_Zusatz")
-                        stap.auftrag(i).rechnungsanschrift.ort = AddEl("Anschrift_Ort")
-                        stap.auftrag(i).rechnungsanschrift.plz = AddEl("Anschrift_Plz")
-                        stap.auftrag(i).rechnungsanschrift.strasse = AddEl("Anschrift_Strasse") & " " & AddEl("Anschrift_HausNr")
+                        stap.auftrag(i).rechnungsanschrift.name1 = adrRow("Anschrift_Firma")
+                        stap.auftrag(i).rechnungsanschrift.name2 = adrRow("Anschrift_Vorname") & " " & adrRow("Anschrift_Name")
+                        stap.auftrag(i).rechnungsanschrift.name3 = adrRow("Anschrift_Zusatz")
+                        stap.auftrag(i).rechnungsanschrift.ort = adrRow("Anschrift_Ort")
+                        stap.auftrag(i).rechnungsanschrift.plz = adrRow("Anschrift_Plz")
+                        stap.auftrag(i).rechnungsanschrift.strasse = adrRow("Anschrift_Strasse") & " " & adrRow("Anschrift_HausNr")
                     Else
                         RaiseEvent Message("Kunde 083 für die Rechnungsanschrift wurde nicht gefunden", "", frmTransferImport.LogIcons.Error)
                         er = True

@@ -56,33 +56,33 @@ Public Class XMLOpentrans
         Dim orderItemNodes As Xml.XmlNodeList
         Dim itemNode As Xml.XmlElement
         Dim headerNode As Xml.XmlElement
-        Dim infoNode As Xml.XmlElement
+        Dim summaryNode As Xml.XmlElement
         Dim orderInfoNode As Xml.XmlElement
-        Dim addressNodes As Xml.XmlElement
+        Dim partyNode As Xml.XmlElement
         Dim Ordervar As New IPlugin.Order
         Dim Itemvar As New IPlugin.Item
-        Dim Adressnode
+        Dim address
         Dim tmpItems
         Dim BillingNode As Xml.XmlElement = Nothing
         Dim ShippingNode As Xml.XmlElement
 
 
         ' ORDER_HEADER, ORDER_SUMMARY and ORDER_INFO must exist, because GetNodeValue and
-        ' GetNodeFirstValue call methods on the element without a Nothing check. Only the first
+        ' GetNodeLastValue call methods on the element without a Nothing check. Only the first
         ' match of each is used.
         headerNode = OrderNode.GetElementsByTagName("ORDER_HEADER")(0)
-        infoNode = OrderNode.GetElementsByTagName("ORDER_SUMMARY")(0)
+        summaryNode = OrderNode.GetElementsByTagName("ORDER_SUMMARY")(0)
 
         orderInfoNode = headerNode.GetElementsByTagName("ORDER_INFO")(0)
         Ordervar.Ordertype = IPlugin.Ordertype.AuswahlCombobox
         '-------------------------Hauptdaten-------------------------------------------------------------
         RaiseEvent Message("Bestelldaten lesen", "", frmTransferImport.LogIcons.Info)
 
-        Ordervar.ID = GetNodeFirstValue(orderInfoNode, "ORDER_ID")
+        Ordervar.ID = GetNodeLastValue(orderInfoNode, "ORDER_ID")
         Ordervar.OrderNumber = Ordervar.ID
         ' Val reads only a leading number and always uses "." as the decimal point: "12.50" gives
         ' 12.5, "12,50" gives 12.
-        Ordervar.GrandTotal = Val(GetNodeValue(infoNode, "TOTAL_AMOUNT"))
+        Ordervar.GrandTotal = Val(GetNodeValue(summaryNode, "TOTAL_AMOUNT"))
 
         ' With code 1013 every REMARK becomes an "attribute: text" line, with HTML entities
         ' decoded.
@@ -108,16 +108,16 @@ Public Class XMLOpentrans
 
         '------------------------------------------------------------------------------------------------
         ''------------------------Rechnungskunde-------------------------------------------------------
-        addressNodes = orderInfoNode.GetElementsByTagName("ORDER_PARTIES")(0)
-        If Not addressNodes Is Nothing Then
+        partyNode = orderInfoNode.GetElementsByTagName("ORDER_PARTIES")(0)
+        If Not partyNode Is Nothing Then
             If Not orderInfoNode.GetElementsByTagName("BUYER_PARTY")(0) Is Nothing Then
-                addressNodes = orderInfoNode.GetElementsByTagName("BUYER_PARTY")(0)
+                partyNode = orderInfoNode.GetElementsByTagName("BUYER_PARTY")(0)
             End If
-            If Not addressNodes Is Nothing Then
+            If Not partyNode Is Nothing Then
                 ' Without BUYER_PARTY, this is the first PARTY anywhere under ORDER_PARTIES.
                 ' BUYER_PARTY itself is searched in all of ORDER_INFO.
-                addressNodes = addressNodes.GetElementsByTagName("PARTY")(0)
-                Dim PartyId As Xml.XmlElement = addressNodes("PARTY_ID")
+                partyNode = partyNode.GetElementsByTagName("PARTY")(0)
+                Dim PartyId As Xml.XmlElement = partyNode("PARTY_ID")
                 If Not PartyId Is Nothing Then
                     Ordervar.CustomerID = PartyId.InnerText
                     RaiseEvent Message("Kundennummer: " & Ordervar.CustomerID & " gelesen", "", frmTransferImport.LogIcons.Success)
@@ -125,13 +125,13 @@ Public Class XMLOpentrans
             End If
 
 
-            addressNodes = orderInfoNode.GetElementsByTagName("ORDER_PARTIES")(0)
+            partyNode = orderInfoNode.GetElementsByTagName("ORDER_PARTIES")(0)
             If Not orderInfoNode.GetElementsByTagName("INVOICE_PARTY")(0) Is Nothing Then
-                addressNodes = orderInfoNode.GetElementsByTagName("INVOICE_PARTY")(0)
+                partyNode = orderInfoNode.GetElementsByTagName("INVOICE_PARTY")(0)
             End If
-            If Not addressNodes Is Nothing Then
-                addressNodes = addressNodes.GetElementsByTagName("PARTY")(0)
-                Dim PartyId As Xml.XmlElement = addressNodes("PARTY_ID")
+            If Not partyNode Is Nothing Then
+                partyNode = partyNode.GetElementsByTagName("PARTY")(0)
+                Dim PartyId As Xml.XmlElement = partyNode("PARTY_ID")
                 ' The INVOICE_PARTY id is used only when BUYER_PARTY gave none.
                 If Not PartyId Is Nothing And String.IsNullOrEmpty(Ordervar.CustomerID) Then
                     Ordervar.CustomerID = PartyId.InnerText
@@ -144,26 +144,26 @@ Public Class XMLOpentrans
         RaiseEvent Message("Bestelldaten Nr.:" & Ordervar.ID & " gelesen", "", frmTransferImport.LogIcons.Success)
         RaiseEvent Message("Adressdaten lesen", "", frmTransferImport.LogIcons.Info)
 
-        addressNodes = orderInfoNode.GetElementsByTagName("ORDER_PARTIES")(0)
-        If Not addressNodes Is Nothing Then
+        partyNode = orderInfoNode.GetElementsByTagName("ORDER_PARTIES")(0)
+        If Not partyNode Is Nothing Then
 
-            BillingNode = addressNodes.GetElementsByTagName("INVOICE_PARTY")(0)
+            BillingNode = partyNode.GetElementsByTagName("INVOICE_PARTY")(0)
 
 
-            Adressnode = GetAdress(BillingNode)
+            address = GetAdress(BillingNode)
 
             ' In VB, And binds tighter than Or. The code falls back to BUYER_PARTY when company,
             ' first name and last name are all empty, or when street and city are both empty.
-            If Adressnode Is Nothing OrElse (String.IsNullOrEmpty(Adressnode.Company) And String.IsNullOrEmpty(Adressnode.FirstName) And
-                String.IsNullOrEmpty(Adressnode.LastName) Or
-                String.IsNullOrEmpty(Adressnode.Street) And
-                String.IsNullOrEmpty(Adressnode.City)) Then
-                BillingNode = addressNodes.GetElementsByTagName("BUYER_PARTY")(0)
-                Adressnode = GetAdress(BillingNode)
+            If address Is Nothing OrElse (String.IsNullOrEmpty(address.Company) And String.IsNullOrEmpty(address.FirstName) And
+                String.IsNullOrEmpty(address.LastName) Or
+                String.IsNullOrEmpty(address.Street) And
+                String.IsNullOrEmpty(address.City)) Then
+                BillingNode = partyNode.GetElementsByTagName("BUYER_PARTY")(0)
+                address = GetAdress(BillingNode)
             End If
 
-            If Not Adressnode Is Nothing Then
-                Ordervar.BillingAddress = Adressnode
+            If Not address Is Nothing Then
+                Ordervar.BillingAddress = address
 
                 With Ordervar.BillingAddress
                     ' An empty code from GetIsoCode is treated as Germany. Codes not listed keep
@@ -256,13 +256,13 @@ Public Class XMLOpentrans
             ' BUYER_PARTY is read as the delivery party. Without it, or with special code 1046,
             ' the shipping address is the billing address read above, including its BUYER_PARTY
             ' fallback.
-            ShippingNode = addressNodes.GetElementsByTagName("BUYER_PARTY")(0)
+            ShippingNode = partyNode.GetElementsByTagName("BUYER_PARTY")(0)
             If ShippingNode Is Nothing Or Main.selectedProfile.SpecialCode.Contains("1046") Then
-                Ordervar.ShippingAddress = Adressnode
+                Ordervar.ShippingAddress = address
             Else
-                Adressnode = GetAdress(ShippingNode)
-                If Not Adressnode Is Nothing Then
-                    Ordervar.ShippingAddress = Adressnode
+                address = GetAdress(ShippingNode)
+                If Not address Is Nothing Then
+                    Ordervar.ShippingAddress = address
 
                     With Ordervar.ShippingAddress
                         ' This runs after the billing mapping and sets Geozone again, so when
@@ -359,14 +359,14 @@ Public Class XMLOpentrans
             ' one wins. The data is written into the existing BillingAddress; ShippingAddress and
             ' Geozone are not set here.
             If Not orderInfoNode.GetElementsByTagName("PARTIES")(0) Is Nothing Then
-                Dim PartyIDs As Xml.XmlNodeList = orderInfoNode.GetElementsByTagName("PARTY")
-                Dim partyID As Xml.XmlElement
-                For Each partyID In PartyIDs
-                    Select Case GetNodeValue(partyID, "PARTY_ROLE")
+                Dim partyNodes As Xml.XmlNodeList = orderInfoNode.GetElementsByTagName("PARTY")
+                Dim partyElement As Xml.XmlElement
+                For Each partyElement In partyNodes
+                    Select Case GetNodeValue(partyElement, "PARTY_ROLE")
                         Case "marketplace", "delivery", "supplier"
                         Case "buyer"
-                            Ordervar.CustomerID = GetNodeValue(partyID, "PARTY_ID")
-                            Dim addressnode1 As Xml.XmlElement = partyID.GetElementsByTagName("ADDRESS")(0)
+                            Ordervar.CustomerID = GetNodeValue(partyElement, "PARTY_ID")
+                            Dim addressnode1 As Xml.XmlElement = partyElement.GetElementsByTagName("ADDRESS")(0)
                             Ordervar.BillingAddress.Ansprech = (GetNodeValue(addressnode1, "FIRST_NAME") & " " & GetNodeValue(addressnode1, "CONTACT_NAME")).trim
                             Ordervar.BillingAddress.City = GetNodeValue(addressnode1, "CITY")
                             Ordervar.BillingAddress.Company = GetNodeAllValue(addressnode1, "NAME")
@@ -393,7 +393,7 @@ Public Class XMLOpentrans
         If Not itemNodes Is Nothing Then
             Ordervar.Items = New Collection
             Dim maxtax As Double
-            Dim taxAmount, taxCollectAmount1, taxCollectAmount2, taxCollectAmount3, taxCollectAmount4, taxCollectAmount5 As Double
+            Dim taxAmount, sum19, sum16, sum7, sum5, sum0 As Double
             For Each itemListNode As Xml.XmlElement In itemNodes
 
                 orderItemNodes = itemListNode.GetElementsByTagName("ORDER_ITEM")
@@ -408,15 +408,15 @@ Public Class XMLOpentrans
                     ' still counts for maxtax.
                     Select Case Itemvar.Tax
                         Case 0
-                            taxCollectAmount5 += Itemvar.OrderPrice
+                            sum0 += Itemvar.OrderPrice
                         Case 5
-                            taxCollectAmount4 += Itemvar.OrderPrice
+                            sum5 += Itemvar.OrderPrice
                         Case 7
-                            taxCollectAmount3 += Itemvar.OrderPrice
+                            sum7 += Itemvar.OrderPrice
                         Case 16
-                            taxCollectAmount2 += Itemvar.OrderPrice
+                            sum16 += Itemvar.OrderPrice
                         Case 19
-                            taxCollectAmount1 += Itemvar.OrderPrice
+                            sum19 += Itemvar.OrderPrice
                         Case Else
                             RaiseEvent Message("Steuersatz entspricht nicht dem dt. Standardsatz", "", frmTransferImport.LogIcons.Exclamation)
                     End Select
@@ -437,31 +437,31 @@ Public Class XMLOpentrans
                 Main.selectedProfile.Standardsteuer = frmAskSteuer.GetInput("Steuer für Auftrag " & Ordervar.ID)
             End If
             ' Only with special code 1060 and no item at 0 % is the shipping fee split by the item
-            ' sums per rate. taxCollectAmount5 is 0 here, so the 5 % and 16 % shares are each
+            ' sums per rate. sum0 is 0 here, so the 5 % and 16 % shares are each
             ' taken over the 5 % plus 16 % sums, and the 7 % and 19 % shares over the 7 % plus 19
             ' % sums. Example: items of 30 at 7 % and 70 at 19 % with a fee of 10 yield shipping
             ' lines of 3 and 7.
-            If Main.selectedProfile.SpecialCode.Contains("1060") And taxCollectAmount5 = 0 Then 'Sonderlösung 7 + 19%
-                If taxCollectAmount4 > 0 Then
-                    tmpItems = GetShipping(orderInfoNode, 5, Ordervar.BillingAddress.Country, taxCollectAmount4 / (taxCollectAmount5 + taxCollectAmount4 + taxCollectAmount2))
+            If Main.selectedProfile.SpecialCode.Contains("1060") And sum0 = 0 Then 'Sonderlösung 7 + 19%
+                If sum5 > 0 Then
+                    tmpItems = GetShipping(orderInfoNode, 5, Ordervar.BillingAddress.Country, sum5 / (sum0 + sum5 + sum16))
                     If Not tmpItems Is Nothing Then
                         Ordervar.Perks.Add(tmpItems)
                     End If
                 End If
-                If taxCollectAmount3 > 0 Then
-                    tmpItems = GetShipping(orderInfoNode, 7, Ordervar.BillingAddress.Country, taxCollectAmount3 / (taxCollectAmount5 + taxCollectAmount3 + taxCollectAmount1))
+                If sum7 > 0 Then
+                    tmpItems = GetShipping(orderInfoNode, 7, Ordervar.BillingAddress.Country, sum7 / (sum0 + sum7 + sum19))
                     If Not tmpItems Is Nothing Then
                         Ordervar.Perks.Add(tmpItems)
                     End If
                 End If
-                If taxCollectAmount2 > 0 Then
-                    tmpItems = GetShipping(orderInfoNode, 16, Ordervar.BillingAddress.Country, taxCollectAmount2 / (taxCollectAmount5 + taxCollectAmount4 + taxCollectAmount2))
+                If sum16 > 0 Then
+                    tmpItems = GetShipping(orderInfoNode, 16, Ordervar.BillingAddress.Country, sum16 / (sum0 + sum5 + sum16))
                     If Not tmpItems Is Nothing Then
                         Ordervar.Perks.Add(tmpItems)
                     End If
                 End If
-                If taxCollectAmount1 > 0 Then
-                    tmpItems = GetShipping(orderInfoNode, 19, Ordervar.BillingAddress.Country, taxCollectAmount1 / (taxCollectAmount5 + taxCollectAmount3 + taxCollectAmount1))
+                If sum19 > 0 Then
+                    tmpItems = GetShipping(orderInfoNode, 19, Ordervar.BillingAddress.Country, sum19 / (sum0 + sum7 + sum19))
                     If Not tmpItems Is Nothing Then
                         Ordervar.Perks.Add(tmpItems)
                     End If
@@ -492,8 +492,8 @@ Public Class XMLOpentrans
         ' A REMARK whose first attribute is "discount" becomes a negative line at the standard
         ' rate. A zero or missing value adds nothing.
         If Val(GetAttributeValue(orderInfoNode, "discount", "REMARK")) <> 0 Then
-            Dim LaufVar As New IPlugin.Item
-            With LaufVar
+            Dim discountItem As New IPlugin.Item
+            With discountItem
                 .Name = "Rabatt"
                 .ItemNo = "Rabatt"
                 .Matchcode = "Rabatt"
@@ -502,14 +502,14 @@ Public Class XMLOpentrans
                 .Tax = Main.selectedProfile.Standardsteuer
                 .OrderPrice = -Val(GetAttributeValue(orderInfoNode, "discount", "REMARK"))
             End With
-            Ordervar.Items.Add(LaufVar)
+            Ordervar.Items.Add(discountItem)
         End If
         ' Only for this license, the IC_ fields add a payment-cost line and replace OrderInfoVor,
         ' the payment text and the customer number. A missing IC_CUSTNR sets CustomerID to "".
         If Main.lic.License.Name = "LFOTSN01" Then 'Sonderlösung
             If Val(GetNodeValue(orderInfoNode, "IC_PAYMENT_COSTS", 0)) <> 0 Then
-                Dim LaufVar As New IPlugin.Item
-                With LaufVar
+                Dim paymentCostItem As New IPlugin.Item
+                With paymentCostItem
                     .Name = "Rabatt"
                     .ItemNo = "Rabatt"
                     .Matchcode = "Rabatt"
@@ -518,7 +518,7 @@ Public Class XMLOpentrans
                     .Tax = Main.selectedProfile.Standardsteuer
                     .OrderPrice = Val(GetNodeValue(orderInfoNode, "IC_PAYMENT_COSTS", 0))
                 End With
-                Ordervar.Items.Add(LaufVar)
+                Ordervar.Items.Add(paymentCostItem)
             End If
             Ordervar.OrderInfoVor = GetNodeValue(orderInfoNode, "IC_EXTERNAL_ORDERNR")
             Ordervar.PaymentMethod.MethodText = GetNodeValue(orderInfoNode, "IC_PAYMENT_METHODE")
@@ -927,42 +927,42 @@ Public Class XMLOpentrans
     ''' Reads the first PARTY/ADDRESS under the given party element and returns Nothing when any
     ''' level is missing.
     ''' </summary>
-    Private Function GetAdress(BillEl As Xml.XmlElement)
+    Private Function GetAdress(adrEl As Xml.XmlElement)
 
         Dim retvar As New IPlugin.Address
 
-        If BillEl Is Nothing Then Return Nothing
+        If adrEl Is Nothing Then Return Nothing
 
-        BillEl = BillEl.GetElementsByTagName("PARTY")(0)
-        If BillEl Is Nothing Then Return Nothing
-        BillEl = BillEl.GetElementsByTagName("ADDRESS")(0)
-        If BillEl Is Nothing Then Return Nothing
+        adrEl = adrEl.GetElementsByTagName("PARTY")(0)
+        If adrEl Is Nothing Then Return Nothing
+        adrEl = adrEl.GetElementsByTagName("ADDRESS")(0)
+        If adrEl Is Nothing Then Return Nothing
 
         Try
-            retvar.Title = GetNodeValue(BillEl, "TITLE")
+            retvar.Title = GetNodeValue(adrEl, "TITLE")
         Catch ex As Exception
 
         End Try
-        retvar.Company = GetNodeValue(BillEl, "NAME")
-        retvar.FirstName = GetNodeValue(BillEl, "NAME3")
-        retvar.LastName = GetNodeValue(BillEl, "NAME2")
-        retvar.MiddleName = GetNodeValue(BillEl, "ZIPBOX")
-        retvar.Street = GetNodeValue(BillEl, "STREET")
-        retvar.PostCode = GetNodeValue(BillEl, "ZIP")
-        retvar.City = GetNodeValue(BillEl, "CITY")
-        retvar.Country = GetNodeValue(BillEl, "COUNTRY")
-        retvar.Umsatzsteuerident = GetNodeValue(BillEl, "VAT_ID")
-        retvar.Telefax = GetNodeValue(BillEl, "FAX")
-        retvar.Telephone = GetAttributeValue(BillEl, "office", "PHONE")
+        retvar.Company = GetNodeValue(adrEl, "NAME")
+        retvar.FirstName = GetNodeValue(adrEl, "NAME3")
+        retvar.LastName = GetNodeValue(adrEl, "NAME2")
+        retvar.MiddleName = GetNodeValue(adrEl, "ZIPBOX")
+        retvar.Street = GetNodeValue(adrEl, "STREET")
+        retvar.PostCode = GetNodeValue(adrEl, "ZIP")
+        retvar.City = GetNodeValue(adrEl, "CITY")
+        retvar.Country = GetNodeValue(adrEl, "COUNTRY")
+        retvar.Umsatzsteuerident = GetNodeValue(adrEl, "VAT_ID")
+        retvar.Telefax = GetNodeValue(adrEl, "FAX")
+        retvar.Telephone = GetAttributeValue(adrEl, "office", "PHONE")
         ' The office number is preferred; when it is present, the private number goes to
         ' Telephone2.
         If String.IsNullOrEmpty(retvar.Telephone) Then
-            retvar.Telephone = GetAttributeValue(BillEl, "private", "PHONE")
+            retvar.Telephone = GetAttributeValue(adrEl, "private", "PHONE")
         Else
-            retvar.Telephone2 = GetAttributeValue(BillEl, "private", "PHONE")
+            retvar.Telephone2 = GetAttributeValue(adrEl, "private", "PHONE")
         End If
-        retvar.Mobil = GetAttributeValue(BillEl, "mobile", "PHONE")
-        retvar.eMail = GetNodeValue(BillEl, "EMAIL")
+        retvar.Mobil = GetAttributeValue(adrEl, "mobile", "PHONE")
+        retvar.eMail = GetNodeValue(adrEl, "EMAIL")
 
         ' In VB, Nothing compares equal to "". A VAT_ID that occurs twice makes GetNodeValue
         ' return Nothing, so it also counts as no ID and marks sales as taxable.
@@ -973,33 +973,33 @@ Public Class XMLOpentrans
         End If
 
         If Main.lic.License.Name = "LFOTSN01" Then 'Sonderlösung
-            retvar.Title = GetNodeValue(BillEl, "IC_ANREDE")
+            retvar.Title = GetNodeValue(adrEl, "IC_ANREDE")
         End If
 
         ' CONTACT only fills fields that ADDRESS left empty.
-        BillEl = BillEl.GetElementsByTagName("CONTACT")(0)
-        If BillEl Is Nothing Then Return retvar
+        adrEl = adrEl.GetElementsByTagName("CONTACT")(0)
+        If adrEl Is Nothing Then Return retvar
 
         ' Only the first word is kept, and only when the name has at least two words: "A B" gives
         ' "A", while a single word leaves Ansprech empty.
-        If Split(GetNodeValue(BillEl, "CONTACT_NAME"), " ").Count > 1 Then
-            retvar.Ansprech = Split(GetNodeValue(BillEl, "CONTACT_NAME"), " ")(0)
+        If Split(GetNodeValue(adrEl, "CONTACT_NAME"), " ").Count > 1 Then
+            retvar.Ansprech = Split(GetNodeValue(adrEl, "CONTACT_NAME"), " ")(0)
         End If
         If retvar.eMail Is Nothing Or retvar.eMail = "" Then
-            retvar.eMail = GetNodeValue(BillEl, "EMAIL")
+            retvar.eMail = GetNodeValue(adrEl, "EMAIL")
         End If
         If retvar.Telefax Is Nothing Or retvar.Telefax = "" Then
-            retvar.Telefax = GetNodeValue(BillEl, "FAX")
+            retvar.Telefax = GetNodeValue(adrEl, "FAX")
         End If
         If retvar.Telephone Is Nothing Or retvar.Telephone = "" Then
-            retvar.Telephone = GetAttributeValue(BillEl, "office", "PHONE")
+            retvar.Telephone = GetAttributeValue(adrEl, "office", "PHONE")
         End If
 
         If retvar.Web Is Nothing Or retvar.Web = "" Then
-            retvar.Web = GetNodeValue(BillEl, "URL")
+            retvar.Web = GetNodeValue(adrEl, "URL")
         End If
         If retvar.Mobil Is Nothing Or retvar.Mobil = "" Then
-            retvar.Mobil = GetAttributeValue(BillEl, "mobile", "PHONE")
+            retvar.Mobil = GetAttributeValue(adrEl, "mobile", "PHONE")
         End If
         Return retvar
     End Function
@@ -1045,13 +1045,11 @@ Public Class XMLOpentrans
         Next
         Return Nothing
     End Function
-    Private Function GetNodeFirstValue(ByVal orderNode As Xml.XmlElement, name As String, Optional defaultreturn As Object = "", Optional maxlength As Integer = -1) As Object
-        Dim Count As Integer
+    Private Function GetNodeLastValue(ByVal orderNode As Xml.XmlElement, name As String, Optional defaultreturn As Object = "", Optional maxlength As Integer = -1) As Object
         Dim Retvar As String
         Dim i As Integer
 
-        Count = orderNode.GetElementsByTagName(name).Count
-        Select Case Count
+        Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return defaultreturn
             Case Else 'größer 1
@@ -1089,10 +1087,8 @@ Public Class XMLOpentrans
     ''' markup stays in the result.
     ''' </summary>
     Private Function GetNodeAllValue(ByVal orderNode As Xml.XmlElement, name As String, Optional defaultreturn As Object = "", Optional maxlength As Integer = -1) As Object
-        Dim Count As Integer
         Dim Retvar As String
-        Count = orderNode.GetElementsByTagName(name).Count
-        Select Case Count
+        Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return defaultreturn
             Case Else
@@ -1116,10 +1112,8 @@ Public Class XMLOpentrans
     ''' detect a missing element, e.g. TAX.
     ''' </summary>
     Private Function GetNodeValue(ByVal orderNode As Xml.XmlElement, name As String, Optional defaultreturn As Object = "", Optional maxlength As Integer = -1) As Object
-        Dim Count As Integer
         Dim Retvar As String
-        Count = orderNode.GetElementsByTagName(name).Count
-        Select Case Count
+        Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return defaultreturn
             Case 1
@@ -1159,10 +1153,8 @@ Public Class XMLOpentrans
     ''' two-character form.
     ''' </summary>
     Private Function ConvertString(str As String) As String
-        Dim ret As String
         If str Is Nothing Then Return Nothing
-        ret = str.Replace("Ã¼", "ü")
-        Return ret
+        Return str.Replace("Ã¼", "ü")
     End Function
     ''' <summary>
     ''' Converts the Latin-1 bytes of txt to UTF-8 and reads them back with the system code page, so

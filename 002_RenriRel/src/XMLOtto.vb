@@ -410,55 +410,55 @@ Public Class XMLOtto
         Return item
     End Function
 
-    Private Function GetAdress(BillEl As Xml.XmlElement) As Object
+    Private Function GetAdress(adrEl As Xml.XmlElement) As Object
         Dim addr As New IPlugin.Address
-        addr.Title = GetNodeValue(BillEl, "Anrede")
+        addr.Title = GetNodeValue(adrEl, "Anrede")
         If String.IsNullOrEmpty(addr.Title) Then
-            addr.Title = GetNodeValue(BillEl, "KundeAnrede")
+            addr.Title = GetNodeValue(adrEl, "KundeAnrede")
         End If
-        addr.Company = GetNodeValue(BillEl, "Firma")
+        addr.Company = GetNodeValue(adrEl, "Firma")
         If String.IsNullOrEmpty(addr.Company) Then
-            addr.Company = GetNodeValue(BillEl, "KundeFirma")
+            addr.Company = GetNodeValue(adrEl, "KundeFirma")
         End If
-        addr.FirstName = GetNodeValue(BillEl, "Vorname")
-        addr.LastName = GetNodeValue(BillEl, "Name")
+        addr.FirstName = GetNodeValue(adrEl, "Vorname")
+        addr.LastName = GetNodeValue(adrEl, "Name")
         If String.IsNullOrEmpty(addr.FirstName & addr.LastName) Then
             Try
                 ' The combined field is split at the first space only: the first word becomes
                 ' FirstName and the rest becomes LastName. With a single word, LastName stays
                 ' empty.
-                addr.FirstName = Split(GetNodeValue(BillEl, "KundeNameVorname"), " ", 2)(0)
-                addr.LastName = Split(GetNodeValue(BillEl, "KundeNameVorname"), " ", 2)(1)
+                addr.FirstName = Split(GetNodeValue(adrEl, "KundeNameVorname"), " ", 2)(0)
+                addr.LastName = Split(GetNodeValue(adrEl, "KundeNameVorname"), " ", 2)(1)
             Catch ex As Exception
 
             End Try
         End If
-        addr.MiddleName = GetNodeValue(BillEl, "Zusatz")
-        addr.Ansprech = GetNodeValue(BillEl, "Ansprech")
-        addr.Street = GetNodeValue(BillEl, "Strasse")
+        addr.MiddleName = GetNodeValue(adrEl, "Zusatz")
+        addr.Ansprech = GetNodeValue(adrEl, "Ansprech")
+        addr.Street = GetNodeValue(adrEl, "Strasse")
         ' The house number is appended after a space only when present.
-        If GetNodeValue(BillEl, "Nr") <> "" Then
-            addr.Street &= " " & GetNodeValue(BillEl, "Nr")
+        If GetNodeValue(adrEl, "Nr") <> "" Then
+            addr.Street &= " " & GetNodeValue(adrEl, "Nr")
         End If
         If String.IsNullOrEmpty(addr.Street) Then
-            addr.Street = GetNodeValue(BillEl, "KundeStrasse")
+            addr.Street = GetNodeValue(adrEl, "KundeStrasse")
         End If
-        addr.PostCode = GetNodeValue(BillEl, "PLZ")
-        addr.City = GetNodeValue(BillEl, "ORT")
+        addr.PostCode = GetNodeValue(adrEl, "PLZ")
+        addr.City = GetNodeValue(adrEl, "ORT")
         If String.IsNullOrEmpty(addr.PostCode & addr.City) Then
             Try
                 ' "12345 Sample City" gives PostCode "12345" and City "Sample City".
-                addr.PostCode = Split(GetNodeValue(BillEl, "KundePLZ_ORT"), " ", 2)(0)
-                addr.City = Split(GetNodeValue(BillEl, "KundePLZ_ORT"), " ", 2)(1)
+                addr.PostCode = Split(GetNodeValue(adrEl, "KundePLZ_ORT"), " ", 2)(0)
+                addr.City = Split(GetNodeValue(adrEl, "KundePLZ_ORT"), " ", 2)(1)
             Catch ex As Exception
 
             End Try
         End If
-        addr.Country = GetNodeValue(BillEl, "Land")
-        addr.Telephone = GetNodeValue(BillEl, "Telefon")
-        addr.eMail = GetNodeValue(BillEl, "Email")
+        addr.Country = GetNodeValue(adrEl, "Land")
+        addr.Telephone = GetNodeValue(adrEl, "Telefon")
+        addr.eMail = GetNodeValue(adrEl, "Email")
         ' Only the exact text "JA" marks taxable sales.
-        addr.SteuerbareUmsaetze = IIf(GetNodeValue(BillEl, "fSteuerbar") = "JA", True, False)
+        addr.SteuerbareUmsaetze = IIf(GetNodeValue(adrEl, "fSteuerbar") = "JA", True, False)
         Return addr
     End Function
 

@@ -27,7 +27,7 @@ Public Class XMLShopfactory
     Public Function OpenURL() As Boolean
         Dim orderID As String
         Dim url As String
-        Dim tmpdir As String
+        Dim tmpFile As String
         Dim reader As StreamReader
         Try
 
@@ -43,16 +43,16 @@ Public Class XMLShopfactory
             ' under Mono, System.Web (HtmlDecode below) takes ConfigurationManager.AppSettings over.
             url = If(System.Configuration.ConfigurationManager.OpenExeConfiguration(System.Configuration.ConfigurationUserLevel.None).AppSettings.Settings("ShopfactoryURL")?.Value, "https://www.globecharge.com/webshop/sale_manager_xml.cgi") & "?username=" & selectedProfile.ShopfactoryUsername & "&password=" & selectedProfile.ShopfactoryPassword & "&start_orderno=" & orderID
             With New System.Net.WebClient()
-                tmpdir = System.IO.Path.GetTempFileName()
-                .DownloadFile(url, tmpdir)
+                tmpFile = System.IO.Path.GetTempFileName()
+                .DownloadFile(url, tmpFile)
                 ' The stream is read as UTF-8 unless a byte order mark says otherwise.
-                reader = New StreamReader(tmpdir, Encoding.UTF8, True, 4096)
+                reader = New StreamReader(tmpFile, Encoding.UTF8, True, 4096)
                 ' The download replaces any document loaded earlier.
                 doc.Load(reader)
                 ' The reader must be closed before the delete, because an open handle would block
                 ' removing the file.
                 reader.Close()
-                File.Delete(tmpdir)
+                File.Delete(tmpFile)
             End With
         Catch ex As Exception
             RaiseEvent Message("Download der Shopfactory Daten fehlgeschlagen", "", frmTransferImport.LogIcons.[Error])
@@ -573,47 +573,47 @@ Public Class XMLShopfactory
 
     Private Function GetDiscount(ByVal DiscEl As XmlElement)
         If DiscEl Is Nothing Then Return Nothing
-        Dim perk As New IPlugin.Item()
+        Dim item As New IPlugin.Item()
         ' The voucher always uses the fixed name and matchcode "Gutschein". The voucher id goes
         ' into Desc.
-        perk.ItemNo = "Gutschein"
-        perk.IsDiscount = True
-        perk.Name = "Gutschein"
-        perk.Desc = GetNodeValue(DiscEl, "Id")
-        perk.Matchcode = "Gutschein"
-        perk.OrderQuantity = 1
-        perk.OrderPrice = Val(GetNodeValue(DiscEl, "TotalPrice"))
-        perk.Einzelpreis = Val(GetNodeValue(DiscEl, "TotalPrice"))
-        perk.EinzelpreisAusLexware = False
+        item.ItemNo = "Gutschein"
+        item.IsDiscount = True
+        item.Name = "Gutschein"
+        item.Desc = GetNodeValue(DiscEl, "Id")
+        item.Matchcode = "Gutschein"
+        item.OrderQuantity = 1
+        item.OrderPrice = Val(GetNodeValue(DiscEl, "TotalPrice"))
+        item.Einzelpreis = Val(GetNodeValue(DiscEl, "TotalPrice"))
+        item.EinzelpreisAusLexware = False
 
-        Return perk
+        Return item
     End Function
 
 
-    Private Function GetAdress(ByVal BillEl As XmlElement)
+    Private Function GetAdress(ByVal adrEl As XmlElement)
         Dim adr As New IPlugin.Address
         ' Organization and department are joined without a separator.
-        adr.Company = GetNodeValue(BillEl, "organization") & IIf(GetNodeValue(BillEl, "department") = "", "", GetNodeValue(BillEl, "department"))
+        adr.Company = GetNodeValue(adrEl, "organization") & IIf(GetNodeValue(adrEl, "department") = "", "", GetNodeValue(adrEl, "department"))
 
-        adr.FirstName = GetNodeValue(BillEl, "first_name")
-        adr.LastName = GetNodeValue(BillEl, "last_name")
-        adr.Street = GetNodeValue(BillEl, "street")
+        adr.FirstName = GetNodeValue(adrEl, "first_name")
+        adr.LastName = GetNodeValue(adrEl, "last_name")
+        adr.Street = GetNodeValue(adrEl, "street")
         ' The house number is added after a space only when it is present.
-        If Not String.IsNullOrEmpty(GetNodeValue(BillEl, "house_number")) Then adr.Street &= " " & GetNodeValue(BillEl, "house_number")
-        adr.PostCode = GetNodeValue(BillEl, "postal_code")
-        adr.City = GetNodeValue(BillEl, "locality")
-        adr.Country = GetNodeValue(BillEl, "countrycode")
+        If Not String.IsNullOrEmpty(GetNodeValue(adrEl, "house_number")) Then adr.Street &= " " & GetNodeValue(adrEl, "house_number")
+        adr.PostCode = GetNodeValue(adrEl, "postal_code")
+        adr.City = GetNodeValue(adrEl, "locality")
+        adr.Country = GetNodeValue(adrEl, "countrycode")
         adr.SteuerbareUmsaetze = True
-        adr.eMail = GetNodeValue(BillEl, "email")
-        adr.Telefax = GetNodeValue(BillEl, "fax")
-        adr.Telephone = GetNodeValue(BillEl, "phone")
+        adr.eMail = GetNodeValue(adrEl, "email")
+        adr.Telefax = GetNodeValue(adrEl, "fax")
+        adr.Telephone = GetNodeValue(adrEl, "phone")
 
         If selectedProfile.AdresseAnrede Then
             ' With AdresseAnrede, the title comes from value2 of the customer_fields element
             ' inside this address.
-            BillEl = CType(BillEl.GetElementsByTagName("customer_fields")(0), XmlElement)
-            If BillEl IsNot Nothing Then
-                adr.Title = GetNodeValue(BillEl, "value2")
+            adrEl = CType(adrEl.GetElementsByTagName("customer_fields")(0), XmlElement)
+            If adrEl IsNot Nothing Then
+                adr.Title = GetNodeValue(adrEl, "value2")
             End If
         End If
 
@@ -637,7 +637,6 @@ Public Class XMLShopfactory
         ' A missing element or tag returns defaultreturn. That is "" unless the caller passes 0,
         ' which callers do for numeric fields.
         If orderNode Is Nothing Then Return defaultreturn
-        Dim tmpstring As String
         Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return defaultreturn
@@ -647,8 +646,7 @@ Public Class XMLShopfactory
                 ' HtmlDecode turns entities in InnerXml back into characters.
                 Return System.Web.HttpUtility.HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
             Case Else
-                tmpstring = System.Web.HttpUtility.HtmlDecode(orderNode(name).InnerXml)
-                Return tmpstring
+                Return System.Web.HttpUtility.HtmlDecode(orderNode(name).InnerXml)
 
         End Select
     End Function
@@ -656,20 +654,18 @@ Public Class XMLShopfactory
     Private Function ConvertString(ByVal str As String) As String
         ' Only "ü" is repaired, when its UTF-8 bytes were read as Latin-1. Other characters pass
         ' unchanged.
-        Dim dstr As String = str.Replace("Ã¼", "ü")
-
-        Return dstr
+        Return str.Replace("Ã¼", "ü")
     End Function
 
     Private Function decode(ByVal txt As String) As String
-        Dim in1, in2 As [Byte]()
+        Dim latin1Bytes, utf8Bytes As [Byte]()
 
         ' Each character becomes one Latin-1 byte, and these bytes are converted to UTF-8.
-        in1 = Encoding.GetEncoding("ISO-8859-1").GetBytes(txt)
-        in2 = Encoding.Convert(Encoding.GetEncoding("ISO-8859-1"), Encoding.UTF8, in1)
+        latin1Bytes = Encoding.GetEncoding("ISO-8859-1").GetBytes(txt)
+        utf8Bytes = Encoding.Convert(Encoding.GetEncoding("ISO-8859-1"), Encoding.UTF8, latin1Bytes)
 
         ' The UTF-8 bytes are then read with the system's default code page.
-        Return Encoding.Default.GetString(in2)
+        Return Encoding.Default.GetString(utf8Bytes)
 
     End Function
 

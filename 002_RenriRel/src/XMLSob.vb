@@ -74,8 +74,8 @@ Public Class XMLSob
 
         ' If no matching DeliveryParty exists this is Nothing, and GetAdress then fills every
         ' field with an empty string.
-        Dim Master As XmlElement = GetAttributeNode(header, "DeliveryParty", "PartnerDescription")
-        order.ShippingAddress = GetAdress(Master)
+        Dim deliveryParty As XmlElement = GetAttributeNode(header, "DeliveryParty", "PartnerDescription")
+        order.ShippingAddress = GetAdress(deliveryParty)
 
         Dim Services As XmlElement = OrderNode.GetElementsByTagName("Services")(0)
         Dim Distributions As XmlElement = OrderNode.GetElementsByTagName("Distribution")(0)
@@ -164,7 +164,7 @@ Public Class XMLSob
         ' places; e.g. 25.00 / 3 = 8.3333. Val yields 0 for a missing or non-numeric amount.
         data.Einzelpreis = Math.Round(Val(GetAttributeValue(itemNode, "NetCustomer", "MonetaryAmount")) / data.OrderQuantity, 4)
         data.Tax = selectedProfile.Standardsteuer
-        If CInt(selectedProfile.Preisangaben) = 0 Then
+        If selectedProfile.Preisangaben = Profile.preise.Brutto Then
 
             ' When the profile's Preisangaben is 0, the price is divided by 1 + Standardsteuer/100
             ' and is not rounded again; with 19: 8.3333 / 1.19 ≈ 7.0028.
@@ -178,27 +178,26 @@ Public Class XMLSob
         Return data
     End Function
 
-    Private Function GetAdress(ByVal BillEl As XmlElement)
-        Dim rechnungsadresse As New Address
-        rechnungsadresse.Title = GetNodeValue(BillEl, "PartnerName0")
-        rechnungsadresse.Company = GetNodeValue(BillEl, "PartnerName1")
-        rechnungsadresse.LastName = GetNodeValue(BillEl, "PartnerName2")
-        rechnungsadresse.FirstName = GetNodeValue(BillEl, "PartnerName3")
-        rechnungsadresse.MiddleName = GetNodeValue(BillEl, "PartnerName4")
-        rechnungsadresse.Ansprech = GetNodeValue(BillEl, "PartnerName5")
+    Private Function GetAdress(ByVal adrEl As XmlElement)
+        Dim address As New Address
+        address.Title = GetNodeValue(adrEl, "PartnerName0")
+        address.Company = GetNodeValue(adrEl, "PartnerName1")
+        address.LastName = GetNodeValue(adrEl, "PartnerName2")
+        address.FirstName = GetNodeValue(adrEl, "PartnerName3")
+        address.MiddleName = GetNodeValue(adrEl, "PartnerName4")
+        address.Ansprech = GetNodeValue(adrEl, "PartnerName5")
         ' A missing house number leaves a trailing space.
-        rechnungsadresse.Street = GetNodeValue(BillEl, "PartnerAddress") & " " & GetNodeValue(BillEl, "PartnerAddressNumber")
-        rechnungsadresse.PostCode = GetNodeValue(BillEl, "PartnerPostalCode")
-        rechnungsadresse.City = GetNodeValue(BillEl, "PartnerCity")
-        rechnungsadresse.Country = GetNodeValue(BillEl, "PartnerCountry")
-        Return rechnungsadresse
+        address.Street = GetNodeValue(adrEl, "PartnerAddress") & " " & GetNodeValue(adrEl, "PartnerAddressNumber")
+        address.PostCode = GetNodeValue(adrEl, "PartnerPostalCode")
+        address.City = GetNodeValue(adrEl, "PartnerCity")
+        address.Country = GetNodeValue(adrEl, "PartnerCountry")
+        Return address
     End Function
 
     Private Function GetNodeValue(ByVal orderNode As XmlElement, ByVal name As String, Optional ByVal defaultreturn As Object = "", Optional maxlength As Integer = -1)
         If orderNode Is Nothing Then Return defaultreturn
-        Dim n As Integer = orderNode.GetElementsByTagName(name).Count
 
-        Select Case n
+        Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return defaultreturn
             Case 1

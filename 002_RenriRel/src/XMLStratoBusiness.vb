@@ -307,17 +307,15 @@ Public Class XMLStratoBusiness
         If PayEl Is Nothing Then Return Nothing
         ' Nothing is read from the element. Its presence alone yields a PaymentMethod with
         ' MethodType -1.
-        Dim Payment As New IPlugin.PaymentMethod With {
+        Return New IPlugin.PaymentMethod With {
             .MethodType = -1
         }
-
-        Return Payment
     End Function
     Private Function GetDiscount(DiscEl As XmlElement) As Object
         If DiscEl Is Nothing Then Return Nothing
         ' Quantity is 1, with unit and line price both taken from TotalPrice. The sign is kept as
         ' in the file, so a negative amount stays negative, and the Id goes into Desc.
-        Dim Discount As New IPlugin.Item With {
+        Return New IPlugin.Item With {
             .ItemNo = "Gutschein",
             .IsDiscount = True,
             .Name = "Gutschein",
@@ -328,23 +326,21 @@ Public Class XMLStratoBusiness
             .Einzelpreis = Val(GetNodeValue(DiscEl, "TotalPrice")),
             .EinzelpreisAusLexware = False
             }
-
-        Return Discount
     End Function
-    Private Function GetAdress(BillEl As XmlElement) As Object
-        If BillEl Is Nothing Then Return Nothing
+    Private Function GetAdress(adrEl As XmlElement) As Object
+        If adrEl Is Nothing Then Return Nothing
         Dim Address As New IPlugin.Address
 
-        Address.Company = GetNodeValue(BillEl, "Company")
-        Address.FirstName = GetNodeValue(BillEl, "FirstName")
-        Address.LastName = GetNodeValue(BillEl, "LastName")
-        Address.Ansprech = GetNodeValue(BillEl, "Salutation")
-        Address.MiddleName = GetNodeValue(BillEl, "AddressExtension")
-        Address.Street = GetNodeValue(BillEl, "Street")
-        Address.PostCode = GetNodeValue(BillEl, "Zipcode")
-        Address.City = GetNodeValue(BillEl, "City")
-        Address.eMail = GetNodeValue(BillEl, "EMail")
-        Address.Country = GetNodeValue(BillEl, "Country")
+        Address.Company = GetNodeValue(adrEl, "Company")
+        Address.FirstName = GetNodeValue(adrEl, "FirstName")
+        Address.LastName = GetNodeValue(adrEl, "LastName")
+        Address.Ansprech = GetNodeValue(adrEl, "Salutation")
+        Address.MiddleName = GetNodeValue(adrEl, "AddressExtension")
+        Address.Street = GetNodeValue(adrEl, "Street")
+        Address.PostCode = GetNodeValue(adrEl, "Zipcode")
+        Address.City = GetNodeValue(adrEl, "City")
+        Address.eMail = GetNodeValue(adrEl, "EMail")
+        Address.Country = GetNodeValue(adrEl, "Country")
 
         Return Address
 

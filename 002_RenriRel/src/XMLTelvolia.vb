@@ -16,13 +16,13 @@ Public Class XMLTelvolia
     Public Function Open(ByVal file As String) As Boolean
         Dim erfolg As Boolean
 
-        Dim factory As New System.Xml.Serialization.XmlSerializer(GetType(daten))
+        Dim serializer As New System.Xml.Serialization.XmlSerializer(GetType(daten))
         ' The reader is created outside Try, so a missing or locked file raises to the caller
         ' instead of returning False.
         Dim reader As TextReader = New StreamReader(file)
 
         Try
-            XMLData = factory.Deserialize(reader)
+            XMLData = serializer.Deserialize(reader)
             erfolg = True
         Catch ex As Exception
             erfolg = False
@@ -121,33 +121,33 @@ Public Class XMLTelvolia
     End Function
 
     Private Function GetAdress(Adresse As SHAdresse) As IPlugin.Address
-        Dim point As New IPlugin.Address
+        Dim adr As New IPlugin.Address
 
-        point.eMail = Adresse.Email
-        point.Company = Adresse.Firma
+        adr.eMail = Adresse.Email
+        adr.Company = Adresse.Firma
 
-        point.Country = Adresse.Land
+        adr.Country = Adresse.Land
 
         ' Splits at the first space after trimming, so "Anna Maria Muster" gives first name "Anna"
         ' and last name "Maria Muster". A name without a space goes entirely into LastName.
         If Not String.IsNullOrEmpty(Adresse.Name) AndAlso Adresse.Name.Trim().Contains(" ") Then
             Dim Name = Split(Adresse.Name.Trim(), " ", 2)
-            point.FirstName = Name(0)
-            point.LastName = Name(1)
+            adr.FirstName = Name(0)
+            adr.LastName = Name(1)
         Else
-            point.LastName = Adresse.Name
+            adr.LastName = Adresse.Name
         End If
 
-        point.City = Adresse.Ort
-        point.PostCode = Adresse.PLZ
+        adr.City = Adresse.Ort
+        adr.PostCode = Adresse.PLZ
 
 
-        point.Street = Adresse.Strasse
+        adr.Street = Adresse.Strasse
 
 
-        point.Telephone = Adresse.Tel
-        point.Web = Adresse.Webseite
-        Return point
+        adr.Telephone = Adresse.Tel
+        adr.Web = Adresse.Webseite
+        Return adr
     End Function
 
     ''' <summary>

@@ -20,10 +20,10 @@ Public Class XMLZoo
 
     Public Function ImportOrders() As Collection
         Dim Auftraege As Collection = New Collection
-        Dim bestellzeilen As Xml.XmlNodeList = doc.GetElementsByTagName("order")
+        Dim orderNodes As Xml.XmlNodeList = doc.GetElementsByTagName("order")
 
-        frmMain.barLines.Maximum = bestellzeilen.Count
-        For Each element As Xml.XmlElement In bestellzeilen
+        frmMain.barLines.Maximum = orderNodes.Count
+        For Each element As Xml.XmlElement In orderNodes
             frmMain.barLines.Value += 1
             Dim a = GetOrder(element)
             If a IsNot Nothing Then
@@ -53,14 +53,14 @@ Public Class XMLZoo
         x.ShippingAddress = GetAdress(OrderNode.GetElementsByTagName("shippingAddress")(0))
         Dim i As IPlugin.Item
         x.Items = New Collection
-        Dim bz As Xml.XmlNodeList = OrderNode.GetElementsByTagName("parcel")
-        Dim articlecount = 0
+        Dim parcelNodes As Xml.XmlNodeList = OrderNode.GetElementsByTagName("parcel")
+        Dim parcelCount = 0
 
-        For Each bzElement As Xml.XmlElement In bz
+        For Each parcelEl As Xml.XmlElement In parcelNodes
             ' Each parcel overwrites the delivery date, so the last parcel's cutOffTime wins; a
             ' missing or non-date value gives the current time.
-            x.OrderDeliveryDate = CDate(IIf(IsDate(GetNodeValue(bzElement, "cutOffTime")), GetNodeValue(bzElement, "cutOffTime"), Now))
-            Dim articles = GetOrderItem(bzElement)
+            x.OrderDeliveryDate = CDate(IIf(IsDate(GetNodeValue(parcelEl, "cutOffTime")), GetNodeValue(parcelEl, "cutOffTime"), Now))
+            Dim articles = GetOrderItem(parcelEl)
 
             If articles IsNot Nothing Then
                 For Each article In articles
@@ -68,7 +68,7 @@ Public Class XMLZoo
                     x.Items.Add(pushitem)
                 Next
             End If
-            articlecount += 1
+            parcelCount += 1
         Next
 
         'Pseudoartikel
@@ -76,20 +76,20 @@ Public Class XMLZoo
         i.ItemNo = "pp"
         ' Quantity is the number of parcel elements, not articles; the line is added even without
         ' parcels, then with quantity 0.
-        i.OrderQuantity = articlecount
+        i.OrderQuantity = parcelCount
         x.Items.Add(i)
 
         Return x
     End Function
     Private Function GetOrderItem(ByVal itemNode As Xml.XmlElement)
-        Dim bze As Xml.XmlNodeList = itemNode.GetElementsByTagName("parcelItem")
+        Dim parcelItemNodes As Xml.XmlNodeList = itemNode.GetElementsByTagName("parcelItem")
         Dim i As IPlugin.Item
         Dim it As Collection = New Collection
-        For Each bzElement As Xml.XmlElement In bze
+        For Each parcelItemEl As Xml.XmlElement In parcelItemNodes
             i = New IPlugin.Item()
-            i.ItemNo = GetNodeValue(bzElement, "articleId")
+            i.ItemNo = GetNodeValue(parcelItemEl, "articleId")
             ' Missing or blank quantity yields 0 instead of an empty string.
-            i.OrderQuantity = GetNodeValue(bzElement, "quantity", 0)
+            i.OrderQuantity = GetNodeValue(parcelItemEl, "quantity", 0)
             it.Add(i)
         Next
         Return it
@@ -122,25 +122,24 @@ Public Class XMLZoo
     ''' </summary>
     Private Function GetNodeValue(ByVal orderNode As Xml.XmlElement, ByVal name As String, Optional ByVal defaultreturn As Object = "", Optional maxlength As Integer = -1)
         If orderNode Is Nothing Then Return defaultreturn
-        Dim cnt As Integer = orderNode.GetElementsByTagName(name).Count
-        Select Case cnt
+        Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return defaultreturn
             Case 1
-                Dim node As String = HttpUtility.HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
-                If Trim(node) = "" Then
+                Dim text As String = HttpUtility.HtmlDecode(orderNode.GetElementsByTagName(name)(0).InnerXml)
+                If Trim(text) = "" Then
                     Return defaultreturn
                 Else
                     If maxlength = -1 Then
-                        Return Trim(node)
+                        Return Trim(text)
                     Else
                         ' Length is checked before trimming and the cut text is not trimmed; with
                         ' maxlength 5, "Müller" becomes "Mülle".
-                        If node.Length > maxlength Then
-                            RaiseEvent Message(node & " ist für Lexware zu lang, wird auf " & maxlength & " gekürzt", "", frmTransferImport.LogIcons.Info)
-                            Return node.Substring(0, maxlength)
+                        If text.Length > maxlength Then
+                            RaiseEvent Message(text & " ist für Lexware zu lang, wird auf " & maxlength & " gekürzt", "", frmTransferImport.LogIcons.Info)
+                            Return text.Substring(0, maxlength)
                         Else
-                            Return Trim(node)
+                            Return Trim(text)
                         End If
 
                     End If
