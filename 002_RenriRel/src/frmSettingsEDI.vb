@@ -27,7 +27,7 @@ Partial Public Class frmSettingsEDI
         cmbSammelbestellnummer.Enabled = chkSammelbestellnummer.Checked
     End Sub
 
-    Private Sub chkMarkEDIExport_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkEDIExportBearbeiter.CheckedChanged
+    Private Sub chkEDIExportBearbeiter_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkEDIExportBearbeiter.CheckedChanged
         selectedProfile.OrderEDIExportBearbeiter = chkEDIExportBearbeiter.Checked
 
     End Sub
@@ -39,7 +39,7 @@ Partial Public Class frmSettingsEDI
         ' customer-group export is checked. This reads the standard editor box as it is at this
         ' moment.
         chkEDIExportBearbeiter.Enabled = chkStandardbearbeiter.Checked Or chkKundengruppe.Checked
-        ' Clearing the disabled box raises chkMarkEDIExport_CheckedChanged, which writes False to
+        ' Clearing the disabled box raises chkEDIExportBearbeiter_CheckedChanged, which writes False to
         ' the profile, so a hidden option does not stay switched on.
         If chkEDIExportBearbeiter.Enabled = False Then chkEDIExportBearbeiter.Checked = False
     End Sub

@@ -155,16 +155,14 @@ Partial Public Class frmSettingsEbay
         Main.selectedProfile.ItemSteuerIdx = cmbItemSteuer.SelectedIndex
     End Sub
     ''' <summary>
-    ''' The Handles clause binds this handler to chkItemNrFreifeld, and the method name plays no
-    ''' part. The same holds for the handlers of cmbItemNrFreifeld, cmbCSVType, chkKundennummer,
-    ''' chkItemBeschreibungNeverFilled and chkNL. Search by control name, not by method name.
+    ''' The Handles clause binds this handler to chkItemNrFreifeld.
     ''' </summary>
-    Private Sub chkItemEAN_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemNrFreifeld.CheckedChanged
+    Private Sub chkItemNrFreifeld_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemNrFreifeld.CheckedChanged
         cmbItemNrFreifeld.Enabled = chkItemNrFreifeld.Checked
         Main.selectedProfile.ItemNrFreifeldChk = chkItemNrFreifeld.Checked
     End Sub
 
-    Private Sub cmbItemEAN_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbItemNrFreifeld.SelectedIndexChanged
+    Private Sub cmbItemNrFreifeld_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbItemNrFreifeld.SelectedIndexChanged
         ' The stored value is one above the combo position. The first item (index 0) is saved as
         ' 1, the third (2) as 3, and no selection (-1) as 0. Code that loads this value into the
         ' combo must subtract 1.
@@ -333,7 +331,7 @@ Partial Public Class frmSettingsEbay
         Main.selectedProfile.OrderInfo6LIdx = cmbOrderInfo6L.SelectedIndex
     End Sub
 
-    Private Sub cmbFileTyp_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbCSVType.SelectedIndexChanged
+    Private Sub cmbCSVType_SelectedIndexChanged(sender As Object, e As EventArgs) Handles cmbCSVType.SelectedIndexChanged
         ' csvType is the position in cmbCSVType, so the item order in that combo fixes the stored
         ' value.
         Main.selectedProfile.csvType = cmbCSVType.SelectedIndex
@@ -346,7 +344,7 @@ Partial Public Class frmSettingsEbay
         ' as it is.
         If chkArtikelnummer.Checked Then chkCreateStammartikel.Checked = False
     End Sub
-    Private Sub CheckBox1_CheckedChanged(sender As Object, e As EventArgs) Handles chkKundennummer.CheckedChanged
+    Private Sub chkKundennummer_CheckedChanged(sender As Object, e As EventArgs) Handles chkKundennummer.CheckedChanged
         Main.selectedProfile.CheckKundennummer = chkKundennummer.Checked
     End Sub
     Private Sub chkArtikelbestand_CheckedChanged(sender As Object, e As EventArgs) Handles chkArtikelbestand.CheckedChanged
@@ -357,7 +355,7 @@ Partial Public Class frmSettingsEbay
     ''' Disabling chkItemBeschreibung does not change its Checked value, so ItemBeschreibungChk
     ''' keeps whatever it held while the never-filled box is on.
     ''' </summary>
-    Private Sub chkOrderNeverDescr_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemBeschreibungNeverFilled.CheckedChanged
+    Private Sub chkItemBeschreibungNeverFilled_CheckedChanged(sender As Object, e As EventArgs) Handles chkItemBeschreibungNeverFilled.CheckedChanged
         chkItemBeschreibung.Enabled = Not chkItemBeschreibungNeverFilled.Checked
         ' Not binds tighter than And, so this reads (Not NeverFilled) And Beschreibung. The combo
         ' is enabled only when the never-filled box is off and the description box is on. Both
@@ -389,7 +387,7 @@ Partial Public Class frmSettingsEbay
         Main.selectedProfile.OrderPaymentIdZIdx = cmbPaymentL.SelectedIndex
     End Sub
 
-    Private Sub CheckNL_CheckedChanged(sender As Object, e As EventArgs) Handles chkNL.CheckedChanged
+    Private Sub chkNL_CheckedChanged(sender As Object, e As EventArgs) Handles chkNL.CheckedChanged
         Main.selectedProfile.OrderNLChk = chkNL.Checked
         cmbNL.Enabled = chkNL.Checked
         ' This box switches cmbNL and the name text box. cmbNLL is not switched here and keeps its

@@ -53,7 +53,7 @@ Public Class frmTransferCSExport
         SetImportTypes()
         oType = cmbExportType.SelectedItem("Kennung")
 
-        If chkExpNurInternetartikel.Checked = False Then cmbImportType_SelectedIndexChanged(Nothing, Nothing)
+        If chkExpNurInternetartikel.Checked = False Then cmbExportType_SelectedIndexChanged(Nothing, Nothing)
         If selectedProfile.TimerExportSek > 0 Then
             tExport.Enabled = True
             tExport.Interval = selectedProfile.TimerExportSek * 1000
@@ -81,7 +81,7 @@ Public Class frmTransferCSExport
         Return res
     End Function
 
-    Private Sub Excel_Message(message As String, zeile As String, icon As LogIcons) Handles cs.Message
+    Private Sub cs_Message(message As String, zeile As String, icon As LogIcons) Handles cs.Message
         AddLog(message, zeile, icon)
     End Sub
 
@@ -94,7 +94,7 @@ Public Class frmTransferCSExport
         For Each w In zeilen
             If txt.Length + w.Length > 70 Then
                 item = lstLog.Items.Add("")
-                If Not txt = "" And icon > -1 Then item.ImageIndex = icon
+                If Not txt = "" And icon > LogIcons.NoIcon Then item.ImageIndex = icon
                 item.SubItems.Add(txt)
                 If row = "" Then
                     item.SubItems.Add(Now.ToString("HH:mm:ss"))
@@ -109,7 +109,7 @@ Public Class frmTransferCSExport
             End If
         Next
         item = lstLog.Items.Add("")
-        If Not txt = "" And icon > -1 Then item.ImageIndex = icon
+        If Not txt = "" And icon > LogIcons.NoIcon Then item.ImageIndex = icon
         item.SubItems.Add(txt)
         If row = "" Then
             item.SubItems.Add(Now.ToString("HH:mm:ss"))
@@ -206,7 +206,7 @@ Public Class frmTransferCSExport
     End Sub
 
     Sub SetImportTypes()
-        RemoveHandler cmbExportType.SelectedIndexChanged, AddressOf cmbImportType_SelectedIndexChanged
+        RemoveHandler cmbExportType.SelectedIndexChanged, AddressOf cmbExportType_SelectedIndexChanged
         RemoveHandler cmborderType.SelectedIndexChanged, AddressOf cmborderType_SelectedIndexChanged
         RemoveHandler dateFrom.ValueChanged, AddressOf dateFrom_ValueChanged
         RemoveHandler dateTo.ValueChanged, AddressOf dateTo_ValueChanged
@@ -238,7 +238,7 @@ Public Class frmTransferCSExport
         AddHandler dateFrom.ValueChanged, AddressOf dateFrom_ValueChanged
         AddHandler dateTo.ValueChanged, AddressOf dateTo_ValueChanged
         AddHandler cmborderType.SelectedIndexChanged, AddressOf cmborderType_SelectedIndexChanged
-        AddHandler cmbExportType.SelectedIndexChanged, AddressOf cmbImportType_SelectedIndexChanged
+        AddHandler cmbExportType.SelectedIndexChanged, AddressOf cmbExportType_SelectedIndexChanged
 
         Try
             cmbExportType.SelectedIndex = rw.Read("SelectedExportType", "0")
@@ -291,7 +291,7 @@ Public Class frmTransferCSExport
         AddHandler cmbClientNo.SelectedIndexChanged, AddressOf cmbClientNo_SelectedIndexChanged
     End Sub
 
-    Private Sub cmbImportType_SelectedIndexChanged(sender As Object, e As System.EventArgs) Handles cmbExportType.SelectedIndexChanged
+    Private Sub cmbExportType_SelectedIndexChanged(sender As Object, e As System.EventArgs) Handles cmbExportType.SelectedIndexChanged
         oType = cmbExportType.SelectedItem("Kennung")
         rw.Save("SelectedExportType", cmbExportType.SelectedIndex)
         Select Case cmbExportType.SelectedIndex
@@ -486,26 +486,26 @@ Public Class frmTransferCSExport
     End Function
 
     Private Function GetOrderCount() As Integer  'DO NOT TOUCH, THIS WORKS AS DESIGNED......DO NOT TOUCH
-        Dim linematchesDate As String
+        Dim sql As String
         Select Case cmborderType.SelectedItem("Kennung")
             Case "(0)", "(1)", "(2)", "(3)", "(8)", "(0,1,2,3,8)"
-                linematchesDate = "SELECT COUNT(*) FROM FK_Auftrag WHERE bStatus_exportiert = 0 AND AuftragsKennung IN " & _
+                sql = "SELECT COUNT(*) FROM FK_Auftrag WHERE bStatus_exportiert = 0 AND AuftragsKennung IN " & _
                 cmborderType.SelectedItem("Kennung") & _
                 " AND Datum_erfassung >= '" & dateFrom.Value.ToString("yyyy-MM-dd 00:00:00") & _
                 "' AND Datum_erfassung <= '" & _
                 dateTo.Value.ToString("yyyy-MM-dd 00:00:00") & _
                 "' AND KundenNr = '" & cmbClient.SelectedItem("KundenNr") & "'"
 
-                Dim count As Integer = lc.GetValue(linematchesDate)
+                Dim count As Integer = lc.GetValue(sql)
 
-                linematchesDate = "SELECT AuftragsNr FROM FK_Auftrag WHERE bStatus_exportiert = 0 AND AuftragsKennung IN " & _
+                sql = "SELECT AuftragsNr FROM FK_Auftrag WHERE bStatus_exportiert = 0 AND AuftragsKennung IN " & _
                 cmborderType.SelectedItem("Kennung") & _
                 " AND Datum_erfassung >= '" & dateFrom.Value.ToString("yyyy-MM-dd 00:00:00") & _
                 "' AND Datum_erfassung <= '" & _
                 dateTo.Value.ToString("yyyy-MM-dd 00:00:00") & _
                 "' AND KundenNr = '" & cmbClient.SelectedItem("KundenNr") & "'"
-                linematchesDate &= " ORDER BY AuftragsNr"
-                Dim orders As DataTable = lc.GetTable(linematchesDate)
+                sql &= " ORDER BY AuftragsNr"
+                Dim orders As DataTable = lc.GetTable(sql)
 
                 If count > 1 Then
                     orders.Rows.Add(New Object() {"---------------------------------------------------------------------------------------------------------------------------------------------------------------"})
@@ -522,42 +522,42 @@ Public Class frmTransferCSExport
                 clbAuftrag.Visible = False
                 cmbAuftragsNr.Visible = True
 
-                linematchesDate = "SELECT COUNT(*) FROM FK_Auftrag WHERE bStatus_exportiert = 0 AND AuftragsKennung IN " & _
+                sql = "SELECT COUNT(*) FROM FK_Auftrag WHERE bStatus_exportiert = 0 AND AuftragsKennung IN " & _
                 cmborderType.SelectedItem("Kennung") & _
                 " AND Datum_erfassung >= '" & dateFrom.Value.ToString("yyyy-MM-dd 00:00:00") & _
                 "' AND Datum_erfassung <= '" & _
                 dateTo.Value.ToString("yyyy-MM-dd 23:59:59") & _
                 "' AND LieferantenNr LIKE '" & cmbClient.SelectedItem("LieferantenNr") & "'"
                 If selectedProfile.SpecialCode.Contains("1029") Then
-                    linematchesDate = linematchesDate & " AND isnull(szUserdefined1,'',szUserdefined1) NOT LIKE '%exp.%'"
+                    sql = sql & " AND isnull(szUserdefined1,'',szUserdefined1) NOT LIKE '%exp.%'"
                 End If
                 If selectedProfile.SpecialCode.Contains("1030") Then
-                    linematchesDate = linematchesDate & " AND isnull(szUserdefined1,'',szUserdefined1) = '" & selectedProfile.TimerExportKennungFF & "'"
-                    linematchesDate = linematchesDate.Replace("System_created", "System_updated")
+                    sql = sql & " AND isnull(szUserdefined1,'',szUserdefined1) = '" & selectedProfile.TimerExportKennungFF & "'"
+                    sql = sql.Replace("System_created", "System_updated")
                 End If
                 If selectedProfile.SpecialCode.Contains("1056") Then
-                    linematchesDate = linematchesDate & " AND AuftragsNr IN (" & GetAuftragsNrs1056() & ")"
+                    sql = sql & " AND AuftragsNr IN (" & GetAuftragsNrs1056() & ")"
                 End If
-                Dim count As Integer = lc.GetValue(linematchesDate)
+                Dim count As Integer = lc.GetValue(sql)
 
-                linematchesDate = "SELECT AuftragsNr FROM FK_Auftrag WHERE bStatus_exportiert = 0 AND AuftragsKennung IN " & _
+                sql = "SELECT AuftragsNr FROM FK_Auftrag WHERE bStatus_exportiert = 0 AND AuftragsKennung IN " & _
                 cmborderType.SelectedItem("Kennung") & _
                 " AND Datum_erfassung >= '" & dateFrom.Value.ToString("yyyy-MM-dd 00:00:00") & _
                 "' AND Datum_erfassung <= '" & _
                 dateTo.Value.ToString("yyyy-MM-dd 23:59:59") & _
                 "' AND LieferantenNr LIKE '" & cmbClient.SelectedItem("LieferantenNr") & "'"
                 If selectedProfile.SpecialCode.Contains("1029") Then
-                    linematchesDate = linematchesDate & " AND isnull(szUserdefined1,'',szUserdefined1) NOT LIKE '%exp.%'"
+                    sql = sql & " AND isnull(szUserdefined1,'',szUserdefined1) NOT LIKE '%exp.%'"
                 End If
                 If selectedProfile.SpecialCode.Contains("1030") Then
-                    linematchesDate = linematchesDate & " AND isnull(szUserdefined1,'',szUserdefined1) = '" & selectedProfile.TimerExportKennungFF & "'"
-                    linematchesDate = linematchesDate.Replace("System_created", "System_updated")
+                    sql = sql & " AND isnull(szUserdefined1,'',szUserdefined1) = '" & selectedProfile.TimerExportKennungFF & "'"
+                    sql = sql.Replace("System_created", "System_updated")
                 End If
                 If selectedProfile.SpecialCode.Contains("1056") Then
-                    linematchesDate = linematchesDate & " AND AuftragsNr IN (" & GetAuftragsNrs1056() & ")"
+                    sql = sql & " AND AuftragsNr IN (" & GetAuftragsNrs1056() & ")"
                 End If
-                linematchesDate &= " ORDER BY AuftragsNr"
-                Dim orders As DataTable = lc.GetTable(linematchesDate)
+                sql &= " ORDER BY AuftragsNr"
+                Dim orders As DataTable = lc.GetTable(sql)
                 If count > 1 Then
                     orders.Rows.Add(New Object() {"---------------------------------------------------------------------------------------------------------------------------------------------------------------"})
                     orders.Rows.Add(New Object() {"alle Aufträge"})
@@ -578,13 +578,13 @@ Public Class frmTransferCSExport
             Case Else
                 partner = "' AND a.LieferantenNr LIKE '" & cmbClient.SelectedItem("LieferantenNr")
         End Select
-        Dim linematchesDate As String = "SELECT p.AuftragsNr, COUNT(p.AuftragsNr) AS Anzahl " & _
+        Dim sql As String = "SELECT p.AuftragsNr, COUNT(p.AuftragsNr) AS Anzahl " & _
              "FROM FK_Auftragpos p, FK_Auftrag a " & _
              "WHERE a.AuftragsKennung = p.AuftragsKennung AND a.AuftragsNr = p.AuftragsNr AND a.Datum_erfassung >= '" & _
              dateFrom.Value.ToString("yyyy-MM-dd 00:00:00") & "' AND a.Datum_erfassung <= '" & _
              dateTo.Value.ToString("yyyy-MM-dd HH:mm:ss") & partner & _
              "' GROUP BY p.AuftragsNr"
-        Dim t As DataTable = lc.GetTable(linematchesDate)
+        Dim t As DataTable = lc.GetTable(sql)
         For Each r As DataRow In t.Rows
             If r("Anzahl") = 1 Then
                 If Not String.IsNullOrEmpty(res) Then res &= ","
@@ -611,49 +611,48 @@ Public Class frmTransferCSExport
     End Function
 
     Private Function GetOrders() As DataTable
-        Dim linematchesDate As String
-        Dim d As Integer = selectedProfile.OrderItemAbstand
-        If d = 0 Then
+        Dim sql As String
+        If selectedProfile.OrderItemAbstand = 0 Then
             Select Case cmborderType.SelectedItem("Kennung")
                 Case "(0)", "(1)", "(2)", "(3)", "(8)", "(0,1,2,3,8)"
-                    linematchesDate = "SELECT * FROM FK_Auftrag a, FK_AuftragPos ap WHERE a.bStatus_exportiert = 0 AND a.AuftragsKennung = ap.AuftragsKennung AND a.AuftragsNr = ap.AuftragsNr AND a.AuftragsKennung IN " & _
+                    sql = "SELECT * FROM FK_Auftrag a, FK_AuftragPos ap WHERE a.bStatus_exportiert = 0 AND a.AuftragsKennung = ap.AuftragsKennung AND a.AuftragsNr = ap.AuftragsNr AND a.AuftragsKennung IN " & _
                     cmborderType.SelectedItem("Kennung") & _
                     " AND a.Datum_erfassung >= '" & dateFrom.Value.ToString("yyyy-MM-dd 00:00:00") & _
                     "' AND a.Datum_erfassung <= '" & _
                     dateTo.Value.ToString("yyyy-MM-dd 23:59:59") & _
                     "' AND a.KundenNr = '" & cmbClient.SelectedItem("KundenNr") & "'"
-                    If cmbAuftragsNr.Text <> "alle Aufträge" Then linematchesDate &= " AND a.AuftragsNr " & GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)
+                    If cmbAuftragsNr.Text <> "alle Aufträge" Then sql &= " AND a.AuftragsNr " & GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)
                     If selectedProfile.SpecialCode.Contains("1029") Then
-                        linematchesDate = linematchesDate & " AND isnull(szUserdefined1,'',szUserdefined1) NOT LIKE '%exp.%'"
+                        sql = sql & " AND isnull(szUserdefined1,'',szUserdefined1) NOT LIKE '%exp.%'"
                     End If
                     If selectedProfile.SpecialCode.Contains("1030") Then
-                        linematchesDate = linematchesDate & " AND isnull(szUserdefined1,'',szUserdefined1) = '" & selectedProfile.TimerExportKennungFF & "'"
-                        linematchesDate = linematchesDate.Replace("System_created", "System_updated")
-                        If Not String.IsNullOrEmpty(GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)) Then linematchesDate = linematchesDate & " AND a.AuftragsNr " & GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)
+                        sql = sql & " AND isnull(szUserdefined1,'',szUserdefined1) = '" & selectedProfile.TimerExportKennungFF & "'"
+                        sql = sql.Replace("System_created", "System_updated")
+                        If Not String.IsNullOrEmpty(GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)) Then sql = sql & " AND a.AuftragsNr " & GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)
                     End If
                     If selectedProfile.SpecialCode.Contains("1056") Then
-                        linematchesDate = linematchesDate & " AND a.AuftragsNr IN (" & GetAuftragsNrs1056() & ")"
+                        sql = sql & " AND a.AuftragsNr IN (" & GetAuftragsNrs1056() & ")"
                     End If
-                    Return lc.GetTable(linematchesDate)
+                    Return lc.GetTable(sql)
                 Case Else 'Lieferanten
-                    linematchesDate = "SELECT * FROM FK_Auftrag a WHERE a.bStatus_exportiert = 0 AND a.AuftragsKennung IN " & _
+                    sql = "SELECT * FROM FK_Auftrag a WHERE a.bStatus_exportiert = 0 AND a.AuftragsKennung IN " & _
                     cmborderType.SelectedItem("Kennung") & _
                     " AND a.Datum_erfassung >= '" & dateFrom.Value.ToString("yyyy-MM-dd 00:00:00") & _
                     "' AND a.Datum_erfassung <= '" & _
                     dateTo.Value.ToString("yyyy-MM-dd 23:59:59") & _
                     "' AND a.LieferantenNr LIKE '" & cmbClient.SelectedItem("LieferantenNr") & "'"
-                    If cmbAuftragsNr.Text <> "alle Aufträge" Then linematchesDate = linematchesDate & " AND a.AuftragsNr = '" & cmbAuftragsNr.Text & "'"
+                    If cmbAuftragsNr.Text <> "alle Aufträge" Then sql = sql & " AND a.AuftragsNr = '" & cmbAuftragsNr.Text & "'"
                     If selectedProfile.SpecialCode.Contains("1029") Then
-                        linematchesDate = linematchesDate & " AND isnull(szUserdefined1,'',szUserdefined1) NOT LIKE '%exp.%'"
+                        sql = sql & " AND isnull(szUserdefined1,'',szUserdefined1) NOT LIKE '%exp.%'"
                     End If
                     If selectedProfile.SpecialCode.Contains("1030") Then
-                        linematchesDate = linematchesDate & " AND isnull(szUserdefined1,'',szUserdefined1) = '" & selectedProfile.TimerExportKennungFF & "'"
-                        If Not String.IsNullOrEmpty(GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)) Then linematchesDate = linematchesDate & " AND a.AuftragsNr " & GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)
+                        sql = sql & " AND isnull(szUserdefined1,'',szUserdefined1) = '" & selectedProfile.TimerExportKennungFF & "'"
+                        If Not String.IsNullOrEmpty(GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)) Then sql = sql & " AND a.AuftragsNr " & GetAuftragsNrListFomCLB(cmbAuftragsNr.Text)
                     End If
                     If selectedProfile.SpecialCode.Contains("1056") Then
-                        linematchesDate = linematchesDate & " AND a.AuftragsNr IN (" & GetAuftragsNrs1056() & ")"
+                        sql = sql & " AND a.AuftragsNr IN (" & GetAuftragsNrs1056() & ")"
                     End If
-                    Return lc.GetTable(linematchesDate)
+                    Return lc.GetTable(sql)
             End Select
         End If
 
@@ -674,7 +673,7 @@ Public Class frmTransferCSExport
     End Function
 
     Private Function GetOrder() As DataTable
-        Dim linematchesDate As String = "SELECT * FROM FK_Auftrag a, FK_AuftragPos b WHERE a.bStatus_exportiert = 0 AND a.AuftragsKennung IN " & _
+        Dim sql As String = "SELECT * FROM FK_Auftrag a, FK_AuftragPos b WHERE a.bStatus_exportiert = 0 AND a.AuftragsKennung IN " & _
         cmborderType.SelectedItem("Kennung") & _
         " AND a.Datum_erfassung >= '" & dateFrom.Value.ToString("yyyy-MM-dd HH:mm:ss") & _
         "' AND a.Datum_erfassung <= '" & _
@@ -682,12 +681,12 @@ Public Class frmTransferCSExport
         "' AND a.KundenNr = '" & cmbClient.SelectedItem("KundenNr") & _
         "' AND a.AuftragsNr = b.AuftragsNr AND a.AuftragsKennung = b.AuftragsKennung"
         If cmbAuftragsNr.Text <> "alle Aufträge" Then
-            linematchesDate &= " AND a.AuftragsNr = '" & cmbAuftragsNr.Text & "'  ORDER BY System_created"
+            sql &= " AND a.AuftragsNr = '" & cmbAuftragsNr.Text & "'  ORDER BY System_created"
         Else
-            linematchesDate &= "  ORDER BY System_created"
+            sql &= "  ORDER BY System_created"
         End If
 
-        Return lc.GetTable(linematchesDate)
+        Return lc.GetTable(sql)
     End Function
 
     Private Function GetProduktgruppen(ByVal internetOnly As Boolean) As DataTable
@@ -810,7 +809,7 @@ Public Class frmTransferCSExport
     End Function
 
     Private Sub chkExpNurInternetartikel_CheckedChanged(sender As System.Object, e As System.EventArgs) Handles chkExpNurInternetartikel.CheckedChanged
-        cmbImportType_SelectedIndexChanged(Nothing, Nothing)
+        cmbExportType_SelectedIndexChanged(Nothing, Nothing)
         rw.Save("internetitemsonly", chkExpNurInternetartikel.Checked)
     End Sub
 
@@ -820,7 +819,7 @@ Public Class frmTransferCSExport
             If Not String.IsNullOrEmpty(lstWarengrp.Tag) Then lstWarengrp.Tag &= ","
             lstWarengrp.Tag &= GetSubGroup(item.Item("WarengrpNr").ToString)
         Next
-        cmbImportType_SelectedIndexChanged(Nothing, Nothing)
+        cmbExportType_SelectedIndexChanged(Nothing, Nothing)
     End Sub
 
     Private Sub tExport_Tick(sender As System.Object, e As System.EventArgs) Handles tExport.Tick

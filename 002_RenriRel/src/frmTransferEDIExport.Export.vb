@@ -17,29 +17,29 @@ Partial Public Class frmTransferEDIExport
     Private Sub Export(ByVal file As String, Optional ByVal AuftragsNr As String = "")
         Dim OrderExportmarkierungsfreifeldContent As String = ""
         Dim Directoryserver As String = ""
-        Dim ftp As String = ""
+        Dim exportFolder As String = ""
         Dim geschrieben As Boolean = False
 
-        ftp = Main.rw.Read("ExportOrderFolder", My.Computer.FileSystem.SpecialDirectories.Desktop, "")
+        exportFolder = Main.rw.Read("ExportOrderFolder", My.Computer.FileSystem.SpecialDirectories.Desktop, "")
         ' A server URL means the file is built in a local AppData folder first and then uploaded.
         ' A plain path is written directly.
-        If ftp.Contains("ftp://") Or ftp.Contains("sftp://") Then
-            Directoryserver = ftp
-            ftp = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\TormeLio\" & Application.ProductName & "\EDI_ftp"
-            If Not System.IO.Directory.Exists(ftp) Then
-                System.IO.Directory.CreateDirectory(ftp)
+        If exportFolder.Contains("ftp://") Or exportFolder.Contains("sftp://") Then
+            Directoryserver = exportFolder
+            exportFolder = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData) & "\TormeLio\" & Application.ProductName & "\EDI_ftp"
+            If Not System.IO.Directory.Exists(exportFolder) Then
+                System.IO.Directory.CreateDirectory(exportFolder)
             End If
-            file = ftp & "\" & IO.Path.GetFileName(file)
+            file = exportFolder & "\" & IO.Path.GetFileName(file)
             ' A trailing slash is trimmed so that exactly one "/" joins the base and the
             ' subfolder.
             If Directoryserver.EndsWith("/") Then Directoryserver = Directoryserver.TrimEnd("/"c)
             ' Order types 1, 2 and 3 may each have their own server subfolder from the profile.
             ' Any other type, or an empty path, uses the base folder.
-            If cmbAuftrasKennung.SelectedItem("kennung") = 1 And Not String.IsNullOrEmpty(selectedProfile.EDIORDRSPPath) Then
+            If cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Auftragsbestätigung And Not String.IsNullOrEmpty(selectedProfile.EDIORDRSPPath) Then
                 Directoryserver = Directoryserver + "/" + selectedProfile.EDIORDRSPPath.Trim("/"c) + "/"
-            ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 2 And Not String.IsNullOrEmpty(selectedProfile.EDIDESADVPath) Then
+            ElseIf cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Lieferschein And Not String.IsNullOrEmpty(selectedProfile.EDIDESADVPath) Then
                 Directoryserver = Directoryserver + "/" + selectedProfile.EDIDESADVPath.Trim("/"c) + "/"
-            ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 And Not String.IsNullOrEmpty(selectedProfile.EDIINVOICEPath) Then
+            ElseIf cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Rechnung And Not String.IsNullOrEmpty(selectedProfile.EDIINVOICEPath) Then
                 Directoryserver = Directoryserver + "/" + selectedProfile.EDIINVOICEPath.Trim("/"c) + "/"
             Else
                 Directoryserver = Directoryserver + "/"
@@ -179,7 +179,7 @@ Partial Public Class frmTransferEDIExport
         End If
     End Sub
 
-    Private Sub sqlite_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles edi.Message, otto.Message, ftpserver.Message
+    Private Sub Exporter_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles edi.Message, otto.Message, ftpserver.Message
         AddLog(message, zeile, icon)
     End Sub
 
@@ -187,7 +187,7 @@ Partial Public Class frmTransferEDIExport
     ''' A positive max resets the maximum. A positive inc advances the bar, and zero or a negative
     ''' inc resets it to 0.
     ''' </summary>
-    Private Sub sqlite_ProgressBar(ByVal max As Integer, ByVal inc As Integer) Handles edi.ProgressBar
+    Private Sub edi_ProgressBar(ByVal max As Integer, ByVal inc As Integer) Handles edi.ProgressBar
         If max > 0 Then frmMain.barLines.Maximum = max
         If inc > 0 Then
             frmMain.barLines.Value += inc
@@ -226,7 +226,7 @@ Partial Public Class frmTransferEDIExport
         For Each name As String In word
             If part.Length + name.Length > 70 Then
                 Item = lstLog.Items.Add("")
-                If part <> "" And icon > -1 Then Item.ImageIndex = icon
+                If part <> "" And icon > LogIcons.NoIcon Then Item.ImageIndex = icon
                 Item.SubItems.Add(part)
 
                 If row = "" Then
@@ -247,7 +247,7 @@ Partial Public Class frmTransferEDIExport
         Next
 
         Item = lstLog.Items.Add("")
-        If part <> "" And icon > -1 Then Item.ImageIndex = icon
+        If part <> "" And icon > LogIcons.NoIcon Then Item.ImageIndex = icon
         Item.SubItems.Add(part)
         If row = "" Then
             Item.SubItems.Add(Now.ToString("HH:mm:ss"))
@@ -306,7 +306,7 @@ Partial Public Class frmTransferEDIExport
 
     Private Function GetRechnungsempfaenger(ByVal AuftragsNr As String) As System.Data.DataRow
         ' Type 5 orders look up the supplier. Every other type looks up the customer.
-        If cmbAuftrasKennung.SelectedItem("kennung") = 5 Then
+        If cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Bestellung Then
             Return lc.GetRow("SELECT * FROM FK_Lieferant WHERE LieferantenNr = (SELECT LieferantenNr FROM FK_Auftrag WHERE AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND AuftragsNr = '" & Replace(AuftragsNr, "'", "''") & "')")
         Else
             Return lc.GetRow("SELECT * FROM FK_Kunde WHERE KundenNr = (SELECT KundenNr FROM FK_Auftrag WHERE AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND AuftragsNr = '" & Replace(AuftragsNr, "'", "''") & "')")

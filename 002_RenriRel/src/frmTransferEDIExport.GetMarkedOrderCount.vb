@@ -8,20 +8,19 @@ Partial Public Class frmTransferEDIExport
     ''' </summary>
     Private Function GetMarkedOrderCount() As Integer
         Dim szQuery As String = ""
-        Dim ediFreifeldkennungFilterString As String
 
         ' When both the customer-group and the clerk options are set, the customer-group branch
         ' wins.
         If selectedProfile.OrderEDIExportBearbeiter And selectedProfile.chkExport_nach_Kundengruppen Then
             If Not selectedProfile.Export_nach_Kundengruppen Is Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Length > 0 Then
-                If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
+                If cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Lieferschein Then
                     ' Only midnight of the picked day is used, so a pick made at 14:30 still
                     ' includes that whole day.
                     szQuery = "SELECT COUNT(*) FROM FK_Auftrag " &
                                     "WHERE bStatus_storniert = 0 AND lKundengruppenID IN (" & KundengruppenlIDs_String() & ") " &
                                     "AND szUserdefined" & selectedProfile.OrderExportmarkierungsfreifeld & " LIKE '%" & SqlStringLiteral(cmbAuftrasKennung.SelectedItem("präfix")) & "%' " &
                                     "AND AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
-                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
+                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Rechnung Then
                     szQuery = "SELECT COUNT(*) FROM FK_Auftrag " &
                                     "WHERE bStatus_storniert = 0 AND lKundengruppenID IN (" & KundengruppenlIDs_String() & ") " &
                                     "AND szUserdefined" & selectedProfile.OrderExportmarkierungsfreifeld & " LIKE '%" & SqlStringLiteral(cmbAuftrasKennung.SelectedItem("präfix")) & "%' " &
@@ -31,12 +30,12 @@ Partial Public Class frmTransferEDIExport
         ElseIf selectedProfile.OrderEDIExportBearbeiter And selectedProfile.OrderBearbeiterChk Then
             ' In the clerk branch, kennung 2 and 3 are not filtered by Bearbeiter; only other
             ' kennung values are.
-            If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
+            If cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Lieferschein Then
                 szQuery = "SELECT COUNT(*) FROM FK_Auftrag " &
                                 "WHERE bStatus_storniert = 0 " &
                                 "AND szUserdefined" & selectedProfile.OrderExportmarkierungsfreifeld & " LIKE '%" & SqlStringLiteral(cmbAuftrasKennung.SelectedItem("präfix")) & "%' " &
                                 "AND AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
-            ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
+            ElseIf cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Rechnung Then
                 szQuery = "SELECT COUNT(*) FROM FK_Auftrag " &
                                 "WHERE bStatus_storniert = 0 " &
                                 "AND szUserdefined" & selectedProfile.OrderExportmarkierungsfreifeld & " LIKE '%" & SqlStringLiteral(cmbAuftrasKennung.SelectedItem("präfix")) & "%' " &
@@ -89,8 +88,7 @@ Partial Public Class frmTransferEDIExport
                 Else
                     ' Only the column is lowered, so the kennung from the list must already be
                     ' lower case to match.
-                    ediFreifeldkennungFilterString = " AND LOWER(szUserdefined" & selectedProfile.OrderEDIExportKennungFreifeld & ") = '" & SqlStringLiteral(cmbEDIFreifeldkennung.SelectedItem("kennung")) & "'"
-                    szQuery = szQuery & ediFreifeldkennungFilterString
+                    szQuery &= " AND LOWER(szUserdefined" & selectedProfile.OrderEDIExportKennungFreifeld & ") = '" & SqlStringLiteral(cmbEDIFreifeldkennung.SelectedItem("kennung")) & "'"
                 End If
             Catch ex As Exception
 
@@ -126,15 +124,15 @@ Partial Public Class frmTransferEDIExport
 
         If selectedProfile.OrderEDIExportBearbeiter And selectedProfile.chkExport_nach_Kundengruppen Then
             If Not selectedProfile.Export_nach_Kundengruppen Is Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Length > 0 Then
-                If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
+                If cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Lieferschein Then
                     szQuery = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.tsLieferTermin IS NULL AND a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND a.lKundengruppenID IN (" & KundengruppenlIDs_String() & ") AND a.System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
-                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
+                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Rechnung Then
                     szQuery = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.tsLieferTermin IS NULL AND a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND a.lKundengruppenID IN (" & KundengruppenlIDs_String() & ") AND a.System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
                 End If
             End If
         Else
             If selectedProfile.OrderEDIExportBearbeiter And selectedProfile.OrderBearbeiterChk Then
-                If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
+                If cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Lieferschein Then
                     ' A kennung-2 order also counts when its kennung-1 source order b belongs to
                     ' the clerk. For this, a and b must point at each other through
                     ' Verweis_weiter_aus_nr and Verweis_weiter_in_nr.
@@ -142,7 +140,7 @@ Partial Public Class frmTransferEDIExport
                         & cmbAuftrasKennung.SelectedItem("kennung") _
                         & " AND (a.Bearbeiter = '" & SqlStringLiteral(selectedProfile.OrderBearbeiter) _
                         & "' OR a.SheetNr IN (SELECT b.Verweis_weiter_in_nr FROM FK_Auftrag b WHERE b.AuftragsKennung = 1 AND a.Verweis_weiter_aus_nr = b.SheetNr AND b.Bearbeiter='" & SqlStringLiteral(selectedProfile.OrderBearbeiter) & "')) AND a.System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
-                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
+                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Rechnung Then
                     ' This goes one link further than kennung 2: a kennung-3 order counts when its
                     ' kennung-2 source b came from a kennung-1 order c of the clerk.
                     szQuery = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.tsLieferTermin IS NULL AND a.bStatus_storniert = 0 AND a.AuftragsKennung = " _

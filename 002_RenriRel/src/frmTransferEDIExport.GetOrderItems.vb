@@ -11,12 +11,12 @@ Partial Public Class frmTransferEDIExport
         If selectedProfile.OrderEDIExportBearbeiter And selectedProfile.chkExport_nach_Kundengruppen Then
             ' If no customer groups are set, sql stays an empty string.
             If Not selectedProfile.Export_nach_Kundengruppen Is Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Length > 0 Then
-                If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
+                If cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Lieferschein Then
                     ' The three Kennung branches build the same statement. Its "FK_Auftrag a
                     ' WHERE" prefix matches the aliased pattern used by the Replace filters
                     ' below, so those filters apply to this query.
                     sql = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND a.KundenNr IN (SELECT k.KundenNr FROM FK_Kunde k WHERE k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ")) AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
-                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
+                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Rechnung Then
                         sql = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND a.KundenNr IN (SELECT k.KundenNr FROM FK_Kunde k WHERE k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ")) AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
                 Else
                     sql = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND a.KundenNr IN (SELECT k.KundenNr FROM FK_Kunde k WHERE k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ")) AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
@@ -24,11 +24,11 @@ Partial Public Class frmTransferEDIExport
             End If
         Else
             If selectedProfile.OrderEDIExportBearbeiter And selectedProfile.OrderBearbeiterChk Then
-                If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
+                If cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Lieferschein Then
                     ' A kennung 2 document also counts when the kennung 1 document it was
                     ' forwarded from (Verweis_weiter_aus_nr) belongs to this staff member.
                     sql = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND (a.Bearbeiter = '" & Replace(selectedProfile.OrderBearbeiter, "'", "''") & "' OR a.Verweis_weiter_aus_nr IN (SELECT b.SheetNr FROM FK_Auftrag b WHERE b.AuftragsKennung = 1 AND a.Verweis_weiter_aus_nr = b.SheetNr AND b.Bearbeiter='" & Replace(selectedProfile.OrderBearbeiter, "'", "''") & "')) AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"
-                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
+                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Rechnung Then
                     ' A kennung 3 document is followed back two steps: through a kennung 2
                     ' document to a kennung 1 document belonging to this staff member.
                     sql = "SELECT COUNT(*) FROM FK_Auftrag a WHERE a.bStatus_storniert = 0 AND a.AuftragsKennung = " & cmbAuftrasKennung.SelectedItem("kennung") & " AND (a.Bearbeiter = '" & Replace(selectedProfile.OrderBearbeiter, "'", "''") & "' OR a.Verweis_weiter_aus_nr IN (SELECT b.SheetNr FROM FK_Auftrag b WHERE b.AuftragsKennung = 2 AND a.Verweis_weiter_aus_nr = b.SheetNr AND b.SheetNr IN (SELECT c.Verweis_weiter_in_nr FROM FK_Auftrag c WHERE c.AuftragsKennung = 1 AND b.Verweis_weiter_aus_nr = c.SheetNr AND c.Bearbeiter='" & Replace(selectedProfile.OrderBearbeiter, "'", "''") & "'))) AND a.System_created >= '" + DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "'"

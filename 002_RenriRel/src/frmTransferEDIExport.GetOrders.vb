@@ -21,7 +21,7 @@ Partial Public Class frmTransferEDIExport
             ' When no customer groups are set, sSQL stays empty and every Replace below leaves it
             ' empty.
             If selectedProfile.Export_nach_Kundengruppen IsNot Nothing AndAlso selectedProfile.Export_nach_Kundengruppen.Length > 0 Then
-                If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
+                If cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Lieferschein Then
                     sSQL = "SELECT a.AuftragsNr, a.AuftragsNr + '  ' + a.Anschrift_Ort AS Anzeige " & _
                            "FROM FK_Auftrag a " & _
                            "WHERE a.bStatus_storniert = 0 " & _
@@ -29,7 +29,7 @@ Partial Public Class frmTransferEDIExport
                            " AND a.KundenNr IN (SELECT k.KundenNr FROM FK_Kunde k WHERE k.lKundengruppenID IN (" & KundengruppenlIDs_String() & ")) " & _
                            "AND a.System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "' " & _
                            "ORDER BY a.AuftragsNr DESC"
-                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
+                ElseIf cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Rechnung Then
                     sSQL = "SELECT a.AuftragsNr, a.AuftragsNr + '  ' + a.Anschrift_Ort AS Anzeige " & _
                            "FROM FK_Auftrag a " & _
                            "WHERE a.bStatus_storniert = 0 " & _
@@ -52,7 +52,7 @@ Partial Public Class frmTransferEDIExport
         ElseIf selectedProfile.OrderEDIExportBearbeiter And selectedProfile.OrderBearbeiterChk Then
             ' For type 2, a clerk's orders also include those whose Verweis_weiter_aus_nr points
             ' to a type 1 record the clerk handles.
-            If cmbAuftrasKennung.SelectedItem("kennung") = 2 Then
+            If cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Lieferschein Then
                 sSQL = "SELECT a.AuftragsNr, a.AuftragsNr + '  ' + a.Anschrift_Ort AS Anzeige " & _
                        "FROM FK_Auftrag a " & _
                        "WHERE a.bStatus_storniert = 0 " & _
@@ -63,7 +63,7 @@ Partial Public Class frmTransferEDIExport
                        ")) " & _
                        "AND a.System_created >= '" & DateTimePicker.Value.Date.ToString("yyyy-MM-dd 00:00:00.000") & "' " & _
                        "ORDER BY a.AuftragsNr DESC"
-            ElseIf cmbAuftrasKennung.SelectedItem("kennung") = 3 Then
+            ElseIf cmbAuftrasKennung.SelectedItem("kennung") = IPlugin.Ordertype.Rechnung Then
                 ' For type 3, the link goes through VorgangNr to the type 1 record. The scalar
                 ' subquery expects at most one type 1 record per VorgangNr; more than one makes
                 ' the query fail.

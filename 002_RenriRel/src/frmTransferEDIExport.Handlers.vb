@@ -208,22 +208,22 @@ Partial Public Class frmTransferEDIExport
     Private Sub btnftp_Click(sender As Object, e As EventArgs) Handles btnftp.Click
         Dim ftpRegex As New Regex(":\S*:(?<string>(.*))@")
         ' The shown address leaves out the password; one without a password is shown as it is.
-        Dim ftpBackUser As String = Main.rw.Read("ExportOrderFolder", "", "").Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString() + "@", "@")
+        Dim shownFtpAddress As String = Main.rw.Read("ExportOrderFolder", "", "").Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString() + "@", "@")
 
         ' InputBox returns an empty string on Cancel, so Cancel falls into the delete branch
         ' below.
-        Dim usersuchbegriff As String = InputBox("Bei Klick auf Abbruch wird der Zugang gelöscht!" & vbNewLine & vbNewLine & "FTP Zugang: ", "FTP Zugangsdaten", ftpBackUser)
+        Dim ftpEingabe As String = InputBox("Bei Klick auf Abbruch wird der Zugang gelöscht!" & vbNewLine & vbNewLine & "FTP Zugang: ", "FTP Zugangsdaten", shownFtpAddress)
         ' The input is masked with the stored password before comparing. Confirming the shown
         ' value unchanged therefore counts as "nothing changed" and keeps the stored password.
-        If usersuchbegriff.Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString() + "@", "@") <> ftpBackUser Then
-            If usersuchbegriff.Contains("ftp://") Then
-                Main.selectedProfile.ExportpathExportmodul = usersuchbegriff
-                Main.rw.Save("ExportOrderFolder", usersuchbegriff, "")
+        If ftpEingabe.Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString() + "@", "@") <> shownFtpAddress Then
+            If ftpEingabe.Contains("ftp://") Then
+                Main.selectedProfile.ExportpathExportmodul = ftpEingabe
+                Main.rw.Save("ExportOrderFolder", ftpEingabe, "")
                 If Not String.IsNullOrEmpty(Main.selectedProfilePath) Then Serializer.SerializeProfile(Main.selectedProfile, Main.selectedProfilePath, GetType(Profile))
                 ' The logged address is masked using the value just saved, so the new password is
                 ' not written to the log.
-                AddLog("neue FTP Verbindung hinterlegt " & usersuchbegriff.Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString() + "@", "@"), "", LogIcons.Info)
-            ElseIf String.IsNullOrEmpty(usersuchbegriff) Then
+                AddLog("neue FTP Verbindung hinterlegt " & ftpEingabe.Replace(":" + ftpRegex.Match(Main.rw.Read("ExportOrderFolder", "", "")).Groups("string").ToString() + "@", "@"), "", LogIcons.Info)
+            ElseIf String.IsNullOrEmpty(ftpEingabe) Then
                 Main.selectedProfile.ExportpathExportmodul = ""
                 Main.rw.Save("ExportOrderFolder", "", "")
                 If Not String.IsNullOrEmpty(Main.selectedProfilePath) Then Serializer.SerializeProfile(Main.selectedProfile, Main.selectedProfilePath, GetType(Profile))

@@ -93,7 +93,7 @@ Public Class frmTransferExcelExport
             If tmpstring.Length + word.Length > 70 Then
                 lvitem = lstLog.Items.Add("")
                 ' NoIcon (-1) leaves ImageIndex unset, and an empty chunk gets no icon.
-                If tmpstring <> "" And icon > -1 Then lvitem.ImageIndex = icon
+                If tmpstring <> "" And icon > LogIcons.NoIcon Then lvitem.ImageIndex = icon
                 lvitem.SubItems.Add(tmpstring)
                 If row = "" Then
                     lvitem.SubItems.Add(Now.ToString("HH:mm:ss"))
@@ -112,7 +112,7 @@ Public Class frmTransferExcelExport
             End If
         Next
         lvitem = lstLog.Items.Add("")
-        If tmpstring <> "" And icon > -1 Then lvitem.ImageIndex = icon
+        If tmpstring <> "" And icon > LogIcons.NoIcon Then lvitem.ImageIndex = icon
         lvitem.SubItems.Add(tmpstring)
         If row = "" Then
             lvitem.SubItems.Add(Now.ToString("HH:mm:ss"))
@@ -693,12 +693,11 @@ Public Class frmTransferExcelExport
                 ' Nulls are replaced according to the column type. Dates get the fixed epoch
                 ' value, and numbers get 0. Any other type, Boolean included, receives an empty
                 ' string, which the column must be able to accept.
-                Dim t As String = row.Table.Columns(i).DataType.ToString.Replace("System.", "")
-                Select Case t
+                Select Case row.Table.Columns(i).DataType.ToString.Replace("System.", "")
                     Case "DateTime"
                         row.Item(i) = #1/1/1970#
                     Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte"
-                        row.Item(i) = CInt(0)
+                        row.Item(i) = 0
                     Case Else
                         row.Item(i) = ""
                 End Select

@@ -472,8 +472,7 @@ Public Class frmTransferExportgallatec
     ''' </summary>
     Private Function GetOrders() As DataTable
         Dim cmdText As String
-        Dim Planabstand As Integer = selectedProfile.OrderItemAbstand
-        If Planabstand = 0 Then
+        If selectedProfile.OrderItemAbstand = 0 Then
             If Me.cmborderType.SelectedItem("Kennung") = "(0)" Or Me.cmborderType.SelectedItem("Kennung") = "(1)" Or Me.cmborderType.SelectedItem("Kennung") = "(2)" Or Me.cmborderType.SelectedItem("Kennung") = "(3)" Or Me.cmborderType.SelectedItem("Kennung") = "(8)" Or Me.cmborderType.SelectedItem("Kennung") = "(0,1,2,3,8)" Then
                 cmdText = "SELECT * FROM FK_Auftrag a, FK_AuftragPos ap WHERE a.bStatus_storniert = 0 AND a.bStatus_exportiert = 0 AND a.AuftragsKennung = ap.AuftragsKennung AND a.AuftragsNr = ap.AuftragsNr AND a.AuftragsKennung IN " & Me.cmborderType.SelectedItem("Kennung") & " AND a.Datum_erfassung >= '" & Me.dateFrom.Value.ToString("yyyy-MM-dd HH:mm:ss") & "'"
 
@@ -630,8 +629,7 @@ Public Class frmTransferExportgallatec
     Private Function FixRow(ByVal row As DataRow) As DataRow
         For i As Integer = 0 To row.ItemArray.Count - 1
             If IsDBNull(row.Item(i)) Then
-                Dim strType As String = row.Table.Columns.Item(i).DataType.ToString.Replace("System.", "")
-                Select Case strType
+                Select Case row.Table.Columns.Item(i).DataType.ToString.Replace("System.", "")
                     Case "DateTime"
                         row.Item(i) = #1/1/1970#
                     Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte"

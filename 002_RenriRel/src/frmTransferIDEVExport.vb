@@ -174,7 +174,7 @@ Public Class frmTransferIDEVExport
         End If
     End Sub
 
-    Private Sub sqlite_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles idev.Message
+    Private Sub idev_Message(ByVal message As String, ByVal zeile As String, ByVal icon As LogIcons) Handles idev.Message
         AddLog(message, zeile, icon)
     End Sub
 
@@ -182,7 +182,7 @@ Public Class frmTransferIDEVExport
     ''' A max above 0 resets Maximum, and a max of 0 keeps it. An inc of 0 or less resets the bar to
     ''' 0. Value must stay within Maximum, or the ProgressBar throws.
     ''' </summary>
-    Private Sub sqlite_ProgressBar(ByVal max As Integer, ByVal inc As Integer) Handles idev.ProgressBar
+    Private Sub idev_ProgressBar(ByVal max As Integer, ByVal inc As Integer) Handles idev.ProgressBar
         If max > 0 Then
             frmMain.barLines.Maximum = max
         End If
@@ -212,7 +212,7 @@ Public Class frmTransferIDEVExport
             If (out.Length + h.Length) > 70 Then
                 x = lstLog.Items.Add("")
                 ' NoIcon (-1) and empty rows leave ImageIndex unset.
-                If out <> "" And icon > -1 Then
+                If out <> "" And icon > LogIcons.NoIcon Then
                     x.ImageIndex = icon
                 End If
                 x.SubItems.Add(out)
@@ -237,7 +237,7 @@ Public Class frmTransferIDEVExport
         Next
 
         x = lstLog.Items.Add("")
-        If out <> "" And icon > -1 Then
+        If out <> "" And icon > LogIcons.NoIcon Then
             x.ImageIndex = icon
         End If
         x.SubItems.Add(out)
@@ -298,13 +298,13 @@ Public Class frmTransferIDEVExport
     ''' </summary>
     Private Function GetOrderitemsCount() As String
         Select Case cmbEA.SelectedIndex
-            Case 0
+            Case Type.Ausfuhr
                 ' The window runs from the first day of the picked month, inclusive, to the first
                 ' day of the next month, exclusive. AddMonths rolls December over into January of
                 ' the next year. The WHERE clauses must stay identical to GetOrderitems, or the
                 ' logged count will not match what gets exported.
                 Return lc.GetValue("SELECT COUNT(*) FROM FK_AuftragPos p, FK_Auftrag a, FK_Kunde k WHERE a.bStatus_storniert = 0 AND k.KundenNr = a.KundenNr AND p.PosTyp = 0 AND a.Datum_erfassung >= '" & DateTimePickerFrom.Value.ToString("yyyy-MM-01 00:00:00.000") & "' AND a.Datum_erfassung < '" & DateTimePickerFrom.Value.AddMonths(1).ToString("yyyy-MM-01 00:00:00.000") & "' AND a.AuftragsKennung = 3 AND p.AuftragsKennung = a.AuftragsKennung and p.AuftragsNr = a.AuftragsNr AND (k.Kontierung_EG_ID_Nr LIKE 'AT%' OR k.Kontierung_EG_ID_Nr LIKE 'BE%' OR k.Kontierung_EG_ID_Nr LIKE 'BG%' OR k.Kontierung_EG_ID_Nr LIKE 'CY%' OR k.Kontierung_EG_ID_Nr LIKE 'CZ%' OR k.Kontierung_EG_ID_Nr LIKE 'DK%' OR k.Kontierung_EG_ID_Nr LIKE 'EE%' OR k.Kontierung_EG_ID_Nr LIKE 'EL%' OR k.Kontierung_EG_ID_Nr LIKE 'ES%' OR k.Kontierung_EG_ID_Nr LIKE 'FI%' OR k.Kontierung_EG_ID_Nr LIKE 'FR%' OR k.Kontierung_EG_ID_Nr LIKE 'GB%' OR k.Kontierung_EG_ID_Nr LIKE 'HR%' OR k.Kontierung_EG_ID_Nr LIKE 'HU%' OR k.Kontierung_EG_ID_Nr LIKE 'IE%' OR k.Kontierung_EG_ID_Nr LIKE 'IT%' OR k.Kontierung_EG_ID_Nr LIKE 'LT%' OR k.Kontierung_EG_ID_Nr LIKE 'LU%' OR k.Kontierung_EG_ID_Nr LIKE 'LV%' OR k.Kontierung_EG_ID_Nr LIKE 'MT%' OR k.Kontierung_EG_ID_Nr LIKE 'NL%' OR k.Kontierung_EG_ID_Nr LIKE 'PL%' OR k.Kontierung_EG_ID_Nr LIKE 'PT%' OR k.Kontierung_EG_ID_Nr LIKE 'RO%' OR k.Kontierung_EG_ID_Nr LIKE 'SE%' OR k.Kontierung_EG_ID_Nr LIKE 'SI%' OR k.Kontierung_EG_ID_Nr LIKE 'SK%')")
-            Case 1
+            Case Type.Einfuhr
                 Return lc.GetValue("SELECT COUNT(*) FROM FK_AuftragPos p, FK_Auftrag a, FK_Lieferant k WHERE a.bStatus_storniert = 0 AND k.LieferantenNr = a.LieferantenNr AND p.PosTyp = 0 AND a.Datum_erfassung >= '" & DateTimePickerFrom.Value.ToString("yyyy-MM-01 00:00:00.000") & "' AND a.Datum_erfassung < '" & DateTimePickerFrom.Value.AddMonths(1).ToString("yyyy-MM-01 00:00:00.000") & "' AND a.AuftragsKennung = 16 AND p.AuftragsKennung = a.AuftragsKennung and p.AuftragsNr = a.AuftragsNr AND (k.Kontierung_EG_ID_Nr LIKE 'AT%' OR k.Kontierung_EG_ID_Nr LIKE 'BE%' OR k.Kontierung_EG_ID_Nr LIKE 'BG%' OR k.Kontierung_EG_ID_Nr LIKE 'CY%' OR k.Kontierung_EG_ID_Nr LIKE 'CZ%' OR k.Kontierung_EG_ID_Nr LIKE 'DK%' OR k.Kontierung_EG_ID_Nr LIKE 'EE%' OR k.Kontierung_EG_ID_Nr LIKE 'EL%' OR k.Kontierung_EG_ID_Nr LIKE 'ES%' OR k.Kontierung_EG_ID_Nr LIKE 'FI%' OR k.Kontierung_EG_ID_Nr LIKE 'FR%' OR k.Kontierung_EG_ID_Nr LIKE 'GB%' OR k.Kontierung_EG_ID_Nr LIKE 'HR%' OR k.Kontierung_EG_ID_Nr LIKE 'HU%' OR k.Kontierung_EG_ID_Nr LIKE 'IE%' OR k.Kontierung_EG_ID_Nr LIKE 'IT%' OR k.Kontierung_EG_ID_Nr LIKE 'LT%' OR k.Kontierung_EG_ID_Nr LIKE 'LU%' OR k.Kontierung_EG_ID_Nr LIKE 'LV%' OR k.Kontierung_EG_ID_Nr LIKE 'MT%' OR k.Kontierung_EG_ID_Nr LIKE 'NL%' OR k.Kontierung_EG_ID_Nr LIKE 'PL%' OR k.Kontierung_EG_ID_Nr LIKE 'PT%' OR k.Kontierung_EG_ID_Nr LIKE 'RO%' OR k.Kontierung_EG_ID_Nr LIKE 'SE%' OR k.Kontierung_EG_ID_Nr LIKE 'SI%' OR k.Kontierung_EG_ID_Nr LIKE 'SK%')")
             Case Else
                 Return String.Empty
@@ -313,9 +313,9 @@ Public Class frmTransferIDEVExport
 
     Private Function GetOrderitems() As DataTable
         Select Case cmbEA.SelectedIndex
-            Case 0
+            Case Type.Ausfuhr
                 Return lc.GetTable("SELECT p.ArtikelNr, p.Summen_netto_nach_Aufrab, p.Artikel_kg_Einheit, p.Artikel_Menge, a.Anschrift_Land, k.Kontierung_EG_ID_Nr, a.Verweis_weiter_in_nr FROM FK_AuftragPos p, FK_Auftrag a, FK_Kunde k WHERE a.bStatus_storniert = 0 AND k.KundenNr = a.KundenNr AND p.PosTyp = 0 AND a.Datum_erfassung >= '" & DateTimePickerFrom.Value.ToString("yyyy-MM-01 00:00:00.000") & "' AND a.Datum_erfassung < '" & DateTimePickerFrom.Value.AddMonths(1).ToString("yyyy-MM-01 00:00:00.000") & "' AND a.AuftragsKennung = 3 AND p.AuftragsKennung = a.AuftragsKennung and p.AuftragsNr = a.AuftragsNr AND (k.Kontierung_EG_ID_Nr LIKE 'AT%' OR k.Kontierung_EG_ID_Nr LIKE 'BE%' OR k.Kontierung_EG_ID_Nr LIKE 'BG%' OR k.Kontierung_EG_ID_Nr LIKE 'CY%' OR k.Kontierung_EG_ID_Nr LIKE 'CZ%' OR k.Kontierung_EG_ID_Nr LIKE 'DK%' OR k.Kontierung_EG_ID_Nr LIKE 'EE%' OR k.Kontierung_EG_ID_Nr LIKE 'EL%' OR k.Kontierung_EG_ID_Nr LIKE 'ES%' OR k.Kontierung_EG_ID_Nr LIKE 'FI%' OR k.Kontierung_EG_ID_Nr LIKE 'FR%' OR k.Kontierung_EG_ID_Nr LIKE 'GB%' OR k.Kontierung_EG_ID_Nr LIKE 'HR%' OR k.Kontierung_EG_ID_Nr LIKE 'HU%' OR k.Kontierung_EG_ID_Nr LIKE 'IE%' OR k.Kontierung_EG_ID_Nr LIKE 'IT%' OR k.Kontierung_EG_ID_Nr LIKE 'LT%' OR k.Kontierung_EG_ID_Nr LIKE 'LU%' OR k.Kontierung_EG_ID_Nr LIKE 'LV%' OR k.Kontierung_EG_ID_Nr LIKE 'MT%' OR k.Kontierung_EG_ID_Nr LIKE 'NL%' OR k.Kontierung_EG_ID_Nr LIKE 'PL%' OR k.Kontierung_EG_ID_Nr LIKE 'PT%' OR k.Kontierung_EG_ID_Nr LIKE 'RO%' OR k.Kontierung_EG_ID_Nr LIKE 'SE%' OR k.Kontierung_EG_ID_Nr LIKE 'SI%' OR k.Kontierung_EG_ID_Nr LIKE 'SK%')")
-            Case 1
+            Case Type.Einfuhr
                 Return lc.GetTable("SELECT p.ArtikelNr, p.Summen_netto_nach_Aufrab, p.Artikel_kg_Einheit, p.Artikel_Menge, a.Anschrift_Land, k.Kontierung_EG_ID_Nr, a.Verweis_weiter_in_nr FROM FK_AuftragPos p, FK_Auftrag a, FK_Lieferant k WHERE a.bStatus_storniert = 0 AND k.LieferantenNr = a.LieferantenNr AND p.PosTyp = 0 AND a.Datum_erfassung >= '" & DateTimePickerFrom.Value.ToString("yyyy-MM-01 00:00:00.000") & "' AND a.Datum_erfassung < '" & DateTimePickerFrom.Value.AddMonths(1).ToString("yyyy-MM-01 00:00:00.000") & "' AND a.AuftragsKennung = 16 AND p.AuftragsKennung = a.AuftragsKennung and p.AuftragsNr = a.AuftragsNr AND (k.Kontierung_EG_ID_Nr LIKE 'AT%' OR k.Kontierung_EG_ID_Nr LIKE 'BE%' OR k.Kontierung_EG_ID_Nr LIKE 'BG%' OR k.Kontierung_EG_ID_Nr LIKE 'CY%' OR k.Kontierung_EG_ID_Nr LIKE 'CZ%' OR k.Kontierung_EG_ID_Nr LIKE 'DK%' OR k.Kontierung_EG_ID_Nr LIKE 'EE%' OR k.Kontierung_EG_ID_Nr LIKE 'EL%' OR k.Kontierung_EG_ID_Nr LIKE 'ES%' OR k.Kontierung_EG_ID_Nr LIKE 'FI%' OR k.Kontierung_EG_ID_Nr LIKE 'FR%' OR k.Kontierung_EG_ID_Nr LIKE 'GB%' OR k.Kontierung_EG_ID_Nr LIKE 'HR%' OR k.Kontierung_EG_ID_Nr LIKE 'HU%' OR k.Kontierung_EG_ID_Nr LIKE 'IE%' OR k.Kontierung_EG_ID_Nr LIKE 'IT%' OR k.Kontierung_EG_ID_Nr LIKE 'LT%' OR k.Kontierung_EG_ID_Nr LIKE 'LU%' OR k.Kontierung_EG_ID_Nr LIKE 'LV%' OR k.Kontierung_EG_ID_Nr LIKE 'MT%' OR k.Kontierung_EG_ID_Nr LIKE 'NL%' OR k.Kontierung_EG_ID_Nr LIKE 'PL%' OR k.Kontierung_EG_ID_Nr LIKE 'PT%' OR k.Kontierung_EG_ID_Nr LIKE 'RO%' OR k.Kontierung_EG_ID_Nr LIKE 'SE%' OR k.Kontierung_EG_ID_Nr LIKE 'SI%' OR k.Kontierung_EG_ID_Nr LIKE 'SK%')")
             Case Else
                 Return Nothing
@@ -346,12 +346,11 @@ Public Class frmTransferIDEVExport
             If IsDBNull(row(sp)) Then
                 ' The full type name loses its prefix, so "System.Int32" becomes "Int32" and can
                 ' match the cases below.
-                Dim coltype As String = row.Table.Columns(sp).DataType.ToString.Replace("System.", "")
-                Select Case coltype
+                Select Case row.Table.Columns(sp).DataType.ToString.Replace("System.", "")
                     Case "DateTime"
                         row(sp) = #1/1/1970#
                     Case "Int16", "UInt16", "Int32", "UInt32", "Int64", "UInt64", "Single", "Double", "Decimal", "Byte"
-                        row(sp) = CInt(0)
+                        row(sp) = 0
                     Case Else
                         row(sp) = ""
                 End Select
@@ -361,7 +360,7 @@ Public Class frmTransferIDEVExport
         Return row
     End Function
 
-    Private Sub ComboBox1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbFinAmt.SelectedIndexChanged
+    Private Sub cmbFinAmt_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbFinAmt.SelectedIndexChanged
         rw.Save("FinAmt", cmbFinAmt.SelectedIndex + 1, "")
     End Sub
 
@@ -398,7 +397,7 @@ Public Class frmTransferIDEVExport
         AddLog(GetOrderitemsCount() & " Datensätze gefunden", , LogIcons.Info)
     End Sub
 
-    Private Sub ComboBox1_SelectedIndexChanged_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbWarenNrFreifeld.SelectedIndexChanged
+    Private Sub cmbWarenNrFreifeld_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbWarenNrFreifeld.SelectedIndexChanged
         rw.Save("Warennummerfreifeld", cmbWarenNrFreifeld.SelectedIndex + 1, "")
     End Sub
 End Class

@@ -20,9 +20,9 @@ Public Class frmTransferInput
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.lstLog = New System.Windows.Forms.ListView()
-        Me.colIcon = CType(New System.Windows.Forms.ColumnHeader(), System.Windows.Forms.ColumnHeader)
-        Me.colDesc = CType(New System.Windows.Forms.ColumnHeader(), System.Windows.Forms.ColumnHeader)
-        Me.colRow = CType(New System.Windows.Forms.ColumnHeader(), System.Windows.Forms.ColumnHeader)
+        Me.colIcon = New System.Windows.Forms.ColumnHeader()
+        Me.colDesc = New System.Windows.Forms.ColumnHeader()
+        Me.colRow = New System.Windows.Forms.ColumnHeader()
         Me.SuspendLayout()
         '
         'lstLog

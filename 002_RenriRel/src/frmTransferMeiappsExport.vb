@@ -20,7 +20,7 @@ Public Class frmTransferMeiappsExport
         Kundenexport = 1
         Orderexport = 2
     End Enum
-    Private WithEvents ex As New XMLMeiapps
+    Private WithEvents meiappsWriter As New XMLMeiapps
     Private Sub frmTransfer_Load(sender As Object, e As EventArgs) Handles Me.Load
         ' The handlers come off while the combos and dates are filled and restored, so loading
         ' neither saves settings back nor runs a count query per change.
@@ -98,7 +98,7 @@ Public Class frmTransferMeiappsExport
 
     End Sub
 
-    Private Sub Ex_Message(message As String, zeile As String, icon As LogIcons) Handles ex.Message
+    Private Sub meiappsWriter_Message(message As String, zeile As String, icon As LogIcons) Handles meiappsWriter.Message
         AddLog(message, zeile, icon)
     End Sub
 
@@ -106,7 +106,7 @@ Public Class frmTransferMeiappsExport
     ''' A max of 0 keeps the current Maximum. An inc of 0 or less resets the bar. Value must stay
     ''' within Maximum, or ProgressBar throws.
     ''' </summary>
-    Private Sub Exl_ProgressBar(max As Integer, inc As Integer) Handles ex.ProgressBar
+    Private Sub meiappsWriter_ProgressBar(max As Integer, inc As Integer) Handles meiappsWriter.ProgressBar
         If max > 0 Then frmMain.barLines.Maximum = max
         If inc > 0 Then
             frmMain.barLines.Value += inc
@@ -126,7 +126,7 @@ Public Class frmTransferMeiappsExport
         For Each c As String In s
             If (i.Length + c.Length) > 70 Then
                 l = lstLog.Items.Add("")
-                If (i <> "" And icon > -1) Then
+                If (i <> "" And icon > LogIcons.NoIcon) Then
                     l.ImageIndex = icon
                 End If
                 l.SubItems.Add(i)
@@ -150,7 +150,7 @@ Public Class frmTransferMeiappsExport
         Next
 
         l = lstLog.Items.Add("")
-        If (i <> "" And icon > -1) Then
+        If (i <> "" And icon > LogIcons.NoIcon) Then
             l.ImageIndex = icon
         End If
 
@@ -253,7 +253,7 @@ Public Class frmTransferMeiappsExport
         AddLog(GetOrderCount() & " Aufträge vom " & dateFrom.Value.ToString("dd.MMMM yyyy") & " bis " & dateTo.Value.ToString("dd.MMMM yyyy") & " ermittelt", Now.ToString("HH:mm:ss"))
     End Sub
 
-    Private Sub btnImport_Click(sender As Object, e As EventArgs) Handles btnExport.Click
+    Private Sub btnExport_Click(sender As Object, e As EventArgs) Handles btnExport.Click
 
         If lic.License.Name.ToUpper.StartsWith("DEMO") Then
             ' Once the stored counter reaches UseCounter, the licence file is deleted and no
@@ -278,7 +278,7 @@ Public Class frmTransferMeiappsExport
         Select Case oType
             Case Type.Artikelexport
                 Try
-                    ex.ExportArtikel(FixTable(GetArtikel()))
+                    meiappsWriter.ExportArtikel(FixTable(GetArtikel()))
                 Catch exc As Exception
                     AddLog(exc.Message, , LogIcons.Error)
                 End Try
@@ -286,19 +286,18 @@ Public Class frmTransferMeiappsExport
             Case Type.Kundenexport
 
                 Try
-                    ex.ExportKunden(FixTable(GetKunden))
+                    meiappsWriter.ExportKunden(FixTable(GetKunden))
                 Catch exc As Exception
                     AddLog(exc.Message, , LogIcons.Error)
                 End Try
                 Exit Select
 
             Case Type.Orderexport
-                Dim tb As DataRow() = GetOrders()
                 ' Each order has its own Try, so one failing order is logged and the rest are
                 ' still exported.
-                For Each row As DataRow In tb
+                For Each row As DataRow In GetOrders()
                     Try
-                        ex.ExportOrders(FixRow(row), FixTable(GetOrderItems(row("AuftragsNr"))), GetFirmaAdress())
+                        meiappsWriter.ExportOrders(FixRow(row), FixTable(GetOrderItems(row("AuftragsNr"))), GetFirmaAdress())
                     Catch exc As Exception
                         AddLog("Auftrag " & row("AuftragsNr") & " konnte nicht exportiert werden", , LogIcons.Error)
                         AddLog(exc.Message, , LogIcons.Error)

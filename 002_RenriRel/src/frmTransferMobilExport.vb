@@ -148,7 +148,7 @@ Public Class frmTransferMobilExport
             If sMsg.Length + w.Length > 70 Then
                 li = lstLog.Items.Add("")
                 ' Every wrapped line carries the icon; NoIcon (-1) leaves ImageIndex unset.
-                If sMsg <> "" And icon > -1 Then li.ImageIndex = icon
+                If sMsg <> "" And icon > LogIcons.NoIcon Then li.ImageIndex = icon
                 li.SubItems.Add(sMsg)
                 If row = "" Then
                     li.SubItems.Add(Now.ToString("HH:mm:ss"))
@@ -165,7 +165,7 @@ Public Class frmTransferMobilExport
             End If
         Next
         li = lstLog.Items.Add("")
-        If sMsg <> "" And icon > -1 Then li.ImageIndex = icon
+        If sMsg <> "" And icon > LogIcons.NoIcon Then li.ImageIndex = icon
         li.SubItems.Add(sMsg)
         If row = "" Then
             li.SubItems.Add(Now.ToString("HH:mm:ss"))
@@ -520,7 +520,7 @@ Public Class frmTransferMobilExport
         AuftragsCountLog()
     End Sub
 
-    Private Sub chkAB_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkAG.CheckedChanged
+    Private Sub chkAG_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkAG.CheckedChanged
         AuftragsCountLog()
     End Sub
 

@@ -225,7 +225,7 @@ Public Class frmTransferSQLiteExport
             If txt.Length + part.Length > 70 Then
                 Dim item = Me.lstLog.Items.Add("")
                 ' NoIcon (-1) and rows without text leave ImageIndex unset.
-                If txt <> "" And icon > -1 Then item.ImageIndex = icon
+                If txt <> "" And icon > LogIcons.NoIcon Then item.ImageIndex = icon
                 item.SubItems.Add(txt)
                 ' A given row value takes the place of the time in the third column; sqlite
                 ' messages pass their line there.
@@ -246,7 +246,7 @@ Public Class frmTransferSQLiteExport
             End If
         Next
         Dim itm = Me.lstLog.Items.Add("")
-        If txt <> "" And icon > -1 Then itm.ImageIndex = icon
+        If txt <> "" And icon > LogIcons.NoIcon Then itm.ImageIndex = icon
         itm.SubItems.Add(txt)
         If row = "" Then
             itm.SubItems.Add(Now.ToString("HH:mm:ss"))

@@ -375,27 +375,27 @@ Partial Public Class frmTransfercsvExport
                         Auftrag.Items = New Collection
                         ' Only articles that appear in batch journal entries of this
                         ' supplier's orders with Kennung 16 are billed.
-                        Dim dtLS As DataTable = FixTable(lc.GetTable("SELECT DISTINCT(j.szArtikelNr) AS szArtikelNr FROM FK_SerienNr s, FK_LagerjournalSerienNr js, FK_LagerJournal j, FK_Auftrag a WHERE a.AuftragsKennung = j.lAuftragsKennung AND a.AuftragsNr = j.szAuftragNr AND js.lLagerjournalID = j.lNr AND s.lID = js.lSerienNrID AND a.AuftragsKennung = 16 AND a.LieferantenNr = '" & Convert.ToString(kunde("LieferantenNr")).Replace("'", "''") & "'"), False)
-                        AddLog("Lieferant " & kunde("LieferantenNr") & ", " & dtLS.Rows.Count & " Chargenartikel mit Wareneingängen", "", LogIcons.Info)
-                        For Each LS As DataRow In dtLS.Rows
+                        Dim dtChargenartikel As DataTable = FixTable(lc.GetTable("SELECT DISTINCT(j.szArtikelNr) AS szArtikelNr FROM FK_SerienNr s, FK_LagerjournalSerienNr js, FK_LagerJournal j, FK_Auftrag a WHERE a.AuftragsKennung = j.lAuftragsKennung AND a.AuftragsNr = j.szAuftragNr AND js.lLagerjournalID = j.lNr AND s.lID = js.lSerienNrID AND a.AuftragsKennung = 16 AND a.LieferantenNr = '" & Convert.ToString(kunde("LieferantenNr")).Replace("'", "''") & "'"), False)
+                        AddLog("Lieferant " & kunde("LieferantenNr") & ", " & dtChargenartikel.Rows.Count & " Chargenartikel mit Wareneingängen", "", LogIcons.Info)
+                        For Each artikelRow As DataRow In dtChargenartikel.Rows
                             Dim Artikel As IPlugin.Item = Nothing
                             ' Every source article becomes its own line under the same rent
                             ' article number from txtArtikelNrMiete. Only the description
                             ' names the source article and lists each pallet's period.
                             Artikel.ItemNo = txtArtikelNrMiete.Text
-                            Artikel.Desc = "Artikel: " & LS("szArtikelNr") & vbNewLine
+                            Artikel.Desc = "Artikel: " & artikelRow("szArtikelNr") & vbNewLine
                             ' Batches are collected from all journal entries of the article,
                             ' not only from this supplier's orders.
-                            Dim dtChargen As DataTable = FixTable(lc.GetTable("SELECT DISTINCT(s.szSerienNr) FROM FK_SerienNr s, FK_LagerjournalSerienNr js, FK_LagerJournal j WHERE js.lLagerjournalID = j.lNr AND s.lID = js.lSerienNrID AND j.szArtikelNr = '" & Convert.ToString(LS("szArtikelNr")).Replace("'", "''") & "'"), False)
+                            Dim dtChargen As DataTable = FixTable(lc.GetTable("SELECT DISTINCT(s.szSerienNr) FROM FK_SerienNr s, FK_LagerjournalSerienNr js, FK_LagerJournal j WHERE js.lLagerjournalID = j.lNr AND s.lID = js.lSerienNrID AND j.szArtikelNr = '" & Convert.ToString(artikelRow("szArtikelNr")).Replace("'", "''") & "'"), False)
                             For Each Charge As DataRow In dtChargen.Rows
                                 ' Journal entries of one pallet are read in time order, so the
                                 ' first row gives the storage start and the last row gives the
                                 ' last movement.
-                                Dim dtLS2 As DataTable = FixTable(lc.GetTable("SELECT * FROM FK_SerienNr s, FK_LagerjournalSerienNr js, FK_LagerJournal j WHERE js.lLagerjournalID = j.lNr AND s.lID = js.lSerienNrID AND j.szArtikelNr = '" & Convert.ToString(LS("szArtikelNr")).Replace("'", "''") & "' AND s.szSerienNr = '" & Convert.ToString(Charge("szSerienNr")).Replace("'", "''") & "' ORDER BY s.szSerienNr, j.tsAktion"), False)
-                                If dtLS2 IsNot Nothing AndAlso dtLS2.Rows.Count > 0 Then
-                                    Dim DatumStart As Date = CDate(dtLS2.Rows(0).Item("tsAktion")).Date
-                                    Dim DatumEnde As Date = CDate(dtLS2.Rows(dtLS2.Rows.Count - 1).Item("tsAktion")).Date
-                                    Dim RestMenge As Double = dtLS2.Rows(dtLS2.Rows.Count - 1).Item("dftMengeFrei")
+                                Dim dtPalettenJournal As DataTable = FixTable(lc.GetTable("SELECT * FROM FK_SerienNr s, FK_LagerjournalSerienNr js, FK_LagerJournal j WHERE js.lLagerjournalID = j.lNr AND s.lID = js.lSerienNrID AND j.szArtikelNr = '" & Convert.ToString(artikelRow("szArtikelNr")).Replace("'", "''") & "' AND s.szSerienNr = '" & Convert.ToString(Charge("szSerienNr")).Replace("'", "''") & "' ORDER BY s.szSerienNr, j.tsAktion"), False)
+                                If dtPalettenJournal IsNot Nothing AndAlso dtPalettenJournal.Rows.Count > 0 Then
+                                    Dim DatumStart As Date = CDate(dtPalettenJournal.Rows(0).Item("tsAktion")).Date
+                                    Dim DatumEnde As Date = CDate(dtPalettenJournal.Rows(dtPalettenJournal.Rows.Count - 1).Item("tsAktion")).Date
+                                    Dim RestMenge As Double = dtPalettenJournal.Rows(dtPalettenJournal.Rows.Count - 1).Item("dftMengeFrei")
                                     ' A remaining free quantity means the pallet is still in
                                     ' stock, so its end moves to the end of the chosen period
                                     ' instead of its last movement.
@@ -415,7 +415,7 @@ Partial Public Class frmTransfercsvExport
                                     ' against start 01.05. gives -10, and is skipped.
                                     Dim ZaehlTage As Integer = DateDiff(DateInterval.Day, dtFrom, dtTo) + 1
                                     If ZaehlTage > 0 Then
-                                        AddLog("Artikel " & LS("szArtikelNr") & ",Tage: " & ZaehlTage & ", Palette: " & Charge("szSerienNr") & ", Lieferant: " & kunde("LieferantenNr"), "", LogIcons.Info)
+                                        AddLog("Artikel " & artikelRow("szArtikelNr") & ",Tage: " & ZaehlTage & ", Palette: " & Charge("szSerienNr") & ", Lieferant: " & kunde("LieferantenNr"), "", LogIcons.Info)
                                         Artikel.Desc += dtFrom.ToString("dd.MM.yyyy") & " - " & dtTo.ToString("dd.MM.yyyy") & ", Tage: " & ZaehlTage & ", Palette: " & Charge("szSerienNr") & vbNewLine
                                         ' Pallet days add up over all pallets of the source
                                         ' article, so two pallets with 8 and 31 days give a
@@ -428,7 +428,7 @@ Partial Public Class frmTransfercsvExport
                             ' price is set on the item, only EinzelpreisAusLexware.
                             If Artikel.OrderQuantity > 0 Then
                                 Artikel.EinzelpreisAusLexware = True
-                                AddLog("Artikel: " & LS("szArtikelNr") & ", für Artikel " & Artikel.ItemNo & " resultierende Gesamtmenge: " & Artikel.OrderQuantity, "", LogIcons.Info)
+                                AddLog("Artikel: " & artikelRow("szArtikelNr") & ", für Artikel " & Artikel.ItemNo & " resultierende Gesamtmenge: " & Artikel.OrderQuantity, "", LogIcons.Info)
                                 Auftrag.Items.Add(Artikel)
                             End If
                         Next

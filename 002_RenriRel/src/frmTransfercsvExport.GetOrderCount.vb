@@ -18,10 +18,10 @@ Partial Public Class frmTransfercsvExport
         Dim intOrderCount As Integer
         ' With nothing selected, no query runs and intOrderCount keeps its default of 0.
         If cmbClient.SelectedIndex >= 0 Then
-            Dim strStatus As Object = cmborderType.SelectedItem("Kennung")
+            Dim auftragsKennungen As Object = cmborderType.SelectedItem("Kennung")
             ' Only these order types are filtered by KundenNr. Every other type goes to the Else
             ' branch, which filters by LieferantenNr.
-            If strStatus = "(0)" OrElse strStatus = "(1)" OrElse strStatus = "(2)" OrElse strStatus = "(3)" OrElse strStatus = "(8)" OrElse strStatus = "(0,1,2,3,8)" OrElse strStatus = "(2,3)" Then
+            If auftragsKennungen = "(0)" OrElse auftragsKennungen = "(1)" OrElse auftragsKennungen = "(2)" OrElse auftragsKennungen = "(3)" OrElse auftragsKennungen = "(8)" OrElse auftragsKennungen = "(0,1,2,3,8)" OrElse auftragsKennungen = "(2,3)" Then
                 ' Kennung holds a bracketed list that goes straight after IN, so "(2,3)" gives
                 ' "AuftragsKennung IN (2,3)". The range covers whole days: a dateTo of 2024-03-05
                 ' becomes '2024-03-05 23:59:59'. KundenNr is matched with LIKE, so % or _ in the

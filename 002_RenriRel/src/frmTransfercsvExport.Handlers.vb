@@ -40,7 +40,7 @@ Partial Public Class frmTransfercsvExport
         oStream.Close()
     End Sub
     Sub SetImportTypes()
-        RemoveHandler cmbExportType.SelectedIndexChanged, AddressOf cmbImportType_SelectedIndexChanged
+        RemoveHandler cmbExportType.SelectedIndexChanged, AddressOf cmbExportType_SelectedIndexChanged
         RemoveHandler cmbZusatzprüfung.SelectedIndexChanged, AddressOf cmbZusatzprüfung_SelectedIndexChanged
         RemoveHandler cmborderType.SelectedIndexChanged, AddressOf cmborderType_SelectedIndexChanged
         RemoveHandler dateFrom.ValueChanged, AddressOf dateFrom_ValueChanged
@@ -144,7 +144,7 @@ Partial Public Class frmTransfercsvExport
         AddHandler dateFrom.ValueChanged, AddressOf dateFrom_ValueChanged
         AddHandler dateTo.ValueChanged, AddressOf dateTo_ValueChanged
         AddHandler cmborderType.SelectedIndexChanged, AddressOf cmborderType_SelectedIndexChanged
-        AddHandler cmbExportType.SelectedIndexChanged, AddressOf cmbImportType_SelectedIndexChanged
+        AddHandler cmbExportType.SelectedIndexChanged, AddressOf cmbExportType_SelectedIndexChanged
         AddHandler cmbZusatzprüfung.SelectedIndexChanged, AddressOf cmbZusatzprüfung_SelectedIndexChanged
 
         Try
@@ -189,32 +189,32 @@ Partial Public Class frmTransfercsvExport
                 cmbClientNo.SelectedIndex = tblKunden2.Rows.Count - 1
             Case Else
                 ' Lieferantennamen eintragen
-                Dim tblKunden As DataTable
-                tblKunden = lc.GetTable("SELECT LieferantenNr, Matchcode, LieferantenNr AS ID  FROM FK_Lieferant ORDER BY Matchcode")
+                Dim tblLieferanten As DataTable
+                tblLieferanten = lc.GetTable("SELECT LieferantenNr, Matchcode, LieferantenNr AS ID  FROM FK_Lieferant ORDER BY Matchcode")
                 ' With special code 1029 there is no "all" row, so the last supplier in each sort
                 ' order is preselected.
                 If Not selectedProfile.SpecialCode.Contains("1029") Then
-                    tblKunden.Rows.Add("", "---------------------------------------------------------------------------------------------------------------------------------------------------------------", "")
-                    tblKunden.Rows.Add("%", "alle Lieferanten", "%")
+                    tblLieferanten.Rows.Add("", "---------------------------------------------------------------------------------------------------------------------------------------------------------------", "")
+                    tblLieferanten.Rows.Add("%", "alle Lieferanten", "%")
                 End If
-                cmbClient.DataSource = tblKunden
+                cmbClient.DataSource = tblLieferanten
                 cmbClient.DisplayMember = "Matchcode"
-                cmbClient.SelectedIndex = tblKunden.Rows.Count - 1
-                Dim tblKunden2 As DataTable
-                tblKunden2 = lc.GetTable("SELECT LieferantenNr, Matchcode, LieferantenNr AS ID  FROM FK_Lieferant ORDER BY ID")
+                cmbClient.SelectedIndex = tblLieferanten.Rows.Count - 1
+                Dim tblLieferanten2 As DataTable
+                tblLieferanten2 = lc.GetTable("SELECT LieferantenNr, Matchcode, LieferantenNr AS ID  FROM FK_Lieferant ORDER BY ID")
                 If Not selectedProfile.SpecialCode.Contains("1029") Then
-                    tblKunden2.Rows.Add("", "---------------------------------------------------------------------------------------------------------------------------------------------------------------", "")
-                    tblKunden2.Rows.Add("%", "alle Lieferanten", "%")
+                    tblLieferanten2.Rows.Add("", "---------------------------------------------------------------------------------------------------------------------------------------------------------------", "")
+                    tblLieferanten2.Rows.Add("%", "alle Lieferanten", "%")
                 End If
-                cmbClientNo.DataSource = tblKunden2
+                cmbClientNo.DataSource = tblLieferanten2
                 cmbClientNo.DisplayMember = "LieferantenNr"
-                cmbClientNo.SelectedIndex = tblKunden2.Rows.Count - 1
+                cmbClientNo.SelectedIndex = tblLieferanten2.Rows.Count - 1
         End Select
 
         AddHandler cmbClient.SelectedIndexChanged, AddressOf cmbClient_SelectedIndexChanged
         AddHandler cmbClientNo.SelectedIndexChanged, AddressOf cmbClientNo_SelectedIndexChanged
     End Sub
-    Private Sub cmbImportType_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbExportType.SelectedIndexChanged
+    Private Sub cmbExportType_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbExportType.SelectedIndexChanged
         ' The Kennung values 0 to 3 in the export table must line up with the Type members used
         ' below.
         oType = CInt(cmbExportType.SelectedItem("Kennung"))

@@ -40,7 +40,7 @@ Partial Public Class frmTransfercsvExport
         SetImportTypes()
         ' Brings the group of the restored export type to the front, also when the stored index
         ' equals the current one and the handler did not run.
-        If cmbExportType.SelectedIndex >= 0 Then cmbImportType_SelectedIndexChanged(Nothing, Nothing)
+        If cmbExportType.SelectedIndex >= 0 Then cmbExportType_SelectedIndexChanged(Nothing, Nothing)
     End Sub
 
     ''' <summary>
@@ -60,7 +60,7 @@ Partial Public Class frmTransfercsvExport
             i += 1
         Loop
         lstWarengrp.Tag = String.Join(",", nummern)
-        cmbImportType_SelectedIndexChanged(Nothing, Nothing)
+        cmbExportType_SelectedIndexChanged(Nothing, Nothing)
     End Sub
 
     Private Sub frmTransfer_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
@@ -85,7 +85,7 @@ Partial Public Class frmTransfercsvExport
         For Each w In zeilen
             If txt.Length + w.Length > 70 Then
                 item = lstLog.Items.Add("")
-                If Not txt = "" And icon > -1 Then item.ImageIndex = icon
+                If Not txt = "" And icon > LogIcons.NoIcon Then item.ImageIndex = icon
                 item.SubItems.Add(txt)
                 If row = "" Then
                     item.SubItems.Add(Now.ToString("HH:mm:ss"))
@@ -100,7 +100,7 @@ Partial Public Class frmTransfercsvExport
             End If
         Next
         item = lstLog.Items.Add("")
-        If Not txt = "" And icon > -1 Then item.ImageIndex = icon
+        If Not txt = "" And icon > LogIcons.NoIcon Then item.ImageIndex = icon
         item.SubItems.Add(txt)
         If row = "" Then
             item.SubItems.Add(Now.ToString("HH:mm:ss"))
