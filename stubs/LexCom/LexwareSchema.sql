@@ -843,7 +843,7 @@ INSERT INTO "FK_Nummerkreis" ("Kennung", "Bezeichnung", "Bezeichnung_Kurz") VALU
 INSERT INTO "STANDIN_NUMMERNKREIS" ("szKuerzel", "lNaechsteNr") VALUES ('KD', 10000), ('AG', 1000), ('AB', 1000), ('LS', 1000),
   ('RG', 1000), ('RE', 1000), ('B', 1000), ('IA', 1000), ('BA', 1000), ('WE', 1000), ('ER', 1000), ('LG', 1000), ('GT', 1000),
   ('GS', 1000), ('GU', 1000);
--- Tax keys and accounts (SKR-03, the accounts Lexware.ClassOfGoodsAndChargen.vb uses for 19 % and 7 %)
+-- Tax keys and accounts (SKR-03, the accounts Lexware.CreateClassOfGoods uses for 19 % and 7 %)
 INSERT INTO "BH_STEUERSCHLUESSEL" ("lNr", "dftProzent", "lKonto", "szKurz") VALUES (1, 19, 1776, 'USt 19%'), (2, 7, 1771, 'USt 7%'),
   (3, 0, 0, 'steuerfrei'), (4, 19, 1576, 'VSt 19%'), (5, 7, 1571, 'VSt 7%');
 INSERT INTO "BH_STEUERAUTOMATIK" ("lKonto", "lSteuer", "datGueltigAb") VALUES (8400, 1, '2007-01-01 00:00:00.000'),

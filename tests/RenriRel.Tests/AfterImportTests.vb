@@ -64,7 +64,7 @@ Public Class AfterImportTests
 
     ''' <summary>
     ''' Starts the program on an openTRANS licence. The company gets the goods group of manual
-    ''' positions at once, since creating it shows a message box (Lexware.ClassOfGoodsAndChargen.vb) that stops a test.
+    ''' positions at once, since creating it shows a message box (Lexware.CreateClassOfGoods) that stops a test.
     ''' </summary>
     Private Shared Function Start(p As Profile) As frmTransferImport
         TestProgram.Start(Main.FileType.OpentransXMLImport, p)
@@ -276,7 +276,7 @@ Public Class AfterImportTests
         End Sub
     End Class
 
-    ''' <summary>Serves one folder with the commands ftp.vb sends, in passive mode.</summary>
+    ''' <summary>Serves one folder with the commands the class FTP sends, in passive mode.</summary>
     Private Class FtpServer
         Inherits LocalServer
         Public ReadOnly Folder As String = TestProgram.NewFolder()

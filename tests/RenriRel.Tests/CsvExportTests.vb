@@ -3,7 +3,7 @@ Imports System.IO
 Imports RenriRel.My
 
 ''' <summary>
-''' The CSV export page (frmTransfercsvExport, J49-J54) on a company filled through the program's own
+''' The CSV export page (frmTransfercsvExport) on a company filled through the program's own
 ''' writers: article A1 (Lexware.CreateItem), customer 10000 (Lexware.CreateClient) and invoice 1000
 ''' (frmTransferImport.Order).
 ''' </summary>

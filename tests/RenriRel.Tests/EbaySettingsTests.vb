@@ -54,8 +54,8 @@ Public Class EbaySettingsTests
             Assert.Equal({7, 7}, {selectedProfile.OrderItemNoIdx, page.cmbItemNo.SelectedIndex})
             Assert.Equal(selectedProfile.LexwareDatabase, lc.Company)
 
-            ' An existing customer with a delivery address (Lexware.CreateOrder.vb:420 fails on one without), and the
-            ' goods group of the standard tax, whose creation asks to check its accounts (Lexware.ClassOfGoodsAndChargen.vb:111).
+            ' An existing customer with a delivery address (Lexware.CreateOrder fails on one without), and the
+            ' goods group of the standard tax, whose creation asks to check its accounts (Lexware.CreateClassOfGoods).
             lc.ExecuteNonQuery("INSERT INTO FK_Kunde (KundenNr, Anschrift_Name, Liefer_Ort, bKontierung_Umsaetze_Steuerbar) VALUES ('K900', 'Mustermann', 'Ort', 1)")
             lc.ExecuteNonQuery("INSERT INTO FK_Warengruppe (WarengrpNr, Bezeichnung) VALUES (1, 'RenriRel 19%')")
             Dim imp = Import("E-100;K900;Erika Mustermann;Weg 1;12345;Ort;01.12.2026;A1;Tasse;2;4,50" & vbCrLf & "E-100;K900;Erika Mustermann;Weg 1;12345;Ort;01.12.2026;B2;Teller;1;3,00" & vbCrLf)

@@ -219,7 +219,7 @@ Public Class EdiTests
     End Sub
 
     ''' <summary>
-    ''' A small FTP server on 127.0.0.1 for the commands ftp.vb sends (USER, PASS, CWD, TYPE, PASV, STOR,
+    ''' A small FTP server on 127.0.0.1 for the commands the class FTP sends (USER, PASS, CWD, TYPE, PASV, STOR,
     ''' NOOP, QUIT); it takes the password "geheim", or any for user anonymous; CWD takes a local
     ''' absolute folder, STOR stores the file there (550 if the folder is missing).
     ''' </summary>

@@ -6,7 +6,7 @@ Imports ClosedXML.Excel
 Imports RenriRel.My
 
 ''' <summary>
-''' The export pages J55-J62: each opens in frmMain for its FileType, reads the company's documents
+''' The export pages: each opens in frmMain for its FileType, reads the company's documents
 ''' and writes its file from its button.
 ''' </summary>
 Public Class ExportPagesTests
@@ -225,7 +225,7 @@ Public Class ExportPagesTests
     End Sub
 
     ''' <summary>
-    ''' J60: frmTransferMobilExport exports only under licence type 5 (Invoice2go), whose page is
+    ''' frmTransferMobilExport exports only under licence type 5 (Invoice2go), whose page is
     ''' frmTransferSQLiteExport, so LexMOBIL offers no export.
     ''' </summary>
     <Fact>
