@@ -533,7 +533,7 @@ Partial Public Class EDI
                             it.PosTyp = IPlugin.PosTyp.Textposition
                             it.Desc = "Teilbestellung :" & order.ID
                             ' Desc and teilbestellPrefix must read order.ID before the next line replaces it
-                            ' with the collective number. The teilbestellPrefix prefix is passed to every later
+                            ' with the collective number. The teilbestellPrefix is passed to every later
                             ' LIN.
                             teilbestellPrefix = order.ID & ":"
                             order.Items.Add(it)

@@ -743,7 +743,7 @@ Partial Public Class csvImport
                 Return Nothing
             End Try
 
-            ' eof is never assigned in this method. If SplitCSVString sets it, the loop
+            ' Only SplitCSVString sets eof (ByRef). When it does, the loop
             ' ends after one item line.
             If eof = True Then Exit Do
         Loop

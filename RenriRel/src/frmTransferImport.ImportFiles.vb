@@ -636,7 +636,7 @@ Partial Public Class frmTransferImport
                     End If
                     ' Lieferantenaufträge is applied only for import types with Kennung 5, 15, 16 or
                     ' 18, and only when OrderClientIdChk is off. The Kennung is compared as text
-                    ' against numbers through implicit conversion.
+                    ' against Type members through implicit conversion.
                     If selectedProfile.ImportOrders = True AndAlso (selectedProfile.OrderClientIdChk = False And (cmbImportType.SelectedItem("Kennung").ToString = Type.Bestellung Or cmbImportType.SelectedItem("Kennung").ToString = Type.Bestellanfrage Or cmbImportType.SelectedItem("Kennung").ToString = Type.Wareneingang Or cmbImportType.SelectedItem("Kennung").ToString = Type.Eingangsrechnung)) Then
                         Orders = Lieferantenaufträge(Orders)
                     End If

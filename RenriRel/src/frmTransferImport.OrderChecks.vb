@@ -200,7 +200,6 @@ Partial Public Class frmTransferImport
                     tmpOrder.CustomerID = tmpString
                     tmpOrder.OrderProjektNr = order.OrderProjektNr
                     tmpOrder.Items = New Collection()
-                    ' The original item object is added, not a copy.
                     tmpOrder.Items.Add(item)
                     tmpCol.Add(tmpOrder)
                 End If
