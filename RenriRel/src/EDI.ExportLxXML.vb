@@ -79,9 +79,8 @@ Partial Public Class EDI
                 objDtaData.Auftrag.Bestellnummer = AuftragRow("szUserdefined" & selectedProfile.OrderRFFAFFFreifeld).ToString.Trim
             Else
                 ' As a last resort the order number is the part of the first position's szPosNr
-                ' before ":", so "4711:10" gives "4711". This path needs at least one position
-                ' row.
-                If dtAuftragPos.Rows(0)("szPosNr").ToString.Contains(":") Then 'aus der Position
+                ' before ":", so "4711:10" gives "4711". Without a position row it is not found.
+                If dtAuftragPos.Rows.Count > 0 AndAlso dtAuftragPos.Rows(0)("szPosNr").ToString.Contains(":") Then 'aus der Position
                     objDtaData.Auftrag.Bestellnummer = dtAuftragPos.Rows(0)("szPosNr").ToString.Substring(0, dtAuftragPos.Rows(0)("szPosNr").ToString.IndexOf(":"))
                 Else 'Fehlermeldung
                     RaiseEvent Message("die Bestellnummer wird nicht erkannt, weder im Freifeld noch in der Position", "", frmTransferImport.LogIcons.Error)

@@ -5,13 +5,13 @@ Partial Public Class EDI
     Private Function FixRow(row As DataRow) As DataRow
         For cc = 0 To row.ItemArray.Count - 1
             If IsDBNull(row(cc)) Then
-                ' A null DateTime becomes 1970-01-01, a numeric null becomes 0 and any other
-                ' type becomes an empty string, so no null value ever reaches the string
+                ' A null DateTime becomes 1970-01-01, a numeric or Boolean null becomes 0 and any
+                ' other type becomes an empty string, so no null value ever reaches the string
                 ' escaping below.
                 Select Case row.Table.Columns(cc).DataType.ToString.Replace("System.", "")
                     Case "DateTime"
                         row(cc) = New Date(1970, 1, 1, 0, 0, 0)
-                    Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte"
+                    Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte", "Boolean"
                         row(cc) = 0
                     Case Else
                         row(cc) = ""

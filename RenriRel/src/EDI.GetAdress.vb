@@ -26,6 +26,9 @@ Partial Public Class EDI
             Try
                 Land = "+" & GetIsoCode(Land, isocode.ISO_3166_ALPHA_2)
             Catch ex As Exception
+                ' An unknown country is reported and left out, so the text ends with the postcode.
+                RaiseEvent Message(ex.Message, "", frmTransferImport.LogIcons.Error)
+                Land = ""
             End Try
         End If
 
@@ -74,7 +77,8 @@ Partial Public Class EDI
             Try
                 Land = "+" & GetIsoCode(Land, isocode.ISO_3166_ALPHA_2)
             Catch ex As Exception
-
+                RaiseEvent Message(ex.Message, "", frmTransferImport.LogIcons.Error)
+                Land = ""
             End Try
         End If
 
@@ -231,6 +235,8 @@ Partial Public Class EDI
                 Try
                     Land = "+" & GetIsoCode(Land, isocode.ISO_3166_ALPHA_2)
                 Catch ex As Exception
+                    RaiseEvent Message(ex.Message, "", frmTransferImport.LogIcons.Error)
+                    Land = ""
                 End Try
             Else
                 ' A found record with an empty country is sent as DE.

@@ -72,9 +72,9 @@ Partial Public Class EDI
             Case "66" 'line item amount
                 item.OrderPrice = Math.Abs(Val(GetC(col, 2, 1)))
                 ' Needs the quantity from a QTY segment read before this one, because the amount
-                ' is divided by it, e.g. 30 for quantity 12 gives a unit price of 2.5; with
-                ' quantity 0 the division has no usable result.
-                item.Einzelpreis = Math.Abs(Val(GetC(col, 2, 1))) / item.OrderQuantity
+                ' is divided by it, e.g. 30 for quantity 12 gives a unit price of 2.5; without a
+                ' quantity the unit price is left as it is.
+                If item.OrderQuantity > 0 Then item.Einzelpreis = Math.Abs(Val(GetC(col, 2, 1))) / item.OrderQuantity
             Case "86" 'Gesamtpreis
                 ' Amount 86 is only taken when Preisangaben is 0; both the line price and the unit
                 ' price receive the same value.
@@ -129,7 +129,7 @@ Partial Public Class EDI
 
         ' Substring test on the joined list, done upper-cased; a listed code such as "AT" marks
         ' the address as having taxable turnover, and anything else clears the flag.
-        If ("DE,AT,NL,PT,SK,SI,ES,SE,GB,PL,CY,CZ,DK,EE,GR,HU,IT,LV,LT,LU,MT,FR,IE,BE").Contains(adr.Country.ToUpper) Then
+        If ("DE,AT,NL,PT,SK,SI,ES,SE,GB,PL,CY,CZ,DK,EE,GR,HU,IT,LV,LT,LU,MT,FR,IE,BE,FI,RO,BG,HR").Contains(adr.Country.ToUpper) Then
             adr.SteuerbareUmsaetze = True
         Else
             adr.SteuerbareUmsaetze = False

@@ -19,6 +19,7 @@ Partial Public Class EDI
             stream.write("UNB+UNOC:3+" & EigeneGLN & ":14+4304449000406:14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "+++++EANCOM'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            Return False
         End If
         'UNH erste Zeile(Kopf)
         stream.write("UNH+" & order("SheetNr") & "+INVOIC:D:96A:UN:EAN008'")
@@ -105,7 +106,7 @@ Partial Public Class EDI
             segmentcount = segmentcount + 1
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
-            ' A missing own GLN ends the export here, even though the check at UNB only logs it.
+            ' A missing own GLN ends the export here.
             Return False
         End If
 

@@ -17,11 +17,11 @@ Partial Public Class EDI
 
         Dim Ean As String
         Dim linecounter As Integer = 0
-        ' UNB is written only for a 13-character own GLN. Otherwise an error is logged, but the
-        ' message itself is still written from UNH on.
+        ' UNB is written only for a 13-character own GLN. Otherwise an error is logged and the
+        ' invoice stops.
         If Not String.IsNullOrEmpty(EigeneGLN) And EigeneGLN.Length = 13 Then
             stream.write("UNB" + "+" + "UNOC" + ":" + "3" + "+" + EigeneGLN + ":" + "14" + "+" + "4304449000000" + ":" + "14" + "+" + Now.ToString("yyMMdd:HHmm") + "+" & (order("SheetNr") + 1) & "+" + "+" + "+" + "+" + "+" + "EANCOM" + "'")
-        Else : RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+        Else : RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error) : Return False
         End If
         stream.write("UNH" + "+" & order("SheetNr") & "+" + "INVOIC" + ":" + "D" + ":" + "96A" + ":" + "UN" + ":" + "EAN008" + "'")
         ' linecounter counts the segments from UNH onward. UNB and UNZ are outside the message and

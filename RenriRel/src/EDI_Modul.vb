@@ -31,11 +31,12 @@ Partial Public Class EDI
         '4.TaxSummary
         If Not String.IsNullOrEmpty(szGLNEigene) And szGLNEigene.Length = 13 Then
             ' The interchange reference is SheetNr + 1 and must match the one in UNZ. For example,
-            ' SheetNr 41 gives 42 here and 41 as the message reference in UNH and UNT. The UNB is
-            ' written only when the own GLN has exactly 13 characters.
+            ' SheetNr 41 gives 42 here and 41 as the message reference in UNH and UNT. Without an
+            ' own GLN of exactly 13 characters there is no UNB, and the invoice stops.
             stream.write("UNB+UNOC:3+" & szGLNEigene & ":14+" & "4304449000000" & ":14+" & Now.ToString("yyMMdd:HHmm") & "+" & order("SheetNr") + 1 & "+++++EANCOM'")
         Else
             RaiseEvent Message("eigene GLN Nummer wurde nicht angegeben", "", frmTransferImport.LogIcons.Error)
+            Return False
         End If
         stream.write("UNH+" & order("SheetNr") & "+INVOIC:D:96A:UN:EAN008'")
         ' UNH is counted here, and UNT adds one for itself, so the final count covers every

@@ -11,10 +11,10 @@ Partial Public Class Lexware
     ''' or when a batch-managed article arrives without a charge for LS, WE, GS, or RG with
     ''' direct-invoice stock posting. In these cases no position is written. Every
     ''' other path returns 1, including runs where er was set. Rabatt enters only as (1 - Rabatt) in
-    ''' the three _nach_Aufrab sums. With the default 1.0 these sums are 0; with 0.98 they get 2% of
-    ''' each amount.
+    ''' the three _nach_Aufrab sums. With the default 0 these sums are the full amounts; with 0.02
+    ''' they get 98% of each amount.
     ''' </summary>
-    Public Function AddOrderItem(appNo As String, Order As IPlugin.Order, orderItem As IPlugin.Item, serialNo As Integer, appType As Type, clientID As String, Optional ByVal Rabatt As Double = 1.0) As Integer
+    Public Function AddOrderItem(appNo As String, Order As IPlugin.Order, orderItem As IPlugin.Item, serialNo As Integer, appType As Type, clientID As String, Optional ByVal Rabatt As Double = 0.0) As Integer
         Dim erloesKonto As Integer
         Dim kundenID As Integer
         Dim val_netto_nach_Aufrab As Double

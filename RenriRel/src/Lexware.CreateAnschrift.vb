@@ -78,15 +78,15 @@ Partial Public Class Lexware
                 anschriftIDLieferschein = lc.GetValue("FK_Anschrift", "Anschrift_Ort = '" & SqlLiteral(dr.Item("Liefer_Ort")) & "' AND Anschrift_Strasse = '" & SqlLiteral(dr.Item("Liefer_Strasse")) & "' AND Anschrift_Name = '" & SqlLiteral(dr.Item("Liefer_Name")) & "' AND Anschrift_HausNr = '" & SqlLiteral(dr.Item("Liefer_HausNr")) & "' AND Anschrift_Plz = '" & SqlLiteral(dr.Item("Liefer_Plz")) & "' AND Anschrift_Vorname = '" & SqlLiteral(dr.Item("Liefer_Vorname")) & "' AND lKundeID = '" & SqlLiteral(dr.Item("SheetNr")) & "'", "lID")
             Else
                 ' The customer's stored delivery fields matched no record. With a GLN on the
-                ' order, the address is then looked up through Anschrift_Zusatz instead of the
-                ' name and street fields.
-                If order.ShippingAddress.GLN <> "" Then
+                ' order that a record or a customer's Liefer_Zusatz holds, the address is then
+                ' looked up through Anschrift_Zusatz instead of the name and street fields;
+                ' otherwise it is created from the order.
+                If order.ShippingAddress.GLN <> "" AndAlso (lc.CheckExistance("FK_Anschrift", "Anschrift_Zusatz = '" & SqlLiteral(order.ShippingAddress.GLN) & "' AND lKundeID = '" & SqlLiteral(dr.Item("SheetNr")) & "'") OrElse lc.CheckExistance("FK_Kunde", "Liefer_Zusatz = '" & SqlLiteral(order.ShippingAddress.GLN) & "'")) Then
                     If lc.CheckExistance("FK_Anschrift", "Anschrift_Zusatz = '" & SqlLiteral(order.ShippingAddress.GLN) & "' AND lKundeID = '" & SqlLiteral(dr.Item("SheetNr")) & "'") Then
                         anschriftIDLieferschein = lc.GetValue("FK_Anschrift", "Anschrift_Zusatz = '" & SqlLiteral(order.ShippingAddress.GLN) & "' AND lKundeID = '" & SqlLiteral(dr.Item("SheetNr")) & "'", "lID")
                     Else
                         ' This reads whichever customer has this GLN in Liefer_Zusatz, which need
-                        ' not be the ordering customer. Such a row must exist, because its Liefer_
-                        ' fields are copied below.
+                        ' not be the ordering customer. Its Liefer_ fields are copied below.
                         Dim dr2 As DataRow = lc.GetRow("SELECT * FROM FK_Kunde WHERE Liefer_Zusatz = '" & SqlLiteral(order.ShippingAddress.GLN) & "'")
                         RaiseEvent Message("neue Lieferanschrift zum Auftrag wird erstellt", frmTransferImport.LogIcons.Info)
                         Dim c As New LexCommandBuilder

@@ -9,8 +9,8 @@ Partial Public Class Lexware
 
     ''' <summary>
     ''' Creates one FK_Auftrag document of type appType for the order. It returns the document
-    ''' number, or "-1" when no customer or supplier, project or free number is found. A non-empty
-    ''' appNo is used as the number after a duplicate check.
+    ''' number, or "-1" when no customer or supplier, project or free number is found or the insert
+    ''' keeps failing. A non-empty appNo is used as the number after a duplicate check.
     ''' </summary>
     Public Function CreateOrder(order As IPlugin.Order, billingAddress As IPlugin.Address, shippingAddress As IPlugin.Address, appType As Type,
                                 Optional ByVal appNo As String = "") As String
@@ -648,7 +648,7 @@ Partial Public Class Lexware
             Else
                 er = True
                 RaiseEvent Message("Error 1216, Auftrag " & appNo & " nicht erstellt, " & ex.Message, frmTransferImport.LogIcons.Error)
-                Exit Try
+                Return "-1"
             End If
             ' Jumps back to label 1, which rebuilds every parameter and draws SheetNr again. i is
             ' declared above the label, so it keeps counting: there are 101 attempts before the

@@ -251,17 +251,18 @@ Partial Public Class Lexware
                 Else
                     RaiseEvent Message("Error 1220, Artikelreservierung " & ex.Message, frmTransferImport.LogIcons.Error)
                     er = True
+                    ReservID = 0
                     Exit While
                 End If
             End Try
         End While
 
         Dim UpdateCmd As New LexCommandBuilder
-        UpdateCmd.AddParameter("fReserviert", 1, SADbType.Integer)
+        UpdateCmd.AddParameter("fReserviert", If(ReservID > 0, 1, 0), SADbType.Integer)
         UpdateCmd.AddParameter("lArtikelReservierungID", ReservID, SADbType.Integer)
 
         ' Marks every position of this article in the order confirmation (AuftragsKennung 1) as
-        ' reserved under the new reservation ID.
+        ' reserved under the new reservation ID, or as not reserved when the insert gave up.
         Dim UpdateSqlCmd As SACommand = UpdateCmd.UpdateCommand("FK_AuftragPos", "AuftragsNr='" & Replace(appNo, "'", "''") & "' AND AuftragsKennung=1 AND lArtikelID='" & itemID & "'")
 
         Try

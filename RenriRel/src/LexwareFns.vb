@@ -214,7 +214,7 @@ Partial Public Class Lexware
             ' Difference between the imported gross total and the stored Summen_gesamt, rounded to
             ' four places. 119.00 against 118.99 gives 0.01.
             Dim rounddifference As Double = Math.Round(order.TotalBrutto - lc.GetValue("FK_Auftrag", "AuftragsNr='" & appNoSql & "' AND AuftragsKennung = '" & CInt(appType) & "'", "Summen_gesamt"), 4)
-            If rounddifference <> 0 Then
+            If rounddifference <> 0 AndAlso taxTable.Rows.Count > 0 Then
                 Dim roundingItem As Item = New Item
                 roundingItem.Einzelpreis = rounddifference
                 roundingItem.OrderPrice = rounddifference

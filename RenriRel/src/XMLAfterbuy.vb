@@ -62,6 +62,8 @@ Public Class XMLAfterbuy
                 End If
 
             Catch ex As Exception
+                er = True
+                RaiseEvent Message(ex.Message, "", frmTransferImport.LogIcons.Error)
             End Try
         Next
         Return cOrders

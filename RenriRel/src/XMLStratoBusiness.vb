@@ -74,7 +74,8 @@ Public Class XMLStratoBusiness
         Auftrag.GrandTotal = Val(GetNodeValue(orderNode, "GrandTotal"))
         Auftrag.SubTotalNetto = Val(GetNodeValue(orderNode, "TotalBeforeTax"))
         Auftrag.TaxAmount = Val(GetNodeValue(orderNode, "TotalTax"))
-        Auftrag.OrderInfo = GetNodeValue(orderNode, "CustomerComment")
+        ' The comment goes to OrderInfo unless the customer number was routed there.
+        If selectedProfile.VerwendungKundennummer <> 1 Then Auftrag.OrderInfo = GetNodeValue(orderNode, "CustomerComment")
         ' CDate follows the current culture. An empty string from a missing CreationDate throws,
         ' which ends the whole ImportOrders call.
         Auftrag.OrderDate = CDate(GetNodeValue(orderNode, "CreationDate"))

@@ -136,8 +136,8 @@ Partial Public Class csvImport
                     If Main.selectedProfile.ItemBeschreibungChk Then
 
                         If Not String.IsNullOrEmpty(item.Desc) Then item.Desc &= vbCrLf
-                        If Not String.IsNullOrEmpty(Replace(line(Main.selectedProfile.ItemBeschreibungIdx), "\n", vbCrLf)) Then
-                            item.Desc &= Main.selectedProfile.ItemBeschreibungText & Replace(line(Main.selectedProfile.ItemBeschreibungIdx), "\n", vbCrLf)
+                        If Not String.IsNullOrEmpty(Replace(line(Main.selectedProfile.ItemBeschreibungIdx + inc), "\n", vbCrLf)) Then
+                            item.Desc &= Main.selectedProfile.ItemBeschreibungText & Replace(line(Main.selectedProfile.ItemBeschreibungIdx + inc), "\n", vbCrLf)
                         Else
                             item.Desc &= Main.selectedProfile.ItemBeschreibungText & Replace(line(2 + inc), "\n", vbCrLf)
                         End If
@@ -152,13 +152,13 @@ Partial Public Class csvImport
 
                     If String.IsNullOrEmpty(item.Desc) Then
                         If String.IsNullOrEmpty(item.Desc) And line.Count >= 2 Then
-                            item.Desc = Replace(line(Main.selectedProfile.ItemBezeichnungIdx), "\n", vbCrLf)
+                            item.Desc = Replace(line(Main.selectedProfile.ItemBezeichnungIdx + inc), "\n", vbCrLf)
                         End If
                     End If
 
                     If String.IsNullOrEmpty(item.Desc) Then
                         If String.IsNullOrEmpty(item.Desc) And line.Count >= 2 Then
-                            item.Desc = Replace(line(Main.selectedProfile.ItemBeschreibungIdx), "\n", vbCrLf)
+                            item.Desc = Replace(line(Main.selectedProfile.ItemBeschreibungIdx + inc), "\n", vbCrLf)
                         End If
                     End If
 

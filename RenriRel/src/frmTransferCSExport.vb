@@ -798,7 +798,7 @@ Public Class frmTransferCSExport
                 Select Case t
                     Case "DateTime"
                         row(i) = #1/1/1970#
-                    Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte"
+                    Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte", "Boolean"
                         row(i) = 0
                     Case Else
                         row(i) = ""

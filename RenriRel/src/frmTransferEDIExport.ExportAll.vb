@@ -52,6 +52,7 @@ Partial Public Class frmTransferEDIExport
             Dim path As String = folder & "\" & cmbAuftrasKennung.SelectedItem("präfix") & Now.ToString("_yyyy-MM-dd_HH_mm_ss") & ".edi"
 
             If edi.Open(path, True) Then
+                Dim fileComplete As Boolean = False
                 Try
                     Dim success As Boolean = False
                     Dim written As Integer = 0
@@ -91,6 +92,7 @@ Partial Public Class frmTransferEDIExport
                     Else
                         edi.WriteOrdersEnd(written)
                         edi.close()
+                        fileComplete = True
                     End If
 
                     ' Marking runs only after the batch file is closed, and only when
@@ -120,8 +122,11 @@ Partial Public Class frmTransferEDIExport
                     Next
 
                     AddLog("EDIFACT Datei erfolgreich erstellt", "", LogIcons.Success)
+                Catch ex As Exception When fileComplete
+                    ' The file is complete, so an exception while marking keeps it.
+                    AddLog("Aufträge in " & path & " konnten nicht alle markiert werden, " & ex.Message, "", LogIcons.Error)
                 Catch ex As Exception
-                    ' Any exception after opening closes and deletes the batch file.
+                    ' Any other exception after opening closes and deletes the batch file.
                     AddLog(path & " konnte aufgrund falsch gelesener Angaben nicht mit Daten gefüllt werden, Datei wird gelöscht", "", LogIcons.Error)
                     edi.close()
                     File.Delete(path)

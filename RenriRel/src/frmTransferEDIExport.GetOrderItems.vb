@@ -156,8 +156,8 @@ Partial Public Class frmTransferEDIExport
         Return dt
     End Function
     ''' <summary>
-    ''' DBNull values are replaced: DateTime columns get 1970-01-01, numeric columns get 0, and
-    ''' every other type gets an empty string.
+    ''' DBNull values are replaced: DateTime columns get 1970-01-01, numeric and Boolean columns get
+    ''' 0, and every other type gets an empty string.
     ''' </summary>
     Private Function FixRow(ByVal row As DataRow) As DataRow
         For i As Integer = 0 To row.ItemArray.Count - 1
@@ -165,7 +165,7 @@ Partial Public Class frmTransferEDIExport
                 Select Case row.Table.Columns(i).DataType.ToString.Replace("System.", "")
                     Case "DateTime"
                         row(i) = New DateTime(1970, 1, 1, 0, 0, 0)
-                    Case "Byte", "Int16", "UInt16", "Int32", "UInt32", "Int64", "UInt64", "Single", "Double", "Decimal"
+                    Case "Byte", "Int16", "UInt16", "Int32", "UInt32", "Int64", "UInt64", "Single", "Double", "Decimal", "Boolean"
                         row(i) = 0
                     Case Else
                         row(i) = ""

@@ -691,12 +691,12 @@ Public Class frmTransferExcelExport
         For i As Integer = 0 To row.ItemArray.Count - 1
             If IsDBNull(row.Item(i)) Then
                 ' Nulls are replaced according to the column type. Dates get the fixed epoch
-                ' value, and numbers get 0. Any other type, Boolean included, receives an empty
-                ' string, which the column must be able to accept.
+                ' value, and numbers and Booleans get 0. Any other type receives an empty string,
+                ' which the column must be able to accept.
                 Select Case row.Table.Columns(i).DataType.ToString.Replace("System.", "")
                     Case "DateTime"
                         row.Item(i) = #1/1/1970#
-                    Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte"
+                    Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte", "Boolean"
                         row.Item(i) = 0
                     Case Else
                         row.Item(i) = ""

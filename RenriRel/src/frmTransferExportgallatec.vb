@@ -623,7 +623,7 @@ Public Class frmTransferExportgallatec
     End Function
 
     ''' <summary>
-    ''' Fills DBNull by column type: a fixed date for DateTime, 0 for numeric types, "" otherwise.
+    ''' Fills DBNull by column type: a fixed date for DateTime, 0 for numeric and Boolean types, "" otherwise.
     ''' The type name loses its "System." prefix, e.g. "System.Int32" becomes "Int32".
     ''' </summary>
     Private Function FixRow(ByVal row As DataRow) As DataRow
@@ -632,7 +632,7 @@ Public Class frmTransferExportgallatec
                 Select Case row.Table.Columns.Item(i).DataType.ToString.Replace("System.", "")
                     Case "DateTime"
                         row.Item(i) = #1/1/1970#
-                    Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte"
+                    Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte", "Boolean"
                         row.Item(i) = 0
                     Case Else
                         row.Item(i) = ""

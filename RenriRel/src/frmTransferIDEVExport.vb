@@ -349,7 +349,7 @@ Public Class frmTransferIDEVExport
                 Select Case row.Table.Columns(sp).DataType.ToString.Replace("System.", "")
                     Case "DateTime"
                         row(sp) = #1/1/1970#
-                    Case "Int16", "UInt16", "Int32", "UInt32", "Int64", "UInt64", "Single", "Double", "Decimal", "Byte"
+                    Case "Int16", "UInt16", "Int32", "UInt32", "Int64", "UInt64", "Single", "Double", "Decimal", "Byte", "Boolean"
                         row(sp) = 0
                     Case Else
                         row(sp) = ""

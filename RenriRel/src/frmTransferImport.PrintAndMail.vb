@@ -216,7 +216,7 @@ Partial Public Class frmTransferImport
                     Select Case row.Table.Columns(i).DataType.ToString.Replace("System.", "")
                         Case "DateTime"
                             row(i) = #1/1/1970#
-                        Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte"
+                        Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte", "Boolean"
                             row(i) = 0
                         Case Else
                             row(i) = ""

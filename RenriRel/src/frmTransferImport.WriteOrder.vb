@@ -68,6 +68,7 @@ Partial Public Class frmTransferImport
                 ' An article with fewer than 12 rows in FK_Preismatrix, across all groups and
                 ' quantity levels, sets matrixImport. That forces an update for the first enabled
                 ' group with a price above zero, even when the stored price matches.
+                matrixImport = False
                 If Not dtMatrixRowCount Is Nothing AndAlso dtMatrixRowCount.Select("ArtikelNr = '" & Replace(item.ItemNo, "'", "''") & "' AND matrix < 12").Count > 0 Then
                     matrixImport = True
                     AddLog("Preismatrix muss aktualisiert werden", "", LogIcons.Info)
@@ -160,6 +161,9 @@ Partial Public Class frmTransferImport
                             If Not dtPreismatrix Is Nothing AndAlso (dtPreismatrix.Select("ArtikelNr = '" & Replace(item.ItemNo, "'", "''") & "' AND PreisgrpNr IN (" & PreisgrpNr & ")").Count < 4 Or matrixImport) Then
                                 'kein staffelpreis
                                 'Artikeleinzelpreis holen
+                                curEinzelpreis1 = 0
+                                curEinzelpreis2 = 0
+                                curEinzelpreis3 = 0
                                 Try
                                     ' This is the stored unit price of group 1 at quantity level
                                     ' 1, used as the comparison value below. An exception resets

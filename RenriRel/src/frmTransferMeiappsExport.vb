@@ -331,7 +331,7 @@ Public Class frmTransferMeiappsExport
 
     ''' <summary>
     ''' The type name is compared without its "System." prefix; for example, "System.Int32" becomes
-    ''' "Int32". DBNull becomes 1970-01-01 for dates, 0 for the listed numeric types, and "" for
+    ''' "Int32". DBNull becomes 1970-01-01 for dates, 0 for the listed numeric and Boolean types, and "" for
     ''' everything else.
     ''' </summary>
     Private Function FixRow(ByVal row As DataRow) As DataRow
@@ -340,7 +340,7 @@ Public Class frmTransferMeiappsExport
                 Select Case row.Table.Columns(x).DataType.ToString.Replace("System.", "")
                     Case "DateTime"
                         row(x) = #1/1/1970#
-                    Case "Int16", "UInt16", "Int32", "UInt32", "Int64", "UInt64", "Single", "Double", "Decimal", "Byte"
+                    Case "Int16", "UInt16", "Int32", "UInt32", "Int64", "UInt64", "Single", "Double", "Decimal", "Byte", "Boolean"
                         row(x) = 0
                     Case Else
                         row(x) = ""

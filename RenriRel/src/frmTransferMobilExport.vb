@@ -459,10 +459,10 @@ Public Class frmTransferMobilExport
         For i As Integer = 0 To row.ItemArray.Count - 1
             If IsDBNull(row(i)) Then
                 Select Case row.Table.Columns(i).DataType.ToString.Replace("System.", "")
-                    ' DateTime gets 1970-01-01, numeric types get 0, and every other type gets an
-                    ' empty string.
+                    ' DateTime gets 1970-01-01, numeric and Boolean types get 0, and every other
+                    ' type gets an empty string.
                     Case "DateTime" : row(i) = CDate("1970-01-01")
-                    Case "Int16", "Int32", "Int64", "UInt16", "UInt32", "UInt64", "Single", "Double", "Decimal", "Byte" : row(i) = 0
+                    Case "Int16", "Int32", "Int64", "UInt16", "UInt32", "UInt64", "Single", "Double", "Decimal", "Byte", "Boolean" : row(i) = 0
                     Case Else : row(i) = ""
                 End Select
             End If

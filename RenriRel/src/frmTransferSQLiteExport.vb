@@ -758,7 +758,7 @@ Public Class frmTransferSQLiteExport
     End Function
 
     ''' <summary>
-    ''' Null replacements are 1/1/1970 for DateTime, 0 for the listed numeric types and an empty
+    ''' Null replacements are 1/1/1970 for DateTime, 0 for the listed numeric and Boolean types and an empty
     ''' string for any other type. DataType.ToString gives e.g. "System.Int32", which is trimmed to
     ''' "Int32" for the match.
     ''' </summary>
@@ -768,7 +768,7 @@ Public Class frmTransferSQLiteExport
                 'make empty irgendwas
                 Select Case row.Table.Columns(i).DataType.ToString.Replace("System.", "")
                     Case "DateTime" : row.Item(i) = #1/1/1970#
-                    Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte" : row.Item(i) = 0
+                    Case "UInt16", "Int16", "UInt32", "Int32", "UInt64", "Int64", "Single", "Double", "Decimal", "Byte", "Boolean" : row.Item(i) = 0
                     Case Else : row.Item(i) = ""
                 End Select
             End If

@@ -85,10 +85,12 @@ Partial Public Class frmTransfercsvExport
                 csvex.Close()
                 If Not String.IsNullOrEmpty(orgFolder) Then
                     Dim uploadcomplete = False
+                    Dim attempts As Integer = 0
                     ' Retries the whole connect, upload and delete sequence until one pass runs
-                    ' without an exception. There is no retry count, and each failed pass is
-                    ' logged before the next one starts.
+                    ' without an exception, at most three times. Each failed pass is logged
+                    ' before the next one starts.
                     Do
+                        attempts += 1
                         uploadcomplete = False
                         Try
                             ftpserver = New FTP
@@ -116,7 +118,7 @@ Partial Public Class frmTransfercsvExport
                                 End Try
                             End If
                         End Try
-                    Loop Until uploadcomplete
+                    Loop Until uploadcomplete OrElse attempts = 3
                 End If
             End If
         Else

@@ -35,7 +35,7 @@ Partial Public Class frmTransfercsvExport
                 End If
                 If selectedProfile.SpecialCode.Contains("1030") Then
                     strSql &= " AND isnull(szUserdefined1,'',szUserdefined1) = '" & selectedProfile.TimerExportKennungFF & "'"
-                    strSql = strSql.Replace("System_created", "System_updated")
+                    strSql = strSql.Replace("Datum_erfassung", "System_updated")
                 End If
 #End Region
 
@@ -50,7 +50,7 @@ Partial Public Class frmTransfercsvExport
 #Region "Sonderprogrammierung 1061"
                 If selectedProfile.SpecialCode.Contains("1061") Then
                     strSql &= " AND (szUserdefined4 = 'confirm' or szUserdefined4 = 'cancel')"
-                    strSql = strSql.Replace("System_created", "System_updated")
+                    strSql = strSql.Replace("Datum_erfassung", "System_updated")
                 End If
 #End Region
 
@@ -131,7 +131,7 @@ Partial Public Class frmTransfercsvExport
                 End If
                 If selectedProfile.SpecialCode.Contains("1030") Then
                     strSql &= " AND isnull(szUserdefined1,'',szUserdefined1) = '" & selectedProfile.TimerExportKennungFF & "'"
-                    strSql = strSql.Replace("System_created", "System_updated")
+                    strSql = strSql.Replace("Datum_erfassung", "System_updated")
                 End If
 #End Region
 
@@ -144,7 +144,7 @@ Partial Public Class frmTransfercsvExport
 #Region "Sonderprogrammierung 1061"
                 If selectedProfile.SpecialCode.Contains("1061") Then
                     strSql &= " AND (szUserdefined4 = 'confirm' or szUserdefined4 = 'cancel')"
-                    strSql = strSql.Replace("System_created", "System_updated")
+                    strSql = strSql.Replace("Datum_erfassung", "System_updated")
                 End If
 #End Region
 

@@ -482,7 +482,7 @@ Public Class FTP
 
             Application.DoEvents()
 
-            ReadyDataSocketAndSendCommand("RETR " & System.IO.Path.GetFileName(sLocalFilename), "ReceiveFile", mTCPData, mDataStream)
+            ReadyDataSocketAndSendCommand("RETR " & sRemoteFilename, "ReceiveFile", mTCPData, mDataStream)
 
 
             ' Now retrieve the file
@@ -665,7 +665,7 @@ Public Class FTP
         ElseIf _ftpType = ftpType.sftp Then
             Try
                 fStream = New FileStream(localFile, FileMode.Open, FileAccess.Read, FileShare.Read, BUFFER_SIZE, False)
-                _sftpclient.UploadFile(fStream, _path)
+                _sftpclient.UploadFile(fStream, _path & remoteFile)
 
             Catch e As FileNotFoundException
                 RaiseEvent Message("Open Local File " & e.Message, "", frmTransferImport.LogIcons.Error)

@@ -56,7 +56,7 @@ Public Class sqlite
         RaiseEvent Message("In der Datenbank befinden sich " & dt.Rows.Count & " neue Aufträge", "", frmTransferImport.LogIcons.Info)
 
         For Each Row As DataRow In dt.Rows
-            Row = FixRow(Row)
+            Row = FixRow(Row, False)
             Select Case Row("type")
                 Case "est"
                     MaxEst = Math.Max(Row("documentNumber"), MaxEst)
@@ -100,16 +100,16 @@ Public Class sqlite
         order.OrderDate = ConvertToTime(row("documentDate"))
 
         If selectedProfile.MobilAndroid Then
-            order.CustomerID = GetValue("SELECT listID FROM client WHERE billingaddress1 = '" & row("addressLine1") & "' AND billingaddress2 = '" & row("addressLine2") & "'" & " AND billingaddress3 = '" & row("addressLine3") & "'")
+            order.CustomerID = GetValue("SELECT listID FROM client WHERE billingaddress1 = '" & Replace(row("addressLine1"), "'", "''") & "' AND billingaddress2 = '" & Replace(row("addressLine2"), "'", "''") & "'" & " AND billingaddress3 = '" & Replace(row("addressLine3"), "'", "''") & "'")
         Else
-            order.CustomerID = GetValue("SELECT listID FROM contact WHERE billingaddress1 = '" & row("addressLine1") & "' AND billingaddress2 = '" & row("addressLine2") & "'" & " AND billingaddress3 = '" & row("addressLine3") & "'")
+            order.CustomerID = GetValue("SELECT listID FROM contact WHERE billingaddress1 = '" & Replace(row("addressLine1"), "'", "''") & "' AND billingaddress2 = '" & Replace(row("addressLine2"), "'", "''") & "'" & " AND billingaddress3 = '" & Replace(row("addressLine3"), "'", "''") & "'")
         End If
 
-        dt = GetTable("SELECT * FROM item WHERE documentID = '" & row("documentID") & "'")
+        dt = GetTable("SELECT * FROM item WHERE documentID = '" & Replace(row("documentID"), "'", "''") & "'")
         If dt IsNot Nothing Then
             order.Items = New Collection
             For Each itemRow As DataRow In dt.Rows
-                itemRow = FixRow(itemRow)
+                itemRow = FixRow(itemRow, False)
                 obj = GetProduct(itemRow)
                 If obj IsNot Nothing Then
                     order.Items.Add(obj)
@@ -157,9 +157,9 @@ Public Class sqlite
 
         If Not String.IsNullOrEmpty(row("addressLine1") & row("addressLine2") & row("addressLine3")) Then
             If selectedProfile.MobilAndroid Then
-                dr = GetRow("SELECT * FROM client WHERE billingaddress1 = '" & row("addressLine1") & "' AND billingaddress2 = '" & row("addressLine2") & "'" & " AND billingaddress3 = '" & row("addressLine3") & "'")
+                dr = GetRow("SELECT * FROM client WHERE billingaddress1 = '" & Replace(row("addressLine1"), "'", "''") & "' AND billingaddress2 = '" & Replace(row("addressLine2"), "'", "''") & "'" & " AND billingaddress3 = '" & Replace(row("addressLine3"), "'", "''") & "'")
             Else
-                dr = GetRow("SELECT * FROM contact WHERE billingaddress1 = '" & row("addressLine1") & "' AND billingaddress2 = '" & row("addressLine2") & "'" & " AND billingaddress3 = '" & row("addressLine3") & "'")
+                dr = GetRow("SELECT * FROM contact WHERE billingaddress1 = '" & Replace(row("addressLine1"), "'", "''") & "' AND billingaddress2 = '" & Replace(row("addressLine2"), "'", "''") & "'" & " AND billingaddress3 = '" & Replace(row("addressLine3"), "'", "''") & "'")
             End If
             If dr IsNot Nothing Then
                 adr.Telephone = dr("phone")
@@ -728,7 +728,11 @@ Public Class sqlite
         Return GetRow(table, whereClause) IsNot Nothing
     End Function
 
-    Function FixRow(row As DataRow) As DataRow
+    ''' <summary>
+    ''' Replaces nulls by column type. With forSql, text values also get their single quotes doubled
+    ''' for the SQL literals they are put into; imported rows keep their text as it is.
+    ''' </summary>
+    Function FixRow(row As DataRow, Optional forSql As Boolean = True) As DataRow
         For i = 0 To row.ItemArray.Count - 1
             If IsDBNull(row(i)) Then
                 Select Case row.Table.Columns(i).DataType.ToString.Replace("System.", "")
@@ -746,7 +750,7 @@ Public Class sqlite
                     Case Else : row(i) = ""
                 End Select
             Else
-                If TypeOf row(i) Is String Then
+                If forSql AndAlso TypeOf row(i) Is String Then
                     row(i) = CStr(row(i)).Replace("'", "''")
                 End If
             End If

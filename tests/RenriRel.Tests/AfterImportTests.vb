@@ -85,6 +85,17 @@ Public Class AfterImportTests
         Return CStr(lc.GetValue("SELECT AuftragsNr FROM FK_Auftrag WHERE AuftragsKennung = " & kennung))
     End Function
 
+    ''' <summary>A document row's null flag becomes False before printing, as its other nulls become 0 or "".</summary>
+    <Fact>
+    Public Sub ANullFlagOfADocumentRowBecomesFalse()
+        Dim t As New DataTable
+        t.Columns.Add("bStatus_gedruckt", GetType(Boolean))
+        t.Columns.Add("Anschrift_Name", GetType(String))
+        Dim row = frmTransferImport.FixRow(t.Rows.Add(DBNull.Value, DBNull.Value))
+        Assert.False(CBool(row(0)))
+        Assert.Equal("", row(1))
+    End Sub
+
     <Fact>
     Public Sub AnImportedInvoiceWithoutFopTemplateIsDrawnByPdfSharpAndMarkedPrinted()
         Dim p = NewProfile()

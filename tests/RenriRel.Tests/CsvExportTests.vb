@@ -225,4 +225,32 @@ Public Class CsvExportTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Special code 1080 also sends the article list to the FTP folder of its setting; that server
+    ''' refuses every connection, so the export gives up after a few tries and reports it.
+    ''' </summary>
+    <Fact>
+    Public Sub ArticleListForAnFtpServerThatIsDownIsGivenUp()
+        Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        closed.Start()
+        Dim port = CType(closed.LocalEndpoint, Net.IPEndPoint).Port
+        closed.Stop()
+        Open(Main.FileType.csvOhneExcelImport, New Profile With {.SpecialCode = "1080", .SpecialCodeInfoString = $"ftp://renri:geheim@127.0.0.1:{port}/liste"})
+        Dim log = Export(0)
+        Assert.Contains("konnte nicht auf den ftp geladen werden", log)
+        Assert.Contains("Artikel wurden erfolgreich exportiert", log)
+    End Sub
+
+    ''' <summary>
+    ''' Special code 1030 lists the orders of the timer's free-field mark by their last change: the
+    ''' invoice entered long ago but changed today is offered for the export.
+    ''' </summary>
+    <Fact>
+    Public Sub OrderExportUnderCode1030ListsTheOrdersChangedInThePeriod()
+        Open(Main.FileType.csvOhneExcelImport, New Profile With {.SpecialCode = "1030", .TimerExportKennungFF = "x"},
+             Sub() lc.ExecuteNonQuery("UPDATE FK_Auftrag SET szUserdefined1 = 'x', Datum_erfassung = '2020-01-02 10:00:00', System_updated = '" & Now.ToString("yyyy-MM-dd HH:mm:ss") & "'"))
+        page.cmbExportType.SelectedIndex = 2
+        Assert.Equal({"1000"}, page.clbAuftrag.Items.Cast(Of Object).Select(Function(i) CStr(i)))
+    End Sub
+
 End Class

@@ -67,6 +67,36 @@ Public Class EdiTests
         End Try
     End Sub
 
+    ''' <summary>A country without ISO code is reported and left out: the party's address ends with its postcode.</summary>
+    <Fact>
+    Public Sub InvoiceeWithACountryWithoutIsoCodeEndsItsAddressWithThePostcode()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 3)
+        Try
+            lc.ExecuteNonQuery("UPDATE FK_Kunde SET Anschrift_Zusatz = '" & Invoicee & "', Anschrift_Plz = '10115', Anschrift_Land = 'Atlantis'")
+            page.btnExport.PerformClick()
+            Dim s = Segments(Path.Combine(folder, "RG-1000.edi"))
+            Assert.Contains(s, Function(x) x.StartsWith("NAD+IV+" & Invoicee) AndAlso x.EndsWith("++10115"))
+            Assert.Contains("Atlantis", Log(page))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>An own GLN of twelve digits gives no UNB, so the credit note is not written at all.</summary>
+    <Fact>
+    Public Sub CreditNoteWithAnOwnGlnOfTwelveDigitsIsNotWritten()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 4, p:=New Profile With {.SpecialCode = "1006 1094", .GLNFirma = "400000000001"})
+        Try
+            page.btnExport.PerformClick()
+            Assert.Contains("eigene GLN Nummer wurde nicht angegeben", Log(page))
+            Assert.Empty(Directory.GetFiles(folder))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub OrderResponseRefersToTheOrderLineAsOrderNumberColonLine()
         Dim folder = TestProgram.NewFolder()
@@ -94,6 +124,25 @@ Public Class EdiTests
             Dim s = Segments(Directory.GetFiles(folder, "RG-_*.edi").Single)
             Assert.Equal(1, s.Count(Function(x) x.StartsWith("UNH+")))
             Assert.StartsWith("UNZ+1+", s(s.Length - 2))
+        Finally
+            MyProject.Forms.frmMain.Close()
+        End Try
+    End Sub
+
+    ''' <summary>The company refuses every change of its documents: the complete batch file stays, and the log says why.</summary>
+    <Fact>
+    Public Sub BatchInvoiceFileStaysWhenItsInvoicesCannotBeMarked()
+        Dim folder = TestProgram.NewFolder()
+        Dim page = StartExport(folder, 3, p:=New Profile With {.SpecialCode = "1006,1055", .GLNFirma = Own})
+        TestProgram.Insert("FK_Auftrag", "AuftragsKennung", 2, "AuftragsNr", "900", "SheetNr", 9, "KundenNr", "K1", "Anschrift_Firma", "Muster GmbH", "Anschrift_Ort", "Ort")
+        lc.ExecuteNonQuery("UPDATE FK_Auftrag SET Verweis_weiter_aus_nr = 9 WHERE AuftragsNr = '1000'")
+        lc.ExecuteNonQuery("CREATE TRIGGER gesperrt BEFORE UPDATE ON FK_Auftrag BEGIN SELECT RAISE(ABORT, 'gesperrt'); END")
+        Try
+            page.chkeinEDIFile.Checked = True
+            page.btnEDIAktualisieren.PerformClick()
+            page.btnExport.PerformClick()
+            Assert.True(Log(page).Contains("konnten nicht alle markiert werden"), Log(page))
+            Assert.Single(Directory.GetFiles(folder, "RG-_*.edi"))
         Finally
             MyProject.Forms.frmMain.Close()
         End Try

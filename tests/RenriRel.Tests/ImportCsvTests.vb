@@ -147,6 +147,37 @@ Public Class ImportCsvTests
         Assert.Equal(4.0, CDbl(lc.GetValue("SELECT SUM(Bestand) FROM FK_LagerBestand")))
     End Sub
 
+    ''' <summary>
+    ''' Of three known articles at 12.00, A1's incomplete matrix (one row, 10.00) is updated; A2, whose
+    ''' full matrix holds 12.00, is not; A3 without any stored price is, though A2 before it held 12.00.
+    ''' </summary>
+    <Fact>
+    Public Sub OnlyArticlesWithAnotherPriceOrAnIncompleteMatrixGetTheirPriceUpdated()
+        Dim profile = TestProgram.ImportProfile()
+        With profile
+            .ImportOrders = False : .ImportItems = True : .csvType = Profile.csvTypelist.semikolongetrennt : .TableFormat = Profile.tblFormat.AuftragProExcelZeile
+            .ItemUpdateItemPrice = True : .Standardsteuer = 19 : .Preisangaben = Profile.preise.netto
+            .OrderItemNoChk = True : .OrderItemNoIdx = 0 : .ItemEinzelpreisChk = True : .ItemEinzelpreisIdx = 1
+        End With
+        Dim page = TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "p.csv", "A1;12,00" & vbLf & "A2;12,00" & vbLf & "A3;12,00" & vbLf, -1,
+            Sub()
+                For Each nr In {"A1", "A2", "A3"}
+                    TestProgram.Insert("FK_Artikel", "ArtikelNr", nr)
+                Next
+                TestProgram.Insert("FK_Preismatrix", "ArtikelNr", "A1", "PreisgrpNr", 1, "MengeNr", 1, "Vk_preis_eur", 10)
+                For group = 1 To 3
+                    For level = 1 To 4
+                        TestProgram.Insert("FK_Preismatrix", "ArtikelNr", "A2", "PreisgrpNr", group, "MengeNr", level, "Vk_preis_eur", 12)
+                    Next
+                Next
+            End Sub)
+
+        Dim log = TestProgram.Log(page)
+        Assert.Contains("Artikel A1, Preis aktualisiert", log)
+        Assert.DoesNotContain("Artikel A2, Preis aktualisiert", log)
+        Assert.Contains("Artikel A3, Preis aktualisiert", log)
+    End Sub
+
     <Fact>
     Public Sub AnArticleCsvFileIsImportedUnderTheExcelModule()
         Dim profile = TestProgram.ImportProfile()
@@ -248,6 +279,19 @@ Public Class ImportCsvTests
             Assert.Contains("Prüfung PC: G1, Ch./SN 271231|L1|S1 erfolgreich", TestProgram.Log(page, ""))
             Assert.Equal(1.0, CDbl(lc.GetValue("SELECT Artikel_Menge FROM FK_AuftragPos WHERE AuftragsNr = '31'")))
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Under special code 1024 a row holds its positions side by side, every four columns; "TP" as the
+    ''' second position's number makes it a text position of that position's description.
+    ''' </summary>
+    <Fact>
+    Public Sub ATextPositionBesideAnArticleInTheSameRowTakesItsOwnDescription()
+        Dim profile = CsvProfile()
+        profile.SpecialCode &= " 1024" : profile.OrderItemAbstand = 4 : profile.ItemBezeichnungChk = False
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "o.csv", Head & vbLf & "7;Muster GmbH;Max Muster;Berlin;m@example.org;X1;Schraube;3;1,50;TP;Bitte liefern;;" & vbLf, importType:=1)
+
+        Assert.Equal("Bitte liefern", lc.GetValue("SELECT PosText FROM FK_AuftragPos WHERE PosTyp = 2"))
     End Sub
 
     <Fact>

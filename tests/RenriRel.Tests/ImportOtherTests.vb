@@ -45,10 +45,10 @@ Public Class ImportOtherTests
                     c.Open()
                     Using cmd As New SQLiteCommand("CREATE TABLE keyValue(keyID TEXT, value TEXT); INSERT INTO keyValue VALUES('renrirel','dev1');" &
                         "CREATE TABLE document(documentID TEXT, type TEXT, documentNumber INTEGER, documentDate INTEGER, fromdevicename TEXT, contactName TEXT, addressLine1 TEXT, addressLine2 TEXT, addressLine3 TEXT, emailRecipient TEXT, shippingAddressLine1 TEXT, shippingAddressLine2 TEXT, shippingAddressLine3 TEXT);" &
-                        "INSERT INTO document VALUES('d1','po',17,9831,NULL,'Muster GmbH','Max Muster','Weg 1','12345 Berlin','m@example.org','Max Muster','Weg 1','12345 Berlin');" &
+                        "INSERT INTO document VALUES('d1','po',17,9831,NULL,'Muster GmbH','Max Muster','O''Hara-Weg 1','12345 Berlin','m@example.org','Max Muster','Weg 1','12345 Berlin');" &
                         "INSERT INTO document VALUES('d0','inv',16,9830,'Lexware','x','','','','','','','');" &
-                        "CREATE TABLE contact(listID TEXT, billingaddress1 TEXT, billingaddress2 TEXT, billingaddress3 TEXT, phone TEXT, mobile TEXT, fax TEXT, website TEXT); INSERT INTO contact VALUES('K1','Max Muster','Weg 1','12345 Berlin','030 1',NULL,NULL,NULL);" &
-                        "CREATE TABLE item(documentID TEXT, code TEXT, description TEXT, rate REAL, quantity REAL, checktax1 TEXT, checktax2 TEXT); INSERT INTO item VALUES('d1','A1','Artikel eins',10,2,'Y','N');", c)
+                        "CREATE TABLE contact(listID TEXT, billingaddress1 TEXT, billingaddress2 TEXT, billingaddress3 TEXT, phone TEXT, mobile TEXT, fax TEXT, website TEXT); INSERT INTO contact VALUES('K1','Max Muster','O''Hara-Weg 1','12345 Berlin','030 1',NULL,NULL,NULL);" &
+                        "CREATE TABLE item(documentID TEXT, code TEXT, description TEXT, rate REAL, quantity REAL, checktax1 TEXT, checktax2 TEXT); INSERT INTO item VALUES('d1','A1','Artikel eins',10,2,'Y','N');INSERT INTO item VALUES('d1','X9','Kinder''s Tasse',5,1,'N','N');", c)
                         cmd.ExecuteNonQuery()
                     End Using
                 End Using
@@ -60,6 +60,8 @@ Public Class ImportOtherTests
         ' The document the Lexware export wrote into the database (fromdevicename) is not imported again.
         Assert.Equal("17", CStr(lc.GetValue("SELECT BestellNr FROM FK_Auftrag")))
         Assert.Equal("Anna", CStr(lc.GetValue("SELECT Bearbeiter FROM FK_Auftrag")))
+        ' Texts with an apostrophe find the customer and are stored as they are.
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_AuftragPos WHERE PosText LIKE '%Kinder''s Tasse%'"), TestProgram.Log(page))
     End Sub
 
     <Fact>
@@ -75,6 +77,69 @@ Public Class ImportOtherTests
         AssertWritten(page, p, "order.edi", 1, 3)
         Assert.Equal("PO-4711", CStr(lc.GetValue("SELECT BestellNr FROM FK_Auftrag")))
         Assert.Equal(2.5, CDbl(lc.GetValue("SELECT dftArtikelpreisNetto FROM FK_AuftragPos")))
+    End Sub
+
+    ''' <summary>The order from AnEdifactOrderFindsItsBuyerByGlnAndItsArticleByEan, of 3 × A1.</summary>
+    Private Const EdiOrder = "UNB+UNOC:3+" & Gln & ":14+4000000000017:14+261201:1200+1'UNH+1+ORDERS:D:96A:UN:EAN008'BGM+220+PO-4711+9'DTM+137:20261201:102'" &
+                          "NAD+BY+" & Gln & "::9'LIN+1++" & Ean & ":EN'QTY+21:3'UNS+S'UNT+7+1'UNZ+1+1'"
+
+    ''' <summary>With reservations on, a reservation the company refuses leaves the position unreserved.</summary>
+    <Fact>
+    Public Sub APositionWhoseReservationIsRefusedIsNotMarkedReserved()
+        Dim p = NewProfile()
+        p.OrderClientIdChk = True : p.OrderClientIdIdx = 1 : p.OrderLagerbuchung = True
+        Dim page = TestProgram.Import(Main.FileType.EDI, p, "order.edi", EdiOrder, 1,
+            Sub()
+                Known()
+                lc.ExecuteNonQuery("UPDATE FK_Config SET lState = 1 WHERE szName = 'fArtikelReservierung'")
+                lc.ExecuteNonQuery("CREATE TRIGGER gesperrt BEFORE INSERT ON FK_Artikelreservierung BEGIN SELECT RAISE(ABORT, 'gesperrt'); END")
+            End Sub)
+
+        Assert.True(TestProgram.Log(page, "").Contains("Error 1220"), TestProgram.Log(page))
+        Assert.Equal(0, CInt(lc.GetValue("SELECT fReserviert FROM FK_AuftragPos WHERE ArtikelNr = 'A1'")))
+    End Sub
+
+    ''' <summary>
+    ''' With delivery addresses kept per document, a delivery party whose GLN no address or customer
+    ''' holds gets the address the order gives for it.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEdifactOrderToANewDeliveryPartyGetsThatPartysAddress()
+        Dim p = NewProfile()
+        p.OrderClientIdChk = True : p.OrderClientIdIdx = 1 : p.Anschrift2Vorgang = True
+        Dim edi = "UNB+UNOC:3+" & Gln & ":14+4000000000017:14+261201:1200+1'UNH+1+ORDERS:D:96A:UN:EAN008'BGM+220+PO-4713+9'DTM+137:20261201:102'" &
+                  "NAD+BY+" & Gln & "::9'NAD+DP+4000000000048::9++Lager Muster+Hof 2+Hamburg++20095+DE'" &
+                  "LIN+1++" & Ean & ":EN'QTY+21:3'UNS+S'UNT+8+1'UNZ+1+1'"
+
+        Dim page = TestProgram.Import(Main.FileType.EDI, p, "order.edi", edi, 1,
+            Sub()
+                Known()
+                lc.ExecuteNonQuery("UPDATE FK_Kunde SET Anschrift_Ort = 'Berlin'")
+            End Sub)
+
+        AssertWritten(page, p, "order.edi", 1, 3)
+        Assert.True(lc.CheckExistance("SELECT * FROM FK_Anschrift WHERE lAnschriftArt = 2 AND Anschrift_Ort = 'Hamburg'"), TestProgram.Log(page))
+    End Sub
+
+    ''' <summary>
+    ''' A line amount (MOA+66) before the line's quantity gives no unit price, and a new buyer from
+    ''' Finland, a member of the EU, is created with taxable turnover.
+    ''' </summary>
+    <Fact>
+    Public Sub AnEdifactOrderOfANewFinnishBuyerWithTheLineAmountBeforeTheQuantityIsImported()
+        Dim p = NewProfile()
+        p.CreateClient = True
+        Dim edi = "UNB+UNOC:3+4000000000055:14+4000000000017:14+261201:1200+1'UNH+1+ORDERS:D:96A:UN:EAN008'BGM+220+PO-4714+9'DTM+137:20261201:102'" &
+                  "NAD+BY+4000000000055::9++Oy Suomi+Katu 1+Helsinki++00100+FI'" &
+                  "LIN+1++" & Ean & ":EN'MOA+66:30'QTY+21:12'UNS+S'UNT+8+1'UNZ+1+1'"
+
+        Dim page = TestProgram.Import(Main.FileType.EDI, p, "order.edi", edi, 1, AddressOf Known)
+
+        Dim log = TestProgram.Log(page)
+        Assert.Equal(12.0, CDbl(lc.GetValue("SELECT SUM(Artikel_Menge) FROM FK_AuftragPos")))
+        Dim price = CDbl(lc.GetValue("SELECT dftArtikelpreisNetto FROM FK_AuftragPos"))
+        Assert.False(Double.IsInfinity(price) OrElse Double.IsNaN(price), log)
+        Assert.Equal(1, CInt(lc.GetValue("SELECT bKontierung_Umsaetze_Steuerbar FROM FK_Kunde WHERE Anschrift_Ort = 'Helsinki'")))
     End Sub
 
     ''' <summary>A 128-character VDA record of that type, with texts at the given offsets: offset, text, ….</summary>

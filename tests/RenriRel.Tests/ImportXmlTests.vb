@@ -4,15 +4,17 @@ Imports RenriRel.My
 Public Class ImportXmlTests
     ''' <summary>
     ''' Imports the file as an Auftragsbestätigung, with new customers and unknown articles as manual
-    ''' positions (PosText = number and name), after seeding an existing customer if given, with net prices if asked. Returns the log.
+    ''' positions (PosText = number and name), after seeding an existing customer if given, with net prices if asked and the
+    ''' further settings of setup. Returns the log.
     ''' </summary>
-    Private Function Run(fileType As Main.FileType, fileName As String, xml As String, Optional customer As String = Nothing, Optional archived As Boolean = True, Optional netto As Boolean = False) As String
+    Private Function Run(fileType As Main.FileType, fileName As String, xml As String, Optional customer As String = Nothing, Optional archived As Boolean = True, Optional netto As Boolean = False, Optional setup As Action(Of Profile) = Nothing) As String
         Dim profile = TestProgram.ImportProfile()
         profile.CreateClient = True
         profile.CreateOrderPosAs = Profile.OrderPosFormat.unbekannte_als_manuelle_Position
         profile.Standardsteuer = 19
         profile.ItemBezeichnungChk = True
         If netto Then profile.Preisangaben = Profile.preise.netto
+        setup?.Invoke(profile)
         If customer IsNot Nothing Then
             lc.Company = profile.LexwareDatabase
             lc.ConnectToCompany()
@@ -61,6 +63,14 @@ Public Class ImportXmlTests
         Assert.Equal(1, CInt(lc.GetValue("SELECT bKontierung_Umsaetze_Steuerbar FROM FK_Kunde WHERE Anschrift_Firma = 'Stern GmbH'")))
         ' 19 % of the gross 10.00.
         Assert.Equal(1.6, CDbl(lc.GetValue("SELECT Summen_ust_gesamt FROM FK_Auftrag WHERE BestellNr = 'S-2'")), 2)
+    End Sub
+
+    ''' <summary>The customer number, set to go to free field 1, is not overwritten by the order's comment.</summary>
+    <Fact>
+    Public Sub AStratoCustomerNumberMeantForTheFirstFreeFieldStaysThere()
+        Dim xml = StratoXml("Stern GmbH").Replace("<CreationDate>", "<CustomerNumber>KD-9</CustomerNumber><CustomerComment>Bitte klingeln</CustomerComment><CreationDate>")
+        Dim log = Run(Main.FileType.epagesXML, "s.xml", xml, setup:=Sub(p) p.VerwendungKundennummer = 1)
+        Assert.True(Written("szUserdefined1 = 'KD-9'"), log)
     End Sub
 
     <Fact>
@@ -164,6 +174,15 @@ Public Class ImportXmlTests
         Assert.Equal(2, CInt(lc.GetValue("SELECT COUNT(DISTINCT KundenNr) FROM FK_Auftrag")))
         ' The gross-price profile stores each order's gross shipping and surcharge net once: 2 * (4.90 / 1.19 + 1.19 / 1.19).
         Assert.Equal(10.24, CDbl(lc.GetValue("SELECT SUM(Summen_preis) FROM FK_AuftragPos WHERE PosTyp = 3")), 2)
+    End Sub
+
+    ''' <summary>An article whose auction end is no date is reported, not dropped in silence.</summary>
+    <Fact>
+    Public Sub AnAfterbuyArticleWithoutADateIsReported()
+        Dim xml = "<Afterbuy><Artikel><Kundennummer>K7</Kundennummer><EbayTransID>AB-3</EbayTransID><Gruppensumme>5,95</Gruppensumme><EndeDerAuktion>bald</EndeDerAuktion><Nachname>Mohn</Nachname>" &
+                  "<BestandANR>AB-A</BestandANR><Menge>1</Menge><Epreis>5,95</Epreis><MwSt>19</MwSt></Artikel></Afterbuy>"
+        Dim log = Run(Main.FileType.Afterbuy, "ab.xml", xml, archived:=False)
+        Assert.True(log.Contains("bald"), log)
     End Sub
 
     <Fact>
