@@ -79,9 +79,24 @@ Public Class ImportOtherTests
         Assert.Equal(2.5, CDbl(lc.GetValue("SELECT dftArtikelpreisNetto FROM FK_AuftragPos")))
     End Sub
 
-    ''' <summary>The order from AnEdifactOrderFindsItsBuyerByGlnAndItsArticleByEan, of 3 × A1.</summary>
+    ''' <summary>The order from AnEdifactOrderFindsItsBuyerByGlnAndItsArticleByEan, of 3 × A1 to a store in Hamburg.</summary>
     Private Const EdiOrder = "UNB+UNOC:3+" & Gln & ":14+4000000000017:14+261201:1200+1'UNH+1+ORDERS:D:96A:UN:EAN008'BGM+220+PO-4711+9'DTM+137:20261201:102'" &
-                          "NAD+BY+" & Gln & "::9'LIN+1++" & Ean & ":EN'QTY+21:3'UNS+S'UNT+7+1'UNZ+1+1'"
+                          "NAD+BY+" & Gln & "::9'NAD+DP+4000000000048::9++Lager Muster+Hof 2+Hamburg++20095+DE'LIN+1++" & Ean & ":EN'QTY+21:3'UNS+S'UNT+9+1'UNZ+1+1'"
+
+    ''' <summary>The company refuses every new document: the order's delivery address does not reach its customer either.</summary>
+    <Fact>
+    Public Sub AnOrderTheCompanyRefusesLeavesItsCustomerAsItWas()
+        Dim p = NewProfile()
+        p.OrderClientIdChk = True : p.OrderClientIdIdx = 1 : p.UpdateLieferadresse = True
+        Dim page = TestProgram.Import(Main.FileType.EDI, p, "order.edi", EdiOrder, 1,
+            Sub()
+                Known()
+                lc.ExecuteNonQuery("CREATE TRIGGER gesperrt BEFORE INSERT ON FK_Auftrag BEGIN SELECT RAISE(ABORT, 'gesperrt'); END")
+            End Sub)
+
+        Assert.Contains("Error 1216", TestProgram.Log(page, ""))
+        Assert.Equal("", lc.GetValue("SELECT Liefer_Ort FROM FK_Kunde WHERE KundenNr = 'K1'"))
+    End Sub
 
     ''' <summary>With reservations on, a reservation the company refuses leaves the position unreserved.</summary>
     <Fact>
