@@ -122,11 +122,7 @@ Public Class ImportOtherTests
     Public Sub AnEdifactOrderToANewDeliveryPartyGetsThatPartysAddress()
         Dim p = NewProfile()
         p.OrderClientIdChk = True : p.OrderClientIdIdx = 1 : p.Anschrift2Vorgang = True
-        Dim edi = "UNB+UNOC:3+" & Gln & ":14+4000000000017:14+261201:1200+1'UNH+1+ORDERS:D:96A:UN:EAN008'BGM+220+PO-4713+9'DTM+137:20261201:102'" &
-                  "NAD+BY+" & Gln & "::9'NAD+DP+4000000000048::9++Lager Muster+Hof 2+Hamburg++20095+DE'" &
-                  "LIN+1++" & Ean & ":EN'QTY+21:3'UNS+S'UNT+8+1'UNZ+1+1'"
-
-        Dim page = TestProgram.Import(Main.FileType.EDI, p, "order.edi", edi, 1,
+        Dim page = TestProgram.Import(Main.FileType.EDI, p, "order.edi", EdiOrder, 1,
             Sub()
                 Known()
                 lc.ExecuteNonQuery("UPDATE FK_Kunde SET Anschrift_Ort = 'Berlin'")
