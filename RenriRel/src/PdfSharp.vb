@@ -941,17 +941,18 @@ Public Class PdfSharp
                 textFormatter.DrawString(orderrow("Kontierung_EG_ID_Nr"), font, XBrushes.Black, rect, XStringFormats.TopLeft)
             End If
             gfx.DrawString("Tax-No.:", font, XBrushes.Black, xInfo, 217)
-
-            If Not String.IsNullOrEmpty(orderrow("Kontierung_EG_ID_Nr")) Then
+            Dim Steuernummer As String = lc.GetValue("SELECT szSteuerNr FROM LX_FINAMT")
+            If Not String.IsNullOrEmpty(Steuernummer) Then
                 rect = New XRect(435, 209, 100, 10)
                 textFormatter.Alignment = XParagraphAlignment.Right
-                textFormatter.DrawString("", font, XBrushes.Black, rect, XStringFormats.TopLeft)
+                textFormatter.DrawString(Steuernummer, font, XBrushes.Black, rect, XStringFormats.TopLeft)
             End If
             gfx.DrawString("VAT-Id:", font, XBrushes.Black, xInfo, 227)
-            If Not String.IsNullOrEmpty(ABNr) Then
+            Dim EUID As String = lc.GetValue("SELECT szEUID FROM LX_FIRMA")
+            If Not String.IsNullOrEmpty(EUID) Then
                 rect = New XRect(435, 219, 100, 10)
                 textFormatter.Alignment = XParagraphAlignment.Right
-                textFormatter.DrawString("DE123456789", font, XBrushes.Black, rect, XStringFormats.TopLeft)
+                textFormatter.DrawString(EUID, font, XBrushes.Black, rect, XStringFormats.TopLeft)
             End If
             gfx.DrawString("Delivery date:", font, XBrushes.Black, xInfo, 237)
             rect = New XRect(435, 229, 100, 10)
@@ -1355,17 +1356,18 @@ Public Class PdfSharp
                 textFormatter.DrawString(orderrow("Kontierung_EG_ID_Nr"), font, XBrushes.Black, rect, XStringFormats.TopLeft)
             End If
             gfx.DrawString("Tax-No.:", font, XBrushes.Black, xInfo, 217)
-
-            If Not String.IsNullOrEmpty(orderrow("Kontierung_EG_ID_Nr")) Then
+            Dim Steuernummer As String = lc.GetValue("SELECT szSteuerNr FROM LX_FINAMT")
+            If Not String.IsNullOrEmpty(Steuernummer) Then
                 rect = New XRect(435, 209, 100, 10)
                 textFormatter.Alignment = XParagraphAlignment.Right
-                textFormatter.DrawString("", font, XBrushes.Black, rect, XStringFormats.TopLeft)
+                textFormatter.DrawString(Steuernummer, font, XBrushes.Black, rect, XStringFormats.TopLeft)
             End If
             gfx.DrawString("VAT-Id:", font, XBrushes.Black, xInfo, 227)
-            If Not String.IsNullOrEmpty(ABNr) Then
+            Dim EUID As String = lc.GetValue("SELECT szEUID FROM LX_FIRMA")
+            If Not String.IsNullOrEmpty(EUID) Then
                 rect = New XRect(435, 219, 100, 10)
                 textFormatter.Alignment = XParagraphAlignment.Right
-                textFormatter.DrawString("DE123456789", font, XBrushes.Black, rect, XStringFormats.TopLeft)
+                textFormatter.DrawString(EUID, font, XBrushes.Black, rect, XStringFormats.TopLeft)
             End If
             gfx.DrawString("Delivery date:", font, XBrushes.Black, xInfo, 237)
             rect = New XRect(435, 229, 100, 10)

@@ -341,7 +341,7 @@ Public Class XMLLexware
             Case Else
                 er = True
                 RaiseEvent Message(name & " ist " & orderNode.GetElementsByTagName(name).Count & "x vorhanden", "", frmTransferImport.LogIcons.Error)
-                Return Nothing
+                Return defaultreturn
         End Select
 
     End Function

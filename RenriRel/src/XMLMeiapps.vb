@@ -314,12 +314,11 @@ Public Class XMLMeiapps
                         Return Trim(txt)
                     End If
                 End If
-            ' More than one match logs an error and returns Nothing instead of the default.
-            ' Callers then get Nothing rather than an empty string.
+            ' More than one match logs an error and returns the default.
             Case Else
                 er = True
                 RaiseEvent Message(name & " ist " & orderNode.GetElementsByTagName(name).Count & "x vorhanden", "", frmTransferImport.LogIcons.Error)
-                Return Nothing
+                Return defaultreturn
         End Select
 
     End Function

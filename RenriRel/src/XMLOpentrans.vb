@@ -1108,8 +1108,8 @@ Public Class XMLOpentrans
 
     ''' <summary>
     ''' Exactly one matching descendant gives its trimmed text, and none gives defaultreturn. More
-    ''' than one returns Nothing, logs an error and sets Main.er. Callers rely on the "" default to
-    ''' detect a missing element, e.g. TAX.
+    ''' than one also gives defaultreturn, logs an error and sets Main.er. Callers rely on the ""
+    ''' default to detect a missing element, e.g. TAX.
     ''' </summary>
     Private Function GetNodeValue(ByVal orderNode As Xml.XmlElement, name As String, Optional defaultreturn As Object = "", Optional maxlength As Integer = -1) As Object
         Dim Retvar As String
@@ -1144,7 +1144,7 @@ Public Class XMLOpentrans
             Case Else
                 Main.er = True
                 RaiseEvent Message(name & " ist " & orderNode.GetElementsByTagName(name).Count & "x vorhanden", "", frmTransferImport.LogIcons.Error)
-                Return Nothing
+                Return defaultreturn
         End Select
     End Function
 

@@ -466,7 +466,7 @@ Public Class XMLOtto
         Dim value As String
         If orderNode Is Nothing Then Return defaultreturn
         ' The name must be unique below the node. A duplicate sets er, logs an error and returns
-        ' Nothing instead of the default.
+        ' the default.
         Select Case orderNode.GetElementsByTagName(name).Count
             Case 0
                 Return defaultreturn
@@ -489,7 +489,7 @@ Public Class XMLOtto
             Case Else
                 er = True
                 RaiseEvent Message(name & " ist " & orderNode.GetElementsByTagName(name).Count & "x vorhanden", "", frmTransferImport.LogIcons.Error)
-                Return Nothing
+                Return defaultreturn
         End Select
     End Function
 

@@ -64,13 +64,13 @@ Public Class XMLSob
 
         order.OrderLieferart = GetNodeValue(header, "ShippingTerms")
 
-        ' ParseExact throws if the date is missing or not exactly eight digits in yyyyMMdd form,
-        ' and that ends the whole import.
-        order.OrderDate = DateTime.ParseExact(GetAttributeValue(header, "PurchaseOrder", "DateStamp"), "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
+        ' An order whose date is missing or not exactly eight digits in yyyyMMdd form is not
+        ' read: ImportOrders reports it and sets er, so the file is not imported.
+        If Not DateTime.TryParseExact(GetAttributeValue(header, "PurchaseOrder", "DateStamp"), "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, order.OrderDate) Then Return Nothing
 
         ' This sets the shared profile, so it stays on for every later order and import.
         selectedProfile.OrderDeliveryDateChk = True
-        order.OrderDeliveryDate = DateTime.ParseExact(GetAttributeValue(header, "Delivery", "DateStamp"), "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture)
+        If Not DateTime.TryParseExact(GetAttributeValue(header, "Delivery", "DateStamp"), "yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, order.OrderDeliveryDate) Then Return Nothing
 
         ' If no matching DeliveryParty exists this is Nothing, and GetAdress then fills every
         ' field with an empty string.
@@ -212,12 +212,12 @@ Public Class XMLSob
                 Else
                     Return Trim(s)
                 End If
-            ' A tag found more than once marks the run as failed and returns Nothing rather than
-            ' picking one.
+            ' A tag found more than once marks the run as failed and returns the default rather
+            ' than picking one.
             Case Else
                 Er = True
                 RaiseEvent Message(name & " ist " & orderNode.GetElementsByTagName(name).Count & "x vorhanden", "", LogIcons.Error)
-                Return Nothing
+                Return defaultreturn
 
         End Select
     End Function

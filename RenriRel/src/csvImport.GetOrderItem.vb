@@ -946,8 +946,9 @@ Partial Public Class csvImport
                 ' is subtracted to get the base. Multiplying by 20, rounding to one decimal and
                 ' multiplying by 5 gives the percent in steps of 0.5. Example: amount 19, price
                 ' 119, no discount, quantity 1 gives 19 / 100 = 0.19, then 3.8, then 19. This must
-                ' run after price, discount and quantity are final.
-                item.Tax = Math.Round(item.TaxAmount / ((item.Einzelpreis - item.DiscountAmount) * item.OrderQuantity - item.TaxAmount) * 20, 1) * 5
+                ' run after price, discount and quantity are final. A tax amount of 0 gives rate 0,
+                ' also on a line whose total is 0.
+                item.Tax = If(item.TaxAmount = 0, 0, Math.Round(item.TaxAmount / ((item.Einzelpreis - item.DiscountAmount) * item.OrderQuantity - item.TaxAmount) * 20, 1) * 5)
                 ' These two bands snap a rate that rounding has pushed off by up to half a point
                 ' back to 7 or 19.
                 If item.Tax >= 6.5 And item.Tax <= 7.5 Then
@@ -962,7 +963,7 @@ Partial Public Class csvImport
             Else
                 ' In this branch the line total is taken as the base without tax, so nothing is
                 ' subtracted.
-                item.Tax = Math.Round(item.TaxAmount / ((item.Einzelpreis - item.DiscountAmount) * item.OrderQuantity) * 20, 1) * 5
+                item.Tax = If(item.TaxAmount = 0, 0, Math.Round(item.TaxAmount / ((item.Einzelpreis - item.DiscountAmount) * item.OrderQuantity) * 20, 1) * 5)
             End If
         End If
         Return item

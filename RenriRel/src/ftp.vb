@@ -677,6 +677,8 @@ Public Class FTP
                 RaiseEvent Message("Open Local File " & e.Message, "", frmTransferImport.LogIcons.Error)
             Catch e As Exception
                 RaiseEvent Message("Open Local File " & e.Message, "", frmTransferImport.LogIcons.Error)
+            Finally
+                If fStream IsNot Nothing Then fStream.Close()
             End Try
 
         End If

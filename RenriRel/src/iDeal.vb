@@ -111,9 +111,10 @@ Public Class iDeal
         Dim MaxItemNum As Integer
         For Each itemNode In itemNodes
             orderItem = GetOrderItem(itemNode, ord.BillingAddress.SteuerbareUmsaetze)
-            ' The key is the trimmed id. A repeated id rejects the whole order.
-            If itemsById.Contains(GetAttributeValue(itemNode, "id", "").ToString.Trim) Then Return Nothing
-            itemsById.Add(orderItem, GetAttributeValue(itemNode, "id", "").ToString.Trim)
+            ' The key is the id's number, so "01" and " 1" both give "1". A repeated id rejects
+            ' the whole order.
+            If itemsById.Contains(CStr(Val(GetAttributeValue(itemNode, "id", "")))) Then Return Nothing
+            itemsById.Add(orderItem, CStr(Val(GetAttributeValue(itemNode, "id", ""))))
             ' Val yields 0 for a non-numeric id.
             MaxItemNum = Math.Max(Val(GetAttributeValue(itemNode, "id", "")), MaxItemNum)
         Next
@@ -121,8 +122,7 @@ Public Class iDeal
 
         ' Rebuilds the item order by numeric id from 0 up to the highest id. With ids 3, 1, 2 the
         ' items are added as 1, 2, 3. A number with no matching key throws and is skipped by the
-        ' Catch. An id whose text differs from its plain number, such as "01", is never looked up
-        ' and gets dropped.
+        ' Catch. An order with an item that no number reaches, such as a negative id, is rejected.
         For i = 0 To MaxItemNum
             Try
                 ord.Items.Add(itemsById(CStr(i)))
@@ -133,6 +133,7 @@ Public Class iDeal
 
             End Try
         Next
+        If ord.Items.Count < itemsById.Count Then Return Nothing
 
         Return ord
 

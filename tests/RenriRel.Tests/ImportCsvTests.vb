@@ -294,6 +294,17 @@ Public Class ImportCsvTests
         Assert.Equal("Bitte liefern", lc.GetValue("SELECT PosText FROM FK_AuftragPos WHERE PosTyp = 2"))
     End Sub
 
+    ''' <summary>The tax column holds the line's tax amount; a free line with no tax gets rate 0, not 0 / 0.</summary>
+    <Fact>
+    Public Sub TheTaxRateOfAPositionIsWorkedBackFromItsTaxAmount()
+        Dim profile = CsvProfile()
+        profile.ItemSteuerEURChk = True : profile.ItemSteuerIdx = 9
+        TestProgram.Import(Main.FileType.csvOhneExcelImport, profile, "o.csv", Head & vbLf & "7;Muster GmbH;Max Muster;Berlin;m@example.org;X1;Schraube;3;1,19;0,57" & vbLf &
+                           "8;Muster GmbH;Max Muster;Berlin;m@example.org;X2;Zugabe;1;0;0" & vbLf, importType:=1)
+
+        Assert.Equal({"19", "0"}, {CStr(lc.GetValue("SELECT Summen_ust_proz FROM FK_AuftragPos WHERE PosText LIKE 'X1%'")), CStr(lc.GetValue("SELECT Summen_ust_proz FROM FK_AuftragPos WHERE PosText LIKE 'X2%' AND Summen_ust_proz IS NOT NULL"))})
+    End Sub
+
     <Fact>
     Public Sub AMalformedRowIsReportedAndTheFileIsNotImported()
         Dim profile = CsvProfile()

@@ -234,7 +234,8 @@ Public Class ImportXmlTests
         Try
             Return Run(Main.FileType.iDealXML, fileName, "<Orders><Order id=""K1"" orderNo=""I-1"" orderDate=""2026-12-01""><Partner type=""customer"" companyno="""" name=""Kiosk Nord"">" &
                        "<MailAddress city=""Kiel"" country=""DE"" postalcode=""24103"" street=""Hafen 1""/><EmailAddress>k@example.org</EmailAddress></Partner>" &
-                       "<Item id=""1"" itemno=""I-A"" name=""Kaffee"" quantity=""2"" price=""3.00"" netto=""6.00"" brutto=""7.14"" unit=""Stk""><Tax percentage=""19"" total=""1.14""/></Item><Note>Danke</Note></Order></Orders>", archived:=archived)
+                       "<Item id=""1"" itemno=""I-A"" name=""Kaffee"" quantity=""2"" price=""3.00"" netto=""6.00"" brutto=""7.14"" unit=""Stk""><Tax percentage=""19"" total=""1.14""/></Item>" &
+                       "<Item id=""02"" itemno=""I-B"" name=""Tee"" quantity=""3"" price=""2.00"" netto=""6.00"" brutto=""6.42"" unit=""Stk""><Tax percentage=""7"" total=""0.42""/></Item><Note>Danke</Note></Order></Orders>", archived:=archived)
         Finally
             IO.File.Delete(globalPath)
         End Try
@@ -245,6 +246,7 @@ Public Class ImportXmlTests
         Dim log = RunIDeal("K1_orders.xml", True)
         Assert.True(Written("BestellNr = 'I-1' AND Anschrift_Ort = 'Kiel' AND Bearbeiter = 'Anna'"), log)
         Assert.Equal(2.0, Qty("I-A"))
+        Assert.Equal(3.0, Qty("I-B"))
     End Sub
 
     <Fact>
@@ -255,16 +257,32 @@ Public Class ImportXmlTests
         Assert.False(lc.CheckExistance("SELECT * FROM FK_Auftrag"))
     End Sub
 
-    <Fact>
-    Public Sub ASobOrderForAKnownBuyerBecomesAnOrderWithItsPositions()
-        Dim xml = "<Orders><Order><Header><DocumentNumber type=""PurchaseOrder"">SOB-1</DocumentNumber><DateStamp type=""PurchaseOrder"">20261201</DateStamp><DateStamp type=""Delivery"">20261205</DateStamp>" &
+    Private Const SobOrder = "<Orders><Order><Header><DocumentNumber type=""PurchaseOrder"">SOB-1</DocumentNumber><DateStamp type=""PurchaseOrder"">20261201</DateStamp><DateStamp type=""Delivery"">20261205</DateStamp>" &
                   "<DocumentReference><DocumentProcessor>Anna</DocumentProcessor></DocumentReference><ShippingTerms>frei Haus</ShippingTerms>" &
                   "<PartnerDescription type=""Buyer""><PartnerNumber type=""Distributor"">20002</PartnerNumber></PartnerDescription>" &
                   "<PartnerDescription type=""DeliveryParty""><PartnerName1>Laden KG</PartnerName1><PartnerAddress>Markt</PartnerAddress><PartnerAddressNumber>5</PartnerAddressNumber><PartnerPostalCode>80331</PartnerPostalCode><PartnerCity>Passau</PartnerCity><PartnerCountry>DE</PartnerCountry></PartnerDescription></Header>" &
                   "<LineItem><Quantity type=""Request"">5</Quantity><ProductNumber type=""Distributor"">SB-1</ProductNumber><MonetaryAmount type=""NetCustomer"">25.00</MonetaryAmount></LineItem></Order></Orders>"
-        Dim log = Run(Main.FileType.SobXML, "sob.xml", xml, customer:="20002")
+
+    <Fact>
+    Public Sub ASobOrderForAKnownBuyerBecomesAnOrderWithItsPositions()
+        Dim log = Run(Main.FileType.SobXML, "sob.xml", SobOrder, customer:="20002")
         Assert.True(Written("BestellNr = 'SOB-1' AND KundenNr = '20002' AND Bearbeiter = 'Anna'"), log)
         Assert.Equal(5.0, Qty("SB-1"))
+    End Sub
+
+    <Fact>
+    Public Sub ASobOrderWithoutDeliveryDateIsReportedAndTheFileIsNotImported()
+        Dim log = Run(Main.FileType.SobXML, "sob.xml", SobOrder.Replace("<DateStamp type=""Delivery"">20261205</DateStamp>", ""), customer:="20002", archived:=False)
+        Assert.Contains("Datei enthält nicht verwertbare Daten", log)
+        Assert.False(lc.CheckExistance("SELECT * FROM FK_Auftrag"), log)
+    End Sub
+
+    ''' <summary>A position holding its tax rate twice is reported by that tag, and the file is not imported.</summary>
+    <Fact>
+    Public Sub ALexwareXmlPositionWithItsTaxRateTwiceIsReported()
+        Dim log = Run(Main.FileType.LexwareXML, "lx.xml", LexwareXml("").Replace("<Ust-Proz>19%</Ust-Proz>", "<Ust-Proz>19%</Ust-Proz><Ust-Proz>19%</Ust-Proz>"), archived:=False)
+        Assert.Contains("Ust-Proz ist 2x vorhanden", log)
+        Assert.False(lc.CheckExistance("SELECT * FROM FK_Auftrag"), log)
     End Sub
 
     ''' <summary>
