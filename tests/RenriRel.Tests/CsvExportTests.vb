@@ -231,10 +231,7 @@ Public Class CsvExportTests
     ''' </summary>
     <Fact>
     Public Sub ArticleListForAnFtpServerThatIsDownIsGivenUp()
-        Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        closed.Start()
-        Dim port = CType(closed.LocalEndpoint, Net.IPEndPoint).Port
-        closed.Stop()
+        Dim port = TestProgram.FreePort()
         Open(Main.FileType.csvOhneExcelImport, New Profile With {.SpecialCode = "1080", .SpecialCodeInfoString = $"ftp://renri:geheim@127.0.0.1:{port}/liste"})
         Dim log = Export(0)
         Assert.Contains("konnte nicht auf den ftp geladen werden", log)

@@ -398,8 +398,7 @@ Public Class EdiTests
     <InlineData("ftp")>
     <InlineData("sftp")>
     Public Sub ADocumentWhoseUploadFailedIsNotMarkedExported(scheme As String)
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start() : Dim port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
+        Dim port = TestProgram.FreePort()
         Dim page = StartExport(TestProgram.NewFolder(), 3, p:=New Profile With {.SpecialCode = "1006", .GLNFirma = Own, .ExportpathExportmodul = $"{scheme}://renri:geheim@127.0.0.1:{port}/"})
         Try
             TestProgram.Answer(Sub() page.btnExport.PerformClick())
@@ -421,8 +420,8 @@ Public Class EdiTests
     ''' local user renrisftp (the test runs as root), who may write to remote; port is its port.
     ''' </summary>
     Private Function StartSshd(remote As String, ByRef port As Integer) As Process
-        Dim dir = TestProgram.NewFolder(), l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start() : port = CType(l.LocalEndpoint, IPEndPoint).Port : l.Stop()
+        Dim dir = TestProgram.NewFolder()
+        port = TestProgram.FreePort()
         Bash($"id renrisftp >/dev/null 2>&1 || useradd -M -s /usr/sbin/nologin renrisftp; echo renrisftp:geheim | chpasswd; mkdir -p /run/sshd; chmod 777 {remote}; ssh-keygen -q -t ed25519 -N '' -f {dir}/key")
         File.WriteAllText(dir & "/sshd_config", $"ListenAddress 127.0.0.1{vbLf}UsePAM no{vbLf}PasswordAuthentication yes{vbLf}AllowUsers renrisftp{vbLf}Subsystem sftp internal-sftp{vbLf}PidFile none{vbLf}")
         Dim sshd = Process.Start("/usr/sbin/sshd", $"-D -p {port} -f {dir}/sshd_config -h {dir}/key")

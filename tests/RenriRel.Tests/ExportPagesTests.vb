@@ -263,10 +263,7 @@ Public Class ExportPagesTests
 
     <Fact>
     Public Sub SecurPharmStatusIsSetForOnePackAndForTheSerialRowsOfADeliveryNote()
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
+        Dim port = TestProgram.FreePort()
         Using server As New SecurPharmServer(port)
             server.AddPack("A1", "L1", "251231", "S1") : server.AddPack("A1", "L1", "251231", "S2")
             Dim frm = Open(Main.FileType.gallatec, New Profile With {.securPharmauthServer = server.AuthServer, .securPharmAPIServer = server.APIServer, .SpecialCodeInfoString = "1", .Exportpath = TestProgram.NewFolder()})
@@ -294,8 +291,7 @@ Public Class ExportPagesTests
     ''' </summary>
     <Fact>
     Public Sub OpencofaktExportToAnFtpServerThatIsDownIsNotReportedAsDone()
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start() : Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        Dim port = TestProgram.FreePort()
         Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "TormeLio", System.Windows.Forms.Application.ProductName, "tmp"))
         Dim frm = Open(Main.FileType.opencofakt)
         Dim page = MyProject.Forms.frmTransferCSExport

@@ -263,8 +263,7 @@ Public Class ImportCsvTests
 
     <Fact>
     Public Sub GallatecPacksAreVerifiedAtTheSecurPharmServerBeforeTheyAreWritten()
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start() : Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        Dim port = TestProgram.FreePort()
         Using srv As New SecurPharmServer(port)
             srv.AddPack("G1", "L1", "271231", "S1")
             Dim profile = CsvProfile()

@@ -131,10 +131,7 @@ Public Class ImportXmlTests
                           Dim page = TestProgram.Import(Main.FileType.Shopfactory, profile, Nothing, Nothing, importType:=1)
                           Return String.Join(",", lc.GetTable("SELECT BestellNr FROM FK_Auftrag WHERE AuftragsKennung = 1 ORDER BY BestellNr").Rows.Cast(Of DataRow).Select(Function(r) r(0))) & vbLf & TestProgram.Log(page)
                       End Function
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
+        Dim port = TestProgram.FreePort()
         ' The setting goes into the .config of the running program (here the tests') as a user writes it there.
         Dim config = Configuration.ConfigurationManager.OpenExeConfiguration(Configuration.ConfigurationUserLevel.None)
         Dim original = IO.File.ReadAllText(config.FilePath)

@@ -32,6 +32,13 @@ Module TestProgram
         Return path
     End Function
 
+    ''' <summary>A port on 127.0.0.1 that nothing listens on: a listener's free port, the listener stopped again.</summary>
+    Function FreePort() As Integer
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start() : Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port : l.Stop()
+        Return port
+    End Function
+
     ''' <summary>
     ''' A profile for an import test: its own company, import and archive folders, no question
     ''' before a file that was already imported (special code 1058).
